@@ -1,0 +1,69 @@
+using CyleNor.Extensions;
+
+namespace CyleNor.Info.Packets
+{
+    public class MtuFragmentedPingPacketInfo : PacketInfo
+    {
+        Int32 _size = 0;
+
+        /// <summary>
+        /// Setting Size also asks the sender to pad the packet to that many bytes, which is how the
+        /// probe tests a given packet size. Parsing sets it too.
+        /// </summary>
+        public Int32 Size
+        {
+            get
+            {
+                return _size;
+            }
+            set
+            {
+                _size = value;
+                SendExpandSize = value;
+                SendFlags |= PacketSendFlags.ExpandToSize;
+            }
+        }
+        public Int64 ProbeIndex = 0;
+
+        public MtuFragmentedPingPacketInfo()
+        {
+            PacketType = PacketTypes.MtuFragmentedPing;
+            // Acknowledgement is requested so that a probe that arrives can be told apart from one
+            // that was lost.
+            Flags = PacketFlags.RequestAcknowledge;
+        }
+
+        public MtuFragmentedPingPacketInfo(ArraySegment<byte> data)
+        : base(data)
+        {
+        }
+
+        /// <summary>
+        /// Reads size then probe index, in the same order ToBytes writes them.
+        /// </summary>
+        protected override bool TryParse(ArraySegment<byte> data, ref int index)
+        {
+            if (!base.TryParse(data, ref index))
+                return false;
+
+            Size = data.ToInt32At(ref index);
+            ProbeIndex = data.ToInt64At(ref index);
+
+            return true;
+        }
+
+        public override byte[] ToBytes(PacketKeyInfo packetKey)
+        {
+            MemoryStream stream = new MemoryStream();
+
+            stream.Write(base.ToBytes(packetKey));
+
+            stream.Write(BitConverter.GetBytes(Size));
+            stream.Write(BitConverter.GetBytes(ProbeIndex));
+
+            return stream.ToArray();
+        }
+
+    }
+
+}

@@ -1,0 +1,17 @@
+using TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization.Attributes;
+using TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization;
+using TeldeTo.Cloud.Comm.DataInfo.DiskScanner;
+
+namespace TeldeTo.Cloud.Comm.Info.Cloud.DiskScanner
+{
+    /// <summary>
+    /// Pushed to the cloud only, and the rule sets no throttle.
+    /// </summary>
+    [CloudSynchronizationRule(SynchronizationDirection = SynchronizationDirections.FromLocalToCloudOnly)]
+    public class CloudServiceInfo : CloudInfoOfDataInfo<ServiceDataInfo>
+    {
+        public CloudServiceInfo()
+        {
+        }
+    }
+}

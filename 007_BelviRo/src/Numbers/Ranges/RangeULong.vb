@@ -1,0 +1,319 @@
+Imports BelviRo.Numbers.Ranges
+
+Namespace Numbers.Ranges
+
+    ''' <summary>
+    ''' Same layout as RangeLong, for ULong: Offset is the first value and Length the count. Offset
+    ''' + Length is kept at or below ULong.MaxValue, so Last is at most ULong.MaxValue - 1.
+    ''' </summary>
+    <Serializable, DebuggerDisplay("{ToString()}")>
+    Public Class RangeULong
+        Inherits Range(Of ULong)
+
+        Public Overrides Property Offset As ULong
+            Get
+                Return OffsetValue
+            End Get
+            Set(Value As ULong)
+                ' Throws only on a real change while frozen; assigning the current offset again is
+                ' allowed.
+                If Value <> OffsetValue AndAlso IsFrozen Then
+                    Throw New InvalidOperationException("Cannot change range offset. Range is frozen.")
+                End If
+
+                'Is the range too large to be capable of this offset?
+                Dim MaxOffsetValue As ULong = ULong.MaxValue - Value
+                ' ULong.MaxValue - Value cannot underflow for any ULong, so no clamp is needed.
+                ' Example: offset 100 allows a Length up to ULong.MaxValue - 100.
+                If Length > MaxOffsetValue Then
+                    Throw New ArithmeticException("Cannot adjust offset of range. Length of range is too large and would overflow.")
+                End If
+
+                OffsetValue = Value
+            End Set
+        End Property
+
+        Public Overrides Property Length As ULong
+            Get
+                Return LengthValue
+            End Get
+            Set(Value As ULong)
+
+                If Value <> LengthValue AndAlso IsFrozen Then
+                    Throw New InvalidOperationException("Cannot change range length. Range is frozen.")
+                End If
+
+                'Is the range too large to be capable of this length?
+                Dim MaxLengthValue As ULong = ULong.MaxValue - Value
+                ' Offset plus the new Length must stay at or below ULong.MaxValue.
+                If Offset > MaxLengthValue Then
+                    Throw New ArithmeticException("Cannot adjust length of range. Offset of range is too large and would overflow.")
+                End If
+
+                LengthValue = Value
+            End Set
+        End Property
+
+        ''' <summary>
+        ''' Offset and Length change together to keep Last fixed. Example: 5..14 with First = 8
+        ''' becomes Offset 8, Length 7.
+        ''' </summary>
+        Public Overrides Property First As ULong
+            Get
+                Return Offset
+            End Get
+            Set(Value As ULong)
+                If Last < Value Then
+                    Throw New ArithmeticException("First value of Range cannot be greater than Last.")
+                End If
+
+                SetOffsetLength(Value, Last - Value + 1UL)
+            End Set
+        End Property
+
+        Public Overrides Property Last As ULong
+            Get
+                ' Example: Offset 10, Length 5 gives Last 14.
+                Return Offset + (Length - 1UL)
+            End Get
+            Set(Value As ULong)
+                If Value < First Then
+                    Throw New ArithmeticException("Last value of Range cannot be less than First.")
+                End If
+
+                ' Only Length changes, so First stays. Example: First 5 with Last = 9 gives Length
+                ' 5.
+                Length = Value - First + 1UL
+            End Set
+        End Property
+
+        ''' <summary>
+        ''' Does one combined check, then writes both fields. This skips the per-property checks
+        ''' that would compare the new offset with the old length.
+        ''' </summary>
+        Friend Sub SetOffsetLength(ByVal NewOffset As ULong, ByVal NewLength As ULong)
+
+            'Is the range too large to be capable of this length?
+            Dim MaxLengthValue As ULong = ULong.MaxValue - NewLength
+            If NewOffset > MaxLengthValue Then
+                Throw New ArithmeticException("Cannot adjust Offset / Length of range. Range is too large and would overflow.")
+            End If
+
+            OffsetValue = NewOffset
+            LengthValue = NewLength
+        End Sub
+
+        Public Shared ReadOnly Property Maximum As RangeULong
+            Get
+                Return New RangeULong(0, 18446744073709551614UL)
+            End Get
+        End Property
+
+        ''' <summary>
+        ''' Offset is set while Length is still zero, so the Length setter alone enforces the
+        ''' overflow bound. Example: 3..7 gives Length 5.
+        ''' </summary>
+        Public Sub New(ByVal First As ULong, ByVal Last As ULong)
+            If Last < First Then
+                Throw New ArithmeticException("Last value of Range cannot be less than First.")
+            End If
+
+            Offset = First
+            Length = Last - First + 1UL
+        End Sub
+
+        ''' <summary>
+        ''' Ranges are closed. 0..5 and 5..9 intersect; 0..4 and 5..9 only touch.
+        ''' </summary>
+        Public Overrides Function IsIntersecting(ByVal OtherRange As Range(Of ULong)) As Boolean
+            Return First <= OtherRange.Last AndAlso Last >= OtherRange.First
+        End Function
+
+        Public Overrides Function IsInside(ByVal OtherRange As Range(Of ULong), ByVal AllowSharingEndpoints As Boolean) As Boolean
+            If Not AllowSharingEndpoints Then
+                Return First > OtherRange.First AndAlso Last < OtherRange.Last
+            Else
+                Return First >= OtherRange.First AndAlso Last <= OtherRange.Last
+            End If
+        End Function
+
+        ''' <summary>
+        ''' Requires overlap so the union stays contiguous. Example: 5..10 plus 3..7 gives 3..10.
+        ''' </summary>
+        Friend Overrides Sub AddToSelf(ByVal OtherRange As Range(Of ULong))
+            If Not IsIntersecting(OtherRange) Then
+                Throw New ArgumentOutOfRangeException("OtherRange", "Cannot add the other range to this range. It doesn't intersect.")
+            End If
+
+            First = Math.Min(First, OtherRange.First)
+            Last = Math.Max(Last, OtherRange.Last)
+        End Sub
+
+        Friend Overrides Sub SubtractFromSelf(ByVal OtherRange As Range(Of ULong))
+            ' It seems weird to subtract a disjoint range. But, it may happen
+            ' in the case of a range list difference if it doesn't check if it's
+            ' streamlined to avoid it.
+
+            ' Subtracting a range not intersecting is actually the same as subtracting
+            ' an empty set from the other range... so the same as subtracting nothing.
+            ' We haven't designed empty ranges in this class system... though we could.
+            ' Though we don't know if the difference should allow empty ranges. Maybe
+            ' make it an option if it can. In which case, we're done here. But until
+            ' then, throw an exception.
+            If Not IsIntersecting(OtherRange) Then
+                Throw New ArgumentOutOfRangeException("OtherRange", "Cannot subtract the other range from this range. It doesn't intersect.")
+            End If
+
+            ' Subtracting non-intersecting portions doesn't change the range, so we know that
+            ' this range must intersect some degree of the other range. If it's just equal to it,
+            ' we just want to throw an exception because you can't subtract and have nothing left
+            ' and ranges don't allow zero length. Again, maybe a future redesign will need this
+            ' if it adds null Range support.
+            If EqualsGeneric(OtherRange) Then
+                Throw New ArgumentOutOfRangeException("OtherRange", "Cannot subtract the other range from this range. The other range is equivalent to this range.")
+            End If
+
+            ' Subtracting a range larger than this range would also throw, because
+            ' an empty range is not allowed at this time. Maybe it would be if we could make a
+            ' static null range? Unfortunately, for that to work, it would require the length
+            ' property type ULong to be able to contain a number larger than itself even when...
+            ' which would have to mean it is a BigInteger... So, maybe a special native type
+            ' with high length would have to be defined, that has no offset and represents
+            ' a range starting at 0 and having the highest value possible in the same type as its length.
+            ' Hmmmmm.... but then, Offset.Add(Length) would equal Length, and you would need a special
+            ' behavior or the addition to give 0... But, then some unsigned types aren't huge enough
+            ' to hold their length type as a higher value than themselves, because they are already the highest possible value.
+            ' And no extended type exists for any of them, unless using numeric types larger than 8 bytes,
+            ' which can be done today for most of them to some degree. The problem is only with the largest two.
+
+            ' So can't subtract enclosing ranges either. Maybe we should not throw if null range is allowed though.
+            If IsInside(OtherRange, True) Then
+                Throw New ArgumentOutOfRangeException("OtherRange", "Cannot subtract the other range from this range. This range is completely inside the other range.")
+            End If
+
+            ' Subtracting intersection from this range and nothing remains... so again, need empty range allowable
+            ' to make this work.
+            If OtherRange.IsInside(Me, False) Then
+                Throw New ArgumentOutOfRangeException("OtherRange", "Cannot subtract the other range from this range. This other range is completely inside of this range.")
+            End If
+
+            ' But, we can subtract intersecting ranges that only partially overlap.
+            If First < OtherRange.First Then
+                ' OtherRange.First is above First here, so it is at least 1 and subtracting 1UL
+                ' cannot underflow. Example: 0..10 minus 3..15 leaves 0..2.
+                Last = OtherRange.First - 1UL
+            Else
+                ' OtherRange.Last is below Last here, so adding 1UL stays in range. Example: 0..10
+                ' minus 0..4 leaves 5..10.
+                First = OtherRange.Last + 1UL
+            End If
+        End Sub
+
+        ''' <summary>
+        ''' Strict containment keeps both pieces non-empty and OtherRange.First above zero. Example:
+        ''' 0..10 split by 3..5 gives 0..2 and 6..10.
+        ''' </summary>
+        Friend Overrides Function SplitToNew(ByVal OtherRange As Range(Of ULong)) As Range(Of ULong)()
+            ' Figure out what we're splitting into.
+            ' It will start with this range's existing first value, and end at the value right before
+            ' the other range's first value. A new range will be made from this range's existing last value
+            ' to the value right after the other range's last value, leaving a gap equivalent to the other range.
+            ' For simplicity, we're only going to allow complete splits.
+
+            If Not OtherRange.IsInside(Me, False) Then
+                Throw New ArgumentOutOfRangeException("OtherRange", "Cannot split range by the other range. This other range is not completely inside of this range.")
+            End If
+
+            ' Also splitting can't work when they're equivalent, because it won't leave two ranges with values available.
+            If OtherRange.Equals(Me) Then
+                Throw New ArgumentOutOfRangeException("OtherRange", "Cannot split range by the other range. This other range is equivalent to this range.")
+            End If
+
+            ' We're fine to split. Do it.
+            Dim r1 As New RangeULong(First, OtherRange.First - 1UL)
+            Dim r2 As New RangeULong(OtherRange.Last + 1UL, Last)
+
+            Dim ar As Range(Of ULong)() = {r1, r2}
+            Return ar
+        End Function
+
+        ''' <summary>
+        ''' Example: 0..10 with 5..20 gives a new 5..10.
+        ''' </summary>
+        Friend Overrides Function IntersectToNew(ByVal OtherRange As Range(Of ULong)) As Range(Of ULong)
+            If Not IsIntersecting(OtherRange) Then
+                Throw New ArgumentOutOfRangeException("OtherRange", "Cannot get intersection of the other range with this range. They doesn't intersect.")
+            End If
+
+            Return New RangeULong(Math.Max(First, OtherRange.First), Math.Min(Last, OtherRange.Last))
+        End Function
+
+        ''' <summary>
+        ''' Extends this range in place when OtherRange starts right after it or ends right before
+        ''' it. Example: 0..4 with 5..9 becomes 0..9. AndAlso short-circuits, so Last + 1 and First
+        ''' - 1 are never evaluated at the type's ends.
+        ''' </summary>
+        Friend Overrides Function TryMergeToNew(ByVal OtherRange As Range(Of ULong)) As Boolean
+            If Last < ULong.MaxValue AndAlso Last + 1 = OtherRange.First Then
+                Last = OtherRange.Last
+                Return True
+            ElseIf First > 0UL AndAlso First - 1 = OtherRange.Last Then
+                First = OtherRange.First
+                Return True
+            End If
+            Return False
+        End Function
+
+        Public Overrides Function Contains(ByVal value As ULong) As Boolean
+            Return First <= value AndAlso Last >= value
+        End Function
+
+        ''' <summary>
+        ''' Any Range(Of ULong) with the same ends is equal; frozen state is ignored.
+        ''' </summary>
+        Public Overrides Function Equals(ByVal obj As Object) As Boolean
+            Dim r As Range(Of ULong) = TryCast(obj, Range(Of ULong))
+            If r Is Nothing Then
+                Return False
+            Else
+                Return EqualsGeneric(r)
+            End If
+        End Function
+
+        Public Overrides Function GetHashCode() As Integer
+            Return First.GetHashCode() Xor Last.GetHashCode()
+        End Function
+
+        Public Overrides Function EqualsGeneric(ByVal other As Range(Of ULong)) As Boolean
+            Return First = other.First AndAlso Last = other.Last
+        End Function
+
+        Public Overrides Function ToString() As String
+            Return $"Range: {First} to {Last} (Length: {Length})"
+        End Function
+
+        ''' <summary>
+        ''' The copy starts unfrozen, so a stored, frozen range can be copied and edited.
+        ''' </summary>
+        Public Overrides Function Clone() As Object
+            Dim Ret As Range(Of ULong) = DirectCast(MemberwiseClone(), Range(Of ULong))
+            Ret.IsFrozen = False
+            Return Ret
+        End Function
+
+        ''' <summary>
+        ''' Values are produced lazily; a full pass takes Length steps.
+        ''' </summary>
+        Public Overrides Iterator Function IEnumerable_GetEnumerator() As IEnumerator(Of ULong)
+            For i As ULong = First To Last
+                Yield i
+            Next
+        End Function
+
+        Public Overrides Function GetEnumerator() As IEnumerator
+            Return IEnumerable_GetEnumerator()
+        End Function
+
+    End Class
+
+End Namespace
