@@ -20,10 +20,10 @@ Public MustInherit Class BaseDataInfo
     Sub New(ByVal TheStore As Store)
         Me.StoreValue = TheStore
 
-        Me._Store_ItemAdded = Store.Message_ItemAdded.CreateListener(TheStore, AddressOf Me.StoreValue_ItemAdded, enableThreadMapping:=False)
-        Me._Store_ItemChanged = Store.Message_ItemChanged.CreateListener(TheStore, AddressOf Me.StoreValue_ItemChanged, enableThreadMapping:=False)
-        Me._Store_ItemRemoved = Store.Message_ItemRemoved.CreateListener(TheStore, AddressOf Me.StoreValue_ItemRemoved, enableThreadMapping:=False)
-        Me._Store_StoreReset = Store.Message_StoreReset.CreateListener(TheStore, AddressOf Me.StoreValue_StoreReset, enableThreadMapping:=False)
+        Me._Store_ItemAdded = Store.Message_ItemAdded.CreateListener(TheStore, AddressOf Me.StoreValue_ItemAdded, UseSynchronizationContext:=False)
+        Me._Store_ItemChanged = Store.Message_ItemChanged.CreateListener(TheStore, AddressOf Me.StoreValue_ItemChanged, UseSynchronizationContext:=False)
+        Me._Store_ItemRemoved = Store.Message_ItemRemoved.CreateListener(TheStore, AddressOf Me.StoreValue_ItemRemoved, UseSynchronizationContext:=False)
+        Me._Store_StoreReset = Store.Message_StoreReset.CreateListener(TheStore, AddressOf Me.StoreValue_StoreReset, UseSynchronizationContext:=False)
 
         ' Without a registered dispatcher, a no-op one is used and a warning is traced.
         If Not Dependencies.TryResolve(Me.Dispatcher) Then
@@ -743,10 +743,10 @@ Public MustInherit Class BaseDataInfo
                 If Me.Store.IsInStore(TheItem) Then
                     Dim OwningParent = Me.Store.GetParent(TheItem)
                     System.Diagnostics.Trace.TraceInformation($"{Me.GetType.Name} ({System.Runtime.CompilerServices.RuntimeHelpers.GetHashCode(Me)}): Item added '{TheStoredType.Name}' (Parent={OwningParent?.GetType.Name}).")
-                    If Not Me.StoreTracingOnAdd Is Nothing Then Me.StoreTracingOnAdd(TheItem)
+                    If Not Me.StoreTracingOnAdd Is Nothing Then Me.StoreTracingOnAdd.Invoke(TheItem)
                 Else
                     System.Diagnostics.Trace.TraceInformation($"{Me.GetType.Name} ({System.Runtime.CompilerServices.RuntimeHelpers.GetHashCode(Me)}): Item added '{TheStoredType.Name}' (NOT IN STORE).")
-                    If Not Me.StoreTracingOnAdd Is Nothing Then Me.StoreTracingOnAdd(TheItem)
+                    If Not Me.StoreTracingOnAdd Is Nothing Then Me.StoreTracingOnAdd.Invoke(TheItem)
                 End If
             End Using
         End If
@@ -837,10 +837,10 @@ Public MustInherit Class BaseDataInfo
                 If Me.Store.IsInStore(TheNewItem) Then
                     Dim OwningParent = Me.Store.GetParent(TheNewItem)
                     System.Diagnostics.Trace.TraceInformation($"{Me.GetType.Name} ({System.Runtime.CompilerServices.RuntimeHelpers.GetHashCode(Me)}): Item changed '{TheStoredType.Name}' (Parent={OwningParent?.GetType.Name}).")
-                    If Not Me.StoreTracingOnChanged Is Nothing Then Me.StoreTracingOnChanged(TheOldItem, TheNewItem)
+                    If Not Me.StoreTracingOnChanged Is Nothing Then Me.StoreTracingOnChanged.Invoke(TheOldItem, TheNewItem)
                 Else
                     System.Diagnostics.Trace.TraceInformation($"{Me.GetType.Name} ({System.Runtime.CompilerServices.RuntimeHelpers.GetHashCode(Me)}): Item changed '{TheStoredType.Name}' (NOT IN STORE).")
-                    If Not Me.StoreTracingOnChanged Is Nothing Then Me.StoreTracingOnChanged(TheOldItem, TheNewItem)
+                    If Not Me.StoreTracingOnChanged Is Nothing Then Me.StoreTracingOnChanged.Invoke(TheOldItem, TheNewItem)
                 End If
             End Using
         End If
@@ -920,7 +920,7 @@ Public MustInherit Class BaseDataInfo
                 ((Me.StoreTracingType Is Nothing) OrElse Me.StoreTracingType.Equals(TheStoredType)) Then
 
             System.Diagnostics.Trace.TraceInformation($"{Me.GetType.Name} ({System.Runtime.CompilerServices.RuntimeHelpers.GetHashCode(Me)}): Item removed '{TheStoredType.Name}'.")
-            If Not Me.StoreTracingOnRemove Is Nothing Then Me.StoreTracingOnRemove(TheItem)
+            If Not Me.StoreTracingOnRemove Is Nothing Then Me.StoreTracingOnRemove.Invoke(TheItem)
         End If
 
         Dim IsWatchType As Boolean = False

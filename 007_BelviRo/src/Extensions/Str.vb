@@ -32,7 +32,7 @@ Namespace Extensions
         Public Function TrimToText(TheDirtyText As String) As String
             ' Only these five characters are trimmed from the ends. Other Unicode whitespace
             ' stays. Nothing throws.
-            Return TheDirtyText.Trim({" ", vbCr, vbLf, vbTab, vbNullChar})
+            Return TheDirtyText.Trim({" "c, CChar(vbCr), CChar(vbLf), CChar(vbTab), CChar(vbNullChar)})
         End Function
 
         ''' <summary>
@@ -76,7 +76,7 @@ Namespace Extensions
         ''' <param name="Comparer">Optional custom comparer [Default StringComparer.Ordinal]</param>
         ''' <returns>The unique text</returns>
         <Runtime.CompilerServices.Extension>
-        Public Function MakeUnique(TheText As String, TheExistingTexts As IEnumerable(Of String), Optional Comparer As Collections.Generic.IEqualityComparer(Of String) = Nothing) As String
+        Public Function MakeUnique(TheText As String, TheExistingTexts As IEnumerable(Of String), Optional Comparer As IEqualityComparer(Of String) = Nothing) As String
             ' The default comparison is ordinal and case-sensitive, so "a" and "A" do not collide.
             If Comparer Is Nothing Then Comparer = StringComparer.Ordinal
             Dim Result = TheText

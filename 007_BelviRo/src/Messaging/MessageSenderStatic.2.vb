@@ -5,7 +5,7 @@ Namespace Messaging
   ''' Sends parameterless messages in a scope built from a type's full name and a name; senders made
   ''' with the same pair share one scope.
   ''' </summary>
-  Public Class MessageSenderStatic : Implements IMessageSender
+  Public Class MessageSenderStatic : Implements IStaticMessageSender
 
     Private _MessageScope As MessageScope
     Public ReadOnly Property MessageScope As MessageScope Implements IMessageSender.MessageScope
@@ -23,14 +23,14 @@ Namespace Messaging
       _MessageScope = New MessageScope(StaticType.FullName, Name)
     End Sub
 
-    Public Sub SendMessage() Implements IMessageSender.SendMessage
+    Public Sub SendMessage() Implements IStaticMessageSender.SendMessage
       Message.Broadcast(MessageScope, MessageArgs.Empty)
     End Sub
 
     Public Function CreateListener(
         Action As System.Action,
         Optional UseSynchronizationContext As Boolean = False
-        ) As MessageListener(Of MessageArgs) Implements IMessageSender.CreateListener
+        ) As MessageListener(Of MessageArgs) Implements IStaticMessageSender.CreateListener
       ' The wrapper discards the message args, which are always MessageArgs.Empty from this
       ' sender.
       Return New MessageListener(Of MessageArgs)(Me, Sub(MA) Action.Invoke, UseSynchronizationContext)
@@ -40,7 +40,7 @@ Namespace Messaging
         AttachTo As Object,
         Action As System.Action,
         Optional UseSynchronizationContext As Boolean = False
-        ) Implements IMessageSender.AttachListener
+        ) Implements IStaticMessageSender.AttachListener
       ' The listener is pinned to AttachTo instead of being returned, so the caller holds no
       ' reference to it.
       MessageListenerPins.Pin(
@@ -53,14 +53,14 @@ Namespace Messaging
         AttachTo As Object,
         Func As Func(Of Task),
         Optional UseSynchronizationContext As Boolean = False
-        ) Implements IMessageSender.AttachListenerAsync
+        ) Implements IStaticMessageSender.AttachListenerAsync
       MessageListenerPins.Pin(
           New MessageListenerAsync(Of MessageArgs)(Me, Function(MA) Func.Invoke(), UseSynchronizationContext),
           AttachTo
           )
     End Sub
 
-    Public Async Function SendMessageAsync() As Task Implements IMessageSender.SendMessageAsync
+    Public Async Function SendMessageAsync() As Task Implements IStaticMessageSender.SendMessageAsync
       Await MessageAsync.BroadcastAsync(MessageScope, MessageArgs.Empty)
     End Function
 
@@ -70,7 +70,7 @@ Namespace Messaging
     Public Async Function CreateListenerAsync(
         Func As Func(Of Task),
         Optional UseSynchronizationContext As Boolean = False
-        ) As Task(Of MessageListenerAsync(Of MessageArgs)) Implements IMessageSender.CreateListenerAsync
+        ) As Task(Of MessageListenerAsync(Of MessageArgs)) Implements IStaticMessageSender.CreateListenerAsync
       Return New MessageListenerAsync(Of MessageArgs)(Me, Function(MA) Func.Invoke(), UseSynchronizationContext)
     End Function
 

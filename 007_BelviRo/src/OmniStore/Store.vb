@@ -612,7 +612,7 @@ Namespace OmniStore
                                                                      Thread.Sleep(100)
                                                                  End If
                                                              End Sub,
-                                                             Nothing)
+                                                             Options:=Nothing)
                                           End Sub, Nothing)
         End Sub
 
@@ -631,7 +631,7 @@ Namespace OmniStore
                                        Thread.Sleep(100)
                                    End If
                                End Sub,
-                               Nothing)
+                               Options:=Nothing)
             Catch ex As Exception
                 _Trace.Warning(ex, "Unable to delete persistent item from store.")
             End Try

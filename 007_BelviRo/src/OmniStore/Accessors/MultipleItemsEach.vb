@@ -44,7 +44,7 @@ Namespace OmniStore.Accessors
                     If Me.Parent Is Nothing Then
                       Store.AddPersistent(NewT)
                     Else
-                      Store.AddPersistent(NewT, Me.Parent)
+                      Store.AddPersistent(NewT, CType(Me.Parent, IPersistentStorableParent))
                     End If
                   Else
                     If Me.Parent Is Nothing Then
@@ -72,7 +72,7 @@ Namespace OmniStore.Accessors
                   If Me.Parent Is Nothing Then
                     Store.AddPersistent(Item)
                   Else
-                    Store.AddPersistent(Item, Me.Parent)
+                    Store.AddPersistent(Item, CType(Me.Parent, IPersistentStorableParent))
                   End If
                 Else
                   If Me.Parent Is Nothing Then
@@ -84,8 +84,8 @@ Namespace OmniStore.Accessors
               Next
               ' Items whose keys match on both sides go through Exchange rather than a remove and
               ' an add.
-              For Each Join In CurrentItems.Join(value, Function(StoreItem) StoreItem, Function(NewItem) NewItem, Function(StoreItem, NewItem) New With {.StoreItem = StoreItem, .NewItem = NewItem}, Me.ExchangeEqualityComparer)
-                Store.Exchange(Join.StoreItem, Join.NewItem)
+              For Each Pair In CurrentItems.Join(value, Function(StoreItem) StoreItem, Function(NewItem) NewItem, Function(StoreItem, NewItem) New With {.StoreItem = StoreItem, .NewItem = NewItem}, Me.ExchangeEqualityComparer)
+                Store.Exchange(Pair.StoreItem, Pair.NewItem)
               Next
             End If
           End Sub)

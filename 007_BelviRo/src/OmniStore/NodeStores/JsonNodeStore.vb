@@ -127,7 +127,7 @@ Public Class JsonNodeStore
                                                         ctrl.ShouldRetry = True
                                                         Threading.Thread.Sleep(100)
                                                     End If
-                                                End Sub, Nothing)
+                                                End Sub, Options:=Nothing)
             Catch ex As Exception
                 _Trace.Warning(ex, "Error deleting store node. (File={fileFullName})", fi.FullName)
             End Try
