@@ -14,8 +14,11 @@ Namespace OmniStore.Accessors
     ''' </summary>
     Public Event Changed(TheSender As SingleItem(Of T), ea As ChangedEventArgs)
 
-    Public Sub New(TheStore As Store, Optional IsPersistent As Boolean = False)
+    ''' <param name="lockResource">False: setting Item runs its read and updates without holding the store lock.</param>
+    ''' <param name="doInitialLockAndLoad">True: reads the item once under the store lock before returning.</param>
+    Public Sub New(TheStore As Store, Optional IsPersistent As Boolean = False, Optional lockResource As Boolean = True, Optional doInitialLockAndLoad As Boolean = False)
       StoreValue = TheStore
+      LockResourceValue = lockResource
       ' All four store messages are always listened to. Unlike ChangeTracker(Of T), there is no
       ' option to choose a subset.
       _Store_ItemAdded = Store.Message_ItemAdded.CreateListener(TheStore, AddressOf StoreValue_ItemAdded, False)
@@ -23,7 +26,9 @@ Namespace OmniStore.Accessors
       _Store_ItemRemoved = Store.Message_ItemRemoved.CreateListener(TheStore, AddressOf StoreValue_ItemRemoved, False)
       _Store_StoreReset = Store.Message_StoreReset.CreateListener(TheStore, AddressOf StoreValue_StoreReset, False)
       IsPersistentValue = IsPersistent
+      If doInitialLockAndLoad Then Store.UsingLock(Sub() Store.GetFirstObject(Of T)(False))
     End Sub
+    Private LockResourceValue As Boolean
 
     Public Property Item As T
       Get
@@ -31,9 +36,9 @@ Namespace OmniStore.Accessors
         Return Store.GetFirstObject(Of T)(False)
       End Get
       Set(value As T)
-        ' The list read and every update run inside one UsingLock call, so the updates act on the
+        ' Unless lockResource was False, the list read and every update run inside one UsingLock call, so the updates act on the
         ' list that was just read.
-        Store.UsingLock(Sub()
+        Dim Update As Action = Sub()
 
                           Dim Items As IList(Of T) = Store.GetObjects(Of T)(False)
                           If value Is Nothing Then
@@ -69,7 +74,8 @@ Namespace OmniStore.Accessors
 
                           End If
 
-                        End Sub)
+                        End Sub
+        If LockResourceValue Then Store.UsingLock(Update) Else Update()
       End Set
     End Property
 
