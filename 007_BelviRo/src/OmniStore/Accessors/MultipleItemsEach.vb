@@ -154,6 +154,10 @@ Namespace OmniStore.Accessors
 
     Public Sub New(TheStore As Store, IsPersistent As Boolean, Parent As IStorable, Optional ExchangeKeyExtractor As Func(Of T, String) = Nothing)
       Me.StoreValue = TheStore
+      Me._Store_ItemAdded = BelviRo.OmniStore.Store.Message_ItemAdded.CreateListener(TheStore, AddressOf StoreValue_ItemAdded, False)
+      Me._Store_ItemChanged = BelviRo.OmniStore.Store.Message_ItemChanged.CreateListener(TheStore, AddressOf StoreValue_ItemChanged, False)
+      Me._Store_ItemRemoved = BelviRo.OmniStore.Store.Message_ItemRemoved.CreateListener(TheStore, AddressOf StoreValue_ItemRemoved, False)
+      Me._Store_StoreReset = BelviRo.OmniStore.Store.Message_StoreReset.CreateListener(TheStore, AddressOf StoreValue_StoreReset, False)
       Me.IsPersistentValue = IsPersistent
       Me.IncludeWithParentsValue = False
       Me.ParentValue = Parent
