@@ -70,6 +70,9 @@ Namespace Numbers.Ranges
                 Return Offset
             End Get
             Set(Value As Long)
+                If Value <> OffsetValue AndAlso IsFrozen Then
+                    Throw New InvalidOperationException("Cannot change range first value. Range is frozen.")
+                End If
                 If Last < Value Then
                     Throw New ArithmeticException("First value of Range cannot be greater than Last.")
                 End If
@@ -112,9 +115,9 @@ Namespace Numbers.Ranges
             LengthValue = NewLength
         End Sub
 
-        Public Shared ReadOnly Property Maximum As RangeULong
+        Public Shared ReadOnly Property Maximum As RangeLong
             Get
-                Return New RangeULong(0, 9223372036854775806UL)
+                Return New RangeLong(0, Long.MaxValue - 1)
             End Get
         End Property
 

@@ -63,6 +63,9 @@ Namespace Numbers.Ranges
                 Return Offset
             End Get
             Set(Value As ULong)
+                If Value <> OffsetValue AndAlso IsFrozen Then
+                    Throw New InvalidOperationException("Cannot change range first value. Range is frozen.")
+                End If
                 If Last < Value Then
                     Throw New ArithmeticException("First value of Range cannot be greater than Last.")
                 End If
