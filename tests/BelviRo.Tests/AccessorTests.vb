@@ -91,7 +91,7 @@ Public Class AccessorTests
         S.Remove(N)
         Assert.True(Wait.Until(Function() T.Version = 2UL))
         Thread.Sleep(100)
-        Assert.Equal({ChangeTracker(Of Note).ChangeTypes.ItemAdded, ChangeTracker(Of Note).ChangeTypes.ItemRemoved}, Kinds.ToArray)
+        Assert.Equal({ChangeTracker(Of Note).ChangeTypes.ItemAdded, ChangeTracker(Of Note).ChangeTypes.ItemRemoved}, Kinds.OrderBy(Function(K) K))
     End Sub
 
     <Fact>

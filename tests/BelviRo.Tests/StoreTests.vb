@@ -41,4 +41,83 @@ Public Class StoreTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub ChangeMessagesReachListenersOfThatStoreOnly()
+        Dim S = Store.Create(True, False), Other = Store.Create(True, False)
+        Dim Got As New Concurrent.ConcurrentQueue(Of String)
+        Dim L1 = Store.Message_ItemAdded.CreateListener(S, Sub(e) Got.Enqueue("added"))
+        Dim L2 = Store.Message_ItemChanged.CreateListener(S, Sub(e) Got.Enqueue("changed"))
+        Dim L3 = Store.Message_ItemRemoved.CreateListener(S, Sub(e) Got.Enqueue("removed"))
+        Other.Add(New Note("elsewhere"))
+        Dim N As New Note("n")
+        S.Add(N)
+        N.RaiseChanged()
+        S.Remove(N)
+        Assert.True(Wait.Until(Function() Got.Count >= 3))
+        Thread.Sleep(100)
+        ' Messages go out on the store's event threads, so their order is not fixed.
+        Assert.Equal({"added", "changed", "removed"}, Got.OrderBy(Function(x) x))
+        GC.KeepAlive(L1) : GC.KeepAlive(L2) : GC.KeepAlive(L3)
+    End Sub
+
+    <Fact>
+    Public Sub ChangesOfOneItemWaitingToBeSentMerge()
+        Dim S = Store.Create(True, False)
+        Dim N As New Note("n"), Last As Note = Nothing, Count = 0
+        S.Add(N)
+        Dim L = Store.Message_ItemChanged.CreateListener(S, Sub(e)
+                                                                Last = e.NewItem
+                                                                Interlocked.Increment(Count)
+                                                            End Sub)
+        Dim X As New Note("x")
+        Using S.UsingLockContext()
+            N.RaiseChanged()
+            S.Exchange(N, X)
+        End Using
+        Assert.True(Wait.Until(Function() Count > 0))
+        Thread.Sleep(100)
+        Assert.Equal(1, Count)
+        Assert.Same(X, Last)
+        Assert.Same(X, S.GetSingleObject(Of Note))
+        GC.KeepAlive(L)
+    End Sub
+
+    <Fact>
+    Public Sub LockContextKeepsOtherThreadsOut()
+        Dim S = Store.Create(True, False)
+        Dim Added As Task
+        Using S.UsingLockContext()
+            Assert.True(S.IsInLock())
+            Added = Task.Run(Sub() S.Add(New Note("late")))
+            Thread.Sleep(100)
+            Assert.False(Added.IsCompleted)
+            Assert.Empty(S.GetObjects(Of Note)())
+        End Using
+        Assert.True(Added.Wait(5000))
+        Assert.False(S.IsInLock())
+        Using S.UsingLockContext()
+            Dim Ex As Exception = Nothing
+            Dim Late As New Thread(Sub() Ex = Record.Exception(Sub() S.UsingLockContext(LockTimeout:=TimeSpan.FromMilliseconds(10)).Dispose()))
+            Late.Start()
+            Late.Join()
+            Assert.IsType(Of TimeoutException)(Ex)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ReadOnlyReplicaFollowsChanges()
+        Dim Source = Store.Create(True, True), Replica = Store.Create(False, False)
+        Dim P As New Folder("p")
+        Source.Add(P)
+        Source.Add(New Note("a"), P)
+        Dim Changes = Source.GetChanges(0)
+        Replica.ApplyChanges(Changes)
+        Dim P2 = Replica.GetSingleObject(Of Folder)()
+        Assert.Equal("a", Replica.GetSingleObject(Of Note)(P2).Text)
+        Assert.Throws(Of InvalidOperationException)(Sub() Source.ApplyChanges(Changes))
+        Source.Remove(P)
+        Replica.ApplyChanges(Source.GetChanges(Changes.LastVersion))
+        Assert.Empty(Replica.GetObjects(Of Note)(True))
+    End Sub
+
 End Class
