@@ -120,4 +120,28 @@ Public Class StoreTests
         Assert.Empty(Replica.GetObjects(Of Note)(True))
     End Sub
 
+    <Fact>
+    Public Sub JsonNodeStoreReadsLegacyNamesAndDropsDamagedFiles()
+        Dim Dir = Directory.CreateTempSubdirectory("belviro")
+        Try
+            Dim S1 = Store.Create(True, False, New JsonNodeStore(Dir))
+            Dim Gone As New Note("gone")
+            S1.AddPersistent(New Note("kept"))
+            S1.AddPersistent(Gone)
+            Assert.True(Wait.Until(Function() Dir.GetFiles.Length = 2))
+            S1.Remove(Gone)
+            Assert.Single(Dir.GetFiles)
+            Dim Kept = Dir.GetFiles.Single
+            Dim Id = Kept.Name.Split("_"c)(2).Replace(".json", "")
+            Kept.MoveTo(Path.Combine(Dir.FullName, $"{Id}_Note.json"))
+            File.WriteAllText(Path.Combine(Dir.FullName, "damaged.json"), "{")
+            Assert.ThrowsAny(Of Exception)(Sub() Store.Create(True, False, New JsonNodeStore(Dir)))
+            Dim S2 = Store.Create(True, False, New JsonNodeStore(Dir, JsonNodeStore.DamagedNodesOnLoadBehavior.DeleteAndIgnore))
+            Assert.Equal("kept", S2.GetSingleObject(Of Note)().Text)
+            Assert.False(File.Exists(Path.Combine(Dir.FullName, "damaged.json")))
+        Finally
+            Dir.Delete(True)
+        End Try
+    End Sub
+
 End Class
