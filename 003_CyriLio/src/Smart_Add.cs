@@ -1,8 +1,7 @@
 using CyriLio.Interfaces;
 using CyriLio.Util;
 using CyriLio.Util.Memory;
-using BelviRo.Attributes;
-using BelviRo.Extentions;
+using BelviRo.Extensions;
 using Serilog;
 using Serilog.Context;
 using System;

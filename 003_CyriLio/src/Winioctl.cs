@@ -50,21 +50,21 @@ public static class Winioctl
     public static readonly Int32 SMART_SEND_DRIVE_COMMAND = CTL_CODE(IOCTL_DISK_BASE, 0x021, 0, 3);
     public static readonly Int32 SMART_RCV_DRIVE_DATA = CTL_CODE(IOCTL_DISK_BASE, 0x022, 0, 3);
 
-    public static readonly Byte ATAPI_ID_CMD = 0xA1;
-    public static readonly Byte ID_CMD = 0xEC;
-    public static readonly Byte SMART_CMD = 0xB0;
+    public const Byte ATAPI_ID_CMD = 0xA1;
+    public const Byte ID_CMD = 0xEC;
+    public const Byte SMART_CMD = 0xB0;
     /// <summary>
     /// ATA requires these two values in the mid and high LBA registers of every SMART command. The
     /// device uses them to tell a SMART request from other uses of command 0xB0.
     /// </summary>
-    public static readonly Byte SMART_CYL_LOW = 0x4F;
-    public static readonly Byte SMART_CYL_HI = 0xC2;
+    public const Byte SMART_CYL_LOW = 0x4F;
+    public const Byte SMART_CYL_HI = 0xC2;
     /// <summary>
     /// RETURN_SMART_STATUS reports a tripped threshold by changing the returned mid and high LBA
     /// registers to this pair instead of 0x4F/0xC2.
     /// </summary>
-    public static readonly Byte SMART_CYL_LOW_THRESHOLD_EXCEEDED = 0xF4;
-    public static readonly Byte SMART_CYL_HI_THRESHOLD_EXCEEDED = 0x2C;
+    public const Byte SMART_CYL_LOW_THRESHOLD_EXCEEDED = 0xF4;
+    public const Byte SMART_CYL_HI_THRESHOLD_EXCEEDED = 0x2C;
 
     /// <summary>
     /// Each SMART data transfer, whether attributes, thresholds, identify or one log sector, is
@@ -78,32 +78,32 @@ public static class Winioctl
     /// <summary>
     /// Feature register values that pick the SMART subcommand sent with SMART_CMD.
     /// </summary>
-    public static readonly Byte READ_ATTRIBUTES = 0xD0;
-    public static readonly Byte READ_THRESHOLDS = 0xD1;
-    public static readonly Byte ENABLE_DISABLE_AUTOSAVE = 0xD2;
-    public static readonly Byte SAVE_ATTRIBUTE_VALUES = 0xD3;
-    public static readonly Byte EXECUTE_OFFLINE_DIAGS = 0xD4;
-    public static readonly Byte SMART_READ_LOG = 0xD5;
-    public static readonly Byte SMART_WRITE_LOG = 0xD6;
-    public static readonly Byte ENABLE_SMART = 0xD8;
-    public static readonly Byte DISABLE_SMART = 0xD9;
-    public static readonly Byte RETURN_SMART_STATUS = 0xDA;
-    public static readonly Byte ENABLE_DISABLE_AUTO_OFFLINE = 0xDB;
+    public const Byte READ_ATTRIBUTES = 0xD0;
+    public const Byte READ_THRESHOLDS = 0xD1;
+    public const Byte ENABLE_DISABLE_AUTOSAVE = 0xD2;
+    public const Byte SAVE_ATTRIBUTE_VALUES = 0xD3;
+    public const Byte EXECUTE_OFFLINE_DIAGS = 0xD4;
+    public const Byte SMART_READ_LOG = 0xD5;
+    public const Byte SMART_WRITE_LOG = 0xD6;
+    public const Byte ENABLE_SMART = 0xD8;
+    public const Byte DISABLE_SMART = 0xD9;
+    public const Byte RETURN_SMART_STATUS = 0xDA;
+    public const Byte ENABLE_DISABLE_AUTO_OFFLINE = 0xDB;
 
     /// <summary>
     /// Driver error codes as reported in DRIVERSTATUS.bDriverError after a SMART request.
     /// </summary>
-    public static readonly Byte SMART_NO_ERROR = 0;
-    public static readonly Byte SMART_IDE_ERROR = 1;
-    public static readonly Byte SMART_INVALID_FLAG = 2;
-    public static readonly Byte SMART_INVALID_COMMAND = 3;
-    public static readonly Byte SMART_INVALID_BUFFER = 4;
-    public static readonly Byte SMART_INVALID_DRIVE = 5;
-    public static readonly Byte SMART_INVALID_IOCTL = 6;
-    public static readonly Byte SMART_ERROR_NO_MEM = 7;
-    public static readonly Byte SMART_INVALID_REGISTER = 8;
-    public static readonly Byte SMART_NOT_SUPPORTED = 9;
-    public static readonly Byte SMART_NO_IDE_DEVICE = 0x10;
+    public const Byte SMART_NO_ERROR = 0;
+    public const Byte SMART_IDE_ERROR = 1;
+    public const Byte SMART_INVALID_FLAG = 2;
+    public const Byte SMART_INVALID_COMMAND = 3;
+    public const Byte SMART_INVALID_BUFFER = 4;
+    public const Byte SMART_INVALID_DRIVE = 5;
+    public const Byte SMART_INVALID_IOCTL = 6;
+    public const Byte SMART_ERROR_NO_MEM = 7;
+    public const Byte SMART_INVALID_REGISTER = 8;
+    public const Byte SMART_NOT_SUPPORTED = 9;
+    public const Byte SMART_NO_IDE_DEVICE = 0x10;
 
     /// <summary>
     /// Self-test selectors placed in the LBA low register for EXECUTE_OFFLINE_DIAGS.
@@ -1597,22 +1597,22 @@ public static class Winioctl
             {
                 // Non-printable characters, including 0x80, are trimmed from identifiers the
                 // device pads or fills with junk.
-                VendorId = Marshal.PtrToStringAnsi(ptr + structData.VendorIdOffset).TrimNonPrintableAscii(remove0x80: true);
+                VendorId = Marshal.PtrToStringAnsi(ptr + structData.VendorIdOffset).TrimNonPrintableAscii();
             }
 
             if (structData.ProductIdOffset > 0)
             {
-                ProductId = Marshal.PtrToStringAnsi(ptr + structData.ProductIdOffset).TrimNonPrintableAscii(remove0x80: true);
+                ProductId = Marshal.PtrToStringAnsi(ptr + structData.ProductIdOffset).TrimNonPrintableAscii();
             }
 
             if (structData.ProductRevisionOffset > 0)
             {
-                ProductRevision = Marshal.PtrToStringAnsi(ptr + structData.ProductRevisionOffset).TrimNonPrintableAscii(remove0x80: true);
+                ProductRevision = Marshal.PtrToStringAnsi(ptr + structData.ProductRevisionOffset).TrimNonPrintableAscii();
             }
 
             if (structData.SerialNumberOffset > 0)
             {
-                SerialNumber = Marshal.PtrToStringAnsi(ptr + structData.SerialNumberOffset).TrimNonPrintableAscii(remove0x80: true);
+                SerialNumber = Marshal.PtrToStringAnsi(ptr + structData.SerialNumberOffset).TrimNonPrintableAscii();
             }
 
             BusType = structData.BusType;

@@ -239,6 +239,29 @@ public class PassThrough : IDisposable
 
     public bool UnsafeDirectIo { get; set; }
 
+    /// <summary>
+    /// The hint is tried first; with forcePassThroughMethodHint it is the only method tried. Then
+    /// come this platform's methods, direct routes before USB bridge routes. trySca includes the
+    /// SCSI-to-ATA translation routes (SCSI pass-through, 12 and 16 byte, and the bridge variants).
+    /// </summary>
+    public PassThrough(string devicePath, PassThroughMethods? passThroughMethodHint = null, bool forcePassThroughMethodHint = false, bool trySca = false)
+    {
+        DevicePath = devicePath;
+        PreferredPassThroughMethod = passThroughMethodHint;
+        if (passThroughMethodHint.HasValue)
+        {
+            QueryOrderValue.Add(passThroughMethodHint.Value);
+            if (forcePassThroughMethodHint) return;
+        }
+        foreach (var method in NonUsbUnSafePassthroughMethods.Concat(UsbPassthroughMethods))
+        {
+            bool isSca = method is PassThroughMethods.ScsiPassthrough or PassThroughMethods.ScsiPassthrough48
+                or PassThroughMethods.ScsiPassthroughSunplus or PassThroughMethods.ScsiPassthroughJmicron;
+            if ((trySca || !isSca) && !QueryOrderValue.Contains(method))
+                QueryOrderValue.Add(method);
+        }
+    }
+
     public bool TrySendCommand(ref Command_28 command)
     {
         // When _sync is set, every instance serializes on one static lock, so commands to

@@ -824,7 +824,7 @@ namespace CyriLio.Acs {
             // linear sector number rather than CHS.
             command.InRegisters.Device = 0x40;
             command.InRegisters.SetLba(sectorOffset);
-            command.InRegisters.Command = (byte)Native.ATA_COMMAND.READ_SECTORS;
+            command.InRegisters.Command = (byte)Native.ATA_COMMANDS.ReadSectors;
             command.Buffer.Buffer = buffer;
             command.Buffer.BufferOffset = bufferOffset;
             command.Buffer.LengthToTransmit = (int)(sectorCount * (long)bytesPerSector);
@@ -856,8 +856,8 @@ namespace CyriLio.Acs {
             command.InRegisters.Device = (byte)(((device ? 0x0B : 0x0A) << 4) |
                                                 head & 0xF);
             command.InRegisters.Command = retry
-                ? (byte)Native.ATA_COMMAND.READ_SECTORS
-                : (byte)Native.ATA_COMMAND.READ_SECTORS_NO_RETRIES;
+                ? (byte)Native.ATA_COMMANDS.ReadSectors
+                : (byte)Native.ATA_COMMANDS.ReadSectorsNoRetry;
             command.Buffer.Buffer = buffer;
             command.Buffer.BufferOffset = bufferOffset;
             // This product is computed in int. The byte count and the cast size keep it small for
@@ -886,7 +886,7 @@ namespace CyriLio.Acs {
                 command.InRegisters.Count = (ushort)sectorCount;
                 command.InRegisters.Device = 0x40;
                 command.InRegisters.SetLba(sectorOffset);
-                command.InRegisters.Command = (byte)Native.ATA_COMMAND.READ_VERIFY_SECTOR_EXT;
+                command.InRegisters.Command = (byte)Native.ATA_COMMANDS.ReadVerifySectorsExt;
                 try {
                     using PassThrough pt = new(DevicePath, GetCommandLastSuccessfulPassthroughMethod(command.InRegisters.Command), ForcePassThroughMethodHint, trySca: true) {
                         UnsafeDirectIo = UnsafeDirectIo, OnlyUsb = IsUsb, OnlyNonUsb = !IsUsb
@@ -1007,7 +1007,7 @@ namespace CyriLio.Acs {
             Logger.Verbose("Trying to set features using ATA pass through. (DevicePath={DevicePath}, Feature={Feature}, SectorCount={SectorCount})", DevicePath, feature, sectorCount);
 
             PassThrough.Command_28 command = new();
-            command.InRegisters.Command = (byte)Native.ATA_COMMAND.SET_FEATURES;
+            command.InRegisters.Command = (byte)Native.ATA_COMMANDS.SetFeatures;
             command.InRegisters.Feature = (byte)feature;
             command.InRegisters.Count = sectorCount;
 
@@ -1024,7 +1024,7 @@ namespace CyriLio.Acs {
 
 
             PassThrough.Command_28 command = new();
-            command.InRegisters.Command = (byte)Native.ATA_COMMAND.IDLE;
+            command.InRegisters.Command = (byte)Native.ATA_COMMANDS.Idle;
             command.InRegisters.Count = standByTimer;
 
             return TryNonData(command);
@@ -1040,7 +1040,7 @@ namespace CyriLio.Acs {
 
 
             PassThrough.Command_28 command = new();
-            command.InRegisters.Command = (byte)Native.ATA_COMMAND.IDLE_IMMEDIATE;
+            command.InRegisters.Command = (byte)Native.ATA_COMMANDS.IdleImmediate;
             if (shouldUnload) {
                 command.InRegisters.Feature = 0x44;
                 command.InRegisters.Count = 0x00;
@@ -1058,7 +1058,7 @@ namespace CyriLio.Acs {
 
 
             PassThrough.Command_28 command = new();
-            command.InRegisters.Command = (byte)Native.ATA_COMMAND.STANDBY;
+            command.InRegisters.Command = (byte)Native.ATA_COMMANDS.Standby;
             command.InRegisters.Count = standByTimer;
 
             return TryNonData(command);
@@ -1069,7 +1069,7 @@ namespace CyriLio.Acs {
 
 
             PassThrough.Command_28 command = new();
-            command.InRegisters.Command = (byte)Native.ATA_COMMAND.STANDBY_IMMEDIATE;
+            command.InRegisters.Command = (byte)Native.ATA_COMMANDS.StandbyImmediate;
 
             return TryNonData(command);
         }
@@ -1084,7 +1084,7 @@ namespace CyriLio.Acs {
 
 
                 PassThrough.Command_28 command = new();
-                command.InRegisters.Command = (byte)Native.ATA_COMMAND.CHECK_POWER_MODE;
+                command.InRegisters.Command = (byte)Native.ATA_COMMANDS.CheckPowerMode;
                 try {
                     using PassThrough pt = new(DevicePath, GetCommandLastSuccessfulPassthroughMethod(command.InRegisters.Command), ForcePassThroughMethodHint, trySca: true) {
                         UnsafeDirectIo = UnsafeDirectIo, OnlyUsb = IsUsb, OnlyNonUsb = !IsUsb

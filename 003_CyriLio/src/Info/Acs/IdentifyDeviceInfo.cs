@@ -1,4 +1,4 @@
-using CyriLio.Acs.Native;
+using static CyriLio.Acs.Native;
 using CyriLio.Util.Memory;
 using System;
 
@@ -118,10 +118,10 @@ namespace CyriLio.Info.Acs
                 // For the newer version bits, the transport field is checked first when it is
                 // known. Only a serial or parallel transport gives a direct answer. Any other
                 // transport, such as PCIe, falls through to the capabilities test below.
-                if (identifyDeviceResponse.MajorVersion.IsFlagSet(MajorVersions.BIT_8) ||
-                    identifyDeviceResponse.MajorVersion.IsFlagSet(MajorVersions.BIT_9) ||
-                    identifyDeviceResponse.MajorVersion.IsFlagSet(MajorVersions.BIT_10) ||
-                    identifyDeviceResponse.MajorVersion.IsFlagSet(MajorVersions.BIT_11))
+                if (identifyDeviceResponse.MajorVersion.IsFlagSet(MajorVersions.ATA8_ACS) ||
+                    identifyDeviceResponse.MajorVersion.IsFlagSet(MajorVersions.ACS_2) ||
+                    identifyDeviceResponse.MajorVersion.IsFlagSet(MajorVersions.ACS_3) ||
+                    identifyDeviceResponse.MajorVersion.IsFlagSet(MajorVersions.ACS_4))
                 {
                     if (identifyDeviceResponse.TransportKnown)
                     {
@@ -149,10 +149,10 @@ namespace CyriLio.Info.Acs
         public string GetSataSpecText()
         {
             ACS_IDENTIFY_DEVICE identifyDeviceResponse = this.Native;
-            if (identifyDeviceResponse.MajorVersion.IsFlagSet(MajorVersions.BIT_8) ||
-                identifyDeviceResponse.MajorVersion.IsFlagSet(MajorVersions.BIT_9) ||
-                identifyDeviceResponse.MajorVersion.IsFlagSet(MajorVersions.BIT_10) ||
-                identifyDeviceResponse.MajorVersion.IsFlagSet(MajorVersions.BIT_11))
+            if (identifyDeviceResponse.MajorVersion.IsFlagSet(MajorVersions.ATA8_ACS) ||
+                identifyDeviceResponse.MajorVersion.IsFlagSet(MajorVersions.ACS_2) ||
+                identifyDeviceResponse.MajorVersion.IsFlagSet(MajorVersions.ACS_3) ||
+                identifyDeviceResponse.MajorVersion.IsFlagSet(MajorVersions.ACS_4))
             {
                 // Revision bits are read only when the transport is known and is serial or PCIe.
                 // In every other case the generic "SATA" text is returned.
@@ -162,25 +162,25 @@ namespace CyriLio.Info.Acs
                 {
                     // The checks run from the newest revision down, so a device that sets several
                     // revision bits is reported by its highest one.
-                    if (identifyDeviceResponse.TransportSerialPcie.IsFlagSet(TransportMajorTypesSerialPcie.Bit_10))
+                    if (identifyDeviceResponse.TransportSerialPcie.IsFlagSet(TransportMajorTypesSerialPcie.SataRev3_5))
                         return "SATA Rev 3.5";
-                    if (identifyDeviceResponse.TransportSerialPcie.IsFlagSet(TransportMajorTypesSerialPcie.Bit_9))
+                    if (identifyDeviceResponse.TransportSerialPcie.IsFlagSet(TransportMajorTypesSerialPcie.SataRev3_4))
                         return "SATA Rev 3.4";
-                    if (identifyDeviceResponse.TransportSerialPcie.IsFlagSet(TransportMajorTypesSerialPcie.SataRev33))
+                    if (identifyDeviceResponse.TransportSerialPcie.IsFlagSet(TransportMajorTypesSerialPcie.SataRev3_3))
                         return "SATA Rev 3.3";
-                    if (identifyDeviceResponse.TransportSerialPcie.IsFlagSet(TransportMajorTypesSerialPcie.SataRev32))
+                    if (identifyDeviceResponse.TransportSerialPcie.IsFlagSet(TransportMajorTypesSerialPcie.SataRev3_2))
                         return "SATA Rev 3.2";
-                    if (identifyDeviceResponse.TransportSerialPcie.IsFlagSet(TransportMajorTypesSerialPcie.SataRev31))
+                    if (identifyDeviceResponse.TransportSerialPcie.IsFlagSet(TransportMajorTypesSerialPcie.SataRev3_1))
                         return "SATA Rev 3.1";
-                    if (identifyDeviceResponse.TransportSerialPcie.IsFlagSet(TransportMajorTypesSerialPcie.SataRev30))
+                    if (identifyDeviceResponse.TransportSerialPcie.IsFlagSet(TransportMajorTypesSerialPcie.SataRev3_0))
                         return "SATA Rev 3.0";
-                    if (identifyDeviceResponse.TransportSerialPcie.IsFlagSet(TransportMajorTypesSerialPcie.SataRev26))
+                    if (identifyDeviceResponse.TransportSerialPcie.IsFlagSet(TransportMajorTypesSerialPcie.SataRev2_6))
                         return "SATA Rev 2.6";
-                    if (identifyDeviceResponse.TransportSerialPcie.IsFlagSet(TransportMajorTypesSerialPcie.SataRev25))
+                    if (identifyDeviceResponse.TransportSerialPcie.IsFlagSet(TransportMajorTypesSerialPcie.SataRev2_5))
                         return "SATA Rev 2.5";
-                    if (identifyDeviceResponse.TransportSerialPcie.IsFlagSet(TransportMajorTypesSerialPcie.SataRev2))
+                    if (identifyDeviceResponse.TransportSerialPcie.IsFlagSet(TransportMajorTypesSerialPcie.SataII_Extension))
                         return "SATA II (Rev 1.2)";
-                    if (identifyDeviceResponse.TransportSerialPcie.IsFlagSet(TransportMajorTypesSerialPcie.SataRev1))
+                    if (identifyDeviceResponse.TransportSerialPcie.IsFlagSet(TransportMajorTypesSerialPcie.Sata1_0a))
                         return "SATA I (Rev 1.0a)";
                 }
             }
@@ -203,11 +203,11 @@ namespace CyriLio.Info.Acs
                     string supportedSpeed = "";
                     // Only the highest supported generation is named. If no generation bit is set,
                     // supportedSpeed stays empty.
-                    if (identifyDeviceResponse.SataCapabilities.IsFlagSet<SataCapabilityFlags>(SataCapabilityFlags.SataGen3))
+                    if (identifyDeviceResponse.SataCapabilities.IsFlagSet<SataCapabilityFlags>(SataCapabilityFlags.SataGen3SignalingSpeed_6_0_Gbs))
                         supportedSpeed = "6.0 Gbps Max";
-                    else if (identifyDeviceResponse.SataCapabilities.IsFlagSet<SataCapabilityFlags>(SataCapabilityFlags.SataGen2))
+                    else if (identifyDeviceResponse.SataCapabilities.IsFlagSet<SataCapabilityFlags>(SataCapabilityFlags.SataGen2SignalingSpeed_3_0_Gbs))
                         supportedSpeed = "3.0 Gbps Max";
-                    else if (identifyDeviceResponse.SataCapabilities.IsFlagSet<SataCapabilityFlags>(SataCapabilityFlags.SataGen1))
+                    else if (identifyDeviceResponse.SataCapabilities.IsFlagSet<SataCapabilityFlags>(SataCapabilityFlags.SataGen1SignalingSpeed_1_5_Gbs))
                         supportedSpeed = "1.5 Gbps Max";
                     // A zero negotiated speed means none is reported, and the text falls back to
                     // the supported maximum alone.
@@ -360,11 +360,11 @@ namespace CyriLio.Info.Acs
             ACS_IDENTIFY_DEVICE identifyDeviceResponse = this.Native;
             // The search runs from the highest mode down. An empty string means no Multiword DMA
             // mode is supported.
-            if (identifyDeviceResponse.MultiwordDma.IsFlagSet<MultiwordDmaModes>(MultiwordDmaModes.MultiwordDmaMode2Supported))
+            if (identifyDeviceResponse.MultiwordDma.IsFlagSet<MultiwordDmaModes>(MultiwordDmaModes.MultiwordDma2Supported))
                 return "Multiword DMA Mode 2";
-            if (identifyDeviceResponse.MultiwordDma.IsFlagSet<MultiwordDmaModes>(MultiwordDmaModes.MultiwordDmaMode1Supported))
+            if (identifyDeviceResponse.MultiwordDma.IsFlagSet<MultiwordDmaModes>(MultiwordDmaModes.MultiwordDma1Supported))
                 return "Multiword DMA Mode 1";
-            if (identifyDeviceResponse.MultiwordDma.IsFlagSet<MultiwordDmaModes>(MultiwordDmaModes.MultiwordDmaMode0Supported))
+            if (identifyDeviceResponse.MultiwordDma.IsFlagSet<MultiwordDmaModes>(MultiwordDmaModes.MultiwordDma0Supported))
                 return "Multiword DMA Mode 0";
             return "";
         }

@@ -11,7 +11,7 @@ namespace CyriLio.Util.Actions;
 /// </summary>
 public static class ScheduledFuncAsync
 {
-    private static readonly Serilog.ILogger Logger = Serilog.Log.ForContext(typeof(ScheduledFuncAsync));
+    private static readonly global::Serilog.ILogger Logger = global::Serilog.Log.ForContext(typeof(ScheduledFuncAsync));
 
     /// <summary>
     /// minutes に指定された分（整数）に従って work を繰り返し実行する。

@@ -16,7 +16,7 @@ public class SequentialAsyncActions
     /// </summary>
     private readonly object _gate = new();
     private Task _tail = Task.CompletedTask;
-    private static readonly Serilog.ILogger _logger = Serilog.Log.ForContext<SequentialAsyncActions>();
+    private static readonly global::Serilog.ILogger _logger = global::Serilog.Log.ForContext<SequentialAsyncActions>();
 
     public Task EnqueueAndRunAsync(Func<Task> action)
     {

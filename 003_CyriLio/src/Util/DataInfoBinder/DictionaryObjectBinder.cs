@@ -1,6 +1,6 @@
 namespace CyriLio.Util.DataInfoBinder;
 
-using Serilog;
+using global::Serilog;
 using System.Collections.Generic;
 
 public class DictionaryObjectBinder : ObjectBinder

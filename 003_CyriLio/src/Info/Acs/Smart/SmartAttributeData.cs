@@ -2,11 +2,9 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using System.Text;
-using CyriLio.Info.Parts;
 using CyriLio.Interfaces;
-using CyriLio.Smart;
+using static CyriLio.Smart;
 using CyriLio.Util.Memory;
-using CyriLio.Util.Memory.WinNt;
 using BelviRo;
 using static CyriLio.Info.Acs.Smart.SmartVendorAttribute;
 

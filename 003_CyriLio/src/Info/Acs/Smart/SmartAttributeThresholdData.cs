@@ -1,6 +1,6 @@
 using System.Collections.Generic;
 using System.Linq;
-using CyriLio.Smart;
+using static CyriLio.Smart;
 
 namespace CyriLio.Info.Acs.Smart
 {

@@ -1,6 +1,5 @@
 using CyriLio.Interfaces;
-using CyriLio.Smart;
-using CyriLio.Util.Diagnostics;
+using static CyriLio.Smart;
 
 namespace CyriLio.Info.Acs.Smart
 {

@@ -1063,7 +1063,7 @@ public class SmartVendorAttribute
                 case WarningTypes.SsdLifePercentRemaining_Value:
                 {
                     // Values above 100 are capped at 100 for display.
-                    var v = Math.Min(_nativeValue.Value, 100);
+                    var v = Math.Min(_nativeValue.Value, (byte)100);
 
                     if (v > 0)
                         return $"There is only {v:0}% of life left in this SSD disk. Make sure that you have a backup of all the data on it.";

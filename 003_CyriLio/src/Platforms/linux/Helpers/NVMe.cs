@@ -2,7 +2,6 @@ using System.Buffers;
 using System.ComponentModel;
 using System.Runtime.InteropServices;
 using System.Runtime.Versioning;
-using CyriLio.Util.Interop;
 using static CyriLio.Platforms.linux.NVMe;
 using static CyriLio.Platforms.universal.Helpers.NVMe;
 
@@ -22,7 +21,7 @@ public static class NVMe
     {
         // The handle is opened read-write; it is disposed on every exit path, including the throws
         // below.
-        using var handle = Handles.OpenHandle(devicePath, readOnly: false, inherit: true);
+        using var handle = Handles.OpenHandle(devicePath, isReadOnly: false);
         var devHandle = handle.DangerousGetHandle().ToInt32();
 
         // The pool may hand back a larger array, so only the first 4096 bytes are cleared, passed
@@ -46,9 +45,7 @@ public static class NVMe
                         nsid   = 0,
                         addr   = (ulong)p,
                         data_len = 4096,
-                        cdw10  = 0x01                      // CNS=1
-                        ,
-                        cdw11  = cntlid
+                        cdw10  = 0x01u | ((uint)cntlid << 16) // CNS=1, CNTID in bits 31:16
                     };
 
                     // A return of -1 means the ioctl call itself failed (errno). Any other value
@@ -88,7 +85,7 @@ public static class NVMe
         NVME_LOG_PAGE logPage,
         uint nsid = 0xffffffff)
     {
-        using var handle = Handles.OpenHandle(devicePath, readOnly: false, inherit: true);
+        using var handle = Handles.OpenHandle(devicePath, isReadOnly: false);
         var devHandle = handle.DangerousGetHandle().ToInt32();
 
         var buf = ArrayPool<byte>.Shared.Rent(4096);

@@ -37,6 +37,18 @@ public sealed class PreventSleepScope : BinaryScope<PreventSleepScope>
         Handle_Lid_Switch = 1 << 6,
     }
 
+    /// <summary>
+    /// Takes the inhibitor at once; a null who or why keeps the default text.
+    /// </summary>
+    public PreventSleepScope(InhibitorTypes what = InhibitorTypes.Sleep | InhibitorTypes.Idle, string? who = null, string? why = null)
+        : base(out var enterScope)
+    {
+        What = what;
+        if (who != null) Who = who;
+        if (why != null) Why = why;
+        enterScope();
+    }
+
     public InhibitorTypes What { get; init; } = InhibitorTypes.Sleep | InhibitorTypes.Idle;
     public string Who { get; init; } = ProcessHelper.GetCurrentPath() ?? "Cove Pro";
     public string Why { get; init; } = "Needed for user operation";

@@ -1,6 +1,5 @@
 using System.Runtime.InteropServices;
 using System.Runtime.Versioning;
-using CyriLio.Util.Interop;
 
 namespace CyriLio.Platforms.linux.Helpers;
 

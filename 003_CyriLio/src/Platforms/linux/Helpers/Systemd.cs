@@ -5,7 +5,6 @@ using System.Linq;
 using System.Runtime.InteropServices;
 using System.Runtime.Versioning;
 using System.Threading;
-using CyriLio.Util.Interop;
 
 namespace CyriLio.Platforms.linux.Helpers;
 

@@ -1,4 +1,3 @@
-using CyriLio.Util.Interop;
 using System.Runtime.InteropServices;
 using System.Runtime.Versioning;
 
