@@ -1,4 +1,4 @@
-using CyriLio.Com.VdsCom;
+using static CyriLio.Com.VdsCom;
 using System.Collections;
 using System.Runtime.InteropServices;
 using System.Runtime.Versioning;

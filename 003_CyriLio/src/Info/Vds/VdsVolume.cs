@@ -3,7 +3,7 @@ using System.Collections.Generic;
 using System.Diagnostics;
 using System.Linq;
 using System.Runtime.Versioning;
-using CyriLio.Com.VdsCom;
+using static CyriLio.Com.VdsCom;
 using CyriLio.Extensions;
 using CyriLio.Helpers;
 using BelviRo;
@@ -68,7 +68,7 @@ namespace CyriLio.Info.Vds
 				{
 					VolumeGuidPaths    = new VDS_PATH[ 1 ];
 					VolumeGuidPaths[ 0 ].sAccessPath =
-						Volume.GetVolumeGuidPathForVolumeMountPoint( AccessPaths[ 0 ].sAccessPath );
+						Helpers.Volume.GetVolumeGuidPathForVolumeMountPoint( AccessPaths[ 0 ].sAccessPath );
 				}
 				else
 				{
