@@ -1,6 +1,6 @@
 using System;
 using CyleNor.Info;
-using CyleNor.Settings;
+using CyleNor.SignalClient.Settings;
 
 namespace CyleNor.SignalClient;
 

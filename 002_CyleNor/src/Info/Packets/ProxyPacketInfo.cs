@@ -1,7 +1,6 @@
 using System.Net;
 using System.Text;
 
-using CyleNor.Info.Packets.Services;
 
 namespace CyleNor.Info.Packets;
 

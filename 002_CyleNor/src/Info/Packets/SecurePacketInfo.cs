@@ -1,4 +1,3 @@
-using CyleNor.Cryptography;
 using CyleNor.Extensions;
 using System;
 using System.Collections.Generic;

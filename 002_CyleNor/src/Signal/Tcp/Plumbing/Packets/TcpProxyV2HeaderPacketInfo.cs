@@ -4,7 +4,7 @@ using System.Buffers.Binary;
 using System.Net;
 using System.Numerics;
 using System.Text;
-using static CyleNor.Signal.Tcp.Plumbing.Packets.Plumbing;
+using CyleNor.Signal.Tcp.Plumbing.Packets.Plumbing;
 
 namespace CyleNor.Signal.Tcp.Plumbing.Packets;
 #nullable enable
@@ -142,6 +142,69 @@ public readonly struct TcpProxyV2HeaderPacketInfo : ITcpPacketInfo<TcpProxyV2Hea
         DestinationPort = destinationPort;
         Tlvs = tlvs;
         TlvData = tlvData;
+    }
+
+    /// <summary>
+    /// Parses the fixed header, the address block and the TLV block. Too few bytes for the header
+    /// its length field announces give InsufficientData; anything malformed gives Invalid.
+    /// </summary>
+    public static ParseResult TryParse(ReadOnlySequence<byte> data, out TcpProxyV2HeaderPacketInfo? packetInfo)
+    {
+        packetInfo = null;
+        if (data.Length < FixedHeaderLength)
+            return ParseResult.InsufficientData;
+
+        var reader = new SequenceReader<byte>(data);
+        if (!TryReadSignature(ref reader)
+            || !reader.TryRead(out byte versionCommand)
+            || !reader.TryRead(out byte familyProtocol)
+            || !TryReadUInt16BigEndian(ref reader, out ushort length))
+            return ParseResult.Invalid;
+
+        if (versionCommand >> 4 != CurrentVersion
+            || !TryParseCommand((byte)(versionCommand & 0x0F), out var command)
+            || !TryParseAddressFamily((byte)(familyProtocol >> 4), out var addressFamily)
+            || !TryParseTransportProtocol((byte)(familyProtocol & 0x0F), out var transportProtocol))
+            return ParseResult.Invalid;
+
+        int addressBlockLength = GetAddressBlockLength(addressFamily, transportProtocol);
+        if (addressBlockLength < 0 || length < addressBlockLength)
+            return ParseResult.Invalid;
+
+        if (data.Length < FixedHeaderLength + length)
+            return ParseResult.InsufficientData;
+
+        int tlvLength = length - addressBlockLength;
+        if (tlvLength > MaxTlvDataLength)
+            return ParseResult.Invalid;
+
+        IPAddress? sourceAddress = null, destinationAddress = null;
+        ushort? sourcePort = null, destinationPort = null;
+        if (addressBlockLength > 0)
+        {
+            int addressLength = addressFamily == TcpProxyV2AddressFamily.IPv4 ? 4 : 16;
+            if (!TryReadIPAddress(ref reader, addressLength, out var source)
+                || !TryReadIPAddress(ref reader, addressLength, out var destination)
+                || !TryReadUInt16BigEndian(ref reader, out ushort sPort)
+                || !TryReadUInt16BigEndian(ref reader, out ushort dPort))
+                return ParseResult.Invalid;
+
+            // A LOCAL command keeps no addresses; the block is only skipped.
+            if (command == TcpProxyV2Command.Proxy)
+            {
+                (sourceAddress, destinationAddress, sourcePort, destinationPort) = (source, destination, sPort, dPort);
+            }
+        }
+
+        var tlvData = new byte[tlvLength];
+        if (!reader.TryCopyTo(tlvData)
+            || !TryValidateCrc32C(data, length, addressBlockLength, tlvData)
+            || !TryParseTlvs(tlvData, out var tlvs))
+            return ParseResult.Invalid;
+
+        packetInfo = new TcpProxyV2HeaderPacketInfo(command, addressFamily, transportProtocol, length,
+            sourceAddress, destinationAddress, sourcePort, destinationPort, tlvs, tlvData);
+        return ParseResult.Success;
     }
 
     /// <summary>
