@@ -1,6 +1,5 @@
 using System;
 using System.Text.Json;
-using BelviRo.Utility;
 using System.Net.Http;
 using System.Security.Cryptography.X509Certificates;
 using Microsoft.AspNetCore.DataProtection;

@@ -3,7 +3,6 @@
 using BelviRo.Extensions;
 using TeldeTo.Cloud.ClientLibrary.Comm.Info;
 using TeldeTo.Cloud.ClientLibrary.Service;
-using TeldeTo.Cloud.Signal.Client.Library;
 using System;
 using System.Net.Http;
 

@@ -5,7 +5,6 @@ using TeldeTo.Cloud.ClientLibrary.Comm.Info.StoreSynchronization;
 using TeldeTo.Cloud.ClientLibrary.Info;
 using TeldeTo.Cloud.ClientLibrary.Service;
 using TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization;
-using TeldeTo.Cloud.ClientLibrary.Service.System;
 using System;
 using System.Linq;
 

@@ -1,5 +1,4 @@
 using BelviRo.OmniStore;
-using TeldeTo.Cloud.ClientLibrary.Service.System;
 using Serilog;
 using System;
 

@@ -1,4 +1,3 @@
-using BelviRo.Serialization;
 using System;
 
 namespace TeldeTo.Cloud.ClientLibrary.Service.DeviceIds;

@@ -1,4 +1,3 @@
-using BelviRo.Reflection;
 using BelviRo.OmniStore;
 
 namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization
