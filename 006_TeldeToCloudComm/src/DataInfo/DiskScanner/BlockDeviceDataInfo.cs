@@ -8,7 +8,6 @@ using BelviRo.Actions;
 using BelviRo.DataInfo;
 using BelviRo.Extensions;
 using BelviRo.OmniStore;
-using BelviRo.Win32;
 using Microsoft.Win32;
 using TeldeTo.Cloud.ClientLibrary;
 using TeldeTo.Cloud.ClientLibrary.Extensions;

@@ -1,6 +1,6 @@
 using System;
 using System.ComponentModel;
-using TeldeTo.Cloud.Comm.Service.ActiveStates;
+using TeldeTo.Cloud.Comm.Plumbing.Service.ActiveStates;
 
 namespace TeldeTo.Cloud.Comm.DataInfo.DiskScanner;
 

@@ -4,7 +4,7 @@ using TeldeTo.Cloud.Comm.Info.DiskScanner;
 using BelviRo.OmniStore;
 using BelviRo.Disposable;
 using CyriLio.Platforms.windows.Helpers;
-using CyriLio.WinNt;
+using static CyriLio.WinNt;
 using NodaTime;
 using TeldeTo.Cloud.ClientLibrary.Comm.Info;
 using TeldeTo.Cloud.ClientLibrary.Comm.Info.Tags;

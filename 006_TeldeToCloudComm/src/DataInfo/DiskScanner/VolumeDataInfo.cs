@@ -1,5 +1,6 @@
 using BelviRo;
 using BelviRo.DataInfo;
+using BelviRo.Extensions;
 using TeldeTo.Cloud.Comm.Extensions;
 using TeldeTo.Cloud.Comm.Extensions.Info.DiskScanner;
 using TeldeTo.Cloud.Comm.Info.DiskScanner;

@@ -7,7 +7,7 @@ namespace TeldeTo.Cloud.Comm.Info.Cloud
     /// <summary>
     /// Local data is pushed to the cloud; cloud-side changes are not pulled back.
     /// </summary>
-    [CloudSynchronizationRule(SynchronizationDirection = SynchronizationDirections.FromLocalToCloudOnly)]
+    [CloudSynchronizationRule(SynchronizationDirection = SynchronizationDirections.OneWayToCloud)]
     public class CloudServiceInfo : CloudInfoOfDataInfo<ServiceDataInfo>
     {
         public CloudServiceInfo()

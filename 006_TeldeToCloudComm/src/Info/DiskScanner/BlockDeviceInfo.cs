@@ -4,7 +4,6 @@ using Newtonsoft.Json;
 using TeldeTo.Cloud.ClientLibrary.Extensions;
 using TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization.Attributes;
 using TeldeTo.Cloud.Comm.Extensions;
-using TeldeTo.Cloud.Comm.Proto.DiskScanner;
 
 namespace TeldeTo.Cloud.Comm.Info.DiskScanner;
 

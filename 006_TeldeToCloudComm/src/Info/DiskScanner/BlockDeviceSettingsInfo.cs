@@ -10,7 +10,7 @@ namespace TeldeTo.Cloud.Comm.Info.DiskScanner;
 /// <summary>
 /// Represents the settings for a block device, such as nickname, scan settings, and location information.
 /// </summary>
-[CloudSynchronizationRule(SynchronizationType = SynchronizationTypes.Minimal)]
+[CloudSynchronizationRule(SynchronizationType = SynchronizationTypes.Auto)]
 public class BlockDeviceSettingsInfo : CloudStorableChildInfo<BlockDeviceInfo>
 {
     /// <summary>

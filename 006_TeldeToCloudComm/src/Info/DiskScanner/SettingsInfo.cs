@@ -5,9 +5,7 @@ using Newtonsoft.Json;
 using NodaTime;
 
 using TeldeTo.Cloud.ClientLibrary.Extensions;
-using TeldeTo.Cloud.ClientLibrary.ProtoBufJson;
 using TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization.Attributes;
-using TeldeTo.Cloud.Comm.Util;
 
 using System;
 using System.Collections.Generic;
@@ -18,7 +16,7 @@ namespace TeldeTo.Cloud.Comm.Info.DiskScanner
     /// Scanner settings kept in a synchronized store. The defaults are applied in numbered upgrade
     /// steps, and the object holds four preset scheduling profiles.
     /// </summary>
-    [CloudSynchronizationRule(SynchronizationType = ClientLibrary.Service.StoreSynchronization.SynchronizationTypes.Cloud)]
+    [CloudSynchronizationRule(SynchronizationType = ClientLibrary.Service.StoreSynchronization.SynchronizationTypes.Single)]
     public class SettingsInfo : CloudStorableInfo, ISettingsProfile
     {
         /// <summary>

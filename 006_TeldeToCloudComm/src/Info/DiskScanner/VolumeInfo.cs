@@ -12,7 +12,7 @@ namespace TeldeTo.Cloud.Comm.Info.DiskScanner;
 /// Volume data is synchronized with the cloud store as part of its parent block device record, and
 /// the volume Id serves as its persistent key.
 /// </summary>
-[CloudSynchronizationRule(SynchronizationType = SynchronizationTypes.Parent)]
+[CloudSynchronizationRule(SynchronizationType = SynchronizationTypes.Auto)]
 public class VolumeInfo : CloudStorableChildInfo<BlockDeviceInfo>
 {
     public required string Id { get; init; }

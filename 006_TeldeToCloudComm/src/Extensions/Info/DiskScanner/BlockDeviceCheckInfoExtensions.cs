@@ -1,10 +1,8 @@
-using BelviRo.OmniStore.Extensions;
 
 using Serilog;
 
 using TeldeTo.Cloud.Comm.Info.DiskScanner;
 using TeldeTo.Cloud.Comm.Info.DiskScanner.Ranges;
-using TeldeTo.Cloud.Comm.Info.DiskScanner.Scanning;
 
 namespace TeldeTo.Cloud.Comm.Extensions.Info.DiskScanner;
 

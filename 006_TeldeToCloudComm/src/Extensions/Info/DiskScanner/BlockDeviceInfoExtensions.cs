@@ -4,7 +4,6 @@ using CyriLio.Info.Acs;
 using CyriLio.Info.Nvme;
 
 using BelviRo.OmniStore;
-using BelviRo.OmniStore.Extensions;
 
 using Serilog;
 

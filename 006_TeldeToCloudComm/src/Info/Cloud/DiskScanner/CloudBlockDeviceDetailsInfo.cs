@@ -8,7 +8,7 @@ namespace TeldeTo.Cloud.Comm.Info.Cloud.DiskScanner
     /// <summary>
     /// Block device details info stored in the cloud.
     /// </summary>
-    [CloudSynchronizationRule(SynchronizationDirection = SynchronizationDirections.FromLocalToCloudOnly, ChangeThrottleText = "00:05:00", ChangeThrottleWhenSeenOnWebText = "00:00:02")]
+    [CloudSynchronizationRule(SynchronizationDirection = SynchronizationDirections.OneWayToCloud, ChangeThrottleText = "00:05:00", ChangeThrottleWhenSeenOnWebText = "00:00:02")]
     public class CloudBlockDeviceDetailsInfo : CloudInfoOfDataInfo<BlockDeviceDetailsDataInfo>
     {
         /// <summary>

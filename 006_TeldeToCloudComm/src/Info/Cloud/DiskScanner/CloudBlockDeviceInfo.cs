@@ -8,7 +8,7 @@ namespace TeldeTo.Cloud.Comm.Info.Cloud.DiskScanner
     /// Changes are pushed at most every five minutes, or every two seconds while the item is being
     /// viewed on the web.
     /// </summary>
-    [CloudSynchronizationRule(SynchronizationDirection = SynchronizationDirections.FromLocalToCloudOnly, ChangeThrottleText = "00:05:00", ChangeThrottleWhenSeenOnWebText = "00:00:02")]
+    [CloudSynchronizationRule(SynchronizationDirection = SynchronizationDirections.OneWayToCloud, ChangeThrottleText = "00:05:00", ChangeThrottleWhenSeenOnWebText = "00:00:02")]
     public class CloudBlockDeviceInfo : CloudInfoOfDataInfo<BlockDeviceDataInfo>
     {
         public CloudBlockDeviceInfo()

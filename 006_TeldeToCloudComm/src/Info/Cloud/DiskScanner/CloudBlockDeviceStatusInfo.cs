@@ -8,7 +8,7 @@ namespace TeldeTo.Cloud.Comm.Info.Cloud.DiskScanner
     /// <summary>
     /// Pushed to the cloud only; five-minute throttle, two seconds while being viewed on the web.
     /// </summary>
-    [CloudSynchronizationRule(SynchronizationDirection = SynchronizationDirections.FromLocalToCloudOnly, ChangeThrottleText = "00:05:00", ChangeThrottleWhenSeenOnWebText = "00:00:02")]
+    [CloudSynchronizationRule(SynchronizationDirection = SynchronizationDirections.OneWayToCloud, ChangeThrottleText = "00:05:00", ChangeThrottleWhenSeenOnWebText = "00:00:02")]
     public class CloudBlockDeviceStatusInfo : CloudInfoOfDataInfo<BlockDeviceStatusDataInfo>
     {
         public CloudBlockDeviceStatusInfo()

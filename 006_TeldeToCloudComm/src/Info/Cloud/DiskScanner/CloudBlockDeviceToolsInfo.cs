@@ -4,7 +4,7 @@ using TeldeTo.Cloud.Comm.DataInfo.DiskScanner;
 
 namespace TeldeTo.Cloud.Comm.Info.Cloud.DiskScanner
 {
-    [CloudSynchronizationRule(SynchronizationDirection = SynchronizationDirections.FromLocalToCloudOnly, ChangeThrottleText = "00:05:00", ChangeThrottleWhenSeenOnWebText = "00:00:02")]
+    [CloudSynchronizationRule(SynchronizationDirection = SynchronizationDirections.OneWayToCloud, ChangeThrottleText = "00:05:00", ChangeThrottleWhenSeenOnWebText = "00:00:02")]
     public class CloudBlockDeviceToolsInfo : CloudInfoOfDataInfo<BlockDeviceToolsDataInfo>
     {
         public CloudBlockDeviceToolsInfo()

@@ -8,7 +8,7 @@ namespace TeldeTo.Cloud.Comm.Info.Cloud.DiskScanner
     /// Status uses a one-minute throttle, shorter than the five minutes used for device data, so it
     /// is pushed more often.
     /// </summary>
-    [CloudSynchronizationRule(SynchronizationDirection = SynchronizationDirections.FromLocalToCloudOnly, ChangeThrottleText = "00:01:00", ChangeThrottleWhenSeenOnWebText = "00:00:02")]
+    [CloudSynchronizationRule(SynchronizationDirection = SynchronizationDirections.OneWayToCloud, ChangeThrottleText = "00:01:00", ChangeThrottleWhenSeenOnWebText = "00:00:02")]
     public class CloudBlockDevicesStatusInfo : CloudInfoOfDataInfo<BlockDevicesStatusDataInfo>
     {
         public CloudBlockDevicesStatusInfo()

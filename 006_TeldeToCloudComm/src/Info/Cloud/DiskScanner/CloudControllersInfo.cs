@@ -7,7 +7,7 @@ namespace TeldeTo.Cloud.Comm.Info.Cloud.DiskScanner
     /// <summary>
     /// The zero web throttle sends changes without delay while the controllers are being viewed.
     /// </summary>
-    [CloudSynchronizationRule(SynchronizationDirection = SynchronizationDirections.FromLocalToCloudOnly, ChangeThrottleText = "00:05:00", ChangeThrottleWhenSeenOnWebText = "00:00:00")]
+    [CloudSynchronizationRule(SynchronizationDirection = SynchronizationDirections.OneWayToCloud, ChangeThrottleText = "00:05:00", ChangeThrottleWhenSeenOnWebText = "00:00:00")]
     public class CloudControllersInfo : CloudInfoOfDataInfo<ControllersDataInfo>
     {
         public CloudControllersInfo()

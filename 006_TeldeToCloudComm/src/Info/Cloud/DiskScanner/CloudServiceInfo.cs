@@ -7,7 +7,7 @@ namespace TeldeTo.Cloud.Comm.Info.Cloud.DiskScanner
     /// <summary>
     /// Pushed to the cloud only, and the rule sets no throttle.
     /// </summary>
-    [CloudSynchronizationRule(SynchronizationDirection = SynchronizationDirections.FromLocalToCloudOnly)]
+    [CloudSynchronizationRule(SynchronizationDirection = SynchronizationDirections.OneWayToCloud)]
     public class CloudServiceInfo : CloudInfoOfDataInfo<ServiceDataInfo>
     {
         public CloudServiceInfo()

@@ -7,7 +7,7 @@ namespace TeldeTo.Cloud.Comm.Info.Cloud.DiskScanner
     /// <summary>
     /// Server-only settings that we want to display in the cloud.
     /// </summary>
-    [CloudSynchronizationRule(SynchronizationDirection = SynchronizationDirections.FromLocalToCloudOnly, ChangeThrottleText = "00:05:00", ChangeThrottleWhenSeenOnWebText = "00:00:00")]
+    [CloudSynchronizationRule(SynchronizationDirection = SynchronizationDirections.OneWayToCloud, ChangeThrottleText = "00:05:00", ChangeThrottleWhenSeenOnWebText = "00:00:00")]
     public class CloudSettingsInfo : CloudInfoOfDataInfo<SettingsDataInfo>
     {
         /// <summary>

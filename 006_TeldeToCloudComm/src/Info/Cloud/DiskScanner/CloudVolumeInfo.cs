@@ -9,8 +9,8 @@ using TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization.Attributes;
 /// Represents synchronization status info for VolumeInfo.
 /// </summary>
 [CloudSynchronizationRule(
-	SynchronizationDirection = ClientLibrary.Service.StoreSynchronization.SynchronizationDirections.UploadOnly,
-	SynchronizationType = ClientLibrary.Service.StoreSynchronization.SynchronizationTypes.Snapshot,
+	SynchronizationDirection = ClientLibrary.Service.StoreSynchronization.SynchronizationDirections.OneWayToCloud,
+	SynchronizationType = ClientLibrary.Service.StoreSynchronization.SynchronizationTypes.Auto,
 	ChangeThrottleText = "00:05:00",
 	ChangeThrottleWhenSeenOnWebText = "00:00:02")]
 public class CloudVolumeInfo : CloudInfoOfDataInfo<VolumeDataInfo>

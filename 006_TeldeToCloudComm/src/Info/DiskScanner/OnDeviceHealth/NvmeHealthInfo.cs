@@ -1,5 +1,6 @@
 using CyriLio.Info.Nvme;
 using BelviRo.Info;
+using TemperatureInfo = BelviRo.Info.TemperatureInfo;
 
 namespace TeldeTo.Cloud.Comm.Info.DiskScanner.OnDeviceHealth
 {

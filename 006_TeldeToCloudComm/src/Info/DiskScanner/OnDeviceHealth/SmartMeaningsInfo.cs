@@ -12,7 +12,7 @@ namespace TeldeTo.Cloud.Comm.Info.DiskScanner.OnDeviceHealth
     /// <summary>
     /// Quick access information about the current SMART warnings.
     /// </summary>
-    [CloudSynchronizationRule(SynchronizationType = SynchronizationTypes.NoSync)]
+    [CloudSynchronizationRule(SynchronizationType = SynchronizationTypes.None)]
     public class SmartMeaningsInfo : CloudStorableChildInfo<SmartHealthInfo>
     {
         public string GroupName { get; init; }

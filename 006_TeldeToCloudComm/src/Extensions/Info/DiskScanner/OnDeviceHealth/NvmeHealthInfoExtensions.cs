@@ -6,7 +6,6 @@ using BelviRo.OmniStore;
 using TeldeTo.Cloud.Comm.Info.DiskScanner;
 using TeldeTo.Cloud.Comm.Info.DiskScanner.OnDeviceHealth;
 using TeldeTo.Cloud.Comm.Plumbing.Services;
-using AdvancedSettings = TeldeTo.Cloud.Comm.Info.DiskScanner.AdvancedSettings;
 
 namespace TeldeTo.Cloud.Comm.Extensions.Info.DiskScanner.OnDeviceHealth;
 

@@ -10,7 +10,7 @@ using TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization.Attributes;
 /// type applies.
 /// </summary>
 [CloudSynchronizationRule(
-	SynchronizationDirection = ClientLibrary.Service.StoreSynchronization.SynchronizationDirections.UploadOnly,
+	SynchronizationDirection = ClientLibrary.Service.StoreSynchronization.SynchronizationDirections.OneWayToCloud,
 	ChangeThrottleText = "00:05:00",
 	ChangeThrottleWhenSeenOnWebText = "00:00:02")]
 public class CloudNvmeHealthInfo : CloudInfoOfDataInfo<NvmeHealthDataInfo>
@@ -26,7 +26,7 @@ public class CloudNvmeHealthInfo : CloudInfoOfDataInfo<NvmeHealthDataInfo>
 }
 
 [CloudSynchronizationRule(
-	SynchronizationDirection = ClientLibrary.Service.StoreSynchronization.SynchronizationDirections.UploadOnly,
+	SynchronizationDirection = ClientLibrary.Service.StoreSynchronization.SynchronizationDirections.OneWayToCloud,
 	ChangeThrottleText = "00:05:00",
 	ChangeThrottleWhenSeenOnWebText = "00:00:02")]
 public class CloudSmartHealthInfo : CloudInfoOfDataInfo<SmartHealthDataInfo>
