@@ -96,7 +96,7 @@ public class PacketInfo
     {
         packet = null;
         
-        if (data.Count < 21)
+        if (data.Count < 45)
         {
             return false;
         }
