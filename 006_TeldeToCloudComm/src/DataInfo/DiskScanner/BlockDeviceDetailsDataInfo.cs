@@ -1,7 +1,7 @@
 using CyriLio.Acs;
 using CyriLio.Info.Acs;
 using CyriLio.Info.Nvme;
-using CyriLio.Smart;
+using static CyriLio.Smart;
 using BelviRo;
 using BelviRo.DataInfo;
 using BelviRo.Extensions;

@@ -150,7 +150,7 @@ public class VolumeDataInfo : BaseSpecificItemDataInfo<VolumeInfo>
 
             // A device without an id shows "N/A" even though the id itself is not part of the
             // text.
-            string DeviceId = BlockDeviceInfo.GetDeviceId(this.Store);
+            var DeviceId = BlockDeviceInfo.GetDeviceId(this.Store);
             if (DeviceId == null)
                 return "N/A";
 

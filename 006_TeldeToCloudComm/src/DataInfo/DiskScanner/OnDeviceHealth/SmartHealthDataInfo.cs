@@ -1,6 +1,5 @@
-using CoveConversion;
 using CyriLio.Info.Acs.Smart;
-using CyriLio.Smart;
+using static CyriLio.Smart;
 using CyriLio.Util.DataInfoBinder.Attributes;
 using BelviRo;
 using BelviRo.DataInfo;

@@ -1,5 +1,5 @@
 using CyriLio.Acs;
-using CyriLio.Acs.PassThrough;
+using static CyriLio.Acs.PassThrough;
 using CyriLio.Info.Acs;
 using CyriLio.Info.Nvme;
 
@@ -192,7 +192,7 @@ public static class BlockDeviceInfoExtensions
         var deviceInfo = store.GetFirstObject<BlockDeviceSettingsInfo>(blockDeviceInfo);
         // The null-forgiving operators only silence the compiler; the null check below still
         // covers a missing object.
-        var settingsInfo = store.GetFirstObject<SettingsInfo>(global: false)!;
+        var settingsInfo = store.GetFirstObject<SettingsInfo>()!;
         var deviceScanInfo = store.GetFirstObject<BlockDeviceScanInfo>(blockDeviceInfo)!;
 
         // A missing per-disk settings, global settings or scan record counts as not hot, not as an

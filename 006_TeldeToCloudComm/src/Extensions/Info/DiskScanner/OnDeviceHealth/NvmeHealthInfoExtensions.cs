@@ -2,6 +2,7 @@ using System.Numerics;
 using CyriLio.Info.Nvme;
 using BelviRo.Extensions;
 using BelviRo.Info;
+using TemperatureInfo = BelviRo.Info.TemperatureInfo;
 using BelviRo.OmniStore;
 using TeldeTo.Cloud.Comm.Info.DiskScanner;
 using TeldeTo.Cloud.Comm.Info.DiskScanner.OnDeviceHealth;
@@ -25,7 +26,7 @@ public static class NvmeHealthInfoExtensions
         if (info.HealthInfo == null || info.HealthInfo.CompositeTemperature == 0)
             return new BlockDeviceInfoExtensions.IsHotResult();
 
-        var dc = new TemperatureInfo(info.HealthInfo.CompositeTemperature).ValueCelsius;
+        var dc = new TemperatureInfo(info.HealthInfo.CompositeTemperature, TemperatureInfo.TemperatureTypes.Kelvin).ValueCelsius;
         // An offset of zero is treated as "not given", so an explicit 0 while scanning or waiting
         // still becomes -3. Every result passes dc - temperatureOffsetC, so the reading reported
         // back is the unadjusted one. Only the comparisons use the shifted value.
@@ -61,8 +62,8 @@ public static class NvmeHealthInfoExtensions
 
             if (warningThresAbsoluteTempK > 0 && criticalThresAbsoluteTempK > 0)
             {
-                var warningThresTempC = new TemperatureInfo(warningThresAbsoluteTempK.Value).ValueCelsius;
-                var criticalThresTempC = new TemperatureInfo(criticalThresAbsoluteTempK.Value).ValueCelsius;
+                var warningThresTempC = new TemperatureInfo(warningThresAbsoluteTempK.Value, TemperatureInfo.TemperatureTypes.Kelvin).ValueCelsius;
+                var criticalThresTempC = new TemperatureInfo(criticalThresAbsoluteTempK.Value, TemperatureInfo.TemperatureTypes.Kelvin).ValueCelsius;
 
                 if (temperatureOffset != null)
                 {
@@ -91,7 +92,7 @@ public static class NvmeHealthInfoExtensions
             }
             else if (criticalThresAbsoluteTempK > 0)
             {
-                var criticalThresTempC = new TemperatureInfo(criticalThresAbsoluteTempK.Value).ValueCelsius;
+                var criticalThresTempC = new TemperatureInfo(criticalThresAbsoluteTempK.Value, TemperatureInfo.TemperatureTypes.Kelvin).ValueCelsius;
 
                 double? warningThresTempC = null;
                 if (temperatureOffset != null)
@@ -117,7 +118,7 @@ public static class NvmeHealthInfoExtensions
             }
             else if (warningThresAbsoluteTempK > 0)
             {
-                var warningThresTempC = new TemperatureInfo(warningThresAbsoluteTempK.Value).ValueCelsius;
+                var warningThresTempC = new TemperatureInfo(warningThresAbsoluteTempK.Value, TemperatureInfo.TemperatureTypes.Kelvin).ValueCelsius;
 
                 double? criticalThresTempC = null;
                 if (temperatureOffset != null)
@@ -243,7 +244,7 @@ public static class NvmeHealthInfoExtensions
     /// </summary>
     public static IEnumerable<NvmeAttribute> GetAttributes(this NvmeHealthInfo nvmeHealthInfo, Store store)
     {
-        var settings = store.GetFirstObject<SettingsInfo>(lockStore: false);
+        var settings = store.GetFirstObject<SettingsInfo>();
         var advancedSettings = global::TeldeTo.Cloud.Comm.Main.AdvancedSettings;
         var simulateWarnings = advancedSettings.GetBool(IAdvancedSettings.BoolSettingNames.DiskScanner_Simulate_OnDeviceHealthNvmeWarnings);
         var simulateCriticalWarnings = advancedSettings.GetBool(IAdvancedSettings.BoolSettingNames.DiskScanner_Simulate_OnDeviceHealthNvmeCriticalWarnings);
@@ -259,7 +260,7 @@ public static class NvmeHealthInfoExtensions
             Key = "SpareCapacity",
             Name = "Spare Capacity",
             Description = "This field indicates whether the the remaining spare capacity has fallen below the manufacturer defined critical threshold.",
-            IsCritical = hi.CriticalWarnings.HasFlag(LogHealthInfo.CriticalWarningsEnum.SpareCapacity),
+            IsCritical = hi.CriticalWarnings.HasFlag(LogHealthInfo.CriticalWarningsEnum.SpareCapacityBelowThreshold),
             HealthConditionDescription = "The drive's available spare capacity has fallen below the manufacturer defined critical threshold. Continuing to use this drive is not recommended."
         };
 
@@ -268,7 +269,7 @@ public static class NvmeHealthInfoExtensions
             Key = "InternalMediaErrors",
             Name = "Media Related Errors / Internal Errors",
             Description = "This field indicates whether the drive's NVMe subsystem reliability had been severely degraded, as defined by the manufacturer.",
-            IsCritical = hi.CriticalWarnings.HasFlag(LogHealthInfo.CriticalWarningsEnum.InternalMediaErrors),
+            IsCritical = hi.CriticalWarnings.HasFlag(LogHealthInfo.CriticalWarningsEnum.NvmSubsystemReliabilityDegraded),
             HealthConditionDescription = "The drive's NVMe subsystem reliability had been severely degraded. The drive is most likely experiencing significant reliability problems and might fail at any time."
         };
 
@@ -277,7 +278,7 @@ public static class NvmeHealthInfoExtensions
             Key = "ReadOnlyMode",
             Name = "Placed in Read-only Mode",
             Description = "This field indicates whether the drive has been put into read-only mode in order to prevent any further damage.",
-            IsCritical = hi.CriticalWarnings.HasFlag(LogHealthInfo.CriticalWarningsEnum.PlacedInReadOnlyMode),
+            IsCritical = hi.CriticalWarnings.HasFlag(LogHealthInfo.CriticalWarningsEnum.MediaInReadOnlyMode),
             HealthConditionDescription = "The drive has been put into read-only mode. The drive is most likely experiencing significant reliability problems and might fail at any time."
         };
 
@@ -286,7 +287,7 @@ public static class NvmeHealthInfoExtensions
             Key = "VolatileBackupFailed",
             Name = "Volatile Memory Backup Device",
             Description = "This field indicates whether the NVMe volatile memory backup device has failed.",
-            IsWarning = hi.CriticalWarnings.HasFlag(LogHealthInfo.CriticalWarningsEnum.VolatileMemoryBackupDevice),
+            IsWarning = hi.CriticalWarnings.HasFlag(LogHealthInfo.CriticalWarningsEnum.VolatileMemoryBackupFailed),
             HealthConditionDescription = "The NVMe volatile memory backup device has failed. Continuing to use this drive is not safe without a functioning volatile memory backup device."
         };
 
@@ -341,7 +342,7 @@ public static class NvmeHealthInfoExtensions
             Key = "BytesRead",
             Name = "Bytes Read",
             Description = "Contains the number of bytes the host has read from the controller; this value does not include metadata.",
-            HumanValue = $"{hi.DataUnitsRead:#,0} B ({hi.DataUnitsRead.ToHumanSize(base1024: false)})"
+            HumanValue = $"{hi.DataUnitsRead:#,0} B ({Str.ToHumanSize(hi.DataUnitsRead, IsDecimal: true)})"
         };
 
         yield return new NvmeAttribute(nvmeHealthInfo)
@@ -349,7 +350,7 @@ public static class NvmeHealthInfoExtensions
             Key = "BytesWritten",
             Name = "Bytes Written",
             Description = "Contains the number of bytes the host has written to the controller; this value does not include metadata. Write Uncorrectable commands shall not impact this value.",
-            HumanValue = $"{hi.DataUnitsWritten:#,0} B ({hi.DataUnitsWritten.ToHumanSize(base1024: false)})"
+            HumanValue = $"{hi.DataUnitsWritten:#,0} B ({Str.ToHumanSize(hi.DataUnitsWritten, IsDecimal: true)})"
         };
 
         yield return new NvmeAttribute(nvmeHealthInfo)

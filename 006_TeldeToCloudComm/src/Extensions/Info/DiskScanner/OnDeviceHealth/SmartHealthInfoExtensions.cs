@@ -4,7 +4,7 @@ using TeldeTo.Cloud.Comm.Info.DiskScanner.OnDeviceHealth;
 using System;
 using System.Collections.Generic;
 using System.Linq;
-using CyriLio.Smart;
+using static CyriLio.Smart;
 using TeldeTo.Cloud.Comm.Plumbing.Services;
 using CyriLio.Info.Acs.Smart;
 
@@ -268,8 +268,8 @@ namespace TeldeTo.Cloud.Comm.Extensions.Info.DiskScanner.OnDeviceHealth
             if
                 (
                     deviceStatisticsLogTemperatureNative != null &&
-                    deviceStatisticsLogTemperatureNative.Value.CurrentTemperature.Flags.HasFlag(DeviceStatisticsFlags.SupportsValidFlag) &&
-                    deviceStatisticsLogTemperatureNative.Value.CurrentTemperature.Flags.HasFlag(DeviceStatisticsFlags.ValueValid)
+                    deviceStatisticsLogTemperatureNative.Value.CurrentTemperature.Flags.HasFlag(DeviceStatisticsFlags.DeviceStatisticSupported) &&
+                    deviceStatisticsLogTemperatureNative.Value.CurrentTemperature.Flags.HasFlag(DeviceStatisticsFlags.ValidValue)
                 )
             {
                 // The log value is used only when the drive both supports the valid flag and has
@@ -281,7 +281,7 @@ namespace TeldeTo.Cloud.Comm.Extensions.Info.DiskScanner.OnDeviceHealth
             if (smartAttributeThresholdData == null)
                 return null;
 
-            var smartAttribute = smartAttributeThresholdData.SmartAttributeData.GetAttributeByType(SmartVendorAttribute.AttributeTypes.TemperatureC);
+            var smartAttribute = smartAttributeThresholdData.SmartAttributeData.GetAttributeByType(SmartVendorAttribute.AttributeTypes.DiskTemperature);
             if (smartAttribute == null)
                 return null;
 
@@ -305,8 +305,8 @@ namespace TeldeTo.Cloud.Comm.Extensions.Info.DiskScanner.OnDeviceHealth
             if
                 (
                     deviceStatisticsLogGeneralNative != null &&
-                    deviceStatisticsLogGeneralNative.Value.PowerOnHours.Flags.HasFlag(DeviceStatisticsFlags.SupportsValidFlag) &&
-                    deviceStatisticsLogGeneralNative.Value.PowerOnHours.Flags.HasFlag(DeviceStatisticsFlags.ValueValid)
+                    deviceStatisticsLogGeneralNative.Value.PowerOnHours.Flags.HasFlag(DeviceStatisticsFlags.DeviceStatisticSupported) &&
+                    deviceStatisticsLogGeneralNative.Value.PowerOnHours.Flags.HasFlag(DeviceStatisticsFlags.ValidValue)
                 )
             {
                 // PowerOnHours is only used when the drive marks it as both supported and valid.
@@ -318,7 +318,7 @@ namespace TeldeTo.Cloud.Comm.Extensions.Info.DiskScanner.OnDeviceHealth
             if (smartAttributeThresholdData == null)
                 return null;
 
-            var smartAttribute = smartAttributeThresholdData.SmartAttributeData.GetAttributeByType(SmartVendorAttribute.AttributeTypes.PowerOnHoursCountMilliseconds);
+            var smartAttribute = smartAttributeThresholdData.SmartAttributeData.GetAttributeByType(SmartVendorAttribute.AttributeTypes.PowerOnTime);
             if (smartAttribute == null)
                 return null;
 
@@ -359,8 +359,8 @@ namespace TeldeTo.Cloud.Comm.Extensions.Info.DiskScanner.OnDeviceHealth
             if
                 (
                     deviceStatisticsLogSolidStateDeviceNative != null &&
-                    deviceStatisticsLogSolidStateDeviceNative.Value.PercentageUsedEnduranceIndicator.Flags.HasFlag(DeviceStatisticsFlags.SupportsValidFlag) &&
-                    deviceStatisticsLogSolidStateDeviceNative.Value.PercentageUsedEnduranceIndicator.Flags.HasFlag(DeviceStatisticsFlags.ValueValid)
+                    deviceStatisticsLogSolidStateDeviceNative.Value.PercentageUsedEnduranceIndicator.Flags.HasFlag(DeviceStatisticsFlags.DeviceStatisticSupported) &&
+                    deviceStatisticsLogSolidStateDeviceNative.Value.PercentageUsedEnduranceIndicator.Flags.HasFlag(DeviceStatisticsFlags.ValidValue)
                 )
             {
                 // The percentage used comes from a single byte in the log. It is tagged with its
@@ -369,7 +369,7 @@ namespace TeldeTo.Cloud.Comm.Extensions.Info.DiskScanner.OnDeviceHealth
             }
 
             var percentageUsedEnduranceIndicator = info.GetSmartAttributeThresholdData(meanings, deviceSettings)?
-                .SmartAttributeData.GetAttributeTypeNormalizedValue(SmartVendorAttribute.AttributeTypes.SolidStateDevicePercentageUsedEnduranceIndicator);
+                .SmartAttributeData.GetAttributeTypeNormalizedValue(SmartVendorAttribute.AttributeTypes.SsdLifeUsed);
 
             if (percentageUsedEnduranceIndicator != null)
                 return new DataSourceResult<double>(DataSources.SmartAttribute, percentageUsedEnduranceIndicator.Value);
@@ -429,8 +429,8 @@ namespace TeldeTo.Cloud.Comm.Extensions.Info.DiskScanner.OnDeviceHealth
             if
                 (
                     deviceStatisticsLogGeneralNative != null &&
-                    deviceStatisticsLogGeneralNative.Value.LogicalSectorsWritten.Flags.HasFlag(DeviceStatisticsFlags.SupportsValidFlag) &&
-                    deviceStatisticsLogGeneralNative.Value.LogicalSectorsWritten.Flags.HasFlag(DeviceStatisticsFlags.ValueValid)
+                    deviceStatisticsLogGeneralNative.Value.LogicalSectorsWritten.Flags.HasFlag(DeviceStatisticsFlags.DeviceStatisticSupported) &&
+                    deviceStatisticsLogGeneralNative.Value.LogicalSectorsWritten.Flags.HasFlag(DeviceStatisticsFlags.ValidValue)
                 )
             {
                 // Bytes are the logical sectors multiplied by the logical block size. For example,
@@ -445,7 +445,7 @@ namespace TeldeTo.Cloud.Comm.Extensions.Info.DiskScanner.OnDeviceHealth
             // A null result here means either the attribute or threshold data is missing, or the
             // drive does not report the attribute.
             var totalLbasWritten = info.GetSmartAttributeThresholdData(meanings, deviceSettings)?.
-                SmartAttributeData.GetAttributeTypeNormalizedValue(SmartVendorAttribute.AttributeTypes.TotalLbasWritten);
+                SmartAttributeData.GetAttributeTypeNormalizedValue(SmartVendorAttribute.AttributeTypes.Writes);
 
             if (totalLbasWritten != null)
                 try 
@@ -475,8 +475,8 @@ namespace TeldeTo.Cloud.Comm.Extensions.Info.DiskScanner.OnDeviceHealth
             if
                 (
                     deviceStatisticsLogGeneralNative != null &&
-                    deviceStatisticsLogGeneralNative.Value.LogicalSectorsRead.Flags.HasFlag(DeviceStatisticsFlags.SupportsValidFlag) &&
-                    deviceStatisticsLogGeneralNative.Value.LogicalSectorsRead.Flags.HasFlag(DeviceStatisticsFlags.ValueValid)
+                    deviceStatisticsLogGeneralNative.Value.LogicalSectorsRead.Flags.HasFlag(DeviceStatisticsFlags.DeviceStatisticSupported) &&
+                    deviceStatisticsLogGeneralNative.Value.LogicalSectorsRead.Flags.HasFlag(DeviceStatisticsFlags.ValidValue)
                 )
             {
                 // Bytes are logical sectors read multiplied by the logical block size, following
@@ -489,7 +489,7 @@ namespace TeldeTo.Cloud.Comm.Extensions.Info.DiskScanner.OnDeviceHealth
             }
 
             var totalLbasReads = info.GetSmartAttributeThresholdData(meanings, deviceSettings)?
-                .SmartAttributeData.GetAttributeTypeNormalizedValue(SmartVendorAttribute.AttributeTypes.TotalLbasRead);
+                .SmartAttributeData.GetAttributeTypeNormalizedValue(SmartVendorAttribute.AttributeTypes.Reads);
             if (totalLbasReads != null)
                 try
                 {
@@ -568,7 +568,7 @@ namespace TeldeTo.Cloud.Comm.Extensions.Info.DiskScanner.OnDeviceHealth
                     : settingsInfo.AutoMaximumOperatingTemperatureThresholdCSsd;
 
                 var smartAttributeThresholdPair = smartAttributeThresholdData.AttributeThresholdPairs
-                    .FirstOrDefault(P => P.Attribute.Meaning.AttributeType == SmartVendorAttribute.AttributeTypes.TemperatureC);
+                    .FirstOrDefault(P => P.Attribute.Meaning.AttributeType == SmartVendorAttribute.AttributeTypes.DiskTemperature);
 
                 // If the temperature attribute is past its own threshold, the disk is hot. No
                 // maximum or threshold value is reported with this result.
@@ -619,8 +619,8 @@ namespace TeldeTo.Cloud.Comm.Extensions.Info.DiskScanner.OnDeviceHealth
                 if
                  (
                     deviceStatisticsLogTemperature != null &&
-                    deviceStatisticsLogTemperature.Value.SpecifiedMaximumOperatingTemperature.Flags.HasFlag(DeviceStatisticsFlags.SupportsValidFlag) &&
-                    deviceStatisticsLogTemperature.Value.SpecifiedMaximumOperatingTemperature.Flags.HasFlag(DeviceStatisticsFlags.ValueValid)
+                    deviceStatisticsLogTemperature.Value.SpecifiedMaximumOperatingTemperature.Flags.HasFlag(DeviceStatisticsFlags.DeviceStatisticSupported) &&
+                    deviceStatisticsLogTemperature.Value.SpecifiedMaximumOperatingTemperature.Flags.HasFlag(DeviceStatisticsFlags.ValidValue)
                  )
                 {
                     // The device statistics maximum is read as a signed byte in degrees Celsius.
@@ -758,7 +758,7 @@ namespace TeldeTo.Cloud.Comm.Extensions.Info.DiskScanner.OnDeviceHealth
             return smartAttributeThresholdData
                     .AttributeThresholdPairs.Any(
                         P =>
-                        P.Attribute.Meaning.AttributeType != SmartVendorAttribute.AttributeTypes.TemperatureC &&
+                        P.Attribute.Meaning.AttributeType != SmartVendorAttribute.AttributeTypes.DiskTemperature &&
                         P.Attribute.HasWarning().Result);
         }
 
@@ -783,7 +783,7 @@ namespace TeldeTo.Cloud.Comm.Extensions.Info.DiskScanner.OnDeviceHealth
             return smartAttributeThresholdData
                 .AttributeThresholdPairs.Where(
                     P =>
-                        P.Attribute.Meaning.AttributeType != SmartVendorAttribute.AttributeTypes.TemperatureC &&
+                        P.Attribute.Meaning.AttributeType != SmartVendorAttribute.AttributeTypes.DiskTemperature &&
                         P.Attribute.HasWarning().Result).ToArray();
         }
 
@@ -805,7 +805,7 @@ namespace TeldeTo.Cloud.Comm.Extensions.Info.DiskScanner.OnDeviceHealth
             if (ignoreTemperature)
             {
                 return smartAttributeThresholdData
-                    .AttributeThresholdPairs.Any(AT => AT.IsPastThreshold() && AT.Attribute.Meaning.AttributeType != SmartVendorAttribute.AttributeTypes.TemperatureC);
+                    .AttributeThresholdPairs.Any(AT => AT.IsPastThreshold() && AT.Attribute.Meaning.AttributeType != SmartVendorAttribute.AttributeTypes.DiskTemperature);
             }
             return smartAttributeThresholdData
                 .AttributeThresholdPairs.Any(AT => AT.IsPastThreshold());
@@ -827,7 +827,7 @@ namespace TeldeTo.Cloud.Comm.Extensions.Info.DiskScanner.OnDeviceHealth
             if (ignoreTemperature)
             {
                 return smartAttributeThresholdData
-                    .AttributeThresholdPairs.Any(AT => AT.IsPastThreshold() && !AT.Attribute.IsPreFailureType && AT.Attribute.Meaning.AttributeType != SmartVendorAttribute.AttributeTypes.TemperatureC);
+                    .AttributeThresholdPairs.Any(AT => AT.IsPastThreshold() && !AT.Attribute.IsPreFailureType && AT.Attribute.Meaning.AttributeType != SmartVendorAttribute.AttributeTypes.DiskTemperature);
             }
             // Advisory means past threshold on an attribute that is not a pre-failure type.
             return smartAttributeThresholdData
@@ -852,7 +852,7 @@ namespace TeldeTo.Cloud.Comm.Extensions.Info.DiskScanner.OnDeviceHealth
                 // This is the same filter as IsPastThresholdAdvisory, returned as a materialised
                 // array.
                 return smartAttributeThresholdData
-                    .AttributeThresholdPairs.Where(AT => AT.IsPastThreshold() && !AT.Attribute.IsPreFailureType && AT.Attribute.Meaning.AttributeType != SmartVendorAttribute.AttributeTypes.TemperatureC).ToArray();
+                    .AttributeThresholdPairs.Where(AT => AT.IsPastThreshold() && !AT.Attribute.IsPreFailureType && AT.Attribute.Meaning.AttributeType != SmartVendorAttribute.AttributeTypes.DiskTemperature).ToArray();
             }
             return smartAttributeThresholdData
                 .AttributeThresholdPairs.Where(AT => AT.IsPastThreshold() && !AT.Attribute.IsPreFailureType).ToArray();
