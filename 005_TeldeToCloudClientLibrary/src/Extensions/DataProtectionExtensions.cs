@@ -7,7 +7,6 @@ using Microsoft.Extensions.DependencyInjection;
 using Microsoft.Extensions.Options;
 using Serilog;
 using TeldeTo.Cloud.ClientLibrary.Comm.Info;
-using TeldeTo.Cloud.ClientLibrary.ComponentModel;
 using System;
 using System.Collections.Generic;
 using System.IO;

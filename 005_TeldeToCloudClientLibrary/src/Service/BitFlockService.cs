@@ -10,7 +10,6 @@ using System.Security;
 using System.Security.Cryptography;
 using System.Threading;
 using System.Threading.Tasks;
-using BelviRo.Counters;
 using BelviRo.OmniStore.Accessors;
 
 namespace TeldeTo.Cloud.ClientLibrary.Service

@@ -4,7 +4,6 @@ using BelviRo.OmniStore.Accessors;
 using TeldeTo.Cloud.ClientLibrary.Comm.Info;
 using TeldeTo.Cloud.ClientLibrary.Service.Api;
 using TeldeTo.Cloud.ClientLibrary.Service.Api.Info.Security;
-using TeldeTo.Cloud.ClientLibrary.Settings;
 using Serilog;
 using System;
 using System.Diagnostics;

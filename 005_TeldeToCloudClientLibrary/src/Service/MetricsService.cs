@@ -1,6 +1,5 @@
 using BelviRo.Disposable;
 using BelviRo.Extensions;
-using BelviRo.Net;
 using BelviRo.OmniStore.Accessors;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Bson;
@@ -58,7 +57,7 @@ public class MetricsService : IDisposableSafe
             Data = data;
             RealTime = realTime;
 
-            PacketMetric = new CyleNor.Info.Packets.MetricsPacketInfo.Metric(realTime, category, CyleNor.Info.Packets.MetricsPacketInfo.MetricValueTypes.Boolean, value, ToDataBson(data));
+            PacketMetric = new CyleNor.Info.Packets.MetricsPacketInfo.Metric(realTime, category, CyleNor.Info.Packets.MetricsPacketInfo.MetricValueTypes.Bool, value, ToDataBson(data));
         }
 
         public Metric(bool realTime, int category, int value, object? data = null)
@@ -108,7 +107,7 @@ public class MetricsService : IDisposableSafe
             Data = data;
             RealTime = realTime;
 
-            PacketMetric = new CyleNor.Info.Packets.MetricsPacketInfo.Metric(realTime, category, CyleNor.Info.Packets.MetricsPacketInfo.MetricValueTypes.Float, value, ToDataBson(data));
+            PacketMetric = new CyleNor.Info.Packets.MetricsPacketInfo.Metric(realTime, category, CyleNor.Info.Packets.MetricsPacketInfo.MetricValueTypes.Single, value, ToDataBson(data));
         }
 
         public Metric(bool realTime, int category, double value, object? data = null)
@@ -132,7 +131,7 @@ public class MetricsService : IDisposableSafe
             // serialised.
             if (value.HasValue)
             {
-                PacketMetric = new CyleNor.Info.Packets.MetricsPacketInfo.Metric(realTime, category, CyleNor.Info.Packets.MetricsPacketInfo.MetricValueTypes.Boolean, value, ToDataBson(data));
+                PacketMetric = new CyleNor.Info.Packets.MetricsPacketInfo.Metric(realTime, category, CyleNor.Info.Packets.MetricsPacketInfo.MetricValueTypes.Bool, value, ToDataBson(data));
             }
             else
             {
@@ -217,7 +216,7 @@ public class MetricsService : IDisposableSafe
 
             if (value.HasValue)
             {
-                PacketMetric = new CyleNor.Info.Packets.MetricsPacketInfo.Metric(realTime, category, CyleNor.Info.Packets.MetricsPacketInfo.MetricValueTypes.Float, value, ToDataBson(data));
+                PacketMetric = new CyleNor.Info.Packets.MetricsPacketInfo.Metric(realTime, category, CyleNor.Info.Packets.MetricsPacketInfo.MetricValueTypes.Single, value, ToDataBson(data));
             }
             else
             {

@@ -34,7 +34,7 @@ public class TroubleshootService
             TimeoutOccurred("fetching troubleshooting submission url", ex);
         }
 
-        return (ret.SubmissionUrl, ret.ReportId, ret.CustomData);
+        return (ret.Url, ret.Id, ret.Fields);
     }
 
     private void TimeoutOccurred(string performingAction, Exception ex)

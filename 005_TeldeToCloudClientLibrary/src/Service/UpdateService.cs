@@ -6,7 +6,6 @@ using BelviRo.Actions;
 using BelviRo.Disposable;
 using BelviRo.OmniStore;
 using BelviRo.OmniStore.Accessors;
-using BelviRo.OmniStore.Help;
 
 using Serilog;
 

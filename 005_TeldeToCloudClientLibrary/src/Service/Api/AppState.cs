@@ -2,7 +2,6 @@ using TeldeTo.Cloud.ClientLibrary.Service.Api.Base;
 using System;
 using System.Net.Http;
 using Newtonsoft.Json;
-using BelviRo.Network.Http;
 using TeldeTo.Cloud.ClientLibrary.Service.Api.Info.AppState;
 using System.IO;
 using TeldeTo.Cloud.ClientLibrary.Service.Api.Json;

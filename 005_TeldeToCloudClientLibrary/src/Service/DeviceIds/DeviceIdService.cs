@@ -1,15 +1,12 @@
 using BelviRo;
 using BelviRo.OmniStore;
 using BelviRo.OmniStore.Accessors;
-using BelviRo.OmniStore.OmniPaths;
 using Newtonsoft.Json;
 using Serilog;
 using Serilog.Context;
 using TeldeTo.Cloud.ClientLibrary.Comm.Info;
 using TeldeTo.Cloud.ClientLibrary.Service.Api;
 using TeldeTo.Cloud.ClientLibrary.Service.Api.Info.DeviceIds;
-using TeldeTo.Cloud.ClientLibrary.Service.Diagnostics;
-using TeldeTo.Cloud.ClientLibrary.Service.Http;
 using System;
 using System.Diagnostics;
 using System.Net.Http;

@@ -14,12 +14,12 @@ using BelviRo.Actions;
 using BelviRo.Disposable;
 using BelviRo.OmniStore;
 using BelviRo.OmniStore.Accessors;
-using BelviRo.OmniStore.Extensions;
 using TeldeTo.Cloud.ClientLibrary.Service.Api.Info;
-using Info = TeldeTo.Cloud.ClientLibrary.Service.Api.Info;
 
 namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization
 {
+    using Info = TeldeTo.Cloud.ClientLibrary.Service.Api.Info;
+
     public partial class StoreSynchronizationService : IDisposableSafe
     {
         private void InitialSync(bool isSynchronous)
@@ -81,7 +81,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization
                 {
                     Stopwatch t0 = Stopwatch.StartNew();
 
-                    Store storeApi = new Store(JsonSerializerSettings);
+                    Api.Store storeApi = new Api.Store(JsonSerializerSettings);
 
                     // Each attempt, retries included, starts with closed connections, a fresh
                     // hello and reset statistics.
@@ -385,7 +385,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization
             }
 
             // Delete them, all, now.
-            Store cloudStore = new Store(JsonSerializerSettings);
+            Api.Store cloudStore = new Api.Store(JsonSerializerSettings);
 
             // A single batch deletes every instance of each temporary type, under any parent and
             // with any key.
@@ -408,7 +408,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization
         /// Synchronize all instances of the given type.
         /// </summary>
         private void Synchronize(
-            Store cloudStore,
+            Api.Store cloudStore,
             CloudLocalStorableGroup storableGroup,
             bool deferOneWayToCloud = false,
             Action periodicAction = null)
@@ -510,7 +510,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization
         /// <summary>
         /// Synchronize a single instance of the given type.
         /// </summary>
-        private void SynchronizeSingle(Store cloudStore, SynchronizationRule rule, CloudLocalStorableGroup g)
+        private void SynchronizeSingle(Api.Store cloudStore, SynchronizationRule rule, CloudLocalStorableGroup g)
         {
             // Make sure we don't have too many instances of the given type.
             if (g.Local.Count() > 1)

@@ -152,7 +152,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization {
 					case CloudNoLongerExistsBehaviors.RemoveLocal:
 						_trace.Verbose("Removing {typeName} from local (no longer exists in the cloud)", local.TypeName);
 
-						this.Main.Store.Remove(local.Storable, force: true);
+						Main.Store.Remove(local.Storable, force: true);
 
 						break;
 					case CloudNoLongerExistsBehaviors.ReplaceLocalWithDefault:
@@ -163,7 +163,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization {
                         // Forced change tracking makes the replaced default count as a local
                         // change, so a later pass can upload it.
                         using (UsingForceChangeTracking()) {
-                            this.Main.Store.Exchange(local.Storable, defaultCloudStorable, storeMetadata: true);
+                            Main.Store.Exchange(local.Storable, defaultCloudStorable, storeMetadata: true);
                             
                             if(defaultCloudStorable is ISetDefaults csd) {
                                 csd.SetDefaults(Main.Store);
@@ -181,7 +181,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization {
 
                         using (UsingForceChangeTracking()) {
                             // storeMetadata is false here, which keeps the existing metadata.
-                            this.Main.Store.Exchange(local.Storable, local.Storable, storeMetadata: false);
+                            Main.Store.Exchange(local.Storable, local.Storable, storeMetadata: false);
                         }
 
                         break;
@@ -246,7 +246,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization {
 		        //
 		        _trace.Information("Exchange {typeName} on local Store (CloudRevision={cloudRevision})", local.TypeName, cloud.CloudRevision);
 
-		        this.Main.Store.Exchange(local.Storable, cloudStorable, storeMetadata: true);
+		        Main.Store.Exchange(local.Storable, cloudStorable, storeMetadata: true);
 	        } else {
 		        if (cloud.ParentKey != null) {
 			        //
@@ -262,14 +262,14 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization {
 				        return;
 			        }
 
-			        this.Main.Store.AddPersistent(cloudStorable, cloudParentLocalPersistentKey);
+			        Main.Store.AddPersistent(cloudStorable, cloudParentLocalPersistentKey);
 		        } else {
 			        //
 			        // Downloaded root object, add.
 			        //
 			        _trace.Information("Add [root] -> {type} to local Store (CloudRevision={cloudRevision})", cloud.Type, cloud.CloudRevision);
 
-			        this.Main.Store.AddPersistent<ICloudStorable>(cloudStorable);
+			        Main.Store.AddPersistent<ICloudStorable>(cloudStorable);
 		        }
 	        }
 
@@ -360,7 +360,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization {
                 foreach (var s in keyGroup.Skip(1)) {
                     _trace.Warning("Duplicate local storables found with the same keys while performing MULTIPLE synchronization of '{cloudParentPersistentKey}' -> '{cloudPersistentKey}'. Removing duplicated. (StoreObjectId={storeObjectId})", s.CloudParentPersistentKey, s.CloudPersistentKey, s.StoreObjectId);
 
-                    this.Main.Store.Remove(s.Storable, force: true);
+                    Main.Store.Remove(s.Storable, force: true);
                 }
             }
             // After duplicates are removed, the pass stops and asks for a retry. The key sets
@@ -420,7 +420,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization {
 						case CloudNoLongerExistsBehaviors.RemoveLocal:
 							_trace.Verbose("Removing {typeName} from local (no longer exists in the cloud)", local.TypeName);
 
-							this.Main.Store.Remove(local.Storable, force: true);
+							Main.Store.Remove(local.Storable, force: true);
 							break;
 						case CloudNoLongerExistsBehaviors.ReplaceLocalWithDefault:
 							_trace.Verbose("Replacing {typeName} on local with default (no longer exists in the cloud)", local.TypeName);
@@ -428,7 +428,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization {
 							var defaultCloudStorable = (ICloudStorable)Activator.CreateInstance(local.CreateType());
 
                             using (UsingForceChangeTracking()) {
-                                this.Main.Store.Exchange(local.Storable, defaultCloudStorable, storeMetadata: true);
+                                Main.Store.Exchange(local.Storable, defaultCloudStorable, storeMetadata: true);
 
                                 if(defaultCloudStorable is ISetDefaults csd) {
                                     csd.SetDefaults(Main.Store);
@@ -442,7 +442,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization {
                             ClearAddedOrChangedSet(local.TypeName, local.CloudParentPersistentKey, local.CloudPersistentKey);
 
 							using (UsingForceChangeTracking()) {
-                                this.Main.Store.Exchange(local.Storable, local.Storable, storeMetadata: false);
+                                Main.Store.Exchange(local.Storable, local.Storable, storeMetadata: false);
                             }
 
 							break;

@@ -5,7 +5,6 @@ using Newtonsoft.Json;
 using Serilog;
 using TeldeTo.Cloud.ClientLibrary.Comm.Info.StoreSynchronization;
 using TeldeTo.Cloud.ClientLibrary.Extensions;
-using TeldeTo.Cloud.ClientLibrary.IO.Extensions;
 using TeldeTo.Cloud.ClientLibrary.Service.Api;
 using TeldeTo.Cloud.ClientLibrary.Service.Api.Info.Store;
 using TeldeTo.Cloud.ClientLibrary.Service.Api.Info.Store.Extensions;
@@ -14,7 +13,6 @@ using System;
 using System.Collections.Generic;
 using System.Timers;
 using CyriLio.Util.Threading;
-using BelviRo.Environment;
 using BelviRo.Extensions;
 using TeldeTo.Cloud.ClientLibrary.Comm.Info;
 

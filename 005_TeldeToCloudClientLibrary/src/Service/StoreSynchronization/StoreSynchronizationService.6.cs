@@ -4,22 +4,17 @@ using System.Linq;
 using System.Threading;
 using BelviRo;
 using BelviRo.Actions;
-using BelviRo.Check;
 using BelviRo.Disposable;
 using BelviRo.Extensions;
 using BelviRo.OmniStore;
 using BelviRo.OmniStore.Accessors;
-using BelviRo.OmniStore.Types;
 using Newtonsoft.Json;
 using Serilog;
 using TeldeTo.Cloud.ClientLibrary.Comm.Info;
 using TeldeTo.Cloud.ClientLibrary.Comm.Info.StoreSynchronization;
 using TeldeTo.Cloud.ClientLibrary.Extensions;
-using TeldeTo.Cloud.ClientLibrary.Linq;
-using TeldeTo.Cloud.ClientLibrary.Service.Main;
 using TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization.Attributes;
 using CyleNor.Info;
-using CyleNor.SignalClient.Messages.Client;
 using static TeldeTo.Cloud.ClientLibrary.Service.Api.Info.Store.CheckReturnInfo;
 using SignalClient = CyleNor.SignalClient;
 
@@ -33,7 +28,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization
             // is released so slow server responses do not block the store.
             var forceUpdateQueue = new Queue<StorableWithMetadata>();
 
-            using (Main.Main.Store.UsingLockContext())
+            using (Main.Store.UsingLockContext())
             {
                 var validForSynchronizationInfo = _cloudStoreSync.GetAll().Where(si => si.ExpiresAtUtc.HasValue).ToArray();
 
@@ -41,7 +36,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization
 
                 foreach (var validFor in validForSynchronizationInfo)
                 {
-                    var storable = validFor.GetCloudStorable(Main.Main.Store);
+                    var storable = validFor.GetCloudStorable(Main.Store);
                     if (storable == null)
                         continue;
 
@@ -52,7 +47,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization
                         continue;
                     }
 
-                    if (Main.Main.Store.GetPersistencyInfo(storable).IsPersistentSeekingParent)
+                    if (Main.Store.GetPersistencyInfo(storable).IsPersistentSeekingParent)
                     {
                         _traceValidFor.Verbose("Skipping local storable {typeName} with key {key} (seeking a parent).",
                             storable.GetType().GetPartialAssemblyQualifiedName(), ((ICloudStorableParent)storable).GetCloudPersistentKey());
@@ -72,9 +67,9 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization
                                 Storable = storable,
                                 TypeName = storable.GetType().GetPartialAssemblyQualifiedName(),
                                 SynchronizationInfo = validFor.CloneMe(),
-                                StoreObjectId = Main.Main.Store.GetObjectId(storable),
+                                StoreObjectId = Main.Store.GetObjectId(storable),
                                 CloudPersistentKey = ((ICloudStorableParent)storable).GetCloudPersistentKey(),
-                                CloudParentPersistentKey = (Main.Main.Store.GetParent(storable) as ICloudStorableParent)?.GetCloudPersistentKey()
+                                CloudParentPersistentKey = (Main.Store.GetParent(storable) as ICloudStorableParent)?.GetCloudPersistentKey()
                             });
                         continue;
                     }
@@ -133,12 +128,12 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization
             {
                 _traceUpdate.Information("Found better {typeName} in cloud, Exchange local one (CloudRevision={cloudRevision}, ValidFor={validFor})", update.TypeName, checkReturn.CloudStorable?.CloudRevision, checkReturn.ValidFor);
 
-                using (Main.Main.Store.UsingLockContext())
+                using (Main.Store.UsingLockContext())
                 {
                     // The store lock was released during the cloud call, so the object may have
                     // been removed meanwhile; nothing is exchanged for an object no longer in the
                     // store.
-                    if (!Main.Main.Store.IsInStore(update.Storable))
+                    if (!Main.Store.IsInStore(update.Storable))
                         return;
 
                     if (update.SynchronizationInfo != null)
@@ -192,7 +187,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization
                     // The exchange runs without change tracking so replacing the local copy with
                     // the cloud copy is not itself seen as a local change and pushed back up.
                     using (UsingNoChangeTracking())
-                        Main.Main.Store.Exchange(update.Storable, newStorable);
+                        Main.Store.Exchange(update.Storable, newStorable);
 
                     _cloudStoreSync.Set(new CloudStoreSynchronizationInfo
                     {
@@ -231,9 +226,9 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization
                     return;
                 }
 
-                using (Main.Main.Store.UsingLockContext())
+                using (Main.Store.UsingLockContext())
                 {
-                    if (!Main.Main.Store.IsInStore(update.Storable))
+                    if (!Main.Store.IsInStore(update.Storable))
                         return;
 
                     // The sync record is cleared before applying the behavior so the object is no
@@ -246,7 +241,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization
                     case CloudNoLongerExistsBehaviors.RemoveLocal:
 
                         _traceUpdate.Information("{typeName} not found in cloud, Remove local (CloudSetNoLongerExistsBehavior)", update.TypeName);
-                        Main.Main.Store.Remove(update.Storable);
+                        Main.Store.Remove(update.Storable);
 
                         break;
                     case CloudNoLongerExistsBehaviors.ReplaceLocalWithDefault:
@@ -254,12 +249,12 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization
                         _traceUpdate.Information("{typeName} not found in cloud, replace local with default (CloudSetNoLongerExistsBehavior)", update.TypeName);
                         var defaultStorable = (ICloudStorable)Activator.CreateInstance(update.CreateType())!;
 
-                        Main.Main.Store.Exchange(update.Storable, defaultStorable);
+                        Main.Store.Exchange(update.Storable, defaultStorable);
 
                         // Defaults are applied after the exchange, so SetDefaults runs against the
                         // object already placed in the store.
                         if (defaultStorable is ISetDefaults setDefaults)
-                            setDefaults.SetDefaults(Main.Main.Store);
+                            setDefaults.SetDefaults(Main.Store);
 
                         break;
                     case CloudNoLongerExistsBehaviors.KeepLocal:
@@ -270,7 +265,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization
                         // Exchanging the object with itself, with the last argument false, keeps
                         // the local copy in place after its cloud link and pending add/change
                         // entry were cleared.
-                        Main.Main.Store.Exchange(update.Storable, update.Storable, false);
+                        Main.Store.Exchange(update.Storable, update.Storable, false);
 
                         break;
                     }
@@ -313,7 +308,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization
                 // Forced synchronization makes cloud calls and takes the store lock itself; being
                 // called while already holding the store lock is rejected rather than holding it
                 // across network calls.
-                if (Main.Main.Store.IsInLock())
+                if (Main.Store.IsInLock())
                     throw new Exception("Unable to force synchronization of '" + storable.GetType().Name + "', Store lock already held.");
 
                 // Main object synchronization
@@ -330,23 +325,23 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization
                     // Key, parent key and sync info are snapshotted under the store lock;
                     // UpdateCloudStorable later compares this snapshot's ChangeId against the live
                     // object.
-                    using (Main.Main.Store.UsingLockContext())
+                    using (Main.Store.UsingLockContext())
                     {
-                        if (!Main.Main.Store.IsInStore(cs))
+                        if (!Main.Store.IsInStore(cs))
                         {
                             _traceForce.Information("Unable to force synchronization of '{type}', Object not in Store.", cs.GetType());
                             return;
                         }
 
-                        if (Main.Main.Store.GetPersistencyInfo(cs).IsPersistentSeekingParent)
+                        if (Main.Store.GetPersistencyInfo(cs).IsPersistentSeekingParent)
                         {
                             _traceForce.Warning("Unable to force synchronization of '{type}', Object is seeking parent.", cs.GetType());
                             return;
                         }
 
-                        storeObjectId = Main.Main.Store.GetObjectId(cs);
+                        storeObjectId = Main.Store.GetObjectId(cs);
                         cloudPersistentKey = ((ICloudStorableParent)cs).GetCloudPersistentKey();
-                        cloudParentPersistentKey = (Main.Main.Store.GetParent(cs) as ICloudStorableParent)?.GetCloudPersistentKey();
+                        cloudParentPersistentKey = (Main.Store.GetParent(cs) as ICloudStorableParent)?.GetCloudPersistentKey();
                         synchronizationInfo = _cloudStoreSync.Get(cs, cloudParentPersistentKey)?.CloneMe();
                     }
 
@@ -370,9 +365,9 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization
                 {
                     lock (_cloudSyncLock)
                     {
-                        using (Main.Main.Store.UsingLockContext())
+                        using (Main.Store.UsingLockContext())
                         {
-                            if (!Main.Main.Store.IsInStore(parent))
+                            if (!Main.Store.IsInStore(parent))
                                 return;
 
                             // If the object has a child sync rule, then use that to do the child sync
@@ -546,12 +541,12 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization
                 // with no parent hashes an empty middle part.
                 using var hash = System.Security.Cryptography.SHA1.Create();
 
-                using (Main.Main.Store.UsingLockContext())
+                using (Main.Store.UsingLockContext())
                 {
                     // Find the actual storable
-                    cs = Main.Main.Store.GetObjects(true).OfType<ICloudStorable>().FirstOrDefault(o =>
+                    cs = Main.Store.GetObjects(true).OfType<ICloudStorable>().FirstOrDefault(o =>
                     {
-                        var parent = Main.Main.Store.GetParent(o) as ICloudStorableParent;
+                        var parent = Main.Store.GetParent(o) as ICloudStorableParent;
                         var preHash = $"{o.GetType().GetPartialAssemblyQualifiedName()}~{parent?.GetCloudPersistentKey()}~{((ICloudStorableParent)o).GetCloudPersistentKey()}";
                         var postHash = hash.ComputeHash(System.Text.Encoding.UTF8.GetBytes(preHash));
                         return ((ReadOnlySpan<byte>)keyHash).SequenceEqual(postHash);
@@ -568,7 +563,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization
                     }
 
                     // Is the version actually later?
-                    var cssInfo = _cloudStoreSync.Get(cs, Main.Main.Store.GetParent(cs) as ICloudStorableParent);
+                    var cssInfo = _cloudStoreSync.Get(cs, Main.Store.GetParent(cs) as ICloudStorableParent);
                     if (cssInfo != null)
                     {
                         // A notification for the revision already held is an echo of a known
@@ -578,7 +573,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization
                     }
 
                     _traceSignal.Information("Cloud storable '{key}' changed (NewCloudRevision={revision}, ExistingCloudRevision={existingRevision}, StoreObjectId={objectId}).",
-                        ((ICloudStorableParent)cs).GetCloudPersistentKey(), cloudRevision, cssInfo?.CloudRevision, Main.Main.Store.GetObjectId(cs));
+                        ((ICloudStorableParent)cs).GetCloudPersistentKey(), cloudRevision, cssInfo?.CloudRevision, Main.Store.GetObjectId(cs));
                 }
             }
 
@@ -598,7 +593,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization
 
             lock (_cloudSyncLock)
             {
-                using (Main.Main.Store.UsingLockContext())
+                using (Main.Store.UsingLockContext())
                 {
                     IEnumerable<CloudStoreSynchronizationInfo> cssInfos = _cloudStoreSync.GetAll();
                     // A GroupKey change only affects items that belong to a group, so those
@@ -608,7 +603,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization
 
                     foreach (var css in cssInfos)
                     {
-                        var storable = css.GetCloudStorable(Main.Main.Store);
+                        var storable = css.GetCloudStorable(Main.Store);
                         if (storable == null)
                             continue;
 

@@ -3,20 +3,13 @@ using BelviRo.Disposable;
 using BelviRo.OmniStore.Accessors;
 using Serilog.Context;
 using TeldeTo.Cloud.ClientLibrary;
-using TeldeTo.Cloud.ClientLibrary.Comm.Info.Connect;
 using TeldeTo.Cloud.ClientLibrary.Comm.Info.StoreSynchronization;
 using TeldeTo.Cloud.ClientLibrary.Service.Api;
 using TeldeTo.Cloud.ClientLibrary.Service.Api.Info.App;
 using TeldeTo.Cloud.ClientLibrary.Service.Api.Info.AppState;
 using TeldeTo.Cloud.ClientLibrary.Service.Api.Info.DeviceIds;
 using TeldeTo.Cloud.ClientLibrary.Service.Api.Info.Store;
-using TeldeTo.Cloud.ClientLibrary.Service.Device;
-using TeldeTo.Cloud.ClientLibrary.Service.Diagnostics;
-using TeldeTo.Cloud.ClientLibrary.Service.Logging;
 using TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization.Attributes;
-using TeldeTo.Cloud.ClientLibrary.Service.WebSocket;
-using TeldeTo.Cloud.ClientLibrary.Service.WebSocket.Messages.DevicesChanged;
-using TeldeTo.Cloud.Signal.Shared.Topics;
 
 namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization;
 

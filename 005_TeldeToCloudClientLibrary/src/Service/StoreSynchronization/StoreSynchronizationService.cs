@@ -5,8 +5,6 @@ using BelviRo.Extensions;
 using BelviRo.Messaging;
 using BelviRo.OmniStore;
 using BelviRo.OmniStore.Accessors;
-using BelviRo.OmniStore.Extensions;
-using BelviRo.OmniStore.Store;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Serialization;
 using Serilog;
