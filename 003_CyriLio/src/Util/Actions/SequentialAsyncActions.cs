@@ -56,7 +56,7 @@ public class SequentialAsyncActions
     public async Task<TResult> EnqueueAndRunAsync<TResult>(Func<Task<TResult>> action)
     {
         TResult result = default!;
-        await EnqueueAndRunAsync(async () => result = await action());
+        await EnqueueAndRunAsync(async () => { result = await action(); });
         return result;
     }
 
