@@ -305,6 +305,7 @@ Namespace Extensions
         ''' <param name="IsDecimal">Specifies to use 1000 instead of 1024. Defaults to False.</param>
         ''' <returns></returns>
         <CLSCompliant(False)>
+        <Runtime.CompilerServices.Extension>
         Public Function ToHumanSize(Size As UInt64, Optional IsDecimal As Boolean = False) As String
             Return New DataSizeInfo(Size, IsDecimal).ToString
         End Function
