@@ -55,9 +55,8 @@ namespace CyriLio.Info.Nvme
 
 		protected BigInteger ToBigInteger( int first, int last )
 		{
-			// BigInteger reads the bytes as little-endian two's complement, so a set top bit gives
-			// a negative value.
-			return new BigInteger( Data.Skip( first ).Take( last - first + 1 ).ToArray() );
+			// The bytes are an unsigned little-endian count, so a set top bit stays positive.
+			return new BigInteger( Data.Skip( first ).Take( last - first + 1 ).ToArray(), isUnsigned: true );
 		}
 
 
