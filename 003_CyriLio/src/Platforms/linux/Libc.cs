@@ -125,7 +125,6 @@ public static partial class Libc
     public enum SYS
     {
         ioprio_set,
-        ioprio_get,
     }
 
     /// <summary>The syscall number of this process's architecture (x86-64, or the generic table of arm64).</summary>
@@ -137,7 +136,6 @@ public static partial class Libc
         return sys switch
         {
             SYS.ioprio_set => arm ? 30 : 251,
-            SYS.ioprio_get => arm ? 31 : 252,
             _ => throw new ArgumentOutOfRangeException(nameof(sys)),
         };
     }
