@@ -79,7 +79,7 @@ public sealed class DeviceRemoveGuard : IDisposable
 
         // On failure nothing was registered, so the constructor throws and no unregister is
         // needed.
-        if (cr != CR.CR_SUCCESS)
+        if (cr != CR.SUCCESS)
         {
             throw new ExternalException(
                 $"CM_Register_Notification failed, CR={cr} (0x{(uint)cr:X}).");
@@ -112,11 +112,11 @@ public sealed class DeviceRemoveGuard : IDisposable
                 }
 
                 // Returning ERROR_CANCELLED vetoes the removal.
-                return allowRemoval ? (uint)CR.CR_SUCCESS : ERROR_CANCELLED;
+                return allowRemoval ? (uint)CR.SUCCESS : ERROR_CANCELLED;
             }
 
             // Every other action is acknowledged with success; only QUERY_REMOVE is ever vetoed.
-            return (uint)CR.CR_SUCCESS;
+            return (uint)CR.SUCCESS;
         }
         finally
         {
