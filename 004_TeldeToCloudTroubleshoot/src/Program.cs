@@ -544,8 +544,9 @@ internal class Program
             foreach (var p in otherRunningProcesses)
             {
                 // StartTime is local time, so it is compared with DateTime.Now; with a 10-minute
-                // limit, an instance started at 10:00 is killed once it is past 10:10.
-                if ((p.StartTime + Settings.TerminateAlreadyRunningProcessAfter) < DateTime.Now)
+                // limit, an instance started at 10:00 is killed once it is past 10:10. Zero kills none.
+                if (Settings.TerminateAlreadyRunningProcessAfter != TimeSpan.Zero
+                    && (p.StartTime + Settings.TerminateAlreadyRunningProcessAfter) < DateTime.Now)
                 {
                     _logger.Warning("Found an instance of {ProcessName} running for longer than {Duration}. Ending it. (PID={Pid})",
                         processName,

@@ -6,11 +6,12 @@ using System.Net.Http.Json;
 using System.Threading;
 using System.Threading.Tasks;
 using TeldeTo.Cloud.TroubleshootCommands.Api;
+using TeldeTo.Cloud.TroubleshootCommands.Api.Plumbing;
 using TeldeTo.Cloud.TroubleshootCommands.DataCollections;
 using TeldeTo.Cloud.TroubleshootCommands.DataCollections.Plumbing;
 using TeldeTo.Cloud.TroubleshootCommands.Info;
 using TeldeTo.Cloud.TroubleshootCommands.Info.Options;
-using TeldeTo.Cloud.TroubleshootCommands.Main;
+using static TeldeTo.Cloud.TroubleshootCommands.Main;
 using TeldeTo.Cloud.TroubleshootCommands.Services;
 using Serilog;
 
@@ -225,9 +226,9 @@ internal static class Submit
 
         var key = await CyriLio.Util.Cli.Console.ReadKeyAsync(
             ['y', 'n'],
-            defaultKeyOverride: 'y',
-            writeKeyLocal: true,
-            writeKeyRemote: true,
+            defaultOnEnter: 'y',
+            requireEnter: true,
+            ignoreCase: true,
             cancellationToken);
         Console.WriteLine();
 
@@ -278,9 +279,9 @@ internal static class Submit
         
         var key = await CyriLio.Util.Cli.Console.ReadKeyAsync(
             ['y', 'n'], 
-            defaultKeyOverride: 'y',
-            writeKeyLocal: true,
-            writeKeyRemote: true,
+            defaultOnEnter: 'y',
+            requireEnter: true,
+            ignoreCase: true,
             cancellationToken);
         Console.WriteLine();
 
@@ -319,9 +320,9 @@ internal static class Submit
         // terms.
         var key = await CyriLio.Util.Cli.Console.ReadKeyAsync(
             ['y', 'n'], 
-            defaultKeyOverride: 'n',
-            writeKeyLocal: true,
-            writeKeyRemote: true,
+            defaultOnEnter: 'n',
+            requireEnter: true,
+            ignoreCase: true,
             cancellationToken);
         Console.WriteLine();
 

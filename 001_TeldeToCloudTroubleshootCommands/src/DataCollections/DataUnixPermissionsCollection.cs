@@ -43,7 +43,7 @@ internal record PathAccessCheckInfo(
     string Path,
     string RequiredPermission,
     bool? Allowed,
-    string SelectedModeClass)
+    string Reason)
 {
 }
 

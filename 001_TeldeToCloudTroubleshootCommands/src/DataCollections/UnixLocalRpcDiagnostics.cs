@@ -19,8 +19,8 @@ namespace TeldeTo.Cloud.TroubleshootCommands.DataCollections {
     internal static class UnixLocalRpcDiagnostics {
         private const string LauncherPath = "/usr/local/bin/teldeto-cloud";
         private const string CliPath = "/opt/teldeto/cloud/Cli/TeldeTo.Cloud.Cli";
-        private const string LinuxSocketPath = "/run/teldeto-cloud/service.socket";
-        private const string MacOsSocketPath = "/var/run/cloud.teldeto.service.socket";
+        internal const string LinuxSocketPath = "/run/teldeto-cloud/service.socket";
+        internal const string MacOsSocketPath = "/var/run/cloud.teldeto.service.socket";
         private const string MacOsPlistPath = "/Library/LaunchDaemons/cloud.teldeto.plist";
 
         private static readonly string[] LinuxIdPaths = {

@@ -1,4 +1,3 @@
-using CyriLio.Win32;
 using System.Text;
 using BelviRo;
 using System.Diagnostics;

@@ -57,8 +57,8 @@ public static class Console
     private static unsafe nint GetConsoleStandardInput()
     {
         const uint FILE_GENERIC_READ = 0x120089;
-        var hConsole = Kernel32.CreateFile("CONIN$", FILE_GENERIC_READ, (uint)(Winbase.EFileShare.Read | Winbase.EFileShare.Write),
-                                    lpSecurityAttributes: null, (uint)Winbase.ECreationDisposition.OpenExisting, 0, null);
+        var hConsole = Kernel32.CreateFile("CONIN$", FILE_GENERIC_READ, (uint)(Winbase.EFileShare.FILE_SHARE_READ | Winbase.EFileShare.FILE_SHARE_WRITE),
+                                    lpSecurityAttributes: null, (uint)Winbase.ECreationDisposition.OPEN_EXISTING, 0, null);
         if ((nint)hConsole == (nint)Kernel32.INVALID_HANDLE_VALUE)
         {
             throw new Win32Exception(Marshal.GetLastWin32Error());
@@ -71,8 +71,8 @@ public static class Console
     private static unsafe nint GetConsoleStandardOutput()
     {
         const uint FILE_GENERIC_WRITE = 0x120116;
-        var hConsole = Kernel32.CreateFile("CONOUT$", FILE_GENERIC_WRITE, (uint)(Winbase.EFileShare.Read | Winbase.EFileShare.Write),
-                                    lpSecurityAttributes: null, (uint)Winbase.ECreationDisposition.OpenExisting, 0, null);
+        var hConsole = Kernel32.CreateFile("CONOUT$", FILE_GENERIC_WRITE, (uint)(Winbase.EFileShare.FILE_SHARE_READ | Winbase.EFileShare.FILE_SHARE_WRITE),
+                                    lpSecurityAttributes: null, (uint)Winbase.ECreationDisposition.OPEN_EXISTING, 0, null);
         if ((nint)hConsole == (nint)Kernel32.INVALID_HANDLE_VALUE)
         {
             throw new Win32Exception(Marshal.GetLastWin32Error());

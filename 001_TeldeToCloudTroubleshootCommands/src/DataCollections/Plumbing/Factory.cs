@@ -1,4 +1,3 @@
-using TeldeTo.Cloud.TroubleshootCommands.DataCollections.Collections;
 using TeldeTo.Cloud.TroubleshootCommands.Info;
 using TeldeTo.Cloud.TroubleshootCommands.Info.Options;
 using TeldeTo.Cloud.TroubleshootCommands.Services;

@@ -19,7 +19,7 @@ public static class Console
         // must be exactly one allowed character, or empty when a default exists.
         if (System.Console.IsInputRedirected)
         {
-            string? input = System.Console.ReadLine();
+            string? input = await Task.Run(System.Console.ReadLine).WaitAsync(cancellationToken);
 
             if (input is null)
             {
