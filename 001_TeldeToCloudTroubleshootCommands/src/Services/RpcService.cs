@@ -29,7 +29,7 @@ internal sealed class RpcService : IDisposable
     private GrpcChannel? _channel;
     private Stages _stages = new();
 
-    private RpcService(string socketPath, string pinnedCertificatePath)
+    internal RpcService(string socketPath, string pinnedCertificatePath)
     {
         SocketPath = socketPath;
         PinnedCertificatePath = pinnedCertificatePath;
