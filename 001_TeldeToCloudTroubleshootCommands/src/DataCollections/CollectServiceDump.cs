@@ -47,10 +47,12 @@ internal class CollectServiceDump : DataCollectionBase, IDataCollection
         _logger.Information("Writing a dump of the service process {ProcessId} ({Level})...", processId, _options.ServiceDump);
 
         var dumpPath = Temp.GetTempPath("Service.dmp");
-        await new DiagnosticsClient(processId).WriteDumpAsync(DumpType.Full, dumpPath, logDumpGeneration: false, cancellationToken);
+        var full = _options.ServiceDump == SubmitOptionsInfo.ServiceDumpOptions.Full;
+        // The analysis reads the managed heap, so its dump needs no more than the heap.
+        await new DiagnosticsClient(processId).WriteDumpAsync(full ? DumpType.Full : DumpType.WithHeap, dumpPath, logDumpGeneration: false, cancellationToken);
         try
         {
-            if (_options.ServiceDump == SubmitOptionsInfo.ServiceDumpOptions.Full)
+            if (full)
                 await AddFileAsync(zip, new FileInfo(dumpPath), "Service.dmp", cancellationToken);
             else
                 await AddTextAsync(zip, "Service.Analysis.txt", Analyze(dumpPath, processId), cancellationToken: cancellationToken);
