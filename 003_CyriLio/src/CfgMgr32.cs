@@ -6,7 +6,7 @@ using Microsoft.Win32.SafeHandles;
 namespace CyriLio
 {
     [SupportedOSPlatform("windows")]
-    public static class CfgMgr32
+    public static partial class CfgMgr32
     {
         /// <summary>
         /// The callback delegate must stay referenced until CM_Unregister_Notification returns, or
@@ -40,6 +40,10 @@ namespace CyriLio
             CM_NOTIFY_ACTION_DEVICEINSTANCESTARTED,
             CM_NOTIFY_ACTION_DEVICEINSTANCEREMOVED,
             CM_NOTIFY_ACTION_MAX,
+            DEVICEINTERFACEARRIVAL = CM_NOTIFY_ACTION_DEVICEINTERFACEARRIVAL,
+            DEVICEINTERFACEREMOVAL = CM_NOTIFY_ACTION_DEVICEINTERFACEREMOVAL,
+            DEVICEINSTANCESTARTED = CM_NOTIFY_ACTION_DEVICEINSTANCESTARTED,
+            DEVICEINSTANCEREMOVED = CM_NOTIFY_ACTION_DEVICEINSTANCEREMOVED,
         };
 
         /// <summary>
@@ -95,6 +99,9 @@ namespace CyriLio
             CM_NOTIFY_FILTER_TYPE_DEVICEHANDLE,
             CM_NOTIFY_FILTER_TYPE_DEVICEINSTANCE,
             CM_NOTIFY_FILTER_TYPE_MAX,
+            DEVICEINTERFACE = CM_NOTIFY_FILTER_TYPE_DEVICEINTERFACE,
+            DEVICEHANDLE = CM_NOTIFY_FILTER_TYPE_DEVICEHANDLE,
+            DEVICEINSTANCE = CM_NOTIFY_FILTER_TYPE_DEVICEINSTANCE,
         };
 
         /// <summary>

@@ -13,6 +13,7 @@ namespace CyriLio
         [Flags]
         public enum EFileAccess : uint
         {
+            NONE = 0,
             GENERIC_READ = 0x80000000,
             GENERIC_WRITE = 0x40000000,
         }
@@ -34,6 +35,9 @@ namespace CyriLio
         public enum EFileAttributes : uint
         {
             FILE_ATTRIBUTE_DEVICE = 0x00000040,
+            FILE_ATTRIBUTE_NORMAL = 0x00000080,
+            FILE_FLAG_NO_BUFFERING = 0x20000000,
+            FILE_FLAG_OVERLAPPED = 0x40000000,
         }
 
         [DllImport("kernel32.dll", EntryPoint = "CreateFileW", CharSet = CharSet.Unicode, SetLastError = true)]

@@ -7,6 +7,7 @@ using System.Runtime.InteropServices;
 using System.Runtime.Versioning;
 using static CyriLio.Kernel32;
 using static CyriLio.Ntdll;
+using CyriLio.User32_;
 
 namespace CyriLio.Helpers;
 
@@ -510,7 +511,7 @@ public static class Os
     {
         // An invalid handle covers both a missing process and denied access, and both throw the
         // same message.
-        var hProcess = new SafeProcessHandle((IntPtr)Kernel32.OpenProcess(winNtProcessAccessRights, false, (uint)pid));
+        var hProcess = new Microsoft.Win32.SafeHandles.SafeProcessHandle((IntPtr)Kernel32.OpenProcess(winNtProcessAccessRights, false, (uint)pid), ownsHandle: true);
         if (hProcess.IsInvalid)
         {
             throw new Exception("Process not found.");

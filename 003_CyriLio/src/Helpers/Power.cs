@@ -23,7 +23,7 @@ public static class Power
     public static unsafe bool GetDevicePowerState(string devicePath)
     {
         // devicePath can be C:\ or \\.\USBSTOR#Disk&Ven_ScSiWay-&Prod_SCSIDisk&Rev_PMAP#...
-        using var hDevice = Handles.OpenHandle(devicePath, access: Winbase.EFileAccess.NONE);
+        using var hDevice = Handles.OpenHandle(devicePath, Winbase.EFileAccess.NONE, 0);
         if (!Kernel32.GetDevicePowerState((void*)hDevice.DangerousGetHandle(), out var isOn))
         {
             throw new Win32Exception(Marshal.GetLastWin32Error());

@@ -1,5 +1,7 @@
 using System.Runtime.Versioning;
 using CyriLio.Com;
+using IWshShell = IWshRuntimeLibrary.IWshShell;
+using IWshShortcut = IWshRuntimeLibrary.IWshShortcut;
 using Serilog;
 
 namespace CyriLio.Helpers;

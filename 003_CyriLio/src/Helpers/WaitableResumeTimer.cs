@@ -1,7 +1,6 @@
 using System.ComponentModel;
 using System.Runtime.InteropServices;
 using System.Runtime.Versioning;
-using CyriLio.Kernel32_;
 using BelviRo;
 using BelviRo.Disposable;
 using Microsoft.Win32;

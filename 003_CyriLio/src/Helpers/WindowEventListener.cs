@@ -5,7 +5,6 @@ using System.Runtime.Versioning;
 using System.Threading;
 using Microsoft.Win32;
 using CyriLio;
-using CyriLio.Kernel32_;
 using BelviRo.Messaging;
 using BelviRo.Messaging.Args;
 using Serilog;

@@ -2,18 +2,13 @@ using System.Collections.Generic;
 using System.ComponentModel;
 using System.Runtime.InteropServices;
 using System.Runtime.Versioning;
-using BelviRo.Enumerable;
-using BelviRo.Exceptions;
-using BelviRo.Runtime;
 using Microsoft.VisualBasic.CompilerServices;
 using Microsoft.Win32;
 
-using CyriLio.Struct; /* for WinNt */
 
 using System.IO;
 using CyriLio.Info.Registry;
 using System.Text;
-using BelviRo.IO;
 using CyriLio.Util.Memory;
 
 namespace CyriLio.Helpers.Devices;
@@ -121,7 +116,7 @@ public class Query
 			WinNt.REG regType;
 			// A failure with ERROR_INSUFFICIENT_BUFFER is the expected result of the size query,
 			// so only other errors throw.
-			if (!Setupapi.SetupDiGetDeviceRegistryPropertyW(TheHDevInfo, ptr, TheProperty, out regType, IntPtr.Zero, 0u, out var TheRequiredSize) && Marshal.GetLastWin32Error() != Constants.ERROR_INSUFFICIENT_BUFFER)
+			if (!Setupapi.SetupDiGetDeviceRegistryPropertyW(TheHDevInfo, ptr, TheProperty, out regType, IntPtr.Zero, 0u, out var TheRequiredSize) && Marshal.GetLastWin32Error() != Winerror.ERROR_INSUFFICIENT_BUFFER)
 			{
 				throw new Win32Exception(Marshal.GetLastWin32Error());
 			}
@@ -250,7 +245,7 @@ public class Query
 			if (!Setupapi.SetupDiGetDeviceInterfaceDetailW(TheHDevInfo, ptr, IntPtr.Zero, 0u, out var TheRequiredSize, out DeviceInfo))
 			{
 				int lastWin32Error = Marshal.GetLastWin32Error();
-				if (lastWin32Error != Constants.ERROR_INSUFFICIENT_BUFFER)
+				if (lastWin32Error != Winerror.ERROR_INSUFFICIENT_BUFFER)
 				{
 					throw new Win32Exception(Marshal.GetLastWin32Error());
 				}
@@ -276,7 +271,7 @@ public class Query
 				{
 					var result = default(DeviceInterfaceDetails);
 
-					result.Data.cbSize = Util.Memory.Ptr.GetUIntegerAt(ptrToData);
+					result.Data.cbSize = Util.Memory.Ptr.GetUIntegerAt(ptrToData, 0);
 					// The path starts after the 4-byte cbSize; for a required size of 200 bytes,
 					// 196 bytes of UTF-16 follow.
 					result.Data.DevicePath = Util.Memory.Ptr.GetWCharStringAt(ptrToData, Marshal.SizeOf<uint>(), checked((int)TheRequiredSize - 4));

@@ -174,7 +174,7 @@ namespace CyriLio.Platforms.macos
         /// The ID written out on success is what IOPMAssertionRelease takes to end the assertion.
         /// </summary>
         [LibraryImport(IOKitLibrary, EntryPoint = "IOPMAssertionCreateWithName")]
-        public static unsafe partial int IOPMAssertionCreateWithName(nint assertionType, uint assertionLevel, nint name, out uint assertionId);
+        public static unsafe partial int IOPMAssertionCreateWithName(nint assertionType, uint assertionLevel, nint assertionName, out uint assertionId);
 
         [LibraryImport(IOKitLibrary, EntryPoint = "IOPSGetProvidingPowerSourceType")]
         public static partial nint IOPSGetProvidingPowerSourceType(SafeHandle snapshot);

@@ -1,4 +1,4 @@
-using CoreFoundation;
+using static CoreFoundation;
 using System.Runtime.Versioning;
 
 namespace CyriLio.Platforms.macos.Helpers;

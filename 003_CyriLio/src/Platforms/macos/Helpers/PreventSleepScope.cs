@@ -1,4 +1,4 @@
-using CoreFoundation;
+using static CoreFoundation;
 using CyriLio.Util.Scopes;
 using Serilog;
 using System.Runtime.Versioning;
@@ -30,6 +30,15 @@ public sealed class PreventSleepScope : BinaryScope<PreventSleepScope>
     /// disabling overwrites it.
     /// </summary>
     private static uint _assertionId = 0;
+
+    /// <summary>
+    /// Enters the scope at once.
+    /// </summary>
+    public PreventSleepScope()
+        : base(out var enterScope)
+    {
+        enterScope();
+    }
 
     protected override void EnableScope()
     {

@@ -1,4 +1,3 @@
-using CyriLio.Platforms.windows.Interop.User32;
 
 using BelviRo.Disposable;
 using BelviRo.Messaging;
@@ -39,7 +38,7 @@ public class ConfigurationManagerNotifications : IDisposableSafe
 		_disposableSafe = new(this);
 		var notifyFilter = new CfgMgr32.CM_NOTIFY_FILTER
 		{
-			cbSize = Marshal.SizeOf<CfgMgr32.CM_NOTIFY_FILTER>(),
+			cbSize = (uint)Marshal.SizeOf<CfgMgr32.CM_NOTIFY_FILTER>(),
 			FilterType = CfgMgr32.CM_NOTIFY_FILTER_TYPE.DEVICEINTERFACE,
 			Reserved = 0
 		};
@@ -48,11 +47,11 @@ public class ConfigurationManagerNotifications : IDisposableSafe
 		// other value limits events to that one class.
 		if (classGuid == Guid.Empty)
 		{
-			notifyFilter.Flags = CfgMgr32.FilterFlags.CM_NOTIFY_FILTER_FLAG_ALL_INTERFACE_CLASSES;
+			notifyFilter.Flags = CfgMgr32.CM_NOTIFY_FILTER_FLAG.ALL_INTERFACE_CLASSES;
 		}
 		else
 		{
-			notifyFilter.u.DeviceInterface.ClassGuid = classGuid;
+			notifyFilter.union.ClassGuid = classGuid;
 		}
 
 		// Assigned before registration, because notifications can arrive on another thread as soon

@@ -1,6 +1,4 @@
 using CyriLio.Interfaces;
-using CyriLio.Platforms.windows.Interop.Kernel32;
-using CyriLio.Platforms.windows.Interop.User32;
 
 using Microsoft.Win32.SafeHandles;
 
@@ -11,7 +9,7 @@ using System.Diagnostics.CodeAnalysis;
 using System.Runtime.InteropServices;
 using System.Runtime.Versioning;
 
-using static CyriLio.Platforms.windows.Interop.Kernel32.Winioctl;
+using static CyriLio.Winioctl;
 
 namespace CyriLio.Platforms.windows.Helpers;
 

@@ -1,5 +1,4 @@
 using CyriLio.Interfaces;
-using CyriLio.Platforms.windows.Interop.Kernel32;
 
 using Microsoft.Win32.SafeHandles;
 

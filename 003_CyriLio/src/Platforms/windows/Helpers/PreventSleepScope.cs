@@ -24,6 +24,16 @@ public sealed class PreventSleepScope : BinaryScope<PreventSleepScope>
 	public bool AwayModeRequired { get; init; }
 
 	/// <summary>
+	/// Enters the scope at once.
+	/// </summary>
+	public PreventSleepScope(bool awayModeRequired = false)
+		: base(out var enterScope)
+	{
+		AwayModeRequired = awayModeRequired;
+		enterScope();
+	}
+
+	/// <summary>
 	/// ES_CONTINUOUS keeps the state in force until it is changed again instead of just resetting
 	/// the idle timer once.
 	/// </summary>
