@@ -7,6 +7,7 @@ using static CyriLio.Com.VdsCom;
 using CyriLio.Extensions;
 using CyriLio.Helpers;
 using BelviRo;
+using BelviRo.Extensions;
 
 namespace CyriLio.Info.Vds
 {
@@ -308,7 +309,7 @@ namespace CyriLio.Info.Vds
 			}
 			else
 			{
-				volStr = Size.ToHumanSize(isBinaryUnits: true);
+				volStr = Size.ToHumanSize(IsDecimal: false);
 			}
 
 			return volStr;
