@@ -1,5 +1,6 @@
 using BelviRo;
 using BelviRo.DataInfo;
+using BelviRo.Extensions;
 using TeldeTo.Cloud.Comm.Extensions;
 using TeldeTo.Cloud.Comm.Extensions.Info.DiskScanner;
 using TeldeTo.Cloud.Comm.Info.DiskScanner;
@@ -149,7 +150,7 @@ public class VolumeDataInfo : BaseSpecificItemDataInfo<VolumeInfo>
 
             // A device without an id shows "N/A" even though the id itself is not part of the
             // text.
-            string DeviceId = BlockDeviceInfo.GetDeviceId(this.Store);
+            var DeviceId = BlockDeviceInfo.GetDeviceId(this.Store);
             if (DeviceId == null)
                 return "N/A";
 
