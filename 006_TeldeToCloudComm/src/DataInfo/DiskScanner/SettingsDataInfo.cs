@@ -165,13 +165,14 @@ public class SettingsDataInfo : BaseItemDataInfo<SettingsInfo>
 
             if ( updateTag is not null && updateState is not null )
             {
-               // The tag is hidden while an update is in progress, downloaded or pending, so it is
-               // shown only when an update is available and not yet being applied.
+               // The tag is hidden while an update is downloading, waiting to download or
+               // installing, so it is shown only when an update is available and not yet being
+               // applied.
                return updateState.UpdatingState switch
                {
-                  UpdateStateInfo.UpdatingStates.Updating => false,
-                  UpdateStateInfo.UpdatingStates.Downloaded => false,
-                  UpdateStateInfo.UpdatingStates.UpdatePending => false,
+                  UpdateStateInfo.UpdatingStates.Downloading => false,
+                  UpdateStateInfo.UpdatingStates.WaitingToDownload => false,
+                  UpdateStateInfo.UpdatingStates.Installing => false,
                   _ => true,
                };
             }
@@ -193,7 +194,7 @@ public class SettingsDataInfo : BaseItemDataInfo<SettingsInfo>
          }
 
          var sysPowerCaps = new SYSTEM_POWER_CAPABILITIES();
-         if ( OperatingSystem.IsWindows() && Power.TryGetSystemPowerCapabilities(ref sysPowerCaps) )
+         if ( OperatingSystem.IsWindows() && Power.TryGetSystemPowerCapabilities(out sysPowerCaps) )
          {
             // Modern-standby machines and machines without a wake alarm cannot use wake-to-scan.
             if ( sysPowerCaps.AoAc )
