@@ -169,14 +169,16 @@ Namespace Extensions
         ''' <param name="IsInputCelsius">Specifies whether the input is celsius - if False. the input is fahrenheit</param>
         ''' <param name="IsTemperatureRelative">Specifies whether the temperature is a relative temperature (true) or a general temperature (false)</param>
         ''' <param name="FormatString">Formatting string for the output value</param>
+        ''' <param name="useUnit">When False, the scale symbol (˚C or ˚F) is left off</param>
+        ''' <param name="formatValue">When False, FormatString is not applied and the number is written as is</param>
         ''' <returns>User-presentable string for the input value</returns>
         <Runtime.CompilerServices.Extension()>
-        Public Function ToTemperatureText(Temperature As Double?, IsOutputFahrenheit As Boolean, Optional IsInputCelsius As Boolean = True, Optional IsTemperatureRelative As Boolean = False, Optional FormatString As String = "0.#") As String
+        Public Function ToTemperatureText(Temperature As Double?, Optional IsOutputFahrenheit As Boolean = False, Optional IsInputCelsius As Boolean = True, Optional IsTemperatureRelative As Boolean = False, Optional FormatString As String = "0.#", Optional useUnit As Boolean = True, Optional formatValue As Boolean = True) As String
             If Temperature Is Nothing Then
                 ' An absent value shows as "--" rather than as a number.
                 Return "--"
             Else
-                Return ToTemperatureText(Temperature.Value, IsOutputFahrenheit, IsInputCelsius, IsTemperatureRelative, FormatString)
+                Return ToTemperatureText(Temperature.Value, IsOutputFahrenheit, IsInputCelsius, IsTemperatureRelative, FormatString, useUnit, formatValue)
             End If
         End Function
 
@@ -188,28 +190,32 @@ Namespace Extensions
         ''' <param name="IsInputCelsius">Specifies whether the input is celsius - if False. the input is fahrenheit</param>
         ''' <param name="IsTemperatureRelative">Specifies whether the temperature is a relative temperature (true) or a general temperature (false)</param>
         ''' <param name="FormatString">Formatting string for the output value</param>
+        ''' <param name="useUnit">When False, the scale symbol (˚C or ˚F) is left off</param>
+        ''' <param name="formatValue">When False, FormatString is not applied and the number is written as is</param>
         ''' <returns>User-presentable string for the input value</returns>
         <Runtime.CompilerServices.Extension()>
-        Public Function ToTemperatureText(Temperature As Double, IsOutputFahrenheit As Boolean, Optional IsInputCelsius As Boolean = True, Optional IsTemperatureRelative As Boolean = False, Optional FormatString As String = "0.#") As String
+        Public Function ToTemperatureText(Temperature As Double, Optional IsOutputFahrenheit As Boolean = False, Optional IsInputCelsius As Boolean = True, Optional IsTemperatureRelative As Boolean = False, Optional FormatString As String = "0.#", Optional useUnit As Boolean = True, Optional formatValue As Boolean = True) As String
+            If Not formatValue Then FormatString = ""
+            Dim Unit = If(useUnit, If(IsOutputFahrenheit, "˚F", "˚C"), "")
             If IsOutputFahrenheit Then
                 If IsInputCelsius Then
                     ' FormatString is spliced into a composite format item, so it must not contain
                     ' braces. The current culture decides the decimal separator. A relative value
                     ' is a difference and gets no 32 offset: 10 °C gives 50 °F, but a 10 °C rise
                     ' gives 18 °F.
-                    Return String.Format("{0:" & FormatString & "}˚F", Temperature * 1.8 + If(IsTemperatureRelative, 0, 32))
+                    Return String.Format("{0:" & FormatString & "}" & Unit, Temperature * 1.8 + If(IsTemperatureRelative, 0, 32))
                 Else
                     ' When input and output are both Fahrenheit the value is not converted, and
                     ' IsTemperatureRelative has no effect.
-                    Return String.Format("{0:" & FormatString & "}˚F", Temperature)
+                    Return String.Format("{0:" & FormatString & "}" & Unit, Temperature)
                 End If
             Else
                 If IsInputCelsius Then
-                    Return String.Format("{0:" & FormatString & "}˚C", Temperature)
+                    Return String.Format("{0:" & FormatString & "}" & Unit, Temperature)
                 Else
                     ' The factor is 5/9. For example, 212 °F gives (212 - 32) × 5/9 = 100 °C, and
                     ' a relative 18 °F gives 10 °C.
-                    Return String.Format("{0:" & FormatString & "}˚C", (Temperature - If(IsTemperatureRelative, 0, 32)) * 0.5555555555555556)
+                    Return String.Format("{0:" & FormatString & "}" & Unit, (Temperature - If(IsTemperatureRelative, 0, 32)) * 0.5555555555555556)
                 End If
             End If
         End Function

@@ -655,9 +655,9 @@ namespace TeldeTo.Cloud.Comm.DataInfo.DiskScanner
                 var age = Age;
                 if (age == null)
                     return "";
-                // Age is in milliseconds and is converted back to a TimeSpan, shown as days
+                // Age is in milliseconds and is converted back to a TimeSpan, shown as years and days
                 // without a time part.
-                return TimeSpan.FromMilliseconds((double)age).ToHumanTimespan(BelviRo.Str.TimespanForms.DaysNoTime);
+                return TimeSpan.FromMilliseconds((double)age).ToHumanTimespan(BelviRo.Extensions.Str.TimespanForms.NoTime);
             }
         }
 

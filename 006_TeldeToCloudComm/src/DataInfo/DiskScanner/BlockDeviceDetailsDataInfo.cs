@@ -95,7 +95,7 @@ public class BlockDeviceDetailsDataInfo : BaseSpecificItemDataInfo<BlockDeviceIn
                     results.Add(DiskAttribute.Create(deviceId.Ephemeral, falseValue: null, falseValueCondition: null, title: "Ephemeral device", toolTipText: "This device is ephemeral. It does not expose enough information to identify it uniquely."));
                 }
 
-                if (Item.BusType != BlockDeviceInfo.BusTypes.Unknown)
+                if (Item.BusType != BlockDeviceInfo.BusTypes.Other)
                 {
                     string busSubText = null;
 
@@ -141,17 +141,17 @@ public class BlockDeviceDetailsDataInfo : BaseSpecificItemDataInfo<BlockDeviceIn
                     // The layout fields are used only when the valid bit is set and the unknown
                     // bit is clear. Otherwise the 512/512 defaults stand, and a single "Sector
                     // size" entry is shown.
-                    if ((ata.Native.LogicalSectorsPerPhysicalSectorFlags & CyriLio.Acs.Native.LogicalSectorsPerPhysicalSectorFlags.HasKnownValidValue) == CyriLio.Acs.Native.LogicalSectorsPerPhysicalSectorFlags.HasKnownValidValue
-                        && (ata.Native.LogicalSectorsPerPhysicalSectorFlags & CyriLio.Acs.Native.LogicalSectorsPerPhysicalSectorFlags.UnknownValue) == CyriLio.Acs.Native.LogicalSectorsPerPhysicalSectorFlags.None)
+                    if ((ata.Native.LogicalSectorsPerPhysicalSectorFlags & CyriLio.Acs.Native.LogicalSectorsPerPhysicalSectorFlags.AlwaysSet) == CyriLio.Acs.Native.LogicalSectorsPerPhysicalSectorFlags.AlwaysSet
+                        && (ata.Native.LogicalSectorsPerPhysicalSectorFlags & CyriLio.Acs.Native.LogicalSectorsPerPhysicalSectorFlags.NeverSet) == 0)
                     {
-                        if ((ata.Native.LogicalSectorsPerPhysicalSectorFlags & CyriLio.Acs.Native.LogicalSectorsPerPhysicalSectorFlags.HasNonStandardSize) == CyriLio.Acs.Native.LogicalSectorsPerPhysicalSectorFlags.HasNonStandardSize)
+                        if ((ata.Native.LogicalSectorsPerPhysicalSectorFlags & CyriLio.Acs.Native.LogicalSectorsPerPhysicalSectorFlags.DeviceLogicalSectorLongerThan256Words) == CyriLio.Acs.Native.LogicalSectorsPerPhysicalSectorFlags.DeviceLogicalSectorLongerThan256Words)
                             logicalSectorSize = ata.Native.WordsPerLogicalSector * 2u;
 
-                        if ((ata.Native.LogicalSectorsPerPhysicalSectorFlags & CyriLio.Acs.Native.LogicalSectorsPerPhysicalSectorFlags.MultipleAreLogical) == CyriLio.Acs.Native.LogicalSectorsPerPhysicalSectorFlags.MultipleAreLogical)
+                        if ((ata.Native.LogicalSectorsPerPhysicalSectorFlags & CyriLio.Acs.Native.LogicalSectorsPerPhysicalSectorFlags.DeviceHasMultipleLogicalSectorsPerPhysicalSector) == CyriLio.Acs.Native.LogicalSectorsPerPhysicalSectorFlags.DeviceHasMultipleLogicalSectorsPerPhysicalSector)
                         {
                             // The physical size is the logical size times the reported ratio. For
                             // example, 512 × 8 gives 4096.
-                            physicalSectorSize = (ulong)(logicalSectorSize * ata.Native.LogicalSectorsPerPhysicalSector);
+                            physicalSectorSize = logicalSectorSize * (ulong)ata.Native.LogicalSectorsPerPhysicalSector;
                             // The offset is shown only when the physical sector holds several
                             // logical sectors.
                             logicalSectorOffset = ata.Native.AlignmentOfLogicalBlocksWithinLargerPhysicalBlocksValue;
@@ -185,7 +185,7 @@ public class BlockDeviceDetailsDataInfo : BaseSpecificItemDataInfo<BlockDeviceIn
 
                 // Only an explicit valid-rate value prints RPM. The solid-state and not-reported
                 // codes are handled in AcsCapabilities instead.
-                if (ata != null && ata.Native.NominalRotationRate == CyriLio.Acs.Native.NominalMediaRotationRateFlags.RateIsValid)
+                if (ata != null && ata.Native.NominalRotationRate == CyriLio.Acs.Native.NominalMediaRotationRateFlags.ReportedInRpm)
                     results.Add(DiskAttribute.Create("Rotation speed", ata.Native.NominalRotationRateValue.ToString("#,0") + " RPM"));
 
                 results.Add(DiskAttribute.Create("Model", deviceId.Model, string.IsNullOrEmpty(deviceId.Model)));
@@ -271,7 +271,7 @@ public class BlockDeviceDetailsDataInfo : BaseSpecificItemDataInfo<BlockDeviceIn
                 // GB/day is converted to bytes with decimal units, so 1 GB/day becomes
                 // 1,000,000,000 bytes. The cast to long happens before multiplying.
                 if (meanings.CdlGbPerDay.HasValue)
-                    results.Add(DiskAttribute.Create("Rated for", ((long)meanings.CdlGbPerDay.Value * 1_000 * 1_000 * 1_000).ToHumanSize() + "/day of host writes", status: DiskAttribute.Statuses.Cloud));
+                    results.Add(DiskAttribute.Create("Rated for", ((ulong)meanings.CdlGbPerDay.Value * 1_000 * 1_000 * 1_000).ToHumanSize() + "/day of host writes", status: DiskAttribute.Statuses.Cloud));
 
                 if (meanings.CdlGbPerDay.HasValue)
                 {
@@ -284,7 +284,7 @@ public class BlockDeviceDetailsDataInfo : BaseSpecificItemDataInfo<BlockDeviceIn
                         // Total endurance is the daily rating times the design-life days. For
                         // example, 100 GB/day over 1827 days gives 182,700 GB.
                         var cdlGb = meanings.CdlGbPerDay.Value * cdlDays;
-                        results.Add(DiskAttribute.Create("Endurance", (cdlGb * 1_000 * 1_000 * 1_000).ToHumanSize() + " of writes over " + TimeSpan.FromDays(cdlDays).ToHumanTimespan(BelviRo.Str.TimespanForms.Medium), status: DiskAttribute.Statuses.Cloud));
+                        results.Add(DiskAttribute.Create("Endurance", ((ulong)cdlGb * 1_000 * 1_000 * 1_000).ToHumanSize() + " of writes over " + TimeSpan.FromDays(cdlDays).ToHumanTimespan(BelviRo.Extensions.Str.TimespanForms.Approximate), status: DiskAttribute.Statuses.Cloud));
                     }
                 }
 
@@ -545,8 +545,8 @@ public class BlockDeviceDetailsDataInfo : BaseSpecificItemDataInfo<BlockDeviceIn
 
                 if (ata != null)
                 {
-                    var wwname = (ata.Native.CommandSetSupported3 & CyriLio.Acs.Native.CommandSets3.WorldWideName) == CyriLio.Acs.Native.CommandSets3.WorldWideName;
-                    var wwnameEnabled = (ata.Native.CommandSetEnabled3 & CyriLio.Acs.Native.CommandSets3.WorldWideName) == CyriLio.Acs.Native.CommandSets3.WorldWideName;
+                    var wwname = (ata.Native.CommandSetSupported3 & CyriLio.Acs.Native.CommandSets3._64BitWorldWideName) == CyriLio.Acs.Native.CommandSets3._64BitWorldWideName;
+                    var wwnameEnabled = (ata.Native.CommandSetEnabled3 & CyriLio.Acs.Native.CommandSets3._64BitWorldWideName) == CyriLio.Acs.Native.CommandSets3._64BitWorldWideName;
 
                     if (wwname && wwnameEnabled && ata.Native.WorldWideName.Value != 0)
                     {
@@ -593,23 +593,23 @@ public class BlockDeviceDetailsDataInfo : BaseSpecificItemDataInfo<BlockDeviceIn
 
                 var native = ata.Native;
 
-                results.Add(DiskAttribute.Create((native.Capabilities1 & CyriLio.Acs.Native.Capabilities1.LbaSupported) == CyriLio.Acs.Native.Capabilities1.LbaSupported, falseValue: null, falseValueCondition: null, title: "LBA", toolTipText: null));
-                results.Add(DiskAttribute.Create((native.Capabilities1 & CyriLio.Acs.Native.Capabilities1.DmaSupported) == CyriLio.Acs.Native.Capabilities1.DmaSupported, "Using: " + ata.GetSelectedDmaModeText(), falseValueCondition: null, falseValue: null, title: "DMA", toolTipText: null));
-                results.Add(DiskAttribute.Create((native.UltraDma & CyriLio.Acs.Native.UltraDmaModes.Mode0_Supported) == CyriLio.Acs.Native.UltraDmaModes.Mode0_Supported, "Up to: " + ata.GetSupportedUltraDmaModeText(), falseValueCondition: null, falseValue: null, title: "Ultra DMA", toolTipText: null));
-                results.Add(DiskAttribute.Create((native.MultiwordDma & CyriLio.Acs.Native.MultiwordDmaModes.Mode0_Supported) == CyriLio.Acs.Native.MultiwordDmaModes.Mode0_Supported, "Up to: " + ata.GetSupportedMultiwordDmaModeText(), falseValueCondition: null, falseValue: null, title: "Multiword DMA", toolTipText: null));
+                results.Add(DiskAttribute.Create((native.Capabilities1 & CyriLio.Acs.Native.CapabilityFlags1.LbaSupported) == CyriLio.Acs.Native.CapabilityFlags1.LbaSupported, falseValue: null, falseValueCondition: null, title: "LBA", toolTipText: null));
+                results.Add(DiskAttribute.Create((native.Capabilities1 & CyriLio.Acs.Native.CapabilityFlags1.DmaSupported) == CyriLio.Acs.Native.CapabilityFlags1.DmaSupported, "Using: " + ata.GetSelectedDmaModeText(), falseValueCondition: null, falseValue: null, title: "DMA", toolTipText: null));
+                results.Add(DiskAttribute.Create((native.UltraDma & CyriLio.Acs.Native.UltraDmaModes.UdmaMode0Supported) == CyriLio.Acs.Native.UltraDmaModes.UdmaMode0Supported, "Up to: " + ata.GetSupportedUltraDmaModeText(), falseValueCondition: null, falseValue: null, title: "Ultra DMA", toolTipText: null));
+                results.Add(DiskAttribute.Create((native.MultiwordDma & CyriLio.Acs.Native.MultiwordDmaModes.MultiwordDma0Supported) == CyriLio.Acs.Native.MultiwordDmaModes.MultiwordDma0Supported, "Up to: " + ata.GetSupportedMultiwordDmaModeText(), falseValueCondition: null, falseValue: null, title: "Multiword DMA", toolTipText: null));
                 // The NCQ bits count only when the SATA capability words are marked known.
                 // Otherwise they show as unsupported.
-                results.Add(DiskAttribute.Create(native.SataCapabilitiesKnown && (native.SataCapabilities & CyriLio.Acs.Native.SataCapabilityFlags.NcqSupported) == CyriLio.Acs.Native.SataCapabilityFlags.NcqSupported, "Queue depth: " + native.QueueDepth, falseValueCondition: null, falseValue: null, title: "NCQ", toolTipText: null));
-                results.Add(DiskAttribute.Create(native.SataCapabilitiesKnown && (native.SataCapabilities2 & CyriLio.Acs.Native.SataCapability2Flags.NcqStreamingSupported) == CyriLio.Acs.Native.SataCapability2Flags.NcqStreamingSupported, falseValue: null, falseValueCondition: null, title: "NCQ streaming", toolTipText: null));
-                results.Add(DiskAttribute.Create(native.SataCapabilitiesKnown && (native.SataCapabilities2 & CyriLio.Acs.Native.SataCapability2Flags.NcqQueueManagementSupported) == CyriLio.Acs.Native.SataCapability2Flags.NcqQueueManagementSupported, falseValue: null, falseValueCondition: null, title: "NCQ queue management", toolTipText: null));
+                results.Add(DiskAttribute.Create(native.SataCapabilitiesKnown && (native.SataCapabilities & CyriLio.Acs.Native.SataCapabilityFlags.Ncq) == CyriLio.Acs.Native.SataCapabilityFlags.Ncq, "Queue depth: " + native.QueueDepth, falseValueCondition: null, falseValue: null, title: "NCQ", toolTipText: null));
+                results.Add(DiskAttribute.Create(native.SataCapabilitiesKnown && (native.SataCapabilities2 & CyriLio.Acs.Native.SataCapability2Flags.NcqStreaming) == CyriLio.Acs.Native.SataCapability2Flags.NcqStreaming, falseValue: null, falseValueCondition: null, title: "NCQ streaming", toolTipText: null));
+                results.Add(DiskAttribute.Create(native.SataCapabilitiesKnown && (native.SataCapabilities2 & CyriLio.Acs.Native.SataCapability2Flags.NcqQueueManagement) == CyriLio.Acs.Native.SataCapability2Flags.NcqQueueManagement, falseValue: null, falseValueCondition: null, title: "NCQ queue management", toolTipText: null));
                 var trimResult = ata.TrimSupport;
                 // The "?" fallback in the value is never displayed, because a missing block count
                 // also sets the false condition and shows falseValue instead.
                 results.Add(DiskAttribute.Create(trimResult.IsSupported, "512B blocks: " + ((trimResult.Maximum512ByteBlocksPerCommand != null) ? trimResult.Maximum512ByteBlocksPerCommand.Value.ToString() : "?"), !trimResult.Maximum512ByteBlocksPerCommand.HasValue, title: "TRIM Supported", toolTipText: null));
                 // Rotation codes other than these three add no row.
-                if (native.NominalRotationRate == CyriLio.Acs.Native.NominalMediaRotationRateFlags.SolidStateDevice)
+                if (native.NominalRotationRate == CyriLio.Acs.Native.NominalMediaRotationRateFlags.NonRotatingMedia)
                     results.Add(DiskAttribute.Create(true, "Non-rotating (SSD)", falseValueCondition: null, falseValue: null, title: "Rotation speed", toolTipText: null));
-                else if (native.NominalRotationRate == CyriLio.Acs.Native.NominalMediaRotationRateFlags.RateIsValid)
+                else if (native.NominalRotationRate == CyriLio.Acs.Native.NominalMediaRotationRateFlags.ReportedInRpm)
                     results.Add(DiskAttribute.Create(true, $"{native.NominalRotationRateValue:#,0} RPM", falseValueCondition: null, falseValue: null, title: "Rotation speed", toolTipText: null));
                 else if (native.NominalRotationRate == CyriLio.Acs.Native.NominalMediaRotationRateFlags.NotReported)
                     results.Add(DiskAttribute.Create(false, falseValue: "Not reported", falseValueCondition: null, title: "Rotation speed", toolTipText: null));
@@ -620,11 +620,11 @@ public class BlockDeviceDetailsDataInfo : BaseSpecificItemDataInfo<BlockDeviceIn
                 String valueStr = "";
                 switch (native.CurrentAcousticManagement)
                 {
-                    case CyriLio.Acs.Native.AutomaticAcousticManagementLevels.Intermediate:
+                    case CyriLio.Acs.Native.AutomaticAcousticManagementLevels.IntermediateAcousticManagementLevels:
                         valueStr = "Intermediate level";
                         break;
 
-                    case CyriLio.Acs.Native.AutomaticAcousticManagementLevels.MinimumEmanation:
+                    case CyriLio.Acs.Native.AutomaticAcousticManagementLevels.MinimumAcousticEmanationLevel:
                         valueStr = "Minimum emanation";
                         break;
 
@@ -633,7 +633,7 @@ public class BlockDeviceDetailsDataInfo : BaseSpecificItemDataInfo<BlockDeviceIn
                         break;
                 }
 
-                if ((native.CommandSetEnabled2 & CyriLio.Acs.Native.CommandSetsEnabled2.AutomaticAcousticManagementEnabled) != CyriLio.Acs.Native.CommandSetsEnabled2.AutomaticAcousticManagementEnabled)
+                if ((native.CommandSetEnabled2 & CyriLio.Acs.Native.CommandSetsEnabled2.AutomaticAcousticManagement) != CyriLio.Acs.Native.CommandSetsEnabled2.AutomaticAcousticManagement)
                 {
                     valueStr = "Off";
                 }
@@ -647,30 +647,30 @@ public class BlockDeviceDetailsDataInfo : BaseSpecificItemDataInfo<BlockDeviceIn
                     case CyriLio.Acs.Native.AdvancedPowerManagementLevels.MaximumPerformance:
                         valueStr = "Maximum performance";
                         break;
-                    case CyriLio.Acs.Native.AdvancedPowerManagementLevels.IntermediateWithStandby:
+                    case CyriLio.Acs.Native.AdvancedPowerManagementLevels.IntermediatePowerManagementLevelsWithStandby:
                         valueStr = "Intermediate level with Standby";
                         break;
-                    case CyriLio.Acs.Native.AdvancedPowerManagementLevels.IntermediateWithNoStandby:
+                    case CyriLio.Acs.Native.AdvancedPowerManagementLevels.IntermediatePowerManagementLevelsWithoutStandby:
                         valueStr = "Intermediate Level with no Standby";
                         break;
-                    case CyriLio.Acs.Native.AdvancedPowerManagementLevels.MinimumWithStandby:
+                    case CyriLio.Acs.Native.AdvancedPowerManagementLevels.MinimumPowerConsumptionWithStandby:
                         valueStr = "Minimum level with standby";
                         break;
-                    case CyriLio.Acs.Native.AdvancedPowerManagementLevels.MinimumWithNoStandby: valueStr = "Minimum level with no standby"; break;
+                    case CyriLio.Acs.Native.AdvancedPowerManagementLevels.MinimumPowerConsumptionWithoutStandby: valueStr = "Minimum level with no standby"; break;
                 }
 
-                if ((native.CommandSetEnabled2 & CyriLio.Acs.Native.CommandSetsEnabled2.AdvancedPowerManagementEnabled) != CyriLio.Acs.Native.CommandSetsEnabled2.AdvancedPowerManagementEnabled)
+                if ((native.CommandSetEnabled2 & CyriLio.Acs.Native.CommandSetsEnabled2.AdvancedPowerManagement) != CyriLio.Acs.Native.CommandSetsEnabled2.AdvancedPowerManagement)
                 {
                     valueStr = "Off";
                 }
                 results.Add(DiskAttribute.Create((native.CommandSetSupported2 & CyriLio.Acs.Native.CommandSetsSupported2.AdvancedPowerManagement) == CyriLio.Acs.Native.CommandSetsSupported2.AdvancedPowerManagement, valueStr, falseValueCondition: null, falseValue: null, title: "Advanced Power Management", toolTipText: null));
-                results.Add(DiskAttribute.Create((native.CommandSetEnabled3 & CyriLio.Acs.Native.CommandSets3.IdleUnload) == CyriLio.Acs.Native.CommandSets3.IdleUnload, falseValue: null, falseValueCondition: null, title: "Idle and unload", toolTipText: null));
+                results.Add(DiskAttribute.Create((native.CommandSetEnabled3 & CyriLio.Acs.Native.CommandSets3.IdleImmediateWithUnload) == CyriLio.Acs.Native.CommandSets3.IdleImmediateWithUnload, falseValue: null, falseValueCondition: null, title: "Idle and unload", toolTipText: null));
                 valueStr = (native.SecurityStatus & CyriLio.Acs.Native.SecurityStatusFlags.SecurityEnabled) == CyriLio.Acs.Native.SecurityStatusFlags.SecurityEnabled ? "Enabled" : "Disabled";
-                results.Add(DiskAttribute.Create(((native.CommandSetSupported1 & CyriLio.Acs.Native.CommandSets1.SecurityEnabled) == CyriLio.Acs.Native.CommandSets1.SecurityEnabled) && ((native.SecurityStatus & CyriLio.Acs.Native.SecurityStatusFlags.Supported) == CyriLio.Acs.Native.SecurityStatusFlags.Supported), valueStr, falseValueCondition: null, falseValue: null, title: "Security", toolTipText: null));
+                results.Add(DiskAttribute.Create(((native.CommandSetSupported1 & CyriLio.Acs.Native.CommandSets1.SecurityMode) == CyriLio.Acs.Native.CommandSets1.SecurityMode) && ((native.SecurityStatus & CyriLio.Acs.Native.SecurityStatusFlags.SecuritySupported) == CyriLio.Acs.Native.SecurityStatusFlags.SecuritySupported), valueStr, falseValueCondition: null, falseValue: null, title: "Security", toolTipText: null));
                 valueStr = "";
                 // Free fall counts as supported only when it is both enabled and present in the
                 // supported set. A sensitivity of 0 means the vendor default.
-                bool freefallSupported = (((native.CommandSetEnabled2 & CyriLio.Acs.Native.CommandSetsEnabled2.FreeFallReportingControl) == CyriLio.Acs.Native.CommandSetsEnabled2.FreeFallReportingControl) && ((native.CommandSetSupported4 & CyriLio.Acs.Native.CommandSets4.FreeFallControl) == CyriLio.Acs.Native.CommandSets4.FreeFallControl));
+                bool freefallSupported = (((native.CommandSetEnabled4 & CyriLio.Acs.Native.CommandSets4.FreeFallControl) == CyriLio.Acs.Native.CommandSets4.FreeFallControl) && ((native.CommandSetSupported4 & CyriLio.Acs.Native.CommandSets4.FreeFallControl) == CyriLio.Acs.Native.CommandSets4.FreeFallControl));
                 if (freefallSupported)
                 {
                     if (native.FreeFallControlSensitivity == 0)
@@ -682,12 +682,12 @@ public class BlockDeviceDetailsDataInfo : BaseSpecificItemDataInfo<BlockDeviceIn
                 valueStr = "";
                 // The NV cache size string is shared by the next two rows, so both show "?" when
                 // the NV cache is not supported.
-                if ((native.NvCacheCapabilities & CyriLio.Acs.Native.NvCacheCapabilitiesFlags.Supported) == CyriLio.Acs.Native.NvCacheCapabilitiesFlags.Supported)
+                if ((native.NvCacheCapabilities & CyriLio.Acs.Native.NvCacheCapabilitiesFlags.NvCacheFeatureEnabled) == CyriLio.Acs.Native.NvCacheCapabilitiesFlags.NvCacheFeatureEnabled)
                 {
                     valueStr = native.NvCacheSizeInLogicalBlocks + " logical blocks";
                 }
-                results.Add(DiskAttribute.Create((native.CommandSetEnabled1 & CyriLio.Acs.Native.CommandSets1.ReadLookAheadEnabled) == CyriLio.Acs.Native.CommandSets1.ReadLookAheadEnabled, valueStr, String.IsNullOrEmpty(valueStr), falseValue: null, title: "Read look ahead", toolTipText: null));
-                results.Add(DiskAttribute.Create((native.CommandSetEnabled1 & CyriLio.Acs.Native.CommandSets1.WriteCacheEnabled) == CyriLio.Acs.Native.CommandSets1.WriteCacheEnabled, valueStr, String.IsNullOrEmpty(valueStr), falseValue: null, title: "Volatile write cache", toolTipText: null));
+                results.Add(DiskAttribute.Create((native.CommandSetEnabled1 & CyriLio.Acs.Native.CommandSets1.LookAhead) == CyriLio.Acs.Native.CommandSets1.LookAhead, valueStr, String.IsNullOrEmpty(valueStr), falseValue: null, title: "Read look ahead", toolTipText: null));
+                results.Add(DiskAttribute.Create((native.CommandSetEnabled1 & CyriLio.Acs.Native.CommandSets1.WriteCache) == CyriLio.Acs.Native.CommandSets1.WriteCache, valueStr, String.IsNullOrEmpty(valueStr), falseValue: null, title: "Volatile write cache", toolTipText: null));
 
                 return results;
             }
@@ -718,7 +718,7 @@ public class BlockDeviceDetailsDataInfo : BaseSpecificItemDataInfo<BlockDeviceIn
                 var ataId = Item.GetAcsIdentifyDevice();
                 var enabledStr = "";
                 if (ataId != null)
-                    enabledStr = (ataId.Native.CommandSetEnabled1 & CyriLio.Acs.Native.CommandSets1.SmartEnabled) == CyriLio.Acs.Native.CommandSets1.SmartEnabled ? "Enabled" : "Disabled";
+                    enabledStr = (ataId.Native.CommandSetEnabled1 & CyriLio.Acs.Native.CommandSets1.Smart) == CyriLio.Acs.Native.CommandSets1.Smart ? "Enabled" : "Disabled";
 
                 results.Add(DiskAttribute.Create(true, enabledStr, falseValue: null, falseValueCondition: null, title: "SMART", toolTipText: null));
 
@@ -729,14 +729,14 @@ public class BlockDeviceDetailsDataInfo : BaseSpecificItemDataInfo<BlockDeviceIn
                 // SMART caps
                 bool selfTestsSupported = (data.Value.OfflineDataCollectionCapability & OfflineDataCollectionCapabilities.SelfTest) == OfflineDataCollectionCapabilities.SelfTest;
                 bool extendedSelfTestsSupported = (data.Value.OfflineDataCollectionCapability & OfflineDataCollectionCapabilities.SelfTest) == OfflineDataCollectionCapabilities.SelfTest;
-                bool conveyanceTestsSupported = (data.Value.OfflineDataCollectionCapability & OfflineDataCollectionCapabilities.ConveyanceTest) == OfflineDataCollectionCapabilities.ConveyanceTest;
-                bool selectiveTestsSupported = (data.Value.OfflineDataCollectionCapability & OfflineDataCollectionCapabilities.SelectiveTest) == OfflineDataCollectionCapabilities.SelectiveTest;
+                bool conveyanceTestsSupported = (data.Value.OfflineDataCollectionCapability & OfflineDataCollectionCapabilities.ConveyanceSelfTest) == OfflineDataCollectionCapabilities.ConveyanceSelfTest;
+                bool selectiveTestsSupported = (data.Value.OfflineDataCollectionCapability & OfflineDataCollectionCapabilities.SelectiveSelfTest) == OfflineDataCollectionCapabilities.SelectiveSelfTest;
 
                 // Unlisted execution status values leave the text empty.
                 String valueStr = "";
                 switch (data.Value.SelfTestExecutionStatus)
                 {
-                    case SelfTestExecutionStatusValues.SelfTestAbortedByHost:
+                    case SelfTestExecutionStatusValues.AbortedByHost:
                         valueStr = "Aborted";
                         break;
 
@@ -752,27 +752,27 @@ public class BlockDeviceDetailsDataInfo : BaseSpecificItemDataInfo<BlockDeviceIn
                         valueStr = "Servo element failure";
                         break;
 
-                    case SelfTestExecutionStatusValues.CompletedWithUnknownElementFailure:
+                    case SelfTestExecutionStatusValues.CompletedWithUnknownTestElementFailure:
                         valueStr = "Unknown element failure";
                         break;
 
-                    case SelfTestExecutionStatusValues.CompletedWithHandlingDamage:
+                    case SelfTestExecutionStatusValues.CompletedWithTestElementFailureAndHandlingDamage:
                         valueStr = "Handling damage";
                         break;
 
-                    case SelfTestExecutionStatusValues.FatalErrorOrUnknownErrorAborted:
+                    case SelfTestExecutionStatusValues.FatalErrorTestAborted:
                         valueStr = "Fatal error, aborted";
                         break;
 
-                    case SelfTestExecutionStatusValues.SelfTestInProgress:
+                    case SelfTestExecutionStatusValues.InProgress:
                         valueStr = "In progress";
                         break;
 
-                    case SelfTestExecutionStatusValues.SelfTestInterruptedByHardwareOrSoftwareReset:
+                    case SelfTestExecutionStatusValues.InterruptedWithHardwareSoftwareReset:
                         valueStr = "Hardware / software reset";
                         break;
 
-                    case SelfTestExecutionStatusValues.NoSelfTestExecuted:
+                    case SelfTestExecutionStatusValues.PreviousCompletedNoErorrOrNoTestRun:
                         valueStr = "No error / no test run";
                         break;
                 }
@@ -785,15 +785,15 @@ public class BlockDeviceDetailsDataInfo : BaseSpecificItemDataInfo<BlockDeviceIn
                 valueStr = "";
                 switch (data.Value.OfflineDataCollectionStatus)
                 {
-                    case CyriLio.Smart.OfflineDataCollectionStatusFlags.Aborted:
+                    case CyriLio.Smart.OfflineDataCollectionStatusFlags.AbortedByDeviceWithFatalError:
                         valueStr = "Aborted, fatal error";
                         break;
 
-                    case CyriLio.Smart.OfflineDataCollectionStatusFlags.AbortedByHost:
+                    case CyriLio.Smart.OfflineDataCollectionStatusFlags.AbortedByInterruptingCommand:
                         valueStr = "Aborted, interrupted by command";
                         break;
 
-                    case CyriLio.Smart.OfflineDataCollectionStatusFlags.Completed:
+                    case CyriLio.Smart.OfflineDataCollectionStatusFlags.CompletedWithoutError:
                         valueStr = "Completed, no error";
                         break;
 
@@ -803,16 +803,16 @@ public class BlockDeviceDetailsDataInfo : BaseSpecificItemDataInfo<BlockDeviceIn
                         valueStr = "In progress, " + (100 - data.Value.SelfTestPercentRemaining) + "% complete";
                         break;
 
-                    case CyriLio.Smart.OfflineDataCollectionStatusFlags.NeverStarted:
+                    case CyriLio.Smart.OfflineDataCollectionStatusFlags.NeverStartted:
                         valueStr = "Never started";
                         break;
 
-                    case CyriLio.Smart.OfflineDataCollectionStatusFlags.Suspended:
+                    case CyriLio.Smart.OfflineDataCollectionStatusFlags.SuspendedByInterruptingCommand:
                         valueStr = "Suspended, interrupted by command";
                         break;
                 }
 
-                results.Add(DiskAttribute.Create(((data.Value.OfflineDataCollectionCapability & OfflineDataCollectionCapabilities.AutomaticTestSupported) == OfflineDataCollectionCapabilities.AutomaticTestSupported) && (data.Value.OfflineDataCollectionCapability & OfflineDataCollectionCapabilities.AutomaticOffllineSupported) != OfflineDataCollectionCapabilities.AutomaticOffllineSupported, valueStr, falseValueCondition: null, falseValue: null, title: "SMART offline scan", toolTipText: null));
+                results.Add(DiskAttribute.Create(((data.Value.OfflineDataCollectionCapability & OfflineDataCollectionCapabilities.OffLineReadScanning) == OfflineDataCollectionCapabilities.OffLineReadScanning) && (data.Value.OfflineDataCollectionCapability & OfflineDataCollectionCapabilities.Vendor1) != OfflineDataCollectionCapabilities.Vendor1, valueStr, falseValueCondition: null, falseValue: null, title: "SMART offline scan", toolTipText: null));
 
                 return results;
             }
@@ -840,12 +840,12 @@ public class BlockDeviceDetailsDataInfo : BaseSpecificItemDataInfo<BlockDeviceIn
                 if (ata == null)
                     return results;
 
-                results.Add(DiskAttribute.Create((ata.Native.SctCommandTransport & CyriLio.Acs.Native.SctCommandTransportFlags.Supported) == CyriLio.Acs.Native.SctCommandTransportFlags.Supported, falseValue: null, falseValueCondition: null, title: "SCT command transport", toolTipText: null));
-                results.Add(DiskAttribute.Create((ata.Native.SctCommandTransport & CyriLio.Acs.Native.SctCommandTransportFlags.SctDataTables) == CyriLio.Acs.Native.SctCommandTransportFlags.SctDataTables, falseValue: null, falseValueCondition: null, title: "SCT data tables", toolTipText: null));
-                results.Add(DiskAttribute.Create((ata.Native.SctCommandTransport & CyriLio.Acs.Native.SctCommandTransportFlags.ErrorRecoveryControl) == CyriLio.Acs.Native.SctCommandTransportFlags.ErrorRecoveryControl, falseValue: null, falseValueCondition: null, title: "SCT error recovery control", toolTipText: null));
-                results.Add(DiskAttribute.Create((ata.Native.SctCommandTransport & CyriLio.Acs.Native.SctCommandTransportFlags.FeatureControl) == CyriLio.Acs.Native.SctCommandTransportFlags.FeatureControl, falseValue: null, falseValueCondition: null, title: "SCT feature control", toolTipText: null));
-                results.Add(DiskAttribute.Create((ata.Native.SctCommandTransport & CyriLio.Acs.Native.SctCommandTransportFlags.LongSectorAccess) == CyriLio.Acs.Native.SctCommandTransportFlags.LongSectorAccess, falseValue: null, falseValueCondition: null, title: "SCT long sector access", toolTipText: null));
-                results.Add(DiskAttribute.Create((ata.Native.SctCommandTransport & CyriLio.Acs.Native.SctCommandTransportFlags.WriteSame) == CyriLio.Acs.Native.SctCommandTransportFlags.WriteSame, falseValue: null, falseValueCondition: null, title: "SCT write same", toolTipText: null));
+                results.Add(DiskAttribute.Create((ata.Native.SctCommandTransport & CyriLio.Acs.Native.SctCommandTransportFlags.SctCommandTransport) == CyriLio.Acs.Native.SctCommandTransportFlags.SctCommandTransport, falseValue: null, falseValueCondition: null, title: "SCT command transport", toolTipText: null));
+                results.Add(DiskAttribute.Create((ata.Native.SctCommandTransport & CyriLio.Acs.Native.SctCommandTransportFlags.SctCommandTransportDataTables) == CyriLio.Acs.Native.SctCommandTransportFlags.SctCommandTransportDataTables, falseValue: null, falseValueCondition: null, title: "SCT data tables", toolTipText: null));
+                results.Add(DiskAttribute.Create((ata.Native.SctCommandTransport & CyriLio.Acs.Native.SctCommandTransportFlags.SctCommandTransportErrorRecoveryControl) == CyriLio.Acs.Native.SctCommandTransportFlags.SctCommandTransportErrorRecoveryControl, falseValue: null, falseValueCondition: null, title: "SCT error recovery control", toolTipText: null));
+                results.Add(DiskAttribute.Create((ata.Native.SctCommandTransport & CyriLio.Acs.Native.SctCommandTransportFlags.SctCommandTransportFeatureControl) == CyriLio.Acs.Native.SctCommandTransportFlags.SctCommandTransportFeatureControl, falseValue: null, falseValueCondition: null, title: "SCT feature control", toolTipText: null));
+                results.Add(DiskAttribute.Create((ata.Native.SctCommandTransport & CyriLio.Acs.Native.SctCommandTransportFlags.SctCommandTransportLongSectorAccess) == CyriLio.Acs.Native.SctCommandTransportFlags.SctCommandTransportLongSectorAccess, falseValue: null, falseValueCondition: null, title: "SCT long sector access", toolTipText: null));
+                results.Add(DiskAttribute.Create((ata.Native.SctCommandTransport & CyriLio.Acs.Native.SctCommandTransportFlags.SctCommandTransportWriteSame) == CyriLio.Acs.Native.SctCommandTransportFlags.SctCommandTransportWriteSame, falseValue: null, falseValueCondition: null, title: "SCT write same", toolTipText: null));
 
                 return results;
             }
@@ -915,24 +915,24 @@ public class BlockDeviceDetailsDataInfo : BaseSpecificItemDataInfo<BlockDeviceIn
                     return results;
 
                 // Controller Multi-Path I/O and Namespace Sharing Capabilities
-                results.Add(DiskAttribute.Create(ctrl.ControllerMultiPathIoAndNamespaceSharingCapabilities.HasFlag(ControllerIdentifyInfo.ControllerMultiPathIoAndNamespaceSharingCapabilitiesEnum.ControllerAssociatedWithSrIovVirtualFunction), falseValue: null, falseValueCondition: null, title: "Controller is associated with an SR-IOV Virtual Function", toolTipText: "If set, then the controller is associated with an SR-IOV Virtual Function. If cleared, then the controller is associated with a PCI Function or a Fabrics connection."));
-                results.Add(DiskAttribute.Create(ctrl.ControllerMultiPathIoAndNamespaceSharingCapabilities.HasFlag(ControllerIdentifyInfo.ControllerMultiPathIoAndNamespaceSharingCapabilitiesEnum.SubsystemMayContainMultipleControllers), falseValue: null, falseValueCondition: null, title: "NVM subsystem may contain two or more controllers", toolTipText: "If set, then the NVM subsystem may contain two or more controllers. If cleared, then the NVM subsystem contains only a single controller. An NVM subsystem that contains multiple controllers may be used by multiple hosts, or may provide multiple paths for a single host."));
-                results.Add(DiskAttribute.Create(ctrl.ControllerMultiPathIoAndNamespaceSharingCapabilities.HasFlag(ControllerIdentifyInfo.ControllerMultiPathIoAndNamespaceSharingCapabilitiesEnum.SubsystemMayContainMultipleNvmSubsystemPorts), falseValue: null, falseValueCondition: null, title: "NVM subsystem may contain more than one NVM subsystem port", toolTipText: "If set, then the NVM subsystem may contain more than one NVM subsystem port. If cleared, then the NVM subsystem contains only a single NVM subsystem port."));
+                results.Add(DiskAttribute.Create(ctrl.ControllerMultiPathIoAndNamespaceSharingCapabilities.HasFlag(ControllerIdentifyInfo.ControllerMultiPathIoAndNamespaceSharingCapabilitiesEnum.ControllerIsAssociatedWithSrIovVirtualFunction), falseValue: null, falseValueCondition: null, title: "Controller is associated with an SR-IOV Virtual Function", toolTipText: "If set, then the controller is associated with an SR-IOV Virtual Function. If cleared, then the controller is associated with a PCI Function or a Fabrics connection."));
+                results.Add(DiskAttribute.Create(ctrl.ControllerMultiPathIoAndNamespaceSharingCapabilities.HasFlag(ControllerIdentifyInfo.ControllerMultiPathIoAndNamespaceSharingCapabilitiesEnum.NvmSubsystemMayContainTwoOrMoreControllers), falseValue: null, falseValueCondition: null, title: "NVM subsystem may contain two or more controllers", toolTipText: "If set, then the NVM subsystem may contain two or more controllers. If cleared, then the NVM subsystem contains only a single controller. An NVM subsystem that contains multiple controllers may be used by multiple hosts, or may provide multiple paths for a single host."));
+                results.Add(DiskAttribute.Create(ctrl.ControllerMultiPathIoAndNamespaceSharingCapabilities.HasFlag(ControllerIdentifyInfo.ControllerMultiPathIoAndNamespaceSharingCapabilitiesEnum.NvmSubsystemMayContainMoreThanOneNvmSubsystemPort), falseValue: null, falseValueCondition: null, title: "NVM subsystem may contain more than one NVM subsystem port", toolTipText: "If set, then the NVM subsystem may contain more than one NVM subsystem port. If cleared, then the NVM subsystem contains only a single NVM subsystem port."));
 
                 // Optional Asynchronous Events Supported
-                results.Add(DiskAttribute.Create(ctrl.OptionalAsynchronousEventsSupported.HasFlag(ControllerIdentifyInfo.OptionalAsynchronousEventsSupportedEnum.SupportsFirmwareActivationNotices), falseValue: null, falseValueCondition: null, title: "Controller supports sending Firmware Activation Notices", toolTipText: "If set, the controller supports sending Firmware Activation Notices. If cleared, then the controller does not support the Firmware Activation Notices event."));
-                results.Add(DiskAttribute.Create(ctrl.OptionalAsynchronousEventsSupported.HasFlag(ControllerIdentifyInfo.OptionalAsynchronousEventsSupportedEnum.SupportsNamespaceAttributeNotices), falseValue: null, falseValueCondition: null, title: "Controller supports sending Namespace Attribute Notices", toolTipText: "If set, the controller supports sending Namespace Attribute Notices and the associated Changed Namespace List log page. If cleared, then the controller does not support the Namespace Attribute Notices event for the associated Changed Namespace List log page."));
+                results.Add(DiskAttribute.Create(ctrl.OptionalAsynchronousEventsSupported.HasFlag(ControllerIdentifyInfo.OptionalAsynchronousEventsSupportedEnum.FirmwareActivationNotices), falseValue: null, falseValueCondition: null, title: "Controller supports sending Firmware Activation Notices", toolTipText: "If set, the controller supports sending Firmware Activation Notices. If cleared, then the controller does not support the Firmware Activation Notices event."));
+                results.Add(DiskAttribute.Create(ctrl.OptionalAsynchronousEventsSupported.HasFlag(ControllerIdentifyInfo.OptionalAsynchronousEventsSupportedEnum.NamespaceAttributeNotices), falseValue: null, falseValueCondition: null, title: "Controller supports sending Namespace Attribute Notices", toolTipText: "If set, the controller supports sending Namespace Attribute Notices and the associated Changed Namespace List log page. If cleared, then the controller does not support the Namespace Attribute Notices event for the associated Changed Namespace List log page."));
 
                 // Controller Attributes
-                results.Add(DiskAttribute.Create(ctrl.ControllerAttributes.HasFlag(ControllerIdentifyInfo.ControllerAttributesEnum.SupportsNonOperationalPowerStatePermissiveMode), falseValue: null, falseValueCondition: null, title: "Non-operational power state permissive mode", toolTipText: "If set, then the controller supports host control of whether the controller may temporarily exceed the power of a non-operational power state for the purpose of executing controller initiated background operations in a non-operational power state (i.e., Non-Operational Power State Permissive Mode supported). If cleared, then the controller does not support host control of whether the controller may exceed the power of a nonoperational state for the purpose of executing controller initiated background operations in a non-operational state (i.e., Non-Operational Power State Permissive Mode not supported)."));
-                results.Add(DiskAttribute.Create(ctrl.ControllerAttributes.HasFlag(ControllerIdentifyInfo.ControllerAttributesEnum.Supports128bitHostIdentifier), falseValue: null, falseValueCondition: null, title: "128-bit host identifier", toolTipText: "If set, then the controller supports a 128-bit Host Identifier. If cleared, then the controller does not support a 128-bit Host Identifier."));
+                results.Add(DiskAttribute.Create(ctrl.ControllerAttributes.HasFlag(ControllerIdentifyInfo.ControllerAttributesEnum.NonOperationalPowerStatePermissiveMode), falseValue: null, falseValueCondition: null, title: "Non-operational power state permissive mode", toolTipText: "If set, then the controller supports host control of whether the controller may temporarily exceed the power of a non-operational power state for the purpose of executing controller initiated background operations in a non-operational power state (i.e., Non-Operational Power State Permissive Mode supported). If cleared, then the controller does not support host control of whether the controller may exceed the power of a nonoperational state for the purpose of executing controller initiated background operations in a non-operational state (i.e., Non-Operational Power State Permissive Mode not supported)."));
+                results.Add(DiskAttribute.Create(ctrl.ControllerAttributes.HasFlag(ControllerIdentifyInfo.ControllerAttributesEnum.A128BitHostIdentifier), falseValue: null, falseValueCondition: null, title: "128-bit host identifier", toolTipText: "If set, then the controller supports a 128-bit Host Identifier. If cleared, then the controller does not support a 128-bit Host Identifier."));
 
                 // Optional Admin Command Support
-                results.Add(DiskAttribute.Create(ctrl.OptionalAdminCommandSupport.HasFlag(ControllerIdentifyInfo.OptionalAdminCommandSupportEnum.SupportsDoorbellBufferConfig), falseValue: null, falseValueCondition: null, title: "Controller supports the Doorbell Buffer Config command", toolTipText: "If set, then the controller supports the Doorbell Buffer Config command. If cleared, then the controller does not support the Doorbell Buffer Config command."));
-                results.Add(DiskAttribute.Create(ctrl.OptionalAdminCommandSupport.HasFlag(ControllerIdentifyInfo.OptionalAdminCommandSupportEnum.SupportsVirtualizationManagement), falseValue: null, falseValueCondition: null, title: "Controller supports the Virtualization Management command", toolTipText: "If set, then the controller supports the Virtualization Management command. If cleared, then the controller does not support the Virtualization Management command."));
-                results.Add(DiskAttribute.Create(ctrl.OptionalAdminCommandSupport.HasFlag(ControllerIdentifyInfo.OptionalAdminCommandSupportEnum.SupportsNvmeMiSendReceive), falseValue: null, falseValueCondition: null, title: "Controller supports the NVMe-MI Send and NVMe-MI Receive commands", toolTipText: "If set, then the controller supports the NVMe-MI Send and NVMe-MI Receive commands. If cleared, then the controller does not support the NVMeMI Send and NVMe-MI Receive commands."));
-                results.Add(DiskAttribute.Create(ctrl.OptionalAdminCommandSupport.HasFlag(ControllerIdentifyInfo.OptionalAdminCommandSupportEnum.SupportsDirectives), falseValue: null, falseValueCondition: null, title: "Controller supports Directives", toolTipText: "If set, then the controller supports Directives. If cleared, then the controller does not support Directives. A controller that supports Directives shall support the Directive Send and Directive Receive commands."));
-                results.Add(DiskAttribute.Create(ctrl.OptionalAdminCommandSupport.HasFlag(ControllerIdentifyInfo.OptionalAdminCommandSupportEnum.SupportsDeviceSelfTest), falseValue: null, falseValueCondition: null, title: "Controller supports the Device Self-test command", toolTipText: "If set, then the controller supports the Device Self-test command. If cleared, then the controller does not support the Device Self-test command."));
+                results.Add(DiskAttribute.Create(ctrl.OptionalAdminCommandSupport.HasFlag(ControllerIdentifyInfo.OptionalAdminCommandSupportEnum.DoorbellBufferConfigCommand), falseValue: null, falseValueCondition: null, title: "Controller supports the Doorbell Buffer Config command", toolTipText: "If set, then the controller supports the Doorbell Buffer Config command. If cleared, then the controller does not support the Doorbell Buffer Config command."));
+                results.Add(DiskAttribute.Create(ctrl.OptionalAdminCommandSupport.HasFlag(ControllerIdentifyInfo.OptionalAdminCommandSupportEnum.VirtualizationManagementCommand), falseValue: null, falseValueCondition: null, title: "Controller supports the Virtualization Management command", toolTipText: "If set, then the controller supports the Virtualization Management command. If cleared, then the controller does not support the Virtualization Management command."));
+                results.Add(DiskAttribute.Create(ctrl.OptionalAdminCommandSupport.HasFlag(ControllerIdentifyInfo.OptionalAdminCommandSupportEnum.NVMe_MISendAndNVMe_MIReceiveCommands), falseValue: null, falseValueCondition: null, title: "Controller supports the NVMe-MI Send and NVMe-MI Receive commands", toolTipText: "If set, then the controller supports the NVMe-MI Send and NVMe-MI Receive commands. If cleared, then the controller does not support the NVMeMI Send and NVMe-MI Receive commands."));
+                results.Add(DiskAttribute.Create(ctrl.OptionalAdminCommandSupport.HasFlag(ControllerIdentifyInfo.OptionalAdminCommandSupportEnum.Directives), falseValue: null, falseValueCondition: null, title: "Controller supports Directives", toolTipText: "If set, then the controller supports Directives. If cleared, then the controller does not support Directives. A controller that supports Directives shall support the Directive Send and Directive Receive commands."));
+                results.Add(DiskAttribute.Create(ctrl.OptionalAdminCommandSupport.HasFlag(ControllerIdentifyInfo.OptionalAdminCommandSupportEnum.DeviceSelfTestCommand), falseValue: null, falseValueCondition: null, title: "Controller supports the Device Self-test command", toolTipText: "If set, then the controller supports the Device Self-test command. If cleared, then the controller does not support the Device Self-test command."));
 
                 // Optional fields are added only when present, so the row count varies by
                 // controller.
@@ -940,9 +940,9 @@ public class BlockDeviceDetailsDataInfo : BaseSpecificItemDataInfo<BlockDeviceIn
                     results.Add(DiskAttribute.Create("Extended device self-test time", $"{ctrl.ExtendedDeviceSelfTestTime}", toolTipText: "This field indicates the nominal amount of time (in one minute units) that the controller takes to complete an extended device self-test operation when in power state 0."));
 
                 if (ctrl.DeviceSelfTestOption != null)
-                    results.Add(DiskAttribute.Create(ctrl.DeviceSelfTestOption == ControllerIdentifyInfo.DeviceSelfTestOptionEnum.DeviceMayHandleOneDeviceSelfTestOperationAtATime, falseValue: null, falseValueCondition: null, title: "One device self-test operation per NVM subsystem", toolTipText: "If set, then the NVM subsystem supports only one device self-test operation in progress at a time. If cleared, then the NVM subsystem supports one device self-test operation per controller at a time."));
+                    results.Add(DiskAttribute.Create(ctrl.DeviceSelfTestOption == ControllerIdentifyInfo.DeviceSelfTestOptionEnum.OneDeviceSelfTestOperationInProgressAtATime, falseValue: null, falseValueCondition: null, title: "One device self-test operation per NVM subsystem", toolTipText: "If set, then the NVM subsystem supports only one device self-test operation in progress at a time. If cleared, then the NVM subsystem supports one device self-test operation per controller at a time."));
 
-                results.Add(DiskAttribute.Create(ctrl.OptionalAdminCommandSupport.HasFlag(ControllerIdentifyInfo.OptionalAdminCommandSupportEnum.SupportsNamespaceManagement), falseValue: null, falseValueCondition: null, title: "Controller supports the Namespace Management / Attachment commands", toolTipText: "If set, then the controller supports the Namespace Management and Namespace Attachment commands. If cleared, then the controller does not support the Namespace Management and Namespace Attachment commands."));
+                results.Add(DiskAttribute.Create(ctrl.OptionalAdminCommandSupport.HasFlag(ControllerIdentifyInfo.OptionalAdminCommandSupportEnum.NamespaceManagementAndNamespaceAttachmentCommands), falseValue: null, falseValueCondition: null, title: "Controller supports the Namespace Management / Attachment commands", toolTipText: "If set, then the controller supports the Namespace Management and Namespace Attachment commands. If cleared, then the controller does not support the Namespace Management and Namespace Attachment commands."));
 
                 if (ctrl.TotalNvmCapacity != null)
                     results.Add(DiskAttribute.Create("Total NVM capacity", $"{ctrl.TotalNvmCapacity:#,0} B", toolTipText: "This field indicates the total NVM capacity in the NVM subsystem. The value is in bytes. This field shall be supported if Namespace Management and Namespace Attachment commands are supported."));
@@ -951,40 +951,40 @@ public class BlockDeviceDetailsDataInfo : BaseSpecificItemDataInfo<BlockDeviceIn
                     results.Add(DiskAttribute.Create("Unallocated NVM capacity", $"{ctrl.UnallocatedNvmCapacity:#,0} B", toolTipText: "This field indicates the unallocated NVM capacity in the NVM subsystem. The value is in bytes. This field shall be supported if Namespace Management and Namespace Attachment commands are supported."));
 
                 results.Add(DiskAttribute.Create("Number of namespaces", $"{ctrl.NumberOfNamespaces}", ctrl.NumberOfNamespaces == 0, falseValue: "Not supported", toolTipText: "This field defines the maximum number of namespaces supported by the controller. This field also represents the maximum value of a valid NSID for the controller."));
-                results.Add(DiskAttribute.Create(ctrl.OptionalAdminCommandSupport.HasFlag(ControllerIdentifyInfo.OptionalAdminCommandSupportEnum.SupportsFirmwareCommit), falseValue: null, falseValueCondition: null, title: "Controller supports the Firmware Commit / Image Download commands", toolTipText: "If set, then the controller supports the Firmware Commit and Firmware Image Download commands. If cleared, then the controller does not support the Firmware Commit and Firmware Image Download commands."));
-                results.Add(DiskAttribute.Create(ctrl.OptionalAdminCommandSupport.HasFlag(ControllerIdentifyInfo.OptionalAdminCommandSupportEnum.SupportsFormatNvm), falseValue: null, falseValueCondition: null, title: "Controller supports the Format NVM command", toolTipText: "If set, then the controller supports the Format NVM command. If cleared, then the controller does not support the Format NVM command."));
-                results.Add(DiskAttribute.Create(ctrl.OptionalAdminCommandSupport.HasFlag(ControllerIdentifyInfo.OptionalAdminCommandSupportEnum.SupportsSecuritySendReceive), falseValue: null, falseValueCondition: null, title: "Controller supports the Security Send / Receive commands", toolTipText: "If set, then the controller supports the Security Send and Security Receive commands. If cleared, then the controller does not support the Security Send and Security Receive commands."));
+                results.Add(DiskAttribute.Create(ctrl.OptionalAdminCommandSupport.HasFlag(ControllerIdentifyInfo.OptionalAdminCommandSupportEnum.FirmwareCommitAndFirmwareImageDownloadCommands), falseValue: null, falseValueCondition: null, title: "Controller supports the Firmware Commit / Image Download commands", toolTipText: "If set, then the controller supports the Firmware Commit and Firmware Image Download commands. If cleared, then the controller does not support the Firmware Commit and Firmware Image Download commands."));
+                results.Add(DiskAttribute.Create(ctrl.OptionalAdminCommandSupport.HasFlag(ControllerIdentifyInfo.OptionalAdminCommandSupportEnum.FormatNvmCommand), falseValue: null, falseValueCondition: null, title: "Controller supports the Format NVM command", toolTipText: "If set, then the controller supports the Format NVM command. If cleared, then the controller does not support the Format NVM command."));
+                results.Add(DiskAttribute.Create(ctrl.OptionalAdminCommandSupport.HasFlag(ControllerIdentifyInfo.OptionalAdminCommandSupportEnum.SecuritySendAndSecurityReceiveCommands), falseValue: null, falseValueCondition: null, title: "Controller supports the Security Send / Receive commands", toolTipText: "If set, then the controller supports the Security Send and Security Receive commands. If cleared, then the controller does not support the Security Send and Security Receive commands."));
 
-                results.Add(DiskAttribute.Create(ctrl.FirmwareUpdates.HasFlag(ControllerIdentifyInfo.FirmwareUpdatesEnum.FirmwareActivationWithoutReset), falseValue: null, falseValueCondition: null, title: "Controller supports firmware activation without a reset", toolTipText: "If set, indicates that the controller supports firmware activation without a reset. If cleared, then the controller requires a reset for firmware to be activated."));
+                results.Add(DiskAttribute.Create(ctrl.FirmwareUpdates.HasFlag(ControllerIdentifyInfo.FirmwareUpdatesEnum.FirmwareActivationWithoutAReset), falseValue: null, falseValueCondition: null, title: "Controller supports firmware activation without a reset", toolTipText: "If set, indicates that the controller supports firmware activation without a reset. If cleared, then the controller requires a reset for firmware to be activated."));
                 results.Add(DiskAttribute.Create("Firmware slot count", $"{ctrl.FirmwareSlotCount:#,0}", toolTipText: "This field indicate the number of firmware slots that the controller supports. This field shall specify a value between one and seven, indicating that at least one firmware slot is supported and up to seven maximum. This corresponds to firmware slots 1 through 7."));
-                results.Add(DiskAttribute.Create(ctrl.FirmwareUpdates.HasFlag(ControllerIdentifyInfo.FirmwareUpdatesEnum.Slot1IsReadOnly), falseValue: null, falseValueCondition: null, title: "Firmware slot 1 is read only", toolTipText: "If set, indicates that the first firmware slot (slot 1) is read only. If cleared, then the first firmware slot (slot 1) is read/write. Implementations may choose to have a baseline read only firmware image."));
+                results.Add(DiskAttribute.Create(ctrl.FirmwareUpdates.HasFlag(ControllerIdentifyInfo.FirmwareUpdatesEnum.FirstFirmwareSlot1IsReadOnly), falseValue: null, falseValueCondition: null, title: "Firmware slot 1 is read only", toolTipText: "If set, indicates that the first firmware slot (slot 1) is read only. If cleared, then the first firmware slot (slot 1) is read/write. Implementations may choose to have a baseline read only firmware image."));
 
                 string firmwareUpdateGranularityHuman = "This field indicates the minimum granularity and alignment of the data provided in the Firmware Image Download command. If the data in the Firmware Image Download command does not conform to these granularity and alignment requirements, the firmware update may fail. For the broadest interoperability with software, it is recommended that the controller set this value to the lowest value possible.";
                 switch (ctrl.FirmwareUpdateGranularityOptions)
                 {
-                    case ControllerIdentifyInfo.FirmwareUpdateGranularityOptionsEnum.NoInformation:
+                    case ControllerIdentifyInfo.FirmwareUpdateGranularityOptionsEnum.NoInformationProvided:
                         results.Add(DiskAttribute.Create("Firmware update granularity", "No information", toolTipText: firmwareUpdateGranularityHuman));
                         break;
-                    case ControllerIdentifyInfo.FirmwareUpdateGranularityOptionsEnum.NoSizeRestriction:
+                    case ControllerIdentifyInfo.FirmwareUpdateGranularityOptionsEnum.NoRestriction:
                         results.Add(DiskAttribute.Create("Firmware update granularity", "No restriction", toolTipText: firmwareUpdateGranularityHuman));
                         break;
-                    case ControllerIdentifyInfo.FirmwareUpdateGranularityOptionsEnum.ValueRepresentsSizeGranularity:
+                    case ControllerIdentifyInfo.FirmwareUpdateGranularityOptionsEnum.GranularityInformationProvided:
                         results.Add(DiskAttribute.Create("Firmware update granularity", $"{ctrl.FirmwareUpdateGranularity:#,0} B", ctrl.FirmwareUpdateGranularity == null, falseValue: "Not defined", toolTipText: firmwareUpdateGranularityHuman));
                         break;
                 }
 
-                results.Add(DiskAttribute.Create(ctrl.LogPageAttributes.HasFlag(ControllerIdentifyInfo.LogPageAttributesEnum.SupportsTelemetryLogPages), falseValue: null, falseValueCondition: null, title: "Controller supports Telemetry log pages", toolTipText: "If set, then the controller supports the Telemetry Host-Initiated and Telemetry Controller-Initiated log pages and sending Telemetry Log Notices. If cleared, then the controller does not support the Telemetry Host-Initiated and Telemetry Controller-Initiated log pages and Telemetry Log Notice events."));
+                results.Add(DiskAttribute.Create(ctrl.LogPageAttributes.HasFlag(ControllerIdentifyInfo.LogPageAttributesEnum.SupportsTelemetryHostInitiatedAndTelemetryControllerInitiatedLogPagesAndSendingTelemetryLogNotices), falseValue: null, falseValueCondition: null, title: "Controller supports Telemetry log pages", toolTipText: "If set, then the controller supports the Telemetry Host-Initiated and Telemetry Controller-Initiated log pages and sending Telemetry Log Notices. If cleared, then the controller does not support the Telemetry Host-Initiated and Telemetry Controller-Initiated log pages and Telemetry Log Notice events."));
                 results.Add(DiskAttribute.Create(ctrl.LogPageAttributes.HasFlag(ControllerIdentifyInfo.LogPageAttributesEnum.SupportsExtendedDataForGetLogPage), falseValue: null, falseValueCondition: null, title: "Controller supports extended data for Get Log Page", toolTipText: "If set, then the controller supports extended data for Get Log Page. If cleared, then the controller does not support extended data for Get Log Page."));
                 results.Add(DiskAttribute.Create(ctrl.LogPageAttributes.HasFlag(ControllerIdentifyInfo.LogPageAttributesEnum.SupportsCommandsSupportedAndEffectsLogPage), falseValue: null, falseValueCondition: null, title: "Controller supports the Commands Supported / Effects log page", toolTipText: "If set, then the controller supports the Commands Supported and Effects log page. If cleared, then the controller does not support the Commands Supported and Effects log page."));
-                results.Add(DiskAttribute.Create(ctrl.LogPageAttributes.HasFlag(ControllerIdentifyInfo.LogPageAttributesEnum.SupportsSmartHealthPerNamespace), falseValue: null, falseValueCondition: null, title: "Controller supports SMART log page per namespace", toolTipText: "If set, then the controller supports the SMART / Health information log page on a per namespace basis. If cleared, then the controller does not support the SMART / Health information log page on a per namespace basis."));
+                results.Add(DiskAttribute.Create(ctrl.LogPageAttributes.HasFlag(ControllerIdentifyInfo.LogPageAttributesEnum.SupportsSmartPerNamespace), falseValue: null, falseValueCondition: null, title: "Controller supports SMART log page per namespace", toolTipText: "If set, then the controller supports the SMART / Health information log page on a per namespace basis. If cleared, then the controller does not support the SMART / Health information log page on a per namespace basis."));
 
                 // The device reports this count zero-based, so 1 is added. For example, a raw 63
                 // shows 64 entries.
                 results.Add(DiskAttribute.Create("Error log page entries", $"{ctrl.ErrorLogPageEntries + 1:#,0}", toolTipText: "This field indicates the maximum number of Error Information log entries that are stored by the controller."));
                 // The count is zero-based: a raw 0 means one power state.
                 results.Add(DiskAttribute.Create("Number of power states supported", $"{ctrl.NumberOfPowerStatesSupported + 1:#,0}", toolTipText: "This field indicates the number of NVM Express power states supported by the controller. A controller shall support at least one power state and may support up to 31 additional power states (i.e., up to 32 total)."));
-                results.Add(DiskAttribute.Create(ctrl.AdminVendorSpecificCommandConfiguration.HasFlag(ControllerIdentifyInfo.AdminVendorSpecificCommandConfigurationEnum.AdminVendorSpecificCommandsUsesFormatDefinedInNvmeSpecification), falseValue: null, falseValueCondition: null, title: "Standard admin vendor specific commands", toolTipText: "If set, indicates that all Admin Vendor Specific Commands use the format defined in the NVMe specification. If cleared, indicates that the format of all Admin Vendor Specific Commands are vendor specific."));
-                results.Add(DiskAttribute.Create(ctrl.AutonomousPowerStateTransitionAttributes.HasFlag(ControllerIdentifyInfo.AutonomousPowerStateTransitionAttributesEnum.SupportsAutonomousPowerStateTransition), falseValue: null, falseValueCondition: null, title: "Controller supports autonomous power state transitions", toolTipText: "If set, then the controller supports autonomous power state transitions. If cleared, then the controller does not support autonomous power state transitions."));
+                results.Add(DiskAttribute.Create(ctrl.AdminVendorSpecificCommandConfiguration.HasFlag(ControllerIdentifyInfo.AdminVendorSpecificCommandConfigurationEnum.StandardAdminVendorSpecificCommands), falseValue: null, falseValueCondition: null, title: "Standard admin vendor specific commands", toolTipText: "If set, indicates that all Admin Vendor Specific Commands use the format defined in the NVMe specification. If cleared, indicates that the format of all Admin Vendor Specific Commands are vendor specific."));
+                results.Add(DiskAttribute.Create(ctrl.AutonomousPowerStateTransitionAttributes.HasFlag(ControllerIdentifyInfo.AutonomousPowerStateTransitionAttributesEnum.ControllerSupportsAutonomousPowerStateTransitions), falseValue: null, falseValueCondition: null, title: "Controller supports autonomous power state transitions", toolTipText: "If set, then the controller supports autonomous power state transitions. If cleared, then the controller does not support autonomous power state transitions."));
                 results.Add(DiskAttribute.Create(ctrl.HostMemoryBufferSupported, falseValue: null, falseValueCondition: null, title: "Host memory buffer supported", toolTipText: "If set, then the Host Memory Buffer feature is supported. If this field is cleared, then the Host Memory Buffer feature is not supported."));
 
                 if (ctrl.HostMemoryBufferSupported)
@@ -1008,7 +1008,7 @@ public class BlockDeviceDetailsDataInfo : BaseSpecificItemDataInfo<BlockDeviceIn
                 if (ctrl.KeepAliveSupported)
                     results.Add(DiskAttribute.Create("Keep alive granularity", $"{ctrl.KeepAliveSupportGranularity?.TotalMilliseconds:#,0} milliseconds", ctrl.KeepAliveSupportGranularity == null, falseValue: "Not supported", toolTipText: "This field indicates the granularity of the Keep Alive Timer in 100 ms units."));
 
-                results.Add(DiskAttribute.Create(ctrl.HostControlledThermalManagementAttributes.HasFlag(ControllerIdentifyInfo.HostControlledThermalManagementAttributesEnum.SupportsHostControlledThermalManagement), falseValue: null, falseValueCondition: null, title: "Controller supports host controlled thermal management", toolTipText: "If set, then the controller supports host controlled thermal management. If cleared, then the controller does not support host controlled thermal management."));
+                results.Add(DiskAttribute.Create(ctrl.HostControlledThermalManagementAttributes.HasFlag(ControllerIdentifyInfo.HostControlledThermalManagementAttributesEnum.ControllerSupportsHostControlledThermalManagement), falseValue: null, falseValueCondition: null, title: "Controller supports host controlled thermal management", toolTipText: "If set, then the controller supports host controlled thermal management. If cleared, then the controller does not support host controlled thermal management."));
                 // Both temperature rows depend only on the minimum being present. A missing
                 // maximum shows "Not reported".
                 if (ctrl.MinimumThermalManagementTemperatureKelvin != null)
@@ -1021,24 +1021,24 @@ public class BlockDeviceDetailsDataInfo : BaseSpecificItemDataInfo<BlockDeviceIn
                 results.Add(DiskAttribute.Create(ctrl.SanitizeSupported, falseValue: null, falseValueCondition: null, title: "Controller supports sanitize operations", toolTipText: "If set, then the controller supports one or more sanitize operations. If cleared, then the controller does not support any sanitize operations."));
                 if (ctrl.SanitizeSupported)
                 {
-                    results.Add(DiskAttribute.Create(ctrl.SanitizeCapabilities.HasFlag(ControllerIdentifyInfo.SanitizeCapabilitiesEnum.SupportsOverwriteSanitizeOperation), falseValue: null, falseValueCondition: null, title: "Controller supports the Overwrite sanitize operation", toolTipText: "If set, then the controller supports the Overwrite sanitize operation. If cleared, then the controller does not support the Overwrite sanitize operation."));
-                    results.Add(DiskAttribute.Create(ctrl.SanitizeCapabilities.HasFlag(ControllerIdentifyInfo.SanitizeCapabilitiesEnum.SupportsBlockEraseSanitizeOperation), falseValue: null, falseValueCondition: null, title: "Controller supports the Block Erase sanitize operation", toolTipText: "If set, then the controller supports the Block Erase sanitize operation. If cleared, then the controller does not support the Block Erase sanitize operation."));
-                    results.Add(DiskAttribute.Create(ctrl.SanitizeCapabilities.HasFlag(ControllerIdentifyInfo.SanitizeCapabilitiesEnum.SupportsCryptoEraseSanitizeOperation), falseValue: null, falseValueCondition: null, title: "Controller supports the Crypto Erase sanitize operation", toolTipText: "If set, then the controller supports the Crypto Erase sanitize operation. If cleared, then the controller does not support the Crypto Erase sanitize operation."));
+                    results.Add(DiskAttribute.Create(ctrl.SanitizeCapabilities.HasFlag(ControllerIdentifyInfo.SanitizeCapabilitiesEnum.ControllerSupportsTheOverwriteSanitize), falseValue: null, falseValueCondition: null, title: "Controller supports the Overwrite sanitize operation", toolTipText: "If set, then the controller supports the Overwrite sanitize operation. If cleared, then the controller does not support the Overwrite sanitize operation."));
+                    results.Add(DiskAttribute.Create(ctrl.SanitizeCapabilities.HasFlag(ControllerIdentifyInfo.SanitizeCapabilitiesEnum.ControllerSupportsTheBlockEraseSanitizeOperation), falseValue: null, falseValueCondition: null, title: "Controller supports the Block Erase sanitize operation", toolTipText: "If set, then the controller supports the Block Erase sanitize operation. If cleared, then the controller does not support the Block Erase sanitize operation."));
+                    results.Add(DiskAttribute.Create(ctrl.SanitizeCapabilities.HasFlag(ControllerIdentifyInfo.SanitizeCapabilitiesEnum.ControllerSupportsTheCryptoEraseSanitizeOperation), falseValue: null, falseValueCondition: null, title: "Controller supports the Crypto Erase sanitize operation", toolTipText: "If set, then the controller supports the Crypto Erase sanitize operation. If cleared, then the controller does not support the Crypto Erase sanitize operation."));
                 }
 
 
-                results.Add(DiskAttribute.Create(ctrl.OptionalNvmCommandSupport.HasFlag(ControllerIdentifyInfo.OptionalNvmCommandSupportEnum.SupportsTimestampFeature), falseValue: null, falseValueCondition: null, title: "Controller supports the Timestamp feature", toolTipText: "If set, then the controller supports the Timestamp feature. If cleared, then the controller does not support the Timestamp feature."));
-                results.Add(DiskAttribute.Create(ctrl.OptionalNvmCommandSupport.HasFlag(ControllerIdentifyInfo.OptionalNvmCommandSupportEnum.SupportsReservations), falseValue: null, falseValueCondition: null, title: "Controller supports reservations", toolTipText: "If set, then the controller supports reservations. If cleared, then the controller does not support reservations. If the controller supports reservations, then it shall support the following commands associated with reservations: Reservation Report, Reservation Register, Reservation Acquire, and Reservation Release."));
-                results.Add(DiskAttribute.Create(ctrl.OptionalNvmCommandSupport.HasFlag(ControllerIdentifyInfo.OptionalNvmCommandSupportEnum.SupportsSavesSelectNonZeroInGetSetFeatures), falseValue: null, falseValueCondition: null, title: "Controller supports Save / Select field <> 0 in Get / Set Features", toolTipText: "If set, then the controller supports the Save field set to a non-zero value in the Set Features command and the Select field set to a non-zero value in the Get Features command. If cleared, then the controller does not support the Save field set to a non-zero value in the Set Features command and the Select field set to a non-zero value in the Get Features command."));
-                results.Add(DiskAttribute.Create(ctrl.OptionalNvmCommandSupport.HasFlag(ControllerIdentifyInfo.OptionalNvmCommandSupportEnum.SupportsWriteZeroesCommand), falseValue: null, falseValueCondition: null, title: "Controller supports the Write Zeroes command", toolTipText: "If set, then the controller supports the Write Zeroes command. If cleared, then the controller does not support the Write Zeroes command."));
-                results.Add(DiskAttribute.Create(ctrl.OptionalNvmCommandSupport.HasFlag(ControllerIdentifyInfo.OptionalNvmCommandSupportEnum.SupportsDataSetManagementCommand), falseValue: null, falseValueCondition: null, title: "Controller supports the Dataset Management command", toolTipText: "If set, then the controller supports the Dataset Management command. If cleared, then the controller does not support the Dataset Management command."));
-                results.Add(DiskAttribute.Create(ctrl.OptionalNvmCommandSupport.HasFlag(ControllerIdentifyInfo.OptionalNvmCommandSupportEnum.SupportsWriteUncorrectableCommand), falseValue: null, falseValueCondition: null, title: "Controller supports the Write Uncorrectable command", toolTipText: "If set, then the controller supports the Write Uncorrectable command. If cleared, then the controller does not support the Write Uncorrectable command."));
-                results.Add(DiskAttribute.Create(ctrl.OptionalNvmCommandSupport.HasFlag(ControllerIdentifyInfo.OptionalNvmCommandSupportEnum.SupportsCompareCommand), falseValue: null, falseValueCondition: null, title: "Controller supports the Compare command", toolTipText: "If set, then the controller supports the Compare command. If cleared, then the controller does not support the Compare command."));
+                results.Add(DiskAttribute.Create(ctrl.OptionalNvmCommandSupport.HasFlag(ControllerIdentifyInfo.OptionalNvmCommandSupportEnum.ControllerSupportsTimestampFeature), falseValue: null, falseValueCondition: null, title: "Controller supports the Timestamp feature", toolTipText: "If set, then the controller supports the Timestamp feature. If cleared, then the controller does not support the Timestamp feature."));
+                results.Add(DiskAttribute.Create(ctrl.OptionalNvmCommandSupport.HasFlag(ControllerIdentifyInfo.OptionalNvmCommandSupportEnum.ControllerSupportsReservations), falseValue: null, falseValueCondition: null, title: "Controller supports reservations", toolTipText: "If set, then the controller supports reservations. If cleared, then the controller does not support reservations. If the controller supports reservations, then it shall support the following commands associated with reservations: Reservation Report, Reservation Register, Reservation Acquire, and Reservation Release."));
+                results.Add(DiskAttribute.Create(ctrl.OptionalNvmCommandSupport.HasFlag(ControllerIdentifyInfo.OptionalNvmCommandSupportEnum.ControllerSupportsSaveFieldNonZeroInSetFeaturesAndSelectFieldNonZeroInGetFeatures), falseValue: null, falseValueCondition: null, title: "Controller supports Save / Select field <> 0 in Get / Set Features", toolTipText: "If set, then the controller supports the Save field set to a non-zero value in the Set Features command and the Select field set to a non-zero value in the Get Features command. If cleared, then the controller does not support the Save field set to a non-zero value in the Set Features command and the Select field set to a non-zero value in the Get Features command."));
+                results.Add(DiskAttribute.Create(ctrl.OptionalNvmCommandSupport.HasFlag(ControllerIdentifyInfo.OptionalNvmCommandSupportEnum.ControllerSupportsWriteZeroesCommand), falseValue: null, falseValueCondition: null, title: "Controller supports the Write Zeroes command", toolTipText: "If set, then the controller supports the Write Zeroes command. If cleared, then the controller does not support the Write Zeroes command."));
+                results.Add(DiskAttribute.Create(ctrl.OptionalNvmCommandSupport.HasFlag(ControllerIdentifyInfo.OptionalNvmCommandSupportEnum.ControllerSupportsDatasetManagementCommand), falseValue: null, falseValueCondition: null, title: "Controller supports the Dataset Management command", toolTipText: "If set, then the controller supports the Dataset Management command. If cleared, then the controller does not support the Dataset Management command."));
+                results.Add(DiskAttribute.Create(ctrl.OptionalNvmCommandSupport.HasFlag(ControllerIdentifyInfo.OptionalNvmCommandSupportEnum.ControllerSupportsWriteUncorrectableCommand), falseValue: null, falseValueCondition: null, title: "Controller supports the Write Uncorrectable command", toolTipText: "If set, then the controller supports the Write Uncorrectable command. If cleared, then the controller does not support the Write Uncorrectable command."));
+                results.Add(DiskAttribute.Create(ctrl.OptionalNvmCommandSupport.HasFlag(ControllerIdentifyInfo.OptionalNvmCommandSupportEnum.ControllerSupportsCompareCommand), falseValue: null, falseValueCondition: null, title: "Controller supports the Compare command", toolTipText: "If set, then the controller supports the Compare command. If cleared, then the controller does not support the Compare command."));
                 results.Add(DiskAttribute.Create(ctrl.FusedOperationSupported, falseValue: null, falseValueCondition: null, title: "Controller supports the Compare and Write fused operation", toolTipText: "If set, then the controller supports the Compare and Write fused operation. If cleared, then the controller does not support the Compare and Write fused operation. Compare shall be the first command in the sequence."));
 
-                results.Add(DiskAttribute.Create(ctrl.FormatNvmAttributes.HasFlag(ControllerIdentifyInfo.FormatNvmAttributesEnum.SupportsCryptographicErase), falseValue: null, falseValueCondition: null, title: "Controller supports cryptographic erase", toolTipText: "If set, then cryptographic erase is supported. If cleared, then cryptographic erase is not supported."));
-                results.Add(DiskAttribute.Create(!ctrl.FormatNvmAttributes.HasFlag(ControllerIdentifyInfo.FormatNvmAttributesEnum.SecureEraseAppliesToAllNamespaces), falseValue: null, falseValueCondition: null, title: "Secure erase per namespaces", toolTipText: "If cleared, then any secure erase performed as part of a format operation results in a secure erase of all namespaces in the NVM subsystem. If set, then any secure erase performed as part of a format results in a secure erase of the particular namespace specified."));
-                results.Add(DiskAttribute.Create(!ctrl.FormatNvmAttributes.HasFlag(ControllerIdentifyInfo.FormatNvmAttributesEnum.AllNamespacesMustBeConfiguredWithSameFormat), falseValue: null, falseValueCondition: null, title: "Format per namespaces", toolTipText: "If cleared, then all namespaces in an NVM subsystem shall be configured with the same attributes and a format (excluding secure erase) of any namespace results in a format of all namespaces in an NVM subsystem. If set, then the controller supports format on a per namespace basis."));
+                results.Add(DiskAttribute.Create(ctrl.FormatNvmAttributes.HasFlag(ControllerIdentifyInfo.FormatNvmAttributesEnum.CryptographicEraseSupportedPartOfSecureErase), falseValue: null, falseValueCondition: null, title: "Controller supports cryptographic erase", toolTipText: "If set, then cryptographic erase is supported. If cleared, then cryptographic erase is not supported."));
+                results.Add(DiskAttribute.Create(!ctrl.FormatNvmAttributes.HasFlag(ControllerIdentifyInfo.FormatNvmAttributesEnum.SecureEraseFunctionalityAppliesToAllNamespaces), falseValue: null, falseValueCondition: null, title: "Secure erase per namespaces", toolTipText: "If cleared, then any secure erase performed as part of a format operation results in a secure erase of all namespaces in the NVM subsystem. If set, then any secure erase performed as part of a format results in a secure erase of the particular namespace specified."));
+                results.Add(DiskAttribute.Create(!ctrl.FormatNvmAttributes.HasFlag(ControllerIdentifyInfo.FormatNvmAttributesEnum.FormatOperationAppliesToAllNamespaces), falseValue: null, falseValueCondition: null, title: "Format per namespaces", toolTipText: "If cleared, then all namespaces in an NVM subsystem shall be configured with the same attributes and a format (excluding secure erase) of any namespace results in a format of all namespaces in an NVM subsystem. If set, then the controller supports format on a per namespace basis."));
 
                 results.Add(DiskAttribute.Create(ctrl.NvmVendorSpecificCommandsAreStandard, falseValue: null, falseValueCondition: null, title: "Standard NVM vendor specific commands", toolTipText: "If set, indicates that all NVM Vendor Specific Commands use the format defined in the NVMe specification. If cleared, indicates that the format of all NVM Vendor Specific Commands are vendor specific."));
 
@@ -1047,22 +1047,22 @@ public class BlockDeviceDetailsDataInfo : BaseSpecificItemDataInfo<BlockDeviceIn
                 string sglSupport = "";
                 switch (ctrl.SglSupport)
                 {
-                    case ControllerIdentifyInfo.SglSupportEnum.NoAlignment:
+                    case ControllerIdentifyInfo.SglSupportEnum.SupportedNoAlignmentNoGranularity:
                         sglSupport = "No alignment / granularity for Data Blocks.";
                         break;
-                    case ControllerIdentifyInfo.SglSupportEnum.DwordAlignment:
+                    case ControllerIdentifyInfo.SglSupportEnum.SupportedWithAlignmentAndGranularity:
                         sglSupport = " Dword alignment / granularity for Data Blocks.";
                         break;
                 }
                 results.Add(DiskAttribute.Create((uint)ctrl.SglSupport != 0, sglSupport, title: "SGLs supported", toolTipText: "This field is used to determine the SGL support for the NVM Command Set."));
                 if (ctrl.SglSupport != ControllerIdentifyInfo.SglSupportEnum.NotSupported)
                 {
-                    results.Add(DiskAttribute.Create(ctrl.SglSupportAttributes.HasFlag(ControllerIdentifyInfo.SglSupportAttributesEnum.AddressFieldInSglCanSpecifyOffset), falseValue: null, falseValueCondition: null, title: "Controller supports the Address field in SGL", toolTipText: "If set, then the controller supports the Address field in SGL Data Block, SGL Segment, and SGL Last Segment descriptor types specifying an offset. If cleared, then the Address field specifying an offset is not supported."));
-                    results.Add(DiskAttribute.Create(ctrl.SglSupportAttributes.HasFlag(ControllerIdentifyInfo.SglSupportAttributesEnum.MetadataPointerCanContainSglDescriptor), falseValue: null, falseValueCondition: null, title: "Controller supports use of a MPTR containing an SGL Descriptor", toolTipText: "If set, then use of a Metadata Pointer (MPTR) that contains an address of an SGL segment containing exactly one SGL Descriptor that is Qword aligned is supported. If cleared, then use of a MPTR containing an SGL Descriptor is not supported."));
-                    results.Add(DiskAttribute.Create(ctrl.SglSupportAttributes.HasFlag(ControllerIdentifyInfo.SglSupportAttributesEnum.SglLengthLargerThanDataSupported), falseValue: null, falseValueCondition: null, title: "Controller supports commands that contain a data or metadata SGL of a length larger than the amount of data to be transferred", toolTipText: "If set, then the controller supports commands that contain a data or metadata SGL of a length larger than the amount of data to be transferred. If cleared, then the SGL length shall be equal to the amount of data to be transferred."));
-                    results.Add(DiskAttribute.Create(ctrl.SglSupportAttributes.HasFlag(ControllerIdentifyInfo.SglSupportAttributesEnum.ByteAlignedContiguousPhysicalBufferOfMetadataSupported), falseValue: null, falseValueCondition: null, title: "Controller supports use of a byte aligned contiguous physical buffer of metadata", toolTipText: "If set, then use of a byte aligned contiguous physical buffer of metadata (the Metadata Pointer field) is supported.  If cleared, then use of a byte aligned contiguous physical buffer of metadata is not supported."));
-                    results.Add(DiskAttribute.Create(ctrl.SglSupportAttributes.HasFlag(ControllerIdentifyInfo.SglSupportAttributesEnum.SglBitBucketDescriptor), falseValue: null, falseValueCondition: null, title: "Controller supports SGL Bit Bucket descriptor", toolTipText: "If set, then the SGL Bit Bucket descriptor is supported. If cleared, then the SGL Bit Bucket descriptor is not supported."));
-                    results.Add(DiskAttribute.Create(ctrl.SglSupportAttributes.HasFlag(ControllerIdentifyInfo.SglSupportAttributesEnum.SglKeyedDataBlockDescriptorSupported), falseValue: null, falseValueCondition: null, title: "Controller supports a keyed SGL Data Block descriptor", toolTipText: "If set, then the controller supports the Keyed SGL Data Block descriptor. If cleared, then the controller does not support the Keyed SGL Data Block descriptor."));
+                    results.Add(DiskAttribute.Create(ctrl.SglSupportAttributes.HasFlag(ControllerIdentifyInfo.SglSupportAttributesEnum.SupportsAddressFieldSpecifyingOffset), falseValue: null, falseValueCondition: null, title: "Controller supports the Address field in SGL", toolTipText: "If set, then the controller supports the Address field in SGL Data Block, SGL Segment, and SGL Last Segment descriptor types specifying an offset. If cleared, then the Address field specifying an offset is not supported."));
+                    results.Add(DiskAttribute.Create(ctrl.SglSupportAttributes.HasFlag(ControllerIdentifyInfo.SglSupportAttributesEnum.SupportsUseOfMptrContainingSglDescriptor), falseValue: null, falseValueCondition: null, title: "Controller supports use of a MPTR containing an SGL Descriptor", toolTipText: "If set, then use of a Metadata Pointer (MPTR) that contains an address of an SGL segment containing exactly one SGL Descriptor that is Qword aligned is supported. If cleared, then use of a MPTR containing an SGL Descriptor is not supported."));
+                    results.Add(DiskAttribute.Create(ctrl.SglSupportAttributes.HasFlag(ControllerIdentifyInfo.SglSupportAttributesEnum.SglLengthCanBeGreaterThanTheAmountOfDataToTransfer), falseValue: null, falseValueCondition: null, title: "Controller supports commands that contain a data or metadata SGL of a length larger than the amount of data to be transferred", toolTipText: "If set, then the controller supports commands that contain a data or metadata SGL of a length larger than the amount of data to be transferred. If cleared, then the SGL length shall be equal to the amount of data to be transferred."));
+                    results.Add(DiskAttribute.Create(ctrl.SglSupportAttributes.HasFlag(ControllerIdentifyInfo.SglSupportAttributesEnum.SupportedUseOfByteAlignedContiguousPhysicalBufferOfMetadata), falseValue: null, falseValueCondition: null, title: "Controller supports use of a byte aligned contiguous physical buffer of metadata", toolTipText: "If set, then use of a byte aligned contiguous physical buffer of metadata (the Metadata Pointer field) is supported.  If cleared, then use of a byte aligned contiguous physical buffer of metadata is not supported."));
+                    results.Add(DiskAttribute.Create(ctrl.SglSupportAttributes.HasFlag(ControllerIdentifyInfo.SglSupportAttributesEnum.SupportedSglBitBucketDescriptor), falseValue: null, falseValueCondition: null, title: "Controller supports SGL Bit Bucket descriptor", toolTipText: "If set, then the SGL Bit Bucket descriptor is supported. If cleared, then the SGL Bit Bucket descriptor is not supported."));
+                    results.Add(DiskAttribute.Create(ctrl.SglSupportAttributes.HasFlag(ControllerIdentifyInfo.SglSupportAttributesEnum.KeyedSglDataBlockDescriptor), falseValue: null, falseValueCondition: null, title: "Controller supports a keyed SGL Data Block descriptor", toolTipText: "If set, then the controller supports the Keyed SGL Data Block descriptor. If cleared, then the controller does not support the Keyed SGL Data Block descriptor."));
                 }
 
                 return results;
@@ -1182,7 +1182,7 @@ public class BlockDeviceDetailsDataInfo : BaseSpecificItemDataInfo<BlockDeviceIn
     {
         if (temperature == null)
             return null;
-        return Convert.ToDouble(temperature).ToCelsius();
+        return BelviRo.Extensions.Str.ToCelsius(Convert.ToDouble(temperature), BelviRo.Info.TemperatureInfo.TemperatureTypes.Kelvin);
     }
 
     /// <summary>
@@ -1242,9 +1242,9 @@ public class BlockDeviceDetailsDataInfo : BaseSpecificItemDataInfo<BlockDeviceIn
     {
         switch (level)
         {
-            case IDeviceInfo.SignatureUniquenessLevels.Unique:
+            case IDeviceInfo.SignatureUniquenessLevels.PseudoUnique:
                 return "Pseudo-unique";
-            case IDeviceInfo.SignatureUniquenessLevels.Global:
+            case IDeviceInfo.SignatureUniquenessLevels.GloballyUnique:
                 return "Globally unique";
             default:
                 break;

@@ -52,9 +52,9 @@ namespace TeldeTo.Cloud.Comm.DataInfo.DiskScanner
         private new DeviceIdInfo? DeviceIdInfo => Item.GetDeviceId(Store);
         private ControllerInfo? ControllerInfo => Store.GetParent(Item) as ControllerInfo;
         /// <summary>
-        /// optional is false here, unlike the other lookups, which are tied to this disk.
+        /// The scanner settings are global, unlike the other lookups, which are tied to this disk.
         /// </summary>
-        private SettingsInfo? ScannerSettingsInfo => Store.GetFirstObject<SettingsInfo>(optional: false);
+        private SettingsInfo? ScannerSettingsInfo => Store.GetFirstObject<SettingsInfo>();
         private BlockDeviceSettingsInfo? DiskSettingsInfo => Store.GetFirstObject<BlockDeviceSettingsInfo>(Item);
         private BlockDeviceScanInfo? DiskScanInfo => Store.GetFirstObject<BlockDeviceScanInfo>(Item);
         private BlockDeviceCheckInfo? DiskCheckInfo => Store.GetFirstObject<BlockDeviceCheckInfo>(Item);

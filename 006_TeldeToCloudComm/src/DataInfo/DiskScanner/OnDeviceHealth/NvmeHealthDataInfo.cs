@@ -8,6 +8,7 @@ using BelviRo.DataInfo;
 using BelviRo.Disposable;
 using BelviRo.Extensions;
 using BelviRo.Info;
+using TemperatureInfo = BelviRo.Info.TemperatureInfo;
 using BelviRo.OmniStore;
 using TeldeTo.Cloud.Comm.Extensions.Info.DiskScanner;
 using TeldeTo.Cloud.Comm.Extensions.Info.DiskScanner.OnDeviceHealth;
@@ -295,19 +296,19 @@ public class NvmeHealthDataInfo : BaseSpecificItemDataInfo<BlockDeviceInfo>
                 // positive limits are listed.
                 if (controllerInfo.WarningCompositeTemperatureThreshold is > 0 && controllerInfo.CriticalCompositeTemperatureThreshold is > 0)
                 {
-                    double warningTempC = new TemperatureInfo(controllerInfo.WarningCompositeTemperatureThreshold.Value).ValueCelsius;
-                    double criticalTempC = new TemperatureInfo(controllerInfo.CriticalCompositeTemperatureThreshold.Value).ValueCelsius;
+                    double warningTempC = new TemperatureInfo(controllerInfo.WarningCompositeTemperatureThreshold.Value, TemperatureInfo.TemperatureTypes.Kelvin).ValueCelsius;
+                    double criticalTempC = new TemperatureInfo(controllerInfo.CriticalCompositeTemperatureThreshold.Value, TemperatureInfo.TemperatureTypes.Kelvin).ValueCelsius;
 
                     text = $"Warning: {warningTempC.ToTemperatureText(useUnit: false)}, Critical: {criticalTempC.ToTemperatureText(useUnit: false)}";
                 }
                 else if (controllerInfo.WarningCompositeTemperatureThreshold is > 0)
                 {
-                    double warningTempC = new TemperatureInfo(controllerInfo.WarningCompositeTemperatureThreshold.Value).ValueCelsius;
+                    double warningTempC = new TemperatureInfo(controllerInfo.WarningCompositeTemperatureThreshold.Value, TemperatureInfo.TemperatureTypes.Kelvin).ValueCelsius;
                     text = $"Warning: {warningTempC.ToTemperatureText(useUnit: false)}";
                 }
                 else if (controllerInfo.CriticalCompositeTemperatureThreshold is > 0)
                 {
-                    double criticalTempC = new TemperatureInfo(controllerInfo.CriticalCompositeTemperatureThreshold.Value).ValueCelsius;
+                    double criticalTempC = new TemperatureInfo(controllerInfo.CriticalCompositeTemperatureThreshold.Value, TemperatureInfo.TemperatureTypes.Kelvin).ValueCelsius;
 
                     text = $"Critical: {criticalTempC.ToTemperatureText(useUnit: false)}";
                 }

@@ -99,7 +99,7 @@ namespace TeldeTo.Cloud.Comm.DataInfo.DiskScanner.OnDeviceHealth
         public string PercentText { get { return $"{(_attributeThresholdPair.Attribute.Native.Value / 255.0 * 100.0):0.0}%"; } }
         public string PercentBrushName { get { return (_attributeThresholdPair.Attribute.IsPreFailureType && _attributeThresholdPair.IsPastThreshold()) ? ("BrushOnBackgroundCritical") : ("BrushOnBackground"); } }
 
-        public bool IsTypeKnown { get { return _attributeThresholdPair.Attribute.Meaning.AttributeType != SmartVendorAttribute.AttributeTypes.Unknown; } }
+        public bool IsTypeKnown { get { return _attributeThresholdPair.Attribute.Meaning.AttributeType != SmartVendorAttribute.AttributeTypes.None; } }
         public bool IsWarningCheckPresent { get { return _attributeThresholdPair.Attribute.Meaning.Warning != SmartVendorAttribute.WarningTypes.None; } }
         public bool HasMeaningLimits { get { return _attributeThresholdPair.Attribute.HasMeaningLimits; } }
         public bool HasMeaningMaximumTemperature
@@ -113,7 +113,7 @@ namespace TeldeTo.Cloud.Comm.DataInfo.DiskScanner.OnDeviceHealth
                     var attributeMeaning = _attributeThresholdPair.Attribute.Meaning;
                     if (attributeMeaning == null) return false;
 
-                    if (attributeMeaning.AttributeType != SmartVendorAttribute.AttributeTypes.Temperature) return false;
+                    if (attributeMeaning.AttributeType != SmartVendorAttribute.AttributeTypes.DiskTemperature) return false;
 
                     var meanings = attributeMeaning.Meanings;
                     if (meanings == null) return false;
@@ -401,9 +401,9 @@ namespace TeldeTo.Cloud.Comm.DataInfo.DiskScanner.OnDeviceHealth
                 // which hides the caption through WarningMeaningLimitVisibility.
                 switch (warningType)
                 {
-                    case SmartVendorAttribute.WarningTypes.LoadCycle:
+                    case SmartVendorAttribute.WarningTypes.LoadCycleCount:
                         return $"Maximum load cycles: {limitNormalizedValue:#,0}";
-                    case SmartVendorAttribute.WarningTypes.MeanTimeBetweenFailure:
+                    case SmartVendorAttribute.WarningTypes.PowerOnTime:
                         // The normalized MTBF limit is read here as milliseconds.
                         return "MTBF: " + BelviRo.Str.ToHumanTimespan(TimeSpan.FromMilliseconds(limitNormalizedValue)) + ".";
                     default:
@@ -423,7 +423,7 @@ namespace TeldeTo.Cloud.Comm.DataInfo.DiskScanner.OnDeviceHealth
         public string AttributeTypedStatusImageName { get { return "good"; } }
         public string AttributeTypedStatusText { get { return "This attribute provides important information about the disk's function."; } }
 
-        public bool TemperatureWarningStatusVisibility { get { return _attributeThresholdPair.Attribute.Meaning.AttributeType == SmartVendorAttribute.AttributeTypes.Temperature; } }
+        public bool TemperatureWarningStatusVisibility { get { return _attributeThresholdPair.Attribute.Meaning.AttributeType == SmartVendorAttribute.AttributeTypes.DiskTemperature; } }
         public string TemperatureWarningStatusImageName { get { return "heat"; } }
         public string TemperatureWarningStatusText
         {

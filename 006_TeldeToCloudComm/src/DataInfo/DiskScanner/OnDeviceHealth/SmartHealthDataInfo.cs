@@ -734,7 +734,7 @@ public class SmartHealthDataInfo : BaseSpecificItemDataInfo<BlockDeviceInfo>
 
             var source = writesResult.Source switch
             {
-                SmartHealthInfoExtensions.DataSources.GenericLog => " (GPL)",
+                SmartHealthInfoExtensions.DataSources.DeviceStatisticsLog => " (GPL)",
                 SmartHealthInfoExtensions.DataSources.SmartAttribute => " (Attribute)",
                 _ => ""
             };
@@ -813,7 +813,7 @@ public class SmartHealthDataInfo : BaseSpecificItemDataInfo<BlockDeviceInfo>
 
             var source = readsResult.Source switch
             {
-                SmartHealthInfoExtensions.DataSources.GenericLog => " (GPL)",
+                SmartHealthInfoExtensions.DataSources.DeviceStatisticsLog => " (GPL)",
                 SmartHealthInfoExtensions.DataSources.SmartAttribute => " (Attribute)",
                 _ => ""
             };
