@@ -414,6 +414,49 @@ namespace TeldeTo.Cloud.Comm.DataInfo.DiskScanner
             Failing
         }
 
+        /// <summary>
+        /// The surface scan's state for this disk: damage first, then a scan under way or waiting
+        /// (a first check until the disk has been checked in full once, a recheck after), then how
+        /// much of the disk has been checked.
+        /// </summary>
+        public StatusInfo<ScannerConditions> ScannerStatus
+        {
+            get
+            {
+                using var l = Store.UsingLockContext();
+
+                var deviceIdInfo = DeviceIdInfo;
+                var scannerInfo = DiskScanInfo;
+                var checkInfo = DiskCheckInfo;
+
+                if (!Store.IsInStore(Item) || deviceIdInfo == null || scannerInfo == null || checkInfo == null)
+                    return new StatusInfo<ScannerConditions>(ScannerConditions.NeverChecked, "na", "N/A", "N/A");
+
+                if (checkInfo.IsUnhealthy())
+                    return new StatusInfo<ScannerConditions>(ScannerConditions.Bad, "critical", "The surface scan found damaged sectors on this disk.", "Damaged");
+
+                float checkedRatio = checkInfo.CheckedRatio(Item, deviceIdInfo);
+                bool recheck = checkedRatio == 1.0f;
+
+                if (scannerInfo.ScanStatus == BlockDeviceScanInfo.ScanStatuses.Measuring)
+                    return new StatusInfo<ScannerConditions>(ScannerConditions.ProgressMeasuring, "working", "The performance of this disk is being measured before it is scanned.", "Measuring...");
+
+                if (scannerInfo.IsActivelyScanning)
+                    return new StatusInfo<ScannerConditions>(recheck ? ScannerConditions.ProgressRecheck : ScannerConditions.ProgressFirstCheck, "working", recheck ? "This disk is being rescanned for problems." : "This disk is being scanned for problems for the first time.", ShortText);
+
+                if (scannerInfo.IsWaiting)
+                    return new StatusInfo<ScannerConditions>(recheck ? ScannerConditions.WaitingRecheck : ScannerConditions.WaitingFirstCheck, "na", recheck ? "This disk is waiting to be rescanned." : "This disk is waiting for its first scan.", ShortText);
+
+                if (checkedRatio == 0.0f)
+                    return new StatusInfo<ScannerConditions>(ScannerConditions.NeverChecked, "na", "This disk has not been scanned for problems.", "Not scanned");
+
+                if (checkedRatio < 1.0f)
+                    return new StatusInfo<ScannerConditions>(ScannerConditions.GoodPartial, "good", $"{checkedRatio * 100:0.0}% of this disk has been scanned and no problems were found.", $"{checkedRatio * 100:0.0}% scanned");
+
+                return new StatusInfo<ScannerConditions>(ScannerConditions.Good, "good", "This disk has been scanned in full and no problems were found.", "Healthy");
+            }
+        }
+
         public StatusInfo<VolumeConditions> VolumeStatus
         {
             get

@@ -17,12 +17,12 @@ namespace TeldeTo.Cloud.Comm.DataInfo.DiskScanner
         private readonly List<BlockDeviceDataInfo> _blockDevicesValue = new();
 
         public BlockDevicesDataInfo(Store store)
-            : base(store, fullLoad: true,
-                  propertyChangeTypes: PropertyChangeTypes.All)
+            : base(store, ShouldIncludeWithParents: true,
+                  ThePropertyChangeTypes: PropertyChangeTypes.All)
         {
             this.RegisterWatchType<BlockDeviceInfo>(
-                propertyChangeTypes: PropertyChangeTypes.ItemAdded | PropertyChangeTypes.ItemPropertyChanged
-                | PropertyChangeTypes.ItemRemoved,
+                PropertyChangeTypes.Add | PropertyChangeTypes.Change
+                | PropertyChangeTypes.Remove,
                 "BlockDevices", "AllCases");
 
             // Settings changes only affect AllCases, so only that property is raised for them.

@@ -18,9 +18,9 @@ namespace TeldeTo.Cloud.Comm.DataInfo.DiskScanner
     {
 
         public BlockDevicesStatusDataInfo(Store store)
-            : base(store, fullLoad: true,
-                  propertyChangeTypes: PropertyChangeTypes.ItemAdded | PropertyChangeTypes.ItemPropertyChanged
-                  | PropertyChangeTypes.ItemRemoved)
+            : base(store, ShouldIncludeWithParents: true,
+                  ThePropertyChangeTypes: PropertyChangeTypes.Add | PropertyChangeTypes.Change
+                  | PropertyChangeTypes.Remove)
         {
             this.RegisterWatchType<ControllerInfo>("Items");
             // Child records of each device feed into its status, so any change to them must
@@ -178,30 +178,29 @@ namespace TeldeTo.Cloud.Comm.DataInfo.DiskScanner
                 this.ScannerStatus.Condition = this.WorstScannerConditionDisk?.ScannerStatus.Condition ?? BlockDeviceStatusDataInfo.ScannerConditions.NeverChecked;
                 this.ScannerStatus.ImageName = this.WorstScannerConditionDisk?.ScannerStatus.ImageName ?? "na";
                 this.ScannerStatus.ShortText = this.WorstScannerConditionDisk?.ScannerStatus.ShortText ?? String.Empty;
-                // When the worst disk is still NeverChecked or Unknown, no disk reports a problem,
-                // so a summary replaces that disk's own text.
+                // When the worst disk is still NeverChecked or Good, no disk reports a problem, so
+                // a summary replaces that disk's own text.
                 this.ScannerStatus.Text = this.WorstScannerConditionDisk?.ScannerStatus.Condition switch
                 {
                     BlockDeviceStatusDataInfo.ScannerConditions.NeverChecked => "No disks scanned.",
-                    BlockDeviceStatusDataInfo.ScannerConditions.Unknown => "No problems found on any scanned disks.",
+                    BlockDeviceStatusDataInfo.ScannerConditions.Good => "No problems found on any scanned disks.",
                     _ => $"A disk is experiencing the following:{Environment.NewLine}{this.WorstScannerConditionDisk?.ScannerStatus.Text}"
                 };
 
-                this.VolumeStatus.Condition = this.WorstVolumeConditionDisk?.VolumeStatus.Condition ?? BlockDeviceStatusDataInfo.VolumeConditions.NeverChecked;
+                this.VolumeStatus.Condition = this.WorstVolumeConditionDisk?.VolumeStatus.Condition ?? BlockDeviceStatusDataInfo.VolumeConditions.NotAvailable;
                 this.VolumeStatus.ImageName = this.WorstVolumeConditionDisk?.VolumeStatus.ImageName ?? "na";
                 this.VolumeStatus.ShortText = this.WorstVolumeConditionDisk?.VolumeStatus.ShortText ?? String.Empty;
                 this.VolumeStatus.Text = this.WorstVolumeConditionDisk?.VolumeStatus.Condition switch
                 {
-                    BlockDeviceStatusDataInfo.VolumeConditions.NeverChecked => "No file systems scanned.",
-                    BlockDeviceStatusDataInfo.VolumeConditions.Unknown => "No problems found in any scanned file systems.",
+                    BlockDeviceStatusDataInfo.VolumeConditions.NotAvailable => "No file systems scanned.",
+                    BlockDeviceStatusDataInfo.VolumeConditions.Healthy => "No problems found in any scanned file systems.",
                     _ => $"A disk is experiencing the following:{Environment.NewLine}{this.WorstVolumeConditionDisk?.VolumeStatus.Text}"
                 };
 
-                this.HealthCheckStatus.Condition = this.WorstHealthCheckConditionDisk?.HealthCheckStatus.Condition ?? BlockDeviceStatusDataInfo.HealthCheckConditions.NeverChecked;
+                this.HealthCheckStatus.Condition = this.WorstHealthCheckConditionDisk?.HealthCheckStatus.Condition ?? BlockDeviceStatusDataInfo.HealthCheckConditions.NotAvailable;
                 this.HealthCheckStatus.ImageName = this.WorstHealthCheckConditionDisk?.HealthCheckStatus.ImageName ?? "na";
                 this.HealthCheckStatus.ShortText = this.WorstHealthCheckConditionDisk?.HealthCheckStatus.ShortText ?? String.Empty;
-                // Here the summary cases are Healthy and NotAvailable rather than NeverChecked and
-                // Unknown, because health checks use different condition values.
+                // As for volumes, the summary cases are Healthy and NotAvailable.
                 this.HealthCheckStatus.Text = this.WorstHealthCheckConditionDisk?.HealthCheckStatus.Condition switch
                 {
                     BlockDeviceStatusDataInfo.HealthCheckConditions.Healthy => "No problems reported by any on-disk health checks.",
