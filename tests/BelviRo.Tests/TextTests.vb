@@ -52,6 +52,8 @@ Public Class TextTests
         Assert.Equal("doc", "doc".MakeUnique({"Doc"}))
         Assert.Equal("2cf24dba5fb0a30e26e83b2ac5b9e29e1b161e5c1fa7425e73043362938b9824", BelviRo.Extensions.Str.GetHashString("hello"))
         Assert.Equal(0.0, BelviRo.Extensions.Str.ToCelsius(32, TemperatureInfo.TemperatureTypes.Fahrenheit), 6)
+        Assert.Equal("212.5˚F", 100.25.ToTemperatureText(True, FormatString:="0.0"))
+        Assert.Equal("100.25", 100.25.ToTemperatureText(useUnit:=False, formatValue:=False))
     End Sub
 
     <Fact>
