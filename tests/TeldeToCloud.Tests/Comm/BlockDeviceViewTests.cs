@@ -125,4 +125,17 @@ public class BlockDeviceViewTests
         Assert.Equal("36.9", view.NvmeHealth.CurrentTemperatureText);
         Assert.StartsWith("Warning: 69.9\n", view.NvmeHealth.MaximumTemperatureText);
     }
+
+    [Fact]
+    public void Vendor_prefix_without_a_registry_shows_unidentified()
+    {
+        var identify = new byte[4096];
+        identify[0x49] = 0x38; identify[0x4A] = 0x25; identify[0x4B] = 0x00;
+        var (device, _, _) = AddDisk();
+        device.NvmeControllerIdentifyData = identify;
+
+        var oui = new BlockDeviceDetailsDataInfo(_store, device).OrganizationallyUniqueIdentifier;
+
+        Assert.Equal(("Unidentified manufacturer", BlockDeviceDetailsDataInfo.DiskAttribute.Statuses.No), (oui.Title, oui.Status));
+    }
 }
