@@ -85,14 +85,12 @@ Namespace Info
 
         ''' <summary>
         ''' Runs once, before the first use of Oui, and fills the table from the embedded resource
-        ''' "BelviRo.oui.xml". An exception here makes every later use of the type fail. A missing
-        ''' resource leaves the table empty, so every lookup returns Nothing.
+        ''' "BelviRo.oui.xml". An exception here makes every later use of the type fail, so the
+        ''' resource must be embedded under exactly this name.
         ''' </summary>
         Shared Sub New()
             _Lookup = New Dictionary(Of UInt32, Oui)
             Dim ResourceStream As Stream = Assembly.GetExecutingAssembly.GetManifestResourceStream("BelviRo.oui.xml")
-            ' The table is not part of the sources; without the resource it stays empty.
-            If ResourceStream Is Nothing Then Exit Sub
             Using ResourceStream
                 Dim xs As XmlReaderSettings = New XmlReaderSettings
                 xs.IgnoreWhitespace = True
