@@ -1,0 +1,18 @@
+// Stands in for the signal server host, which is not on this machine (see SignalServerStandIn.cs).
+// Arguments: --access-token <token> --refresh-token <Base64 of 32 bytes or more> [--port 34160]
+// The client reaches it through Client.Settings.SignalServerHosts (for example 127.0.0.1 and the port) and the
+// same two tokens in Client.Settings.
+using SignalServerStandIn;
+
+string Arg(string name, string? fallback = null)
+{
+    var i = Array.IndexOf(args, "--" + name);
+    return i >= 0 && i + 1 < args.Length ? args[i + 1] : fallback ?? throw new ArgumentException($"--{name} is required");
+}
+
+using var server = new SignalServer(Arg("access-token"), Arg("refresh-token"), int.Parse(Arg("port", "34160")));
+Console.WriteLine($"Signal server stand-in listening on UDP 127.0.0.1:{server.Port}. Ctrl+C stops it.");
+var stop = new TaskCompletionSource();
+Console.CancelKeyPress += (_, e) => { e.Cancel = true; stop.TrySetResult(); };
+server.PacketReceived += p => Console.WriteLine($"{DateTime.Now:HH:mm:ss.fff} {p.PacketType} #{p.PacketIndex} {p.PacketId}");
+await stop.Task;
