@@ -2,12 +2,15 @@
 //   dotnet run --project examples/CyriLio -- /dev/sda
 //   dotnet run --project examples/CyriLio -- disk.img
 // blkid probes the device (an image file is attached read-only to a loop device first, which
-// needs root); for a disk, IDENTIFY and SMART are read through ATA pass-through.
+// needs root); for a disk, IDENTIFY and SMART are read through ATA pass-through, and for an
+// NVMe disk its identify data and health log.
 using System.Diagnostics;
 using CyriLio;
 using CyriLio.Acs;
 using CyriLio.Info.Acs;
 using CyriLio.Info.Acs.Smart;
+using CyriLio.Info.Nvme;
+using CyriLio.Platforms.universal.Helpers;
 using Blkid = CyriLio.Platforms.linux.Helpers.Blkid;
 
 if (args.Length != 1 || !OperatingSystem.IsLinux())
@@ -66,6 +69,8 @@ static void PrintIdentifyAndSmart(string device)
     if (!commands.TryIDENTIFY(out var identify))
     {
         Console.WriteLine("IDENTIFY: no answer (not an ATA disk, or no access)");
+        if (Path.GetFileName(device).StartsWith("nvme"))
+            PrintNvme(device);
         return;
     }
     var info = new IdentifyDeviceInfo(identify);
@@ -86,6 +91,14 @@ static void PrintIdentifyAndSmart(string device)
     {
         Console.WriteLine("SMART: no answer");
     }
+}
+
+static void PrintNvme(string device)
+{
+    var controller = new ControllerIdentifyInfo(NVMe.GetIdentifyController(device).ToArray());
+    Console.WriteLine($"NVMe: {controller.ModelNumber}, serial {controller.SerialNumber}, firmware {controller.FirmwareRevision}");
+    var health = new LogHealthInfo(NVMe.GetLog(device, NVMe.NVME_LOG_PAGE.HEALTH_INFO).ToArray());
+    Console.WriteLine($"  {health.CompositeTemperature} K, {health.PercentageUsed}% used, spare {health.AvailableSpare}%, {health.PowerOnHours} hours on, warnings {health.CriticalWarnings}");
 }
 
 static string? Run(string file, params string[] arguments)
