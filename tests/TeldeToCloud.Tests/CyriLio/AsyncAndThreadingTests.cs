@@ -55,11 +55,13 @@ public class AsyncAndThreadingTests
     {
         var clock = new ManualClock(new DateTimeOffset(2026, 1, 5, 10, 14, 59, 900, TimeSpan.Zero));
         var ran = new List<DateTimeOffset>();
-        using var cts = new CancellationTokenSource(TimeSpan.FromMilliseconds(600));
+        using var cts = new CancellationTokenSource(TimeSpan.FromSeconds(10));
 
         await Assert.ThrowsAnyAsync<OperationCanceledException>(() => ScheduledFuncAsync.RunMinutelyAsync([15], (at, _) =>
         {
             ran.Add(at);
+            if (ran.Count == expectedHours.Length)
+                cts.CancelAfter(200); // time enough for any surplus run to show
             clock.Now = new DateTimeOffset(2026, 1, 5, 12, 20, 0, TimeSpan.Zero); // the machine slept
             return Task.CompletedTask;
         }, cts.Token, new ScheduledFuncAsync.RunOptions(new ScheduledFuncAsync.CatchupOptions(catchUp, maximum), clock)));
@@ -76,9 +78,9 @@ public class AsyncAndThreadingTests
 
         var clock = new ManualClock(new DateTimeOffset(2026, 1, 5, 10, 29, 59, 950, TimeSpan.Zero));
         Exception? reported = null;
-        using var cts = new CancellationTokenSource(TimeSpan.FromMilliseconds(400));
+        using var cts = new CancellationTokenSource(TimeSpan.FromSeconds(10));
         await Assert.ThrowsAnyAsync<OperationCanceledException>(() => ScheduledFuncAsync.RunMinutelyAsync([30], (_, _) => throw new TimeoutException(),
-            cts.Token, new ScheduledFuncAsync.RunOptions(ErrorHandler: e => { reported = e; return Task.CompletedTask; }, TimeProvider: clock)));
+            cts.Token, new ScheduledFuncAsync.RunOptions(ErrorHandler: e => { reported = e; cts.Cancel(); return Task.CompletedTask; }, TimeProvider: clock)));
         Assert.IsType<TimeoutException>(reported);
     }
 
