@@ -127,13 +127,13 @@ public class AppStatesService : IDisposableSafe
             // https://docs.microsoft.com/en-us/windows/win32/power/power-management-events
 
             // System resumed after a critical suspension.
-            case WindowEventListener.PowerBroadcastStatus.PBT_APMRESUMECRITICAL:
+            case WindowEventListener.PowerBroadcastStatus.ResumeCritical:
 
             // System resuming after suspend.
-            case WindowEventListener.PowerBroadcastStatus.PBT_APMRESUMEAUTOMATIC:
+            case WindowEventListener.PowerBroadcastStatus.ResumeAutomatic:
 
             // The user has manually resumed the computer, indicating that the user is physically present.
-            case WindowEventListener.PowerBroadcastStatus.PBT_APMRESUMESUSPEND:
+            case WindowEventListener.PowerBroadcastStatus.ResumeSuspend:
 
                 // After resume, the local change tracking may not match the server, so it is wiped
                 // and listeners are asked to resend through ErrorSetState.

@@ -31,6 +31,11 @@ namespace TeldeTo.Cloud.ClientLibrary.Service
         /// This is the back-off used when a not-available reply carries no RetryAfter value.
         /// </summary>
         static TimeSpan TimeoutRetryInterval = TimeSpan.FromMinutes(1);
+
+        /// <summary>
+        /// The ReturnMessage of a reply that says the service is not available now.
+        /// </summary>
+        const string BfNotAvailableStr = "NotAvailable";
         Stopwatch? _lastTimeout;
         object _timeoutLock = new object();
 
@@ -70,13 +75,9 @@ namespace TeldeTo.Cloud.ClientLibrary.Service
                 var bitFlock = new Api.BitFlock();
                 var request = new Api.Info.BitFlock.LookupUsbPassthroughMethodInfo
                 {
-                    Computer = Api.Info.Security.ComputerInfo.Create(),
-                    Data = new Api.Info.BitFlock.LookupUsbPassthroughMethodInfo.InfoData
-                    {
                         VendorId = vendorId,
                         ProductId = productId,
                         Revision = revision,
-                    },
                 };
 
                 try
@@ -101,7 +102,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service
                         _trace.Verbose("API failed return. Set timeout free period {TimeoutFreePeriod}.", _connectInfo.Item.TimeoutFreePeriod);
                     }
 
-                    return result.Methods?.JustPassThrough;
+                    return result.Method;
                 }
                 catch (TimeoutException ex)
                 {
@@ -109,7 +110,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service
                     TimeoutOccurred("looking up USB passthrough method");
                     return null;
                 }
-                catch (ApiException ex)
+                catch (System.Net.Http.HttpRequestException ex)
                 {
                     _trace.Warning(ex, "Request to API service failed.");
                     return null;
@@ -142,6 +143,13 @@ namespace TeldeTo.Cloud.ClientLibrary.Service
             return "t";
         }
 
+        /// <summary>
+        /// HMAC-SHA256 of the input, as base64url without padding (43 characters).
+        /// </summary>
+        static string GenerateHmacToken(string key, string input)
+            => Convert.ToBase64String(HMACSHA256.HashData(System.Text.Encoding.UTF8.GetBytes(key), System.Text.Encoding.UTF8.GetBytes(input)))
+                .TrimEnd('=').Replace('+', '-').Replace('/', '_');
+
         #endregion
 
         #region Get SMART Meanings
@@ -163,12 +171,8 @@ namespace TeldeTo.Cloud.ClientLibrary.Service
                 var bitFlock = new Api.BitFlock();
                 var request = new Api.Info.BitFlock.GetSmartMeaningsInfo
                 {
-                    Computer = Api.Info.Security.ComputerInfo.Create(),
-                    Data = new Api.Info.BitFlock.GetSmartMeaningsInfo.InfoData
-                    {
                         Model = model,
                         Firmware = firmware,
-                    },
                 };
 
                 var result = await bitFlock.GetSmartMeaningsAsync(request, cancellationToken);

@@ -324,8 +324,8 @@ public class MetricsService : IDisposableSafe
     public event EventHandler? Enabled;
     public event EventHandler? Disabled;
 
-    BelviRo.OmniStore.Accessors.SingleItem<TeldeTo.Cloud.ClientLibrary.Comm.Info.ConnectInfo> _connectInfo = new BelviRo.OmniStore.Accessors.SingleItem<ConnectInfo>(Main.Store, remote: false);
-    BelviRo.OmniStore.Accessors.SingleItem<TeldeTo.Cloud.ClientLibrary.Comm.Info.GlobalStateInfo> _globalStateInfo = new BelviRo.OmniStore.Accessors.SingleItem<GlobalStateInfo>(Main.Store, remote: false);
+    BelviRo.OmniStore.Accessors.SingleItem<TeldeTo.Cloud.ClientLibrary.Comm.Info.ConnectInfo> _connectInfo = new BelviRo.OmniStore.Accessors.SingleItem<ConnectInfo>(Main.Store);
+    BelviRo.OmniStore.Accessors.SingleItem<TeldeTo.Cloud.ClientLibrary.Comm.Info.GlobalStateInfo> _globalStateInfo = new BelviRo.OmniStore.Accessors.SingleItem<GlobalStateInfo>(Main.Store);
 
     Metrics _api = new Metrics();
 

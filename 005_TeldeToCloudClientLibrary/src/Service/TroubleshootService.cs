@@ -19,10 +19,9 @@ public class TroubleshootService
         try
         {
             // Only a TimeoutException is caught; any other failure propagates to the caller.
-            ret = await Task.Factory.FromParallelAsync(() =>
-                api.GetSubmissionUrlAsync(
-                    id,
-                    name,
+            ret = await Task.Run(() =>
+                api.GetSubmissionUrl(
+                    new GetSubmissionUrlInfo { Id = id, Name = name },
                     cancellationToken
                 )
             );

@@ -115,6 +115,7 @@ Namespace Extensions
         ''' <summary>
         ''' Converts the byte array into text in Hex
         ''' </summary>
+        <Runtime.CompilerServices.Extension()>
         Public Function ToHex(Bytes As Byte(), Optional Offset As Integer = 0, Optional Length As Integer = 0) As String
             Dim Result As New Text.StringBuilder(Bytes.Length * 2)
             ' A Length of 0 means the whole array length regardless of Offset, so a non-zero

@@ -354,6 +354,32 @@ namespace TeldeTo.Cloud.ClientLibrary.Comm.Info
         }
         ConnectedInfo _connected;
 
+        /// <summary>
+        /// While above zero, the device knowledge API is not called.
+        /// </summary>
+        [Newtonsoft.Json.JsonProperty]
+        public TimeSpan TimeoutFreePeriod
+        {
+            get
+            {
+                return _timeoutFreePeriod;
+            }
+            set
+            {
+                lock (WriteLock)
+                {
+                    if (_timeoutFreePeriod == value)
+                    {
+                        return;
+                    }
+
+                    _timeoutFreePeriod = value;
+                }
+                OnChange();
+            }
+        }
+        TimeSpan _timeoutFreePeriod;
+
         internal void Reset()
         {
             IsConnecting = false;

@@ -38,7 +38,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.Api
                     return await GetJsonResponseAsync<LookupUsbPassthroughMethodReturnInfo>(request, JsonDecode,
                         cancellationToken: cancellationToken.WithTimeout(TimeSpan.FromSeconds(15)));
                 },
-                handleNotFound: NotFoundBehavior.ReturnNull);
+                notFoundBehavior: NotFoundBehavior.ReturnNull);
 
         /// <summary>
         /// Allows 30 seconds, twice the other calls here, and also yields null on not found.
@@ -51,7 +51,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.Api
                     return await GetJsonResponseAsync<GetSmartMeaningsReturnInfo>(request, JsonDecode,
                         cancellationToken: cancellationToken.WithTimeout(TimeSpan.FromSeconds(30)));
                 },
-                handleNotFound: NotFoundBehavior.ReturnNull);
+                notFoundBehavior: NotFoundBehavior.ReturnNull);
 
         /// <summary>
         /// Renames Json.NET's "$type" and "$values" keys before sending so the service does not

@@ -36,7 +36,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.Api
                     using (var cts = new CancellationTokenSource(TimeSpan.FromSeconds(15)))
                         return GetJsonResponse<GetReturnInfo>(request, JsonDecode, cts.Token);
                 },
-                handleNotFound: NotFoundBehavior.ThrowException);
+                notFoundBehavior: NotFoundBehavior.ThrowException);
 
         /// <summary>
         /// Same request as Get, but returns null on not found and honours the caller's token as
@@ -50,7 +50,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.Api
                     return await GetJsonResponseAsync<GetReturnInfo>(request, JsonDecode,
                         cancellationToken: cancellationToken.WithTimeout(TimeSpan.FromSeconds(15)));
                 },
-                handleNotFound: NotFoundBehavior.ReturnNull);
+                notFoundBehavior: NotFoundBehavior.ReturnNull);
 
         /// <summary>
         /// Not found throws, so an update of an unknown identifier never passes silently.
@@ -63,7 +63,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.Api
                     return await GetJsonResponseAsync<UpdateReturnInfo>(request, JsonDecode,
                         cancellationToken: cancellationToken.WithTimeout(TimeSpan.FromSeconds(15)));
                 },
-                handleNotFound: NotFoundBehavior.ThrowException);
+                notFoundBehavior: NotFoundBehavior.ThrowException);
 
         /// <summary>
         /// Must mirror JsonDecode so "$type" and "$values" keys survive the round trip; for example

@@ -44,29 +44,25 @@ public class DeviceIdService
 		GetReturnInfo ret;
 		try
 		{
-			ret = await Main.Api.DeviceIds.GetAsync(new GetInfo
-			{
-				DisplayName = deviceInfo.DisplayName,
-				PlatformType = deviceInfo.PlatformType.ToLowerString(),
-				OSVersion = deviceInfo.OSVersion,
-				OSLanguageCode = deviceInfo.OSLanguage.TwoLetterISOLanguageName
-			}, cancellationToken);
+			var info = GetInfo.CreateFrom(deviceInfo);
+			info.HintId = newDeviceKeyHint;
+			ret = await new Api.DeviceIds().GetAsync(info, cancellationToken);
 		}
-		catch (TeldeTo.Cloud.ClientLibrary.Service.Api.Base.HttpApiBase.Exception x)
+		catch (HttpRequestException x)
 		{
 			// Only secure-connection failures are recorded as timeouts; every other API error is
 			// rethrown without being recorded.
-			if (x.IsSecureConnectionFailure)
+			if (x.HttpRequestError == HttpRequestError.SecureConnectionError)
 			{
 				TimeoutOccurred("looking up key");
 			}
 			// Rethrown with "throw;" so callers still see the original stack trace.
 			throw;
 		}
-		if (ret.IsFound)
+		if (ret != null)
 		{
-			_trace.Information<Guid?>("Found Device ID {DeviceKey}", ret.DeviceKey);
-			return ret.DeviceKey;
+			_trace.Information<Guid?>("Found Device ID {DeviceKey}", ret.Id);
+			return ret.Id;
 		}
 		return null;
 	}
@@ -76,18 +72,13 @@ public class DeviceIdService
 		UpdateReturnInfo ret;
 		try
 		{
-			ret = await Main.Api.DeviceIds.UpdateAsync(new UpdateInfo
-			{
-				DeviceKey = deviceKey,
-				DisplayName = deviceInfo.DisplayName,
-				PlatformType = deviceInfo.PlatformType.ToLowerString(),
-				OSVersion = deviceInfo.OSVersion,
-				OSLanguageCode = deviceInfo.OSLanguage.TwoLetterISOLanguageName
-			}, cancellationToken);
+			var info = Api.Info.DeviceIds.UpdateInfo.CreateFrom(deviceInfo);
+			info.Id = deviceKey;
+			ret = await new Api.DeviceIds().UpdateAsync(info, cancellationToken);
 		}
-		catch (TeldeTo.Cloud.ClientLibrary.Service.Api.Base.HttpApiBase.Exception x)
+		catch (HttpRequestException x)
 		{
-			if (x.IsSecureConnectionFailure)
+			if (x.HttpRequestError == HttpRequestError.SecureConnectionError)
 			{
 				TimeoutOccurred("updating key");
 			}

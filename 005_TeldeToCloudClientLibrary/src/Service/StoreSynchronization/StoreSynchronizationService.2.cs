@@ -77,7 +77,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization
             // at most once, however many attempts run.
             bool tempDeleted = false;
             RetryBlock.Run<RetrySynchronizationException>(
-                delegate
+                delegate ()
                 {
                     Stopwatch t0 = Stopwatch.StartNew();
 
@@ -299,7 +299,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization
                                 if (!isSynchronous && !isFirstSynchronization)
                                 {
                                     if (
-                                        t0.Elapsed > Settings.StoreSynchronizationService_InitialSynchronizationMaxLockTime &&
+                                        t0.Elapsed > ClientLibrary.Settings.StoreSynchronizationService_InitialSynchronizationMaxLockTime &&
                                         timeoutRetries < MaximumInitialTimeoutRetries)
                                     {
                                         throw new RetrySynchronizationException($"Initial synchronization took {t0.Elapsed}. Pausing...", isTimeout: true);
@@ -311,7 +311,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization
                             if (!isSynchronous && !isFirstSynchronization)
                             {
                                 if (
-                                    t0.Elapsed > Settings.StoreSynchronizationService_InitialSynchronizationMaxLockTime &&
+                                    t0.Elapsed > ClientLibrary.Settings.StoreSynchronizationService_InitialSynchronizationMaxLockTime &&
                                     timeoutRetries < MaximumInitialTimeoutRetries)
                                 {
                                     throw new RetrySynchronizationException($"Initial synchronization took {t0.Elapsed}. Pausing...", isTimeout: true);
@@ -325,7 +325,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization
                             if (!isSynchronous && !isFirstSynchronization)
                             {
                                 if (
-                                    t0.Elapsed > Settings.StoreSynchronizationService_InitialSynchronizationMaxLockTime &&
+                                    t0.Elapsed > ClientLibrary.Settings.StoreSynchronizationService_InitialSynchronizationMaxLockTime &&
                                     timeoutRetries < MaximumInitialTimeoutRetries)
                                 {
                                     throw new RetrySynchronizationException($"Initial synchronization took {t0.Elapsed}. Pausing...", isTimeout: true);
@@ -440,7 +440,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization
                 using var _2 = this.UsingForceChangeTracking();
                 foreach (var s in storableGroup.Local)
                 {
-                    Main.Store.Exchange(s.Storable, s.Storable, isBackgroundOperation: false);
+                    Main.Store.Exchange(s.Storable, s.Storable);
                 }
                 return;
             }
@@ -566,14 +566,14 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization
             else if (g.Cloud.Any())
             {
                 // Exists in the cloud.
-                if (rule.SynchronizationDirection == SynchronizationDirections.BiDirectional)
+                if (rule.SynchronizationDirection == SynchronizationDirections.TwoWay)
                 {
                     // A cloud-only instance is copied to the local store only for bidirectional
                     // types. Otherwise it is left alone.
                     _trace.Verbose("Exists on cloud only");
                     _trace.Verbose("Synchronizing cloud -> local");
                     var t = g.Cloud.First();
-                    SynchronizeSingleCloudToLocal(cloudStore, t);
+                    SynchronizeSingleCloudToLocal(cloudStore, t, null);
                 }
             }
             else if (g.Local.Any())

@@ -152,7 +152,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization {
 					case CloudNoLongerExistsBehaviors.RemoveLocal:
 						_trace.Verbose("Removing {typeName} from local (no longer exists in the cloud)", local.TypeName);
 
-						Main.Store.Remove(local.Storable, force: true);
+						Main.Store.Remove(local.Storable);
 
 						break;
 					case CloudNoLongerExistsBehaviors.ReplaceLocalWithDefault:
@@ -163,7 +163,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization {
                         // Forced change tracking makes the replaced default count as a local
                         // change, so a later pass can upload it.
                         using (UsingForceChangeTracking()) {
-                            Main.Store.Exchange(local.Storable, defaultCloudStorable, storeMetadata: true);
+                            Main.Store.Exchange(local.Storable, defaultCloudStorable);
                             
                             if(defaultCloudStorable is ISetDefaults csd) {
                                 csd.SetDefaults(Main.Store);
@@ -181,7 +181,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization {
 
                         using (UsingForceChangeTracking()) {
                             // storeMetadata is false here, which keeps the existing metadata.
-                            Main.Store.Exchange(local.Storable, local.Storable, storeMetadata: false);
+                            Main.Store.Exchange(local.Storable, local.Storable);
                         }
 
                         break;
@@ -199,7 +199,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization {
 
                 throw new RetrySynchronizationException($"Expected to set type {local.TypeName}, Key={local.CloudPersistentKey} in the cloud store, but it is read-only.", deleteGroupOnRetry: false);
             }
-		    else if (Api.Info.Store.SetResults.Success == setResult.Result) {
+		    else if (Api.Info.Store.SetResults.Saved == setResult.Result) {
 			    var syncInfo = new CloudStoreSynchronizationInfo {
 				    Type = setResult.Type,
 				    Key = setResult.CloudStorable.Key,
@@ -246,7 +246,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization {
 		        //
 		        _trace.Information("Exchange {typeName} on local Store (CloudRevision={cloudRevision})", local.TypeName, cloud.CloudRevision);
 
-		        Main.Store.Exchange(local.Storable, cloudStorable, storeMetadata: true);
+		        Main.Store.Exchange(local.Storable, cloudStorable);
 	        } else {
 		        if (cloud.ParentKey != null) {
 			        //
@@ -360,7 +360,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization {
                 foreach (var s in keyGroup.Skip(1)) {
                     _trace.Warning("Duplicate local storables found with the same keys while performing MULTIPLE synchronization of '{cloudParentPersistentKey}' -> '{cloudPersistentKey}'. Removing duplicated. (StoreObjectId={storeObjectId})", s.CloudParentPersistentKey, s.CloudPersistentKey, s.StoreObjectId);
 
-                    Main.Store.Remove(s.Storable, force: true);
+                    Main.Store.Remove(s.Storable);
                 }
             }
             // After duplicates are removed, the pass stops and asks for a retry. The key sets
@@ -420,7 +420,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization {
 						case CloudNoLongerExistsBehaviors.RemoveLocal:
 							_trace.Verbose("Removing {typeName} from local (no longer exists in the cloud)", local.TypeName);
 
-							Main.Store.Remove(local.Storable, force: true);
+							Main.Store.Remove(local.Storable);
 							break;
 						case CloudNoLongerExistsBehaviors.ReplaceLocalWithDefault:
 							_trace.Verbose("Replacing {typeName} on local with default (no longer exists in the cloud)", local.TypeName);
@@ -428,7 +428,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization {
 							var defaultCloudStorable = (ICloudStorable)Activator.CreateInstance(local.CreateType());
 
                             using (UsingForceChangeTracking()) {
-                                Main.Store.Exchange(local.Storable, defaultCloudStorable, storeMetadata: true);
+                                Main.Store.Exchange(local.Storable, defaultCloudStorable);
 
                                 if(defaultCloudStorable is ISetDefaults csd) {
                                     csd.SetDefaults(Main.Store);
@@ -442,7 +442,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization {
                             ClearAddedOrChangedSet(local.TypeName, local.CloudParentPersistentKey, local.CloudPersistentKey);
 
 							using (UsingForceChangeTracking()) {
-                                Main.Store.Exchange(local.Storable, local.Storable, storeMetadata: false);
+                                Main.Store.Exchange(local.Storable, local.Storable);
                             }
 
 							break;

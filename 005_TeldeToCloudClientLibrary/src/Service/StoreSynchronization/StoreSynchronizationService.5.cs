@@ -139,7 +139,7 @@ public partial class StoreSynchronizationService : IDisposableSafe
 
         // The cloud accepted the item as new. Its sync info is recorded only if the item is still
         // in the store, since it may have been removed while the request was in flight.
-        if (setReturn.Result == SetResults.New)
+        if (setReturn.Result == SetResults.Saved)
         {
             // confirm a new item on the cloud
 
@@ -234,7 +234,8 @@ public partial class StoreSynchronizationService : IDisposableSafe
 
                                 // Change tracking is off for this removal so the local delete is
                                 // not queued and sent back to the cloud as a removal.
-                                Main.Store.Remove(storeChange.Item, changeTracking: false);
+                                using (UsingNoChangeTracking())
+                                    Main.Store.Remove(storeChange.Item);
                                 break;
                             }
                             case CloudNoLongerExistsBehaviors.ReplaceLocalWithDefault:
@@ -261,14 +262,6 @@ public partial class StoreSynchronizationService : IDisposableSafe
 
                                 break;
                             }
-                            //
-                            // These cases are not taken care of here, but instead the behavior may vary while
-                            // interacting with the cloud (ex: maybe we don't want to remove all synchronization info).
-                            //
-                            case CloudNoLongerExistsBehaviors.AddAndRemoveFromCloud:
-                            // These behaviors are handled during the cloud exchange itself, so
-                            // nothing happens locally beyond clearing sync info.
-                            case CloudNoLongerExistsBehaviors.RemoveFromCloud:
                             default:
                             {
                                 break;

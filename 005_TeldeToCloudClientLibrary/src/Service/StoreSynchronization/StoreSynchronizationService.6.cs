@@ -15,6 +15,7 @@ using TeldeTo.Cloud.ClientLibrary.Comm.Info.StoreSynchronization;
 using TeldeTo.Cloud.ClientLibrary.Extensions;
 using TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization.Attributes;
 using CyleNor.Info;
+using TeldeTo.Cloud.ClientLibrary.Service.Api.Info.Store.Extensions;
 using static TeldeTo.Cloud.ClientLibrary.Service.Api.Info.Store.CheckReturnInfo;
 using SignalClient = CyleNor.SignalClient;
 
@@ -598,7 +599,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization
                     IEnumerable<CloudStoreSynchronizationInfo> cssInfos = _cloudStoreSync.GetAll();
                     // A GroupKey change only affects items that belong to a group, so those
                     // without one are skipped.
-                    if (changeType == CloudStorableObjectChangeTypes.GroupKey)
+                    if (changeType == CloudStorableObjectChangeTypes.GroupKeyChange)
                         cssInfos = cssInfos.Where(s => s.GroupKey != null);
 
                     foreach (var css in cssInfos)

@@ -102,7 +102,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization
             {
                 // Exchanging a storable with itself raises a change without altering its data, so
                 // items held back until seen on web are queued again.
-                foreach (var storable in Main.Store.GetObjects(includeDescendants: true).OfType<ICloudStorable>())
+                foreach (var storable in Main.Store.GetObjects(true).OfType<ICloudStorable>())
                 {
                     var rule = storable.GetAttribute<CloudSynchronizationRuleAttribute>();
                     if (rule.SynchronizeChangesOnlyWhenSeenOnWeb)
@@ -428,10 +428,13 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization
             {
             }
 
-            public RetrySynchronizationException(string message, bool isTimeout = false) :
+            public bool DeleteGroupOnRetry { get; }
+
+            public RetrySynchronizationException(string message, bool isTimeout = false, bool deleteGroupOnRetry = false) :
                 base(message)
             {
                 IsTimeout = isTimeout;
+                DeleteGroupOnRetry = deleteGroupOnRetry;
             }
         }
 
@@ -447,7 +450,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization
             {
                 // Clear this level.
                 foreach (var cloudSyncInfo in store.GetObjects<CloudStoreSynchronizationInfo>(storable))
-                    store.Remove(cloudSyncInfo, includeDescendants: true, callerManagesLock: false);
+                    store.Remove(cloudSyncInfo, ShouldRemoveNonPersistentChildren: true, ShouldRemovePersistentChildren: true);
 
                 // Clear children.
                 if (recursive)
@@ -482,7 +485,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization
                 if (globalStateInfo.LocalVersion != 3)
                 {
                     Main.Store.Remove(globalStateInfo);
-                    _cloudStoreSync.Clear(globalStateInfo);
+                    _cloudStoreSync.Clear(globalStateInfo, (ICloudStorableParent)null);
                 }
             }
         }
@@ -560,7 +563,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization
             var changeTrackingCount = ProcessChangeTrackingWork(ChangeTrackingOptions.NoThrottling);
             _traceChangeTracking.Verbose("Processed {count} changes.", changeTrackingCount);
 
-            SignalServer.Stop(waitForStateChange: true);
+            CyleNor.Client.Stop(true, true);
             _validForTimer.Elapsed -= _validForTimer_Elapsed;
             _validForTimer.Dispose();
 

@@ -1,5 +1,7 @@
 namespace TeldeTo.Cloud.ClientLibrary.Service.Api.Info.BitFlock;
 
+using System;
+
 using System.Collections.Generic;
 
 /// <summary>
@@ -37,4 +39,6 @@ public class GetSmartMeaningsReturnInfo
 
     public double? Afr { get; init; }
     public string[]? Firmwares { get; init; }
+    public string? ReturnMessage { get; init; }
+    public TimeSpan RetryAfter { get; init; }
 }
