@@ -75,9 +75,9 @@ namespace TeldeTo.Cloud.ClientLibrary.Service
                 var bitFlock = new Api.BitFlock();
                 var request = new Api.Info.BitFlock.LookupUsbPassthroughMethodInfo
                 {
-                        VendorId = vendorId,
-                        ProductId = productId,
-                        Revision = revision,
+                    VendorId = vendorId,
+                    ProductId = productId,
+                    Revision = revision,
                 };
 
                 try
@@ -171,8 +171,8 @@ namespace TeldeTo.Cloud.ClientLibrary.Service
                 var bitFlock = new Api.BitFlock();
                 var request = new Api.Info.BitFlock.GetSmartMeaningsInfo
                 {
-                        Model = model,
-                        Firmware = firmware,
+                    Model = model,
+                    Firmware = firmware,
                 };
 
                 var result = await bitFlock.GetSmartMeaningsAsync(request, cancellationToken);

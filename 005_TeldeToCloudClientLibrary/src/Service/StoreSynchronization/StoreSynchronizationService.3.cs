@@ -180,7 +180,6 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization {
 						ClearAddedOrChangedSet(local.TypeName, local.CloudParentPersistentKey, local.CloudPersistentKey);
 
                         using (UsingForceChangeTracking()) {
-                            // storeMetadata is false here, which keeps the existing metadata.
                             Main.Store.Exchange(local.Storable, local.Storable);
                         }
 
