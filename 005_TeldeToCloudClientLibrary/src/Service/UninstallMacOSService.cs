@@ -25,7 +25,7 @@ class UninstallMacOSService : IDisposableSafe
 
     public UninstallMacOSService()
     {
-        _appLocationInfo = new SingleItem<AppLocationInfo>(Main.Store, doInitialLockAndLoad: true);
+        _appLocationInfo = new SingleItem<AppLocationInfo>(Main.Store);
         _checkAction = new(CheckAsync, TimeSpan.FromMinutes(1));
         // Two actions share CheckAsync: the one-second one reacts quickly to watcher events, the
         // one-minute one is a periodic fallback that each check reschedules.

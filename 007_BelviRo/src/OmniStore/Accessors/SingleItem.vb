@@ -15,8 +15,7 @@ Namespace OmniStore.Accessors
     Public Event Changed(TheSender As SingleItem(Of T), ea As ChangedEventArgs)
 
     ''' <param name="lockResource">False: setting Item runs its read and updates without holding the store lock.</param>
-    ''' <param name="doInitialLockAndLoad">True: reads the item once under the store lock before returning.</param>
-    Public Sub New(TheStore As Store, Optional IsPersistent As Boolean = False, Optional lockResource As Boolean = True, Optional doInitialLockAndLoad As Boolean = False)
+    Public Sub New(TheStore As Store, Optional IsPersistent As Boolean = False, Optional lockResource As Boolean = True)
       StoreValue = TheStore
       LockResourceValue = lockResource
       ' All four store messages are always listened to. Unlike ChangeTracker(Of T), there is no
@@ -26,7 +25,6 @@ Namespace OmniStore.Accessors
       _Store_ItemRemoved = Store.Message_ItemRemoved.CreateListener(TheStore, AddressOf StoreValue_ItemRemoved, False)
       _Store_StoreReset = Store.Message_StoreReset.CreateListener(TheStore, AddressOf StoreValue_StoreReset, False)
       IsPersistentValue = IsPersistent
-      If doInitialLockAndLoad Then Store.UsingLock(Sub() Store.GetFirstObject(Of T)(False))
     End Sub
     Private LockResourceValue As Boolean
 
