@@ -88,6 +88,28 @@ public class PacketTests
     }
 
     [Fact]
+    public void Metrics_packet_cut_before_its_timestamp_ends_is_refused_without_throwing()
+    {
+        var metrics = MetricsPacketInfo.CreateMetrics(Guid.NewGuid(), DateTime.UtcNow, [new MetricsPacketInfo.Metric(false, 1, true, null)]);
+        var bytes = metrics.Single().ToBytes(Key());
+
+        // The 45-byte header leaves 24 bytes, two short of revision, object id and timestamp.
+        Assert.False(PacketInfo.TryCreateFrom(11, bytes[..69], out _));
+    }
+
+    [Fact]
+    public void Datagram_read_from_inside_a_larger_buffer_gives_back_only_its_own_bytes()
+    {
+        var key = Key();
+        var datagram = Wrap(key, Command());
+        var buffer = new byte[datagram.Length + 10];
+        datagram.CopyTo(buffer, 5);
+
+        Assert.True(WrapPacketInfo.TryCreateFrom(Peer, new ArraySegment<byte>(buffer, 5, datagram.Length), out var wrap));
+        Assert.Equal(datagram, wrap.ToBytes());
+    }
+
+    [Fact]
     public void Oversized_packet_is_split_into_signed_parts_that_rebuild_it()
     {
         var key = Key();
@@ -103,6 +125,21 @@ public class PacketTests
         Assert.All(received, p => Assert.True(p.VerifySignature(key)));
         var whole = received.OrderBy(p => p.PartIndex).SelectMany(p => p.Packet).ToArray();
         Assert.Equal(sent.OptionsBson, Assert.IsType<CommandPacketInfo>(Unwrap(key, whole)).OptionsBson);
+    }
+
+    [Fact]
+    public void Split_part_read_back_serializes_to_the_bytes_it_was_read_from()
+    {
+        var key = Key();
+        var sent = Command();
+        sent.OptionsBson = new byte[1000];
+        Assert.True(SecurePacketInfo.TryCreateFrom(key, sent, out var secure));
+        Assert.True(secure!.TrySplit(key, out var parts));
+        var part = parts![0].ToBytes();
+        Assert.Equal(508, part.Length);
+
+        Assert.True(WrapPacketInfo.TryCreateFrom(Peer, part, out var received));
+        Assert.Equal(part, Assert.IsType<SplitPacketInfo>(received).ToBytes());
     }
 
     [Fact]

@@ -122,9 +122,9 @@ namespace CyleNor.Info.Packets
             if (!base.TryParse(data, ref index))
                 return false;
 
-            // 24 covers revision, id and timestamp (2 + 16 + 8 = 26). The count's two bytes are
+            // 26 covers revision, id and timestamp (2 + 16 + 8). The count's two bytes are
             // checked separately below.
-            if (data.Count - index < 24)
+            if (data.Count - index < 26)
                 return false;
 
             Revision = BitConverter.ToUInt16(data.Array!, data.Offset + index);

@@ -47,8 +47,6 @@ public class SplitPacketInfo : WrapPacketInfo
     {
         packet = null;
 
-        var splitPacket = new SplitPacketInfo(new byte[] { });
-
         if ((data.Count - index) < SplitPacketOverheadSize)
         {
             packet = null;
@@ -57,6 +55,8 @@ public class SplitPacketInfo : WrapPacketInfo
 
         // Make a copy to be safe.
         var newData = new ArraySegment<byte>(new ArraySegment<byte>(data.Array, data.Offset, data.Count).ToArray());
+
+        var splitPacket = new SplitPacketInfo(newData);
 
         splitPacket.Id = newData.ToGuidAt(ref index);
         splitPacket.PartIndex = newData.ToUInt16At(ref index);

@@ -106,6 +106,6 @@ public class WrapPacketInfo
 
     public byte[] ToBytes()
     {
-        return _data.Array;
+        return _data.ToArray();
     }
 }
