@@ -1,13 +1,14 @@
 // Stands in for the signal server host, which is not on this machine: a plain UDP peer on 127.0.0.1 that lets the
 // signal client connect. It is no rebuilt server. It keeps one key for whoever talks to it (the tokens it is given,
-// the installation id each packet names), acknowledges every packet that asks for it (a hello thereby), answers
-// Ping with Pong, the MTU probes with their pongs and ClientShutdown with AcknowledgeDisconnected. Tests can make
-// it ignore packets (IgnoreNext) and send or repeat packets to the client.
+// the installation id each packet names), joins split packets as the client does, acknowledges every packet that
+// asks for it (a hello thereby), answers Ping with Pong, the MTU probes with their pongs and ClientShutdown with
+// AcknowledgeDisconnected. Tests can make it ignore packets (IgnoreNext) and send or repeat packets to the client.
 using System.Collections.Concurrent;
 using System.Net;
 using System.Net.Sockets;
 using CyleNor.Info;
 using CyleNor.Info.Packets;
+using CyleNor.Signal.Udp;
 
 namespace SignalServerStandIn;
 
@@ -15,6 +16,7 @@ public sealed class SignalServer : IDisposable
 {
     readonly UdpClient _udp;
     readonly PacketKeyInfo _key;
+    readonly UdpSignal.SplitJoiner _splits = new();
     readonly CancellationTokenSource _cts = new();
     IPEndPoint? _client;
     bool _resetNext;
@@ -59,11 +61,14 @@ public sealed class SignalServer : IDisposable
             catch (ObjectDisposedException) { return; }
             catch (SocketException) { continue; }
 
-            if (!WrapPacketInfo.TryCreateFrom(result.RemoteEndPoint, result.Buffer, out var wrap) || wrap is not SecurePacketInfo secure)
+            if (!WrapPacketInfo.TryCreateFrom(result.RemoteEndPoint, result.Buffer, out var wrap))
                 continue;
             lock (_key)
                 _key.InstallationId = wrap.InstallationId;
-            if (!secure.TryGetPacket(result.RemoteEndPoint, _key, out var packet) || packet == null)
+            if (wrap is SplitPacketInfo split && (!split.VerifySignature(_key) || !_splits.TryJoin(split, out var joined) ||
+                !WrapPacketInfo.TryCreateFrom(result.RemoteEndPoint, joined, out wrap)))
+                continue;
+            if (wrap is not SecurePacketInfo secure || !secure.TryGetPacket(result.RemoteEndPoint, _key, out var packet) || packet == null)
                 continue;
 
             Received.Enqueue(packet);

@@ -74,6 +74,33 @@ public class SignalClientTests : IDisposable
     }
 
     [Fact]
+    public void Packet_split_at_the_safe_size_reaches_the_server_whole_and_is_acknowledged()
+    {
+        using var connected = new ManualResetEventSlim();
+        Client.Settings.NoProbeMtu = true;
+        Client.Start(new Callbacks { SignalServer_Connected = connected.Set });
+        var controller = Client.Controller!;
+        try
+        {
+            Assert.True(connected.Wait(Wait));
+            Assert.Equal(new Controller.MtuInfo(508, false), controller.Mtu);
+            var packet = new SetAppStatePacketInfo { Key = "k", Category = "c", AppStateBson = new byte[1024] };
+            Assert.True(controller.TrySendPacket(packet));
+
+            Assert.True(SpinWait.SpinUntil(() => _server.Received.Any(p => p is SetAppStatePacketInfo { AppStateBson.Length: 1024 }), Wait));
+            // Acknowledged: nothing is sent again once the retransmit interval (one second) has passed.
+            Thread.Sleep(1500);
+            Assert.Single(_server.Received, p => p.PacketId == packet.PacketId);
+            Assert.Equal(0d, controller.SendRetransmissionFactor);
+        }
+        finally
+        {
+            Client.Stop(true, true);
+            Client.Settings.NoProbeMtu = false;
+        }
+    }
+
+    [Fact]
     public void Unacknowledged_reliable_packet_is_resent_unchanged_then_reported_undeliverable()
     {
         using var udp = Engine(maxSendAttempts: 3);

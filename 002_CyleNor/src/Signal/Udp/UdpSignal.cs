@@ -56,19 +56,12 @@ public abstract class UdpSignal : ISignalListener, IDisposable
         public int Attempts = 1;
     }
 
-    sealed class SplitSet(ushort partCount)
-    {
-        public readonly SplitPacketInfo?[] Parts = new SplitPacketInfo?[partCount];
-        public readonly long CreatedTicks = Stopwatch.GetTimestamp();
-    }
-
     static readonly ILogger _logging = Log.ForContext<UdpSignal>();
-    static readonly TimeSpan SplitTimeout = TimeSpan.FromSeconds(30);
 
     readonly Socket _socket;
     readonly CancellationTokenSource _cts = new();
     readonly ConcurrentDictionary<Guid, Pending> _pending = new();
-    readonly ConcurrentDictionary<Guid, SplitSet> _splits = new();
+    readonly SplitJoiner _splits = new();
     readonly Timer _timer;
     ISignalSender[] _senders = [];
     volatile bool _disposed;
@@ -259,7 +252,7 @@ public abstract class UdpSignal : ISignalListener, IDisposable
 
             if (wrap is SplitPacketInfo split)
             {
-                if (!split.VerifySignature(keyInfo) || !TryJoin(split, out var joined) ||
+                if (!split.VerifySignature(keyInfo) || !_splits.TryJoin(split, out var joined) ||
                     !WrapPacketInfo.TryCreateFrom(ipEndPoint, joined, out wrap))
                     return;
             }
@@ -325,25 +318,54 @@ public abstract class UdpSignal : ISignalListener, IDisposable
         return true;
     }
 
-    bool TryJoin(SplitPacketInfo part, out ArraySegment<byte> joined)
+    /// <summary>
+    /// Reassembly of split packets: the parts of each are kept by its id until all have come; sets still
+    /// incomplete after 30 seconds are dropped by <see cref="RemoveExpired"/>.
+    /// </summary>
+    public sealed class SplitJoiner
     {
-        joined = default;
-        if (part.PartCount == 0 || part.PartIndex >= part.PartCount)
-            return false;
-
-        var set = _splits.GetOrAdd(part.Id, _ => new SplitSet(part.PartCount));
-        lock (set)
+        sealed class SplitSet(ushort partCount)
         {
-            if (set.Parts.Length != part.PartCount)
-                return false;
-            set.Parts[part.PartIndex] = part;
-            if (set.Parts.Any(p => p == null))
-                return false;
+            public readonly SplitPacketInfo?[] Parts = new SplitPacketInfo?[partCount];
+            public readonly long CreatedTicks = Stopwatch.GetTimestamp();
         }
 
-        _splits.TryRemove(part.Id, out _);
-        joined = new ArraySegment<byte>(set.Parts.SelectMany(p => p!.Packet).ToArray());
-        return true;
+        static readonly TimeSpan SplitTimeout = TimeSpan.FromSeconds(30);
+
+        readonly ConcurrentDictionary<Guid, SplitSet> _splits = new();
+
+        /// <summary>
+        /// Keeps the part; once it completes its set, gives the joined bytes of the packet that was split.
+        /// </summary>
+        public bool TryJoin(SplitPacketInfo part, out ArraySegment<byte> joined)
+        {
+            joined = default;
+            if (part.PartCount == 0 || part.PartIndex >= part.PartCount)
+                return false;
+
+            var set = _splits.GetOrAdd(part.Id, _ => new SplitSet(part.PartCount));
+            lock (set)
+            {
+                if (set.Parts.Length != part.PartCount)
+                    return false;
+                set.Parts[part.PartIndex] = part;
+                if (set.Parts.Any(p => p == null))
+                    return false;
+            }
+
+            _splits.TryRemove(part.Id, out _);
+            joined = new ArraySegment<byte>(set.Parts.SelectMany(p => p!.Packet).ToArray());
+            return true;
+        }
+
+        public void RemoveExpired(long now)
+        {
+            foreach (var (id, set) in _splits)
+                if (Stopwatch.GetElapsedTime(set.CreatedTicks, now) > SplitTimeout)
+                    _splits.TryRemove(id, out _);
+        }
+
+        public void Clear() => _splits.Clear();
     }
 
     void Tick()
@@ -382,9 +404,7 @@ public abstract class UdpSignal : ISignalListener, IDisposable
             SendDatagrams(pending.EndPoint, pending.Datagrams);
         }
 
-        foreach (var (id, set) in _splits)
-            if (Stopwatch.GetElapsedTime(set.CreatedTicks, now) > SplitTimeout)
-                _splits.TryRemove(id, out _);
+        _splits.RemoveExpired(now);
     }
 
     static double Ratio(long part, long whole) => whole == 0 ? 0 : part / (double)whole;
