@@ -48,7 +48,7 @@ public abstract class StreamSignalClient : TcpSignal, ISignalClient, IDisposable
         var connection = tcpClient != null ? new ConnectionState(id, tcpClient, cancellationToken) : new ConnectionState(id, cancellationToken);
         connection.ConnectionToken.Register(stream.Dispose);
 
-        var buffer = new Buffer(_maxUndecodableBufferSize);
+        var buffer = new PendingBytes(_maxUndecodableBufferSize);
         try
         {
             await stream.WriteAsync(TcpHelloPacketInfo.CreateFrame(), connection.ConnectionToken);
@@ -101,7 +101,7 @@ public abstract class StreamSignalClient : TcpSignal, ISignalClient, IDisposable
         }
     }
 
-    async Task ReadLoopAsync(ConnectionState connection, Stream stream, Buffer buffer, int localPort)
+    async Task ReadLoopAsync(ConnectionState connection, Stream stream, PendingBytes buffer, int localPort)
     {
         try
         {
@@ -156,7 +156,7 @@ public abstract class StreamSignalClient : TcpSignal, ISignalClient, IDisposable
     /// <summary>
     /// Bytes read but not yet taken, up to the undecodable limit.
     /// </summary>
-    sealed class Buffer(int limit)
+    sealed class PendingBytes(int limit)
     {
         byte[] _data = new byte[Math.Min(limit, 65536)];
         int _count;
@@ -179,7 +179,7 @@ public abstract class StreamSignalClient : TcpSignal, ISignalClient, IDisposable
         public void Consume(int count)
         {
             _count -= count;
-            System.Buffer.BlockCopy(_data, count, _data, 0, _count);
+            Buffer.BlockCopy(_data, count, _data, 0, _count);
         }
     }
 }

@@ -151,56 +151,146 @@ public readonly struct TcpProxyV2HeaderPacketInfo : ITcpPacketInfo<TcpProxyV2Hea
     public static ParseResult TryParse(ReadOnlySequence<byte> data, out TcpProxyV2HeaderPacketInfo? packetInfo)
     {
         packetInfo = null;
+        // The fixed 16 bytes hold the signature, version and command, family and protocol, and the length.
         if (data.Length < FixedHeaderLength)
+        {
             return ParseResult.InsufficientData;
+        }
 
         var reader = new SequenceReader<byte>(data);
-        if (!TryReadSignature(ref reader)
-            || !reader.TryRead(out byte versionCommand)
-            || !reader.TryRead(out byte familyProtocol)
-            || !TryReadUInt16BigEndian(ref reader, out ushort length))
+        // Anything else in the first 12 bytes is no PROXY v2 header.
+        if (!TryReadSignature(ref reader))
+        {
             return ParseResult.Invalid;
+        }
 
-        if (versionCommand >> 4 != CurrentVersion
-            || !TryParseCommand((byte)(versionCommand & 0x0F), out var command)
-            || !TryParseAddressFamily((byte)(familyProtocol >> 4), out var addressFamily)
-            || !TryParseTransportProtocol((byte)(familyProtocol & 0x0F), out var transportProtocol))
+        // The high nibble is the version, the low one the command.
+        if (!reader.TryRead(out byte versionCommand))
+        {
             return ParseResult.Invalid;
+        }
+
+        // The high nibble is the address family, the low one the transport protocol.
+        if (!reader.TryRead(out byte familyProtocol))
+        {
+            return ParseResult.Invalid;
+        }
+
+        // The length of the address block and the TLV block that follow the fixed header.
+        if (!TryReadUInt16BigEndian(ref reader, out ushort length))
+        {
+            return ParseResult.Invalid;
+        }
+
+        // Only version 2 is accepted.
+        if (versionCommand >> 4 != CurrentVersion)
+        {
+            return ParseResult.Invalid;
+        }
+
+        // Only LOCAL and PROXY are defined.
+        if (!TryParseCommand((byte)(versionCommand & 0x0F), out var command))
+        {
+            return ParseResult.Invalid;
+        }
+
+        // Unspecified, IPv4, IPv6 and Unix are defined; Unix is refused below.
+        if (!TryParseAddressFamily((byte)(familyProtocol >> 4), out var addressFamily))
+        {
+            return ParseResult.Invalid;
+        }
+
+        // Unspecified, stream and datagram are defined.
+        if (!TryParseTransportProtocol((byte)(familyProtocol & 0x0F), out var transportProtocol))
+        {
+            return ParseResult.Invalid;
+        }
 
         int addressBlockLength = GetAddressBlockLength(addressFamily, transportProtocol);
-        if (addressBlockLength < 0 || length < addressBlockLength)
+        // A pairing of family and protocol this parser does not accept.
+        if (addressBlockLength < 0)
+        {
             return ParseResult.Invalid;
+        }
 
+        // The length must at least cover the address block the family calls for.
+        if (length < addressBlockLength)
+        {
+            return ParseResult.Invalid;
+        }
+
+        // The header is whole only once the address and TLV blocks have arrived too.
         if (data.Length < FixedHeaderLength + length)
+        {
             return ParseResult.InsufficientData;
+        }
 
         int tlvLength = length - addressBlockLength;
+        // TLV data is copied to the heap, so its size is capped.
         if (tlvLength > MaxTlvDataLength)
+        {
             return ParseResult.Invalid;
+        }
 
-        IPAddress? sourceAddress = null, destinationAddress = null;
-        ushort? sourcePort = null, destinationPort = null;
+        IPAddress? sourceAddress = null;
+        IPAddress? destinationAddress = null;
+        ushort? sourcePort = null;
+        ushort? destinationPort = null;
         if (addressBlockLength > 0)
         {
             int addressLength = addressFamily == TcpProxyV2AddressFamily.IPv4 ? 4 : 16;
-            if (!TryReadIPAddress(ref reader, addressLength, out var source)
-                || !TryReadIPAddress(ref reader, addressLength, out var destination)
-                || !TryReadUInt16BigEndian(ref reader, out ushort sPort)
-                || !TryReadUInt16BigEndian(ref reader, out ushort dPort))
+            // The source address comes first.
+            if (!TryReadIPAddress(ref reader, addressLength, out var source))
+            {
                 return ParseResult.Invalid;
+            }
+
+            // Then the destination address.
+            if (!TryReadIPAddress(ref reader, addressLength, out var destination))
+            {
+                return ParseResult.Invalid;
+            }
+
+            // Then the source port.
+            if (!TryReadUInt16BigEndian(ref reader, out ushort sPort))
+            {
+                return ParseResult.Invalid;
+            }
+
+            // Then the destination port.
+            if (!TryReadUInt16BigEndian(ref reader, out ushort dPort))
+            {
+                return ParseResult.Invalid;
+            }
 
             // A LOCAL command keeps no addresses; the block is only skipped.
             if (command == TcpProxyV2Command.Proxy)
             {
-                (sourceAddress, destinationAddress, sourcePort, destinationPort) = (source, destination, sPort, dPort);
+                sourceAddress = source;
+                destinationAddress = destination;
+                sourcePort = sPort;
+                destinationPort = dPort;
             }
         }
 
         var tlvData = new byte[tlvLength];
-        if (!reader.TryCopyTo(tlvData)
-            || !TryValidateCrc32C(data, length, addressBlockLength, tlvData)
-            || !TryParseTlvs(tlvData, out var tlvs))
+        // The rest of the header is the TLV block.
+        if (!reader.TryCopyTo(tlvData))
+        {
             return ParseResult.Invalid;
+        }
+
+        // A CRC32C TLV, when there is one, must match the header.
+        if (!TryValidateCrc32C(data, length, addressBlockLength, tlvData))
+        {
+            return ParseResult.Invalid;
+        }
+
+        // Every TLV, and every known one's value, must be well formed.
+        if (!TryParseTlvs(tlvData, out var tlvs))
+        {
+            return ParseResult.Invalid;
+        }
 
         packetInfo = new TcpProxyV2HeaderPacketInfo(command, addressFamily, transportProtocol, length,
             sourceAddress, destinationAddress, sourcePort, destinationPort, tlvs, tlvData);
