@@ -7,9 +7,16 @@ namespace TeldeTo.Cloud.Comm.Info;
 /// A storable synchronized with the cloud store. Each change renews <see cref="ChangeId"/>, so the
 /// synchronizer can tell a local edit made while a cloud update was under way.
 /// </summary>
-public abstract class CloudStorableInfo : StorableParentInfo, ICloudStorable, ISetDefaults
+public abstract class CloudStorableInfo : StorableInfo, ICloudStorable, ISetDefaults
 {
     private Guid _changeId = Guid.NewGuid();
+
+    /// <summary>
+    /// A key that stays the same across restarts of the process; also the cloud persistent key.
+    /// </summary>
+    protected abstract string PersistentKey { get; }
+
+    public virtual string GetCloudPersistentKey() => PersistentKey;
 
     public Guid ChangeId
     {
@@ -43,13 +50,14 @@ public abstract class CloudStorableInfo : StorableParentInfo, ICloudStorable, IS
 /// <summary>
 /// A cloud storable that has cloud-synchronized children.
 /// </summary>
-public abstract class CloudStorableParentInfo : CloudStorableInfo
+public abstract class CloudStorableParentInfo : CloudStorableInfo, IPersistentStorableParent
 {
+    public string GetPersistentKey() => PersistentKey;
 }
 
 /// <summary>
 /// A cloud storable stored as a child of a <typeparamref name="TParent"/>.
 /// </summary>
-public abstract class CloudStorableChildInfo<TParent> : CloudStorableInfo where TParent : StorableParentInfo
+public abstract class CloudStorableChildInfo<TParent> : CloudStorableInfo where TParent : IPersistentStorableParent
 {
 }

@@ -14,8 +14,12 @@ namespace TeldeToCloud.Tests.CommTests;
 public class BlockDeviceViewTests
 {
     readonly Store _store = Store.Create(true, false);
+    readonly ControllerInfo _controller = new() { Id = "controller0", Name = "SATA" };
 
-    // A 100-LBA disk with its device id, scan and check records; the check holds the given ranges.
+    public BlockDeviceViewTests() => _store.Add(_controller);
+
+    // A 100-LBA disk under the controller with its device id, scan and check records; the check
+    // holds the given ranges.
     (BlockDeviceInfo Device, BlockDeviceScanInfo Scan, BlockDeviceCheckInfo Check) AddDisk(params BlockDeviceRange[] checkedRanges)
     {
         var device = new BlockDeviceInfo
@@ -29,7 +33,7 @@ public class BlockDeviceViewTests
         using (var change = check.Ranges.UsingChangeContext(synchronous: true))
             foreach (var range in checkedRanges.Prepend(new BlockDeviceRange(0, 100)))
                 check.Ranges.Union(change, range);
-        _store.Add(device);
+        _store.Add(device, _controller);
         _store.Add(deviceId);
         _store.Add(scan, device);
         _store.Add(check, device);
@@ -74,6 +78,9 @@ public class BlockDeviceViewTests
         scan.ScanStatus = BlockDeviceScanInfo.ScanStatuses.NotScanning;
         Assert.Equal(ScannerConditions.Good, status.ScannerStatus.Condition);
         Assert.False(status.ScannerStatus.IsLink);
+
+        _store.Remove(device);
+        Assert.Equal((ScannerConditions.NeverChecked, "N/A"), (status.ScannerStatus.Condition, status.ScannerStatus.ShortText));
     }
 
     [Fact]
@@ -93,6 +100,10 @@ public class BlockDeviceViewTests
     {
         Assert.Equal("No disks.", new BlockDevicesStatusDataInfo(_store).ScannerStatus.Text);
 
+        AddDisk(Read(0, 60));
+        var partlyScanned = new BlockDevicesStatusDataInfo(_store).ScannerStatus;
+        Assert.Equal((ScannerConditions.GoodPartial, "No problems found on any scanned disks."), (partlyScanned.Condition, partlyScanned.Text));
+
         var (device, _, check) = AddDisk(Read(0, 100));
         var allGood = new BlockDevicesStatusDataInfo(_store);
         Assert.Equal("No problems found on any scanned disks.", allGood.ScannerStatus.Text);
@@ -105,6 +116,20 @@ public class BlockDeviceViewTests
         Assert.Equal(ScannerConditions.Bad, rollUp.ScannerStatus.Condition);
         Assert.StartsWith("A disk is experiencing the following:", rollUp.ScannerStatus.Text);
         Assert.Equal(device.GetPersistentKey(), rollUp.WorstScannerConditionDiskPersistentKey);
+    }
+
+    [Fact]
+    public void Disk_list_holds_the_disks_under_their_controller()
+    {
+        var (first, _, _) = AddDisk();
+        var (second, _, _) = AddDisk();
+        _store.Add(new BlockDeviceSettingsInfo { LocationCase = "B" }, first);
+        _store.Add(new BlockDeviceSettingsInfo { LocationCase = "A" }, second);
+
+        var list = new BlockDevicesDataInfo(_store);
+
+        Assert.Equal([first, second], list.BlockDevices.Select(view => view.Item));
+        Assert.Equal(["A", "B"], list.AllCases);
     }
 
     [Fact]

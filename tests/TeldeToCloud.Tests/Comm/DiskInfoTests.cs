@@ -1,5 +1,6 @@
 #pragma warning disable CS0618 // IncursSeekPenalty is required although obsolete
-using TeldeTo.Cloud.ClientLibrary.Extensions;
+using BelviRo.OmniStore;
+using BelviRo.OmniStore.NodeStores;
 using TeldeTo.Cloud.Comm.DataInfo.DiskScanner;
 using TeldeTo.Cloud.Comm.Extensions.Info.DiskScanner;
 using TeldeTo.Cloud.Comm.Info.DiskScanner;
@@ -91,14 +92,40 @@ public class DiskInfoTests
     }
 
     [Fact]
-    public void Cloud_object_id_follows_the_parent_device_key()
+    public void Two_disks_keep_their_records_across_a_restart()
     {
-        var device = Device();
-        var metrics = new MetricsInfo();
+        var folder = Directory.CreateTempSubdirectory("comm");
+        try
+        {
+            var store = Store.Create(true, false, new JsonNodeStore(folder));
+            var controller = new ControllerInfo { Id = "controller0", Name = "SATA" };
+            store.AddPersistent(controller);
+            var metricsIds = new Dictionary<string, string>();
+            foreach (var (lbas, locationCase) in new[] { (10L, "A"), (20L, "B") })
+            {
+                var device = Device();
+                device.UpdateDeviceKey(store, DeviceId(51200), Guid.NewGuid());
+                store.AddPersistent(device, controller);
+                store.AddPersistent(Check(new BlockDeviceRange(0, lbas, Readable)), device);
+                store.AddPersistent(new BlockDeviceSettingsInfo { LocationCase = locationCase }, device);
+                store.AddPersistent(new MetricsInfo(), device);
+                metricsIds[locationCase] = new BlockDeviceDataInfo(store, device).MetricsCloudObjectId;
+            }
+            Assert.True(SpinWait.SpinUntil(() => folder.GetFiles().Length == 9, 5000));
 
-        Assert.Equal(metrics.GetCloudObjectId(device), new MetricsInfo().GetCloudObjectId(device));
-        Assert.NotEqual(metrics.GetCloudObjectId(device), metrics.GetCloudObjectId(Device()));
-        Assert.Equal(device.GetPersistentKey(), device.GetCloudPersistentKey());
+            var reloaded = Store.Create(true, false, new JsonNodeStore(folder));
+
+            var disks = reloaded.GetObjects<BlockDeviceInfo>(IncludeWithParents: true)
+                .ToDictionary(device => reloaded.GetFirstObject<BlockDeviceSettingsInfo>(device).LocationCase!);
+            Assert.Equal(10, reloaded.GetFirstObject<BlockDeviceCheckInfo>(disks["A"]).Ranges.Size);
+            Assert.Equal(20, reloaded.GetFirstObject<BlockDeviceCheckInfo>(disks["B"]).Ranges.Size);
+            Assert.Equal(metricsIds, disks.ToDictionary(disk => disk.Key, disk => new BlockDeviceDataInfo(reloaded, disk.Value).MetricsCloudObjectId));
+            Assert.NotEqual(metricsIds["A"], metricsIds["B"]);
+        }
+        finally
+        {
+            folder.Delete(true);
+        }
     }
 
     [Fact]

@@ -425,35 +425,99 @@ namespace TeldeTo.Cloud.Comm.DataInfo.DiskScanner
             {
                 using var l = Store.UsingLockContext();
 
+                if (!Store.IsInStore(Item))
+                    return new StatusInfo<ScannerConditions>(ScannerConditions.NeverChecked, "na", "N/A", "N/A");
+
                 var deviceIdInfo = DeviceIdInfo;
                 var scannerInfo = DiskScanInfo;
                 var checkInfo = DiskCheckInfo;
 
-                if (!Store.IsInStore(Item) || deviceIdInfo == null || scannerInfo == null || checkInfo == null)
+                if (deviceIdInfo == null || scannerInfo == null || checkInfo == null)
                     return new StatusInfo<ScannerConditions>(ScannerConditions.NeverChecked, "na", "N/A", "N/A");
 
+                // Damaged sectors found.
                 if (checkInfo.IsUnhealthy())
-                    return new StatusInfo<ScannerConditions>(ScannerConditions.Bad, "critical", "The surface scan found damaged sectors on this disk.", "Damaged");
+                {
+                    return new StatusInfo<ScannerConditions>()
+                    {
+                        Condition = ScannerConditions.Bad,
+                        ImageName = "critical",
+                        Text = "The surface scan found damaged sectors on this disk.",
+                        ShortText = "Damaged"
+                    };
+                }
 
                 float checkedRatio = checkInfo.CheckedRatio(Item, deviceIdInfo);
                 bool recheck = checkedRatio == 1.0f;
 
+                // Measuring performance before the scan.
                 if (scannerInfo.ScanStatus == BlockDeviceScanInfo.ScanStatuses.Measuring)
-                    return new StatusInfo<ScannerConditions>(ScannerConditions.ProgressMeasuring, "working", "The performance of this disk is being measured before it is scanned.", "Measuring...");
+                {
+                    return new StatusInfo<ScannerConditions>()
+                    {
+                        Condition = ScannerConditions.ProgressMeasuring,
+                        ImageName = "working",
+                        Text = "The performance of this disk is being measured before it is scanned.",
+                        ShortText = "Measuring..."
+                    };
+                }
 
+                // Scanning, for the first time or again.
                 if (scannerInfo.IsActivelyScanning)
-                    return new StatusInfo<ScannerConditions>(recheck ? ScannerConditions.ProgressRecheck : ScannerConditions.ProgressFirstCheck, "working", recheck ? "This disk is being rescanned for problems." : "This disk is being scanned for problems for the first time.", ShortText);
+                {
+                    return new StatusInfo<ScannerConditions>()
+                    {
+                        Condition = recheck ? ScannerConditions.ProgressRecheck : ScannerConditions.ProgressFirstCheck,
+                        ImageName = "working",
+                        Text = recheck ? "This disk is being rescanned for problems." : "This disk is being scanned for problems for the first time.",
+                        ShortText = ShortText
+                    };
+                }
 
+                // Waiting to scan, for the first time or again.
                 if (scannerInfo.IsWaiting)
-                    return new StatusInfo<ScannerConditions>(recheck ? ScannerConditions.WaitingRecheck : ScannerConditions.WaitingFirstCheck, "na", recheck ? "This disk is waiting to be rescanned." : "This disk is waiting for its first scan.", ShortText);
+                {
+                    return new StatusInfo<ScannerConditions>()
+                    {
+                        Condition = recheck ? ScannerConditions.WaitingRecheck : ScannerConditions.WaitingFirstCheck,
+                        ImageName = "na",
+                        Text = recheck ? "This disk is waiting to be rescanned." : "This disk is waiting for its first scan.",
+                        ShortText = ShortText
+                    };
+                }
 
+                // Not scanned.
                 if (checkedRatio == 0.0f)
-                    return new StatusInfo<ScannerConditions>(ScannerConditions.NeverChecked, "na", "This disk has not been scanned for problems.", "Not scanned");
+                {
+                    return new StatusInfo<ScannerConditions>()
+                    {
+                        Condition = ScannerConditions.NeverChecked,
+                        ImageName = "na",
+                        Text = "This disk has not been scanned for problems.",
+                        ShortText = "Not scanned"
+                    };
+                }
 
+                // Partly scanned, no problems.
                 if (checkedRatio < 1.0f)
-                    return new StatusInfo<ScannerConditions>(ScannerConditions.GoodPartial, "good", $"{checkedRatio * 100:0.0}% of this disk has been scanned and no problems were found.", $"{checkedRatio * 100:0.0}% scanned");
+                {
+                    return new StatusInfo<ScannerConditions>()
+                    {
+                        Condition = ScannerConditions.GoodPartial,
+                        ImageName = "good",
+                        Text = $"{checkedRatio * 100:0.0}% of this disk has been scanned and no problems were found.",
+                        ShortText = $"{checkedRatio * 100:0.0}% scanned"
+                    };
+                }
 
-                return new StatusInfo<ScannerConditions>(ScannerConditions.Good, "good", "This disk has been scanned in full and no problems were found.", "Healthy");
+                // Scanned in full, no problems.
+                return new StatusInfo<ScannerConditions>()
+                {
+                    Condition = ScannerConditions.Good,
+                    ImageName = "good",
+                    Text = "This disk has been scanned in full and no problems were found.",
+                    ShortText = "Healthy"
+                };
             }
         }
 

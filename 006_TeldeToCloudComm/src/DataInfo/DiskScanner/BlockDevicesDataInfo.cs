@@ -57,7 +57,7 @@ namespace TeldeTo.Cloud.Comm.DataInfo.DiskScanner
             {
                 // Reconciles the cached wrappers with the store on every read, keeping existing
                 // wrapper instances for devices whose persistent key is unchanged.
-                var items = this.Store.GetObjects<BlockDeviceInfo>();
+                var items = this.Store.GetObjects<BlockDeviceInfo>(IncludeWithParents: true);
 
                 ((IList<BlockDeviceDataInfo>)_blockDevicesValue).Synchronize(
                     (BlockDeviceDataInfo target) =>
@@ -81,7 +81,7 @@ namespace TeldeTo.Cloud.Comm.DataInfo.DiskScanner
 
                 // Devices no longer in the store and devices without a location case are skipped;
                 // each case appears once, in ascending order.
-                return this.Store.GetObjects<BlockDeviceInfo>()
+                return this.Store.GetObjects<BlockDeviceInfo>(IncludeWithParents: true)
                     .Where(device => this.Store.IsInStore(device))
                     .Select(device => new
                     {

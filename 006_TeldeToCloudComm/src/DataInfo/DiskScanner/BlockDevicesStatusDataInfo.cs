@@ -178,12 +178,12 @@ namespace TeldeTo.Cloud.Comm.DataInfo.DiskScanner
                 this.ScannerStatus.Condition = this.WorstScannerConditionDisk?.ScannerStatus.Condition ?? BlockDeviceStatusDataInfo.ScannerConditions.NeverChecked;
                 this.ScannerStatus.ImageName = this.WorstScannerConditionDisk?.ScannerStatus.ImageName ?? "na";
                 this.ScannerStatus.ShortText = this.WorstScannerConditionDisk?.ScannerStatus.ShortText ?? String.Empty;
-                // When the worst disk is still NeverChecked or Good, no disk reports a problem, so
-                // a summary replaces that disk's own text.
+                // When the worst disk is still NeverChecked, GoodPartial or Good, no disk reports a
+                // problem, so a summary replaces that disk's own text.
                 this.ScannerStatus.Text = this.WorstScannerConditionDisk?.ScannerStatus.Condition switch
                 {
                     BlockDeviceStatusDataInfo.ScannerConditions.NeverChecked => "No disks scanned.",
-                    BlockDeviceStatusDataInfo.ScannerConditions.Good => "No problems found on any scanned disks.",
+                    BlockDeviceStatusDataInfo.ScannerConditions.Good or BlockDeviceStatusDataInfo.ScannerConditions.GoodPartial => "No problems found on any scanned disks.",
                     _ => $"A disk is experiencing the following:{Environment.NewLine}{this.WorstScannerConditionDisk?.ScannerStatus.Text}"
                 };
 
