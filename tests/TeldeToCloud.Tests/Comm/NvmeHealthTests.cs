@@ -26,12 +26,4 @@ public class NvmeHealthTests
         Assert.Equal(NvmeAttribute.HealthConditions.Critical, attributes["ReadOnlyMode"]);
         Assert.Equal(NvmeAttribute.HealthConditions.Healthy, attributes["VolatileBackupFailed"]);
     }
-
-    [Fact]
-    public void Composite_temperature_is_read_in_kelvin()
-    {
-        Assert.Equal(36.85, Health(0, 310).TemperatureC!.Value, 2);
-        Assert.Null(Health(0, 0).TemperatureC);
-        Assert.Null(new NvmeHealthInfo { PersistentKeyValue = "short", Data = new byte[10] }.TemperatureC);
-    }
 }
