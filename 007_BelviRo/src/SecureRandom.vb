@@ -105,14 +105,14 @@ Public Class SecureRandom
         End If
 
         Dim range As Double = MaxValue - MinValue
-        ' For example, MinValue 0 and MaxValue 10 yield values from 0 through 9.
+        ' For example, MinValue 0 and MaxValue 10 yield values from 0 up to 10.
         Dim result As Double = MinValue + [Next](range)
 
         ' edge case
         If result < MinValue Then
             Return MinValue
-        ElseIf result > (MaxValue - 1.0) Then
-            Return MaxValue - 1.0
+        ElseIf result > MaxValue Then
+            Return MaxValue
         Else
             Return result
         End If
@@ -127,10 +127,10 @@ Public Class SecureRandom
             Throw New ArgumentException()
         End If
 
-        Dim result As Double = NextDouble() * (MaxValue - 1.0)
-        ' Caps the result at MaxValue - 1.0.
-        If result > (maxValue - 1.0) Then
-            Return MaxValue - 1.0
+        Dim result As Double = NextDouble() * MaxValue
+        ' Caps the result at MaxValue.
+        If result > maxValue Then
+            Return MaxValue
         Else
             Return result
         End If

@@ -393,8 +393,8 @@ Public Class ThreadPool
             If Me._ExitThreads Then Return False
 
             'Check to see if queue is maxed
-            If Me._WaitingTasks.Count > Me.MaximumQueueLengthValue Then
-                ' Even when the queue is over its limit the task is still enqueued below. Only the
+            If Me._WaitingTasks.Count >= Me.MaximumQueueLengthValue Then
+                ' Even when the queue is full the task is still enqueued below. Only the
                 ' caller blocks afterwards, and Run returns True even if the wait times out. Only
                 ' TryRun refuses the task.
                 If TheToRun.ShouldWait = True Then

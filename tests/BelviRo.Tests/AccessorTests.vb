@@ -50,6 +50,17 @@ Public Class AccessorTests
     End Sub
 
     <Fact>
+    Public Sub MultipleItemsRaisesChangedWhenItsItemsAreSet()
+        Dim S = Store.Create(True, False)
+        Dim A As New MultipleItems(Of Note)(S)
+        Dim Raised = 0
+        AddHandler A.Changed, Sub(x, e) Interlocked.Increment(Raised)
+        A.Items = {New Note("a"), New Note("b")}
+        Assert.Equal({"a", "b"}, A.Items.Select(Function(N) N.Text))
+        Assert.True(Wait.Until(Function() Raised > 0))
+    End Sub
+
+    <Fact>
     Public Sub MultipleItemsEachExchangesByKeyAndRaisesChanged()
         Dim S = Store.Create(True, False)
         Dim A As New MultipleItemsEach(Of Folder)(S)

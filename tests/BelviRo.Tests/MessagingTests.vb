@@ -26,7 +26,7 @@ Public Class MessagingTests
         Sender.SendMessage(New PingArgs(P1))
         Sender.SendMessage(New PingArgs(P2))
         Assert.Equal({"p1", "any", "any"}, Got)
-        Assert.Equal(Sender.MessageScope.ToString, Sender.MessageScope.ToString)
+        Assert.Equal(GetType(Pinger).FullName & "~Ping1", Sender.MessageScope.ToString)
         GC.KeepAlive(L1) : GC.KeepAlive(L2) : GC.KeepAlive(L3)
     End Sub
 

@@ -15,13 +15,13 @@ Public Class RestTests
                      End Sub)
             Assert.True(Wait.Until(Function() Pool.WaitingTaskCount = 0))
             Pool.Run(Sub() Order.Enqueue("normal"))
-            Pool.Run(Sub() Order.Enqueue("second"))
+            ' The queue holds one task, its length, so TryRun is refused.
             Assert.False(Pool.TryRun(Sub() Order.Enqueue("refused")))
             Pool.Run(Sub() Order.Enqueue("urgent"), New ThreadPool.RunOptions With {.RunImmediately = True})
             Assert.True(Wait.Until(Function() Order.Count = 1))
             Gate.Set()
-            Assert.True(Wait.Until(Function() Order.Count = 4))
-            Assert.Equal({"urgent", "blocker", "normal", "second"}, Order)
+            Assert.True(Wait.Until(Function() Order.Count = 3))
+            Assert.Equal({"urgent", "blocker", "normal"}, Order)
         End Using
     End Sub
 
@@ -57,10 +57,19 @@ Public Class RestTests
             Assert.Equal(14, Ints.Max)
             Assert.All(Enumerable.Range(0, 500).Select(Function(i) R.Next(-3L, 3L)), Sub(v) Assert.InRange(v, -3L, 2L))
             Assert.All(Enumerable.Range(0, 500).Select(Function(i) R.NextDouble()), Sub(v) Assert.InRange(v, 0.0, 0.9999999999))
-            Assert.All(Enumerable.Range(0, 500).Select(Function(i) R.Next(0.0, 10.0)), Sub(v) Assert.InRange(v, 0.0, 9.0))
+            Dim Doubles = Enumerable.Range(0, 500).Select(Function(i) R.Next(2.0, 2.5)).ToArray
+            Assert.All(Doubles, Sub(v) Assert.InRange(v, 2.0, 2.5))
+            Assert.InRange(Doubles.Max, 2.4, 2.5)
             Assert.Throws(Of ArgumentException)(Function() R.Next(3, 3))
             Assert.Throws(Of ArgumentException)(Function() R.Next(0))
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub OuiFindsAVendorInTheBuiltTable()
+        Dim Cisco = Info.Oui.LookupOrganization(&HC)
+        Assert.Equal("Cisco Systems, Inc", Cisco.Name)
+        Assert.Contains(vbLf & "US", Cisco.Address)
     End Sub
 
     Private Interface IGreeter

@@ -42,6 +42,43 @@ Public Class StoreTests
     End Sub
 
     <Fact>
+    Public Sub RemovedPersistentItemStaysRemovedAfterARestart()
+        Dim Dir = Directory.CreateTempSubdirectory("belviro")
+        Try
+            Dim S1 = Store.Create(True, False, New JsonNodeStore(Dir))
+            Dim Gone As New Note("gone")
+            S1.AddPersistent(Gone)
+            S1.Remove(Gone)
+            ' The save pool runs in order: once this save is written, the delete before it ran.
+            Dim Last As New Note("last")
+            S1.AddPersistent(Last)
+            Dim LastId = S1.GetObjectId(Last).ToString.ToUpperInvariant
+            Assert.True(Wait.Until(Function() Dir.GetFiles.Any(Function(F) F.Name.Contains(LastId))))
+            Thread.Sleep(100)
+            Dim S2 = Store.Create(True, False, New JsonNodeStore(Dir))
+            Assert.Equal({"last"}, S2.GetObjects(Of Note)().Select(Function(N) N.Text))
+        Finally
+            Dir.Delete(True)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub StrayFileInTheNodeFolderIsReportedAndTheStoreStarts()
+        Dim Dir = Directory.CreateTempSubdirectory("belviro")
+        Try
+            File.WriteAllText(Path.Combine(Dir.FullName, "readme.txt"), "not a node")
+            Dim Failed As Exception = Nothing
+            Dim L = Store.Message_LoadPersistentItemFailed.CreateListener(Sub(e) If e.LoadError.Message.Contains("readme.txt") Then Failed = e.LoadError)
+            Dim S = Store.Create(True, False, New JsonNodeStore(Dir))
+            Assert.Empty(S.GetObjects(Of Note)())
+            Assert.True(Wait.Until(Function() Failed IsNot Nothing))
+            GC.KeepAlive(L)
+        Finally
+            Dir.Delete(True)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ChangeMessagesReachListenersOfThatStoreOnly()
         Dim S = Store.Create(True, False), Other = Store.Create(True, False)
         Dim Got As New Concurrent.ConcurrentQueue(Of String)
@@ -130,12 +167,11 @@ Public Class StoreTests
             S1.AddPersistent(Gone)
             Assert.True(Wait.Until(Function() Dir.GetFiles.Length = 2))
             S1.Remove(Gone)
-            Assert.Single(Dir.GetFiles)
+            Assert.True(Wait.Until(Function() Dir.GetFiles.Length = 1))
             Dim Kept = Dir.GetFiles.Single
             Dim Id = Kept.Name.Split("_"c)(2).Replace(".json", "")
             Kept.MoveTo(Path.Combine(Dir.FullName, $"{Id}_Note.json"))
             File.WriteAllText(Path.Combine(Dir.FullName, "damaged.json"), "{")
-            Assert.ThrowsAny(Of Exception)(Sub() Store.Create(True, False, New JsonNodeStore(Dir)))
             Dim S2 = Store.Create(True, False, New JsonNodeStore(Dir, JsonNodeStore.DamagedNodesOnLoadBehavior.DeleteAndIgnore))
             Assert.Equal("kept", S2.GetSingleObject(Of Note)().Text)
             Assert.False(File.Exists(Path.Combine(Dir.FullName, "damaged.json")))

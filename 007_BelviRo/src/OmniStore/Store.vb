@@ -521,7 +521,7 @@ Namespace OmniStore
                     ' A failure to read the node store is logged and sent through
                     ' Message_LoadPersistentItemFailed. The store then starts with no persisted
                     ' items instead of failing Create.
-                    storedChildren = NodeStore.LoadNodes(Me)
+                    storedChildren = NodeStore.LoadNodes(Me).ToList()
                 Catch ex As Exception
                     _Trace.Warning(ex, "Error deserializing persistent nodes from persistent node store.")
                     Message_LoadPersistentItemFailed.SendMessage(New LoadPersistentItemFailedMessageArgs(Me) With {.LoadError = ex})
@@ -865,8 +865,9 @@ Namespace OmniStore
 
             'Delete persistent items
             If TheNode.IsPersistent Then
-                ' Runs on the calling thread while the lock is held, including any retry sleeps.
-                DeletePersistentItem(TheNode)
+                ' Queued on the save pool behind any save of this node still waiting, so no save
+                ' writes the file again after the delete.
+                _PersistentSaveThreadPool.Run(Sub() DeletePersistentItem(TheNode))
             End If
 
             RaiseEvent ItemRemoved_Synchronous(Me, RemovedEventArgs)

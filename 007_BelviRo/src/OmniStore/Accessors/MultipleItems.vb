@@ -44,8 +44,9 @@ Namespace OmniStore.Accessors
     Private Sub StoreValue_ItemAdded(
         e As Store.ItemAddedMessageArgs
         )
-      ' Only items whose stored type is assignable to Storable(Of T) raise Changed.
-      If GetType(Storable(Of T)).IsAssignableFrom(e.StoredType) Then
+      ' Only items whose stored type is assignable to Storable(Of IEnumerable(Of T)), the type the
+      ' setter stores, raise Changed.
+      If GetType(Storable(Of System.Collections.Generic.IEnumerable(Of T))).IsAssignableFrom(e.StoredType) Then
         Events.RaiseBegin(
             ChangedEvent,
             Me,
@@ -59,7 +60,7 @@ Namespace OmniStore.Accessors
     Private Sub StoreValue_ItemChanged(
         e As Store.ItemChangedMessageArgs
         )
-      If GetType(Storable(Of T)).IsAssignableFrom(e.StoredType) Then
+      If GetType(Storable(Of System.Collections.Generic.IEnumerable(Of T))).IsAssignableFrom(e.StoredType) Then
         Events.RaiseBegin(
             ChangedEvent,
             Me,
@@ -73,7 +74,7 @@ Namespace OmniStore.Accessors
     Private Sub StoreValue_ItemRemoved(
         e As Store.ItemRemovedMessageArgs
         )
-      If GetType(Storable(Of T)).IsAssignableFrom(e.StoredType) Then
+      If GetType(Storable(Of System.Collections.Generic.IEnumerable(Of T))).IsAssignableFrom(e.StoredType) Then
         Events.RaiseBegin(
             ChangedEvent,
             Me,

@@ -34,45 +34,45 @@ Namespace OmniStore.Accessors
         Return Store.GetFirstObject(Of T)(False)
       End Get
       Set(value As T)
-        ' Unless lockResource was False, the list read and every update run inside one UsingLock call, so the updates act on the
-        ' list that was just read.
+        ' Unless lockResource was False, the list read and every update run inside one UsingLock
+        ' call, so the updates act on the list that was just read.
         Dim Update As Action = Sub()
 
-                          Dim Items As IList(Of T) = Store.GetObjects(Of T)(False)
-                          If value Is Nothing Then
-                            ' Assigning Nothing removes every stored T.
-                            Store.RemoveAll(Items, True, False)
-                          Else
+          Dim Items As IList(Of T) = Store.GetObjects(Of T)(False)
+          If value Is Nothing Then
+            ' Assigning Nothing removes every stored T.
+            Store.RemoveAll(Items, True, False)
+          Else
 
-                            'If there happens to be more than one, remove the rest.
-                            If Items.Count > 1 Then
-                              For Each RemovedItem As T In Items.Skip(1)
-                                Store.Remove(RemovedItem, True, False)
-                              Next
-                            End If
+            'If there happens to be more than one, remove the rest.
+            If Items.Count > 1 Then
+              For Each RemovedItem As T In Items.Skip(1)
+                Store.Remove(RemovedItem, True, False)
+              Next
+            End If
 
-                            'Get the first item or nothing.
-                            Dim Item As T = Items.FirstOrDefault()
+            'Get the first item or nothing.
+            Dim Item As T = Items.FirstOrDefault()
 
-                            'If the item exists, update it.  Otherwise, add it.
-                            If Item IsNot Nothing Then
-                              Store.Exchange(Item, value, False)
-                            Else
+            'If the item exists, update it.  Otherwise, add it.
+            If Item IsNot Nothing Then
+              Store.Exchange(Item, value, False)
+            Else
 
-                              'Add it with the value, preserving persistence.
-                              If IsPersistent Then
-                                ' IsPersistent only matters when nothing is stored yet. An
-                                ' existing item is exchanged and never added again here.
-                                Store.AddPersistent(value, Nothing, Nothing)
-                              Else
-                                Store.Add(value)
-                              End If
+              'Add it with the value, preserving persistence.
+              If IsPersistent Then
+                ' IsPersistent only matters when nothing is stored yet. An
+                ' existing item is exchanged and never added again here.
+                Store.AddPersistent(value, Nothing, Nothing)
+              Else
+                Store.Add(value)
+              End If
 
-                            End If
+            End If
 
-                          End If
+          End If
 
-                        End Sub
+        End Sub
         If LockResourceValue Then Store.UsingLock(Update) Else Update()
       End Set
     End Property
