@@ -127,7 +127,7 @@ public class BlockDeviceViewTests
     }
 
     [Fact]
-    public void Vendor_prefix_without_a_registry_shows_unidentified()
+    public void Vendor_prefix_shows_the_registry_name()
     {
         var identify = new byte[4096];
         identify[0x49] = 0x38; identify[0x4A] = 0x25; identify[0x4B] = 0x00;
@@ -136,6 +136,7 @@ public class BlockDeviceViewTests
 
         var oui = new BlockDeviceDetailsDataInfo(_store, device).OrganizationallyUniqueIdentifier;
 
-        Assert.Equal(("Unidentified manufacturer", BlockDeviceDetailsDataInfo.DiskAttribute.Statuses.No), (oui.Title, oui.Status));
+        Assert.StartsWith("Samsung Electronics Co., Ltd., Memory Division\n", oui.Title);
+        Assert.Equal(BlockDeviceDetailsDataInfo.DiskAttribute.Statuses.Yes, oui.Status);
     }
 }
