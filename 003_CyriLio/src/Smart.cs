@@ -191,6 +191,7 @@ namespace CyriLio
         /// This is the native SMART data page: a version word, 30 attribute slots of 12 bytes each
         /// (bytes 2-361), then status bytes from offset 362.
         /// </summary>
+        [StructLayout(LayoutKind.Sequential, Pack = 1)]
         private struct SMART_ATTRIBUTE_DATA_Marshal
         {
             public ushort VendorVersion;

@@ -171,6 +171,26 @@ public class DecodingTests
     }
 
     [Fact]
+    public void Smart_ExtendedSelfTestPollingTakesTheWordAt375WhenItsByteIsFull()
+    {
+        var block = new byte[512];
+        block[373] = 0xFF;                    // too long for the byte
+        block[375] = 0x23; block[376] = 0x01; // 0x0123 = 291 minutes
+        var attributes = new Smart.SMART_ATTRIBUTE_DATA();
+        attributes.FromBytes(block);
+        Assert.Equal(new TimeSpan(4, 51, 0), attributes.ExtendedSelfTestRecommendedPolling);
+    }
+
+    [Fact]
+    public void Nvme_OrganizationUniqueIdentifierIsTheThreeBytesBeforeTheMultiPathByte()
+    {
+        var identify = new byte[4096];
+        identify[0x49] = 0x38; identify[0x4A] = 0x25; identify[0x4B] = 0x00; // OUI 00-25-38, least significant byte first
+        identify[0x4C] = 0x01;                                                // CMIC
+        Assert.Equal(0x002538u, new ControllerIdentifyInfo(identify).OrganizationUniqueIdentifier);
+    }
+
+    [Fact]
     public void Nvme_ControllerIdentifyAndHealthLog()
     {
         var identify = new byte[4096];

@@ -4,6 +4,7 @@ using CyriLio.Util.Serilog;
 using Serilog;
 using Serilog.Core;
 using Serilog.Events;
+using System.Runtime.InteropServices;
 using CliConsole = CyriLio.Util.Cli.Console;
 
 namespace TeldeToCloud.Tests.CyriLio;
@@ -33,11 +34,16 @@ public class ProcessConsoleAndTextTests
         Assert.Equal(Unix.NativeUnix.geteuid() == 0 && Unix.NativeUnix.getuid() == 0, await Unix.UnixIsRootAsync());
     }
 
+    [DllImport("libc")]
+    private static extern int dup2(int oldFd, int newFd);
+
     [Fact]
     public async Task ReadKeyAsync_FromRedirectedInput()
     {
-        if (!System.Console.IsInputRedirected)
-            return; // an interactive console cannot be scripted here
+        // standard input becomes /dev/null, so a terminal never takes the key path
+        using (var devNull = File.OpenHandle("/dev/null"))
+            Assert.Equal(0, dup2((int)devNull.DangerousGetHandle(), 0));
+        Assert.True(System.Console.IsInputRedirected);
         var original = System.Console.In;
         try
         {

@@ -80,9 +80,9 @@ public class StreamsAndTextTests
         source.CopyTo(destination, bufferSize: 3, length: 7);
         Assert.Equal(new byte[] { 1, 2, 3, 4, 5, 6, 7 }, destination.ToArray());
 
-        source.Position = 4;
-        Assert.Equal(10, source.ToArray().Length);
-        Assert.Equal(4, source.Position);
+        source.Position = 0;
+        Assert.Equal(Enumerable.Range(1, 10).Select(i => (byte)i), StreamExtensions.ToArray(source)); // the extension, not MemoryStream's own
+        Assert.Equal(0, source.Position); // put back after the read
 
         // copying more than the source holds stops at its end without error
         var shortCopy = new MemoryStream();

@@ -46,7 +46,7 @@ public sealed class ControllerIdentifyInfo : BinaryDataInfo
     /// </summary>
     public BigInteger RecommendedArbitrationBurst => BigInteger.Pow(2, Data[0x48]);
 
-    public uint OrganizationUniqueIdentifier => ToUInt32(0x49);
+    public uint OrganizationUniqueIdentifier => ToUInt32(0x49) & 0xFFFFFF;
 
     [Flags]
     public enum ControllerMultiPathIoAndNamespaceSharingCapabilitiesEnum

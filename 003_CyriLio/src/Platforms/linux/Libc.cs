@@ -14,36 +14,36 @@ public static partial class Libc
     public static readonly nint SIG_DFL = 0;
     public static readonly nint SIG_ERR = -1;
 
-    [DllImport(LIBC, SetLastError = true)]
-    public static extern int open([MarshalAs(UnmanagedType.LPUTF8Str)] string path, OpenFlags flags, int mode);
+    [LibraryImport(LIBC, StringMarshalling = StringMarshalling.Utf8, SetLastError = true)]
+    public static partial int open(string path, OpenFlags flags, int mode);
 
-    [DllImport(LIBC, SetLastError = true)]
-    public static extern int read(int fd, nint buffer, nint count);
+    [LibraryImport(LIBC, SetLastError = true)]
+    public static partial int read(int fd, nint buffer, nint count);
 
-    [DllImport(LIBC, SetLastError = true)]
-    public static extern long lseek(int fd, long offset, SEEK whence);
+    [LibraryImport(LIBC, SetLastError = true)]
+    public static partial long lseek(int fd, long offset, SEEK whence);
 
-    [DllImport(LIBC, SetLastError = true)]
-    public static extern int fcntl(int fd, F command);
+    [LibraryImport(LIBC, SetLastError = true)]
+    public static partial int fcntl(int fd, F command);
 
-    [DllImport(LIBC, SetLastError = true)]
-    public static extern int fcntl(int fd, F command, int argument);
+    [LibraryImport(LIBC, SetLastError = true)]
+    public static partial int fcntl(int fd, F command, int argument);
 
-    [DllImport(LIBC, SetLastError = true)]
-    public static extern int poll([In, Out] Pollfd[] fds, ulong nfds, int timeout);
+    [LibraryImport(LIBC, SetLastError = true)]
+    public static partial int poll([In, Out] Pollfd[] fds, ulong nfds, int timeout);
 
-    [DllImport(LIBC, SetLastError = true)]
-    public static extern nint signal(int signal, nint handler);
+    [LibraryImport(LIBC, SetLastError = true)]
+    public static partial nint signal(int signal, nint handler);
 
-    [DllImport(LIBC, SetLastError = true)]
-    public static extern nint realpath([MarshalAs(UnmanagedType.LPUTF8Str)] string path, nint resolvedPath);
+    [LibraryImport(LIBC, StringMarshalling = StringMarshalling.Utf8, SetLastError = true)]
+    public static partial nint realpath(string path, nint resolvedPath);
 
-    [DllImport(LIBC)]
-    public static extern void free(nint pointer);
+    [LibraryImport(LIBC)]
+    public static partial void free(nint pointer);
 
     /// <summary>syscall(2) with three int arguments.</summary>
-    [DllImport(LIBC, EntryPoint = "syscall", SetLastError = true)]
-    public static extern long syscall_p3(long number, int arg1, int arg2, int arg3);
+    [LibraryImport(LIBC, EntryPoint = "syscall", SetLastError = true)]
+    public static partial long syscall_p3(long number, int arg1, int arg2, int arg3);
 
     [Flags]
     public enum OpenFlags : int

@@ -581,6 +581,9 @@ namespace CyriLio.Platforms.linux.Helpers
                 Offset = start,
                 Size = size,
             };
+            // Only the partition table holds this UUID (GPT), so probing the partition's range never gives it.
+            if (Marshal.PtrToStringUTF8(NativeBlkid.blkid_partition_get_uuid(partition)) is { } partitionUuid)
+                result.Tags["PARTUUID"] = partitionUuid;
             return result;
         }
 
