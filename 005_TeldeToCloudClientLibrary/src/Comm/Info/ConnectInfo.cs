@@ -355,30 +355,38 @@ namespace TeldeTo.Cloud.ClientLibrary.Comm.Info
         ConnectedInfo _connected;
 
         /// <summary>
-        /// While above zero, the device knowledge API is not called.
+        /// While above zero, the device knowledge API is not called. It is what is left until
+        /// TimeoutFreeEnd, so it reaches zero when the period ends, after a restart too.
         /// </summary>
-        [Newtonsoft.Json.JsonProperty]
+        [Newtonsoft.Json.JsonIgnore]
         public TimeSpan TimeoutFreePeriod
+        {
+            get => TimeSpan.FromTicks(Math.Max(0, (TimeoutFreeEnd - DateTime.UtcNow).Ticks));
+            set => TimeoutFreeEnd = DateTime.UtcNow + value;
+        }
+
+        [Newtonsoft.Json.JsonProperty]
+        public DateTime TimeoutFreeEnd
         {
             get
             {
-                return _timeoutFreePeriod;
+                return _timeoutFreeEnd;
             }
             set
             {
                 lock (WriteLock)
                 {
-                    if (_timeoutFreePeriod == value)
+                    if (_timeoutFreeEnd == value)
                     {
                         return;
                     }
 
-                    _timeoutFreePeriod = value;
+                    _timeoutFreeEnd = value;
                 }
                 OnChange();
             }
         }
-        TimeSpan _timeoutFreePeriod;
+        DateTime _timeoutFreeEnd;
 
         internal void Reset()
         {
