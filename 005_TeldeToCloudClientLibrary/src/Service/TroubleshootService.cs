@@ -1,4 +1,5 @@
 using BelviRo.OmniStore.Accessors;
+using TeldeTo.Cloud.ClientLibrary.Extensions;
 using TeldeTo.Cloud.ClientLibrary.Service.Api.Info.Troubleshoot;
 using System.Diagnostics;
 
@@ -19,7 +20,7 @@ public class TroubleshootService
         try
         {
             // Only a TimeoutException is caught; any other failure propagates to the caller.
-            ret = await Task.Run(() =>
+            ret = await Task.Factory.FromParallelAsync(() =>
                 api.GetSubmissionUrl(
                     new GetSubmissionUrlInfo { Id = id, Name = name },
                     cancellationToken

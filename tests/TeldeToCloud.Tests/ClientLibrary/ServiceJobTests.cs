@@ -83,6 +83,8 @@ public class DataProtectionTests : IDisposable
     }
 }
 
+[CollectionDefinition(nameof(HttpApiBaseTests), DisableParallelization = true)]
+[Collection(nameof(HttpApiBaseTests))]
 public class HttpApiBaseTests : IDisposable
 {
     public class Reply { public string? Name { get; set; } }
@@ -121,6 +123,8 @@ public class HttpApiBaseTests : IDisposable
             try { context = await _listener.GetContextAsync(); } catch { return; }
             Interlocked.Increment(ref _hits);
             var status = int.Parse(context.Request.Url!.Segments[^1]);
+            if (status == 0)
+                continue;
             context.Response.StatusCode = status;
             if (status == 200)
                 await context.Response.OutputStream.WriteAsync("{\"Name\":\"disk\"}"u8.ToArray());
@@ -149,5 +153,23 @@ public class HttpApiBaseTests : IDisposable
 
         Assert.IsType(expected, ex);
         Assert.Equal(1, _hits);
+    }
+
+    [Fact]
+    public async Task A_hang_ends_as_a_timeout_when_run_as_the_troubleshoot_service_runs_it()
+    {
+        // The HttpClient timeout, shortened here from 60 s, ends a hang as a cancellation.
+        TeldeTo.Cloud.ClientLibrary.Settings.Http_ConnectionTimeoutMS = 500;
+        HttpApiBase.CreateHttpClient();
+        try
+        {
+            await Assert.ThrowsAsync<TimeoutException>(() =>
+                Task.Factory.FromParallelAsync(() => _api.GetAsync("/0", HttpApiBase.NotFoundBehavior.ThrowException)));
+        }
+        finally
+        {
+            TeldeTo.Cloud.ClientLibrary.Settings.Http_ConnectionTimeoutMS = 60000;
+            HttpApiBase.CreateHttpClient();
+        }
     }
 }
