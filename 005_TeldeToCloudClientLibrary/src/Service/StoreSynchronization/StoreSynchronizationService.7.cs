@@ -428,13 +428,10 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization
             {
             }
 
-            public bool DeleteGroupOnRetry { get; }
-
             public RetrySynchronizationException(string message, bool isTimeout = false, bool deleteGroupOnRetry = false) :
                 base(message)
             {
                 IsTimeout = isTimeout;
-                DeleteGroupOnRetry = deleteGroupOnRetry;
             }
         }
 
