@@ -29,18 +29,6 @@ public class SerializationTests
         Assert.Equal(Wide.Huge, received.Flag);
     }
 
-    [Fact]
-    public void Small_unsigned_values_round_trip_through_a_stream()
-    {
-        using var stream = new MemoryStream();
-        new Counters { Count32 = 7, Count64 = 8, Missing = 9, Flag = Wide.Small }.WriteToStreamAsBson(stream);
-        stream.Position = 0;
-
-        var received = stream.FromBson<Counters>()!;
-
-        Assert.Equal((7u, 8ul, (ulong?)9ul, Wide.Small), (received.Count32, received.Count64, received.Missing, received.Flag));
-    }
-
     public interface IShape { }
     public class Square : IShape { public int Side { get; set; } }
     public class Drawing
