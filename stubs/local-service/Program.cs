@@ -1,7 +1,8 @@
 // Stands in for the TeldeTo Cloud local service, as far as the troubleshoot program meets it:
 // the gRPC endpoint GetConnected, over TLS on the service's Unix socket, answering from the account
 // given on the command line; the certificate it publishes in the service's state folder (which the
-// program pins); and a state file in that folder.
+// program pins); and a state file in that folder. Handed a listening socket by a service manager that owns the socket
+// (systemd's LISTEN_FDS and LISTEN_PID, as for a socket unit with Accept=no), it serves that one instead of its own.
 //
 // Usage: LocalService --user-name NAME --user-id ID --device-name NAME [--connected true|false]
 //        [--socket /run/teldeto-cloud/service.socket] [--state /var/lib/TeldeTo.Cloud.Service]
@@ -37,14 +38,23 @@ File.WriteAllText(Path.Join(statePath, "LocalRpc.cer"), certificate.ExportCertif
 File.WriteAllText(Path.Join(statePath, "State.json"),
     $"{{ \"Started\": \"{DateTimeOffset.UtcNow:O}\", \"ProcessId\": {Environment.ProcessId}, \"Connected\": {account.IsConnected.ToString().ToLowerInvariant()} }}");
 
+var handedSocket = Environment.GetEnvironmentVariable("LISTEN_FDS") != null;
 Directory.CreateDirectory(Path.GetDirectoryName(socketPath)!, UnixFileMode.UserRead | UnixFileMode.UserWrite | UnixFileMode.UserExecute);
-File.Delete(socketPath);
+if (!handedSocket)
+    File.Delete(socketPath);
 
-builder.WebHost.ConfigureKestrel(kestrel => kestrel.ListenUnixSocket(socketPath, listen =>
+builder.WebHost.ConfigureKestrel(kestrel =>
 {
-    listen.Protocols = HttpProtocols.Http2;
-    listen.UseHttps(certificate);
-}));
+    Action<ListenOptions> configure = listen =>
+    {
+        listen.Protocols = HttpProtocols.Http2;
+        listen.UseHttps(certificate);
+    };
+    if (handedSocket)
+        kestrel.UseSystemd(configure);
+    else
+        kestrel.ListenUnixSocket(socketPath, configure);
+});
 builder.Services.AddGrpc();
 builder.Services.AddSingleton(account);
 
@@ -52,11 +62,16 @@ var app = builder.Build();
 app.MapGrpcService<LocalRpcService>();
 app.Lifetime.ApplicationStarted.Register(() =>
 {
-    File.SetUnixFileMode(socketPath, UnixFileMode.UserRead | UnixFileMode.UserWrite);
+    if (!handedSocket)
+        File.SetUnixFileMode(socketPath, UnixFileMode.UserRead | UnixFileMode.UserWrite);
     app.Logger.LogInformation("Local service stand-in (process {ProcessId}) on {Socket} for {UserName} on {DeviceName}, connected {Connected}",
         Environment.ProcessId, socketPath, account.UserName, account.DeviceName, account.IsConnected);
 });
-app.Lifetime.ApplicationStopped.Register(() => File.Delete(socketPath));
+app.Lifetime.ApplicationStopped.Register(() =>
+{
+    if (!handedSocket)
+        File.Delete(socketPath);
+});
 app.Run();
 
 class LocalRpcService(GetConnectedReply account) : LocalRpc.LocalRpcBase

@@ -1,3 +1,4 @@
+using System.Diagnostics;
 using System.IO.Compression;
 using Microsoft.Diagnostics.NETCore.Client;
 using Serilog;
@@ -44,7 +45,8 @@ internal class CollectServiceDump : DataCollectionBase, IDataCollection
         var processId = await _rpcService.GetServiceProcessIdAsync(cancellationToken);
         _logger.Information("Writing a dump of the service process {ProcessId} ({Level})...", processId, _options.ServiceDump);
 
-        var dumpPath = Temp.GetTempPath("Service.dmp");
+        // The service writes the dump itself, as its own user, so into a folder of that user's.
+        var dumpPath = Path.Join(Temp.CreateDirectoryFor(GetUserId(processId)), "Service.dmp");
         var dumpType = _options.ServiceDump == SubmitOptionsInfo.ServiceDumpOptions.Full ? DumpType.Full : DumpType.Normal;
         await new DiagnosticsClient(processId).WriteDumpAsync(dumpType, dumpPath, logDumpGeneration: false, cancellationToken);
         try
@@ -55,5 +57,16 @@ internal class CollectServiceDump : DataCollectionBase, IDataCollection
         {
             File.Delete(dumpPath);
         }
+    }
+
+    /// <summary>
+    /// The user a process runs as (its effective uid): from /proc on Linux, from ps on macOS.
+    /// </summary>
+    private static uint GetUserId(int processId)
+    {
+        if (OperatingSystem.IsLinux())
+            return uint.Parse(File.ReadLines($"/proc/{processId}/status").First(line => line.StartsWith("Uid:")).Split('\t')[2]);
+        using var ps = Process.Start(new ProcessStartInfo("/bin/ps", ["-o", "uid=", "-p", processId.ToString()]) { RedirectStandardOutput = true })!;
+        return uint.Parse(ps.StandardOutput.ReadToEnd().Trim());
     }
 }

@@ -544,6 +544,16 @@ namespace TeldeTo.Cloud.TroubleshootCommands.DataCollections {
                 reason);
         }
 
+        /// <summary>
+        /// The service manager's layout and properties, as CollectAsync reads them; its errors are left out.
+        /// </summary>
+        internal static Task<UnixServiceManagerInfo> CollectServiceManagerAsync(System.Threading.CancellationToken cancellationToken) {
+            var errors = new List<DiagnosticCollectionErrorInfo>();
+            return OperatingSystem.IsLinux()
+                ? CollectSystemdAsync(errors, cancellationToken)
+                : CollectLaunchdAsync(errors, cancellationToken);
+        }
+
         private static async Task<UnixServiceManagerInfo> CollectSystemdAsync(
             ICollection<DiagnosticCollectionErrorInfo> errors,
             System.Threading.CancellationToken cancellationToken) {

@@ -90,18 +90,46 @@ internal sealed class RpcService : IDisposable
     }
 
     /// <summary>
-    /// The process id of the service at the other end of the socket, from the socket's peer credentials.
+    /// Asks the service manager (systemd, or launchd on macOS) for its layout and the service's properties.
+    /// </summary>
+    internal Func<CancellationToken, Task<UnixServiceManagerInfo>> ServiceManager { get; init; } = UnixLocalRpcDiagnostics.CollectServiceManagerAsync;
+
+    // The socket options of the peer's credentials (Linux) and pid (macOS).
+    private const int SOL_SOCKET = 1;
+    private const int SO_PEERCRED = 17;
+    private const int SOL_LOCAL = 0;
+    private const int LOCAL_PEERPID = 2;
+
+    /// <summary>
+    /// The process id of the service at the other end of the socket: where the service manager owns the socket
+    /// (systemd's socket unit, launchd's Sockets) the peer is the manager, which names the service's main pid;
+    /// where the service listens itself, the pid in the socket's peer credentials.
     /// </summary>
     public async Task<int> GetServiceProcessIdAsync(CancellationToken cancellationToken)
     {
         using var socket = new Socket(AddressFamily.Unix, SocketType.Stream, ProtocolType.Unspecified);
         await socket.ConnectAsync(new UnixDomainSocketEndPoint(SocketPath), cancellationToken);
 
+        UnixServiceManagerInfo? serviceManager = null;
+        try
+        {
+            serviceManager = await ServiceManager(cancellationToken);
+        }
+        catch (Exception ex) when (!cancellationToken.IsCancellationRequested)
+        {
+            _logger.Debug(ex, "Unable to ask the service manager for the service's process.");
+        }
+        if (serviceManager?.Layout == "ManagedSocket")
+            return serviceManager.Properties.FirstOrDefault(property => property.Name is "MainPID" or "Pid")?.Value is { } value
+                && int.TryParse(value, out var mainProcessId) && mainProcessId > 0
+                    ? mainProcessId
+                    : throw new InvalidOperationException($"The service manager ({serviceManager.Manager}) owns the socket but names no running service process.");
+
         var credentials = new byte[12];
         if (OperatingSystem.IsLinux())
-            socket.GetRawSocketOption(1 /* SOL_SOCKET */, 17 /* SO_PEERCRED: pid, uid, gid */, credentials);
+            socket.GetRawSocketOption(SOL_SOCKET, SO_PEERCRED /* pid, uid, gid */, credentials);
         else if (OperatingSystem.IsMacOS())
-            socket.GetRawSocketOption(0 /* SOL_LOCAL */, 2 /* LOCAL_PEERPID */, credentials.AsSpan(0, 4));
+            socket.GetRawSocketOption(SOL_LOCAL, LOCAL_PEERPID, credentials.AsSpan(0, 4));
         else
             throw new PlatformNotSupportedException();
 
