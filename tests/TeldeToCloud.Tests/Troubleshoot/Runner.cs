@@ -67,9 +67,14 @@ internal sealed class Runner : IDisposable
         return (run.Exit(TimeSpan.FromMinutes(3)), run.Output);
     }
 
-    public static Runner LocalService(string userName, string deviceName, string more = "")
+    /// <summary>
+    /// Starts the local service stand-in, through the launcher command where one is given (another user, a parent that listens).
+    /// </summary>
+    public static Runner LocalService(string userName, string deviceName, string more = "", string launcher = "")
     {
-        var service = Start(LocalServicePath.Value, $"--user-name {userName} --user-id {userName}-id --device-name {deviceName} {more}");
+        var command = $"{launcher} {LocalServicePath.Value} --user-name {userName} --user-id {userName}-id --device-name {deviceName} {more}"
+            .Trim().Split(' ', 2);
+        var service = Start(command[0], command[1]);
         Assert.True(service.WaitFor("Local service stand-in", TimeSpan.FromSeconds(60)), service.Output);
         return service;
     }

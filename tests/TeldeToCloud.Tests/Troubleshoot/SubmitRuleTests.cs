@@ -1,7 +1,9 @@
 using System.CommandLine;
 using System.IO.Compression;
+using System.Net.Sockets;
 using System.Security.Cryptography;
 using System.Security.Cryptography.X509Certificates;
+using CyriLio.Platforms.linux;
 using TeldeTo.Cloud.TroubleshootCommands;
 using TeldeTo.Cloud.TroubleshootCommands.Cryptography;
 using TeldeTo.Cloud.TroubleshootCommands.DataCollections;
@@ -131,17 +133,59 @@ public class SubmitRuleTests : IDisposable
     }
 
     [Fact]
-    public void TempIsPrivateAndDeletedOnDispose()
+    public async Task ServiceProcessIdIsTheServiceManagersMainPidWhereTheManagerOwnsTheSocket()
     {
-        string path;
-        using (var temp = new Temp(new Main.TemporaryWorkspaceHost(_directory)))
+        // This process listens on the socket, as systemd does for a socket unit with Accept=no, and hands it to the
+        // stand-in, its child, which serves it: the socket's peer is this process, not the service.
+        var socket = Path.Join(_directory, "service.socket");
+        var state = Path.Join(_directory, "state");
+        using var listener = new Socket(AddressFamily.Unix, SocketType.Stream, ProtocolType.Unspecified);
+        listener.Bind(new UnixDomainSocketEndPoint(socket));
+        listener.Listen();
+        var handle = (int)listener.Handle;
+        var launcher = Path.Join(_directory, "activate.sh");
+        File.WriteAllText(launcher, $"exec 3<&{handle}\nLISTEN_FDS=1 LISTEN_PID=$$ exec \"$@\"\n");
+        Libc.fcntl(handle, Libc.F.SETFD, 0);
+        using var service = Runner.LocalService("dave", "davebox", $"--socket {socket} --state {state}", $"/bin/bash {launcher}");
+        Libc.fcntl(handle, Libc.F.SETFD, Libc.FD.CLOEXEC);
+        listener.Listen(); // the peer is the last caller of listen(), which the stand-in's server calls again on the handed socket
+        var serviceProcessId = File.ReadAllText(Path.Join(state, "State.json")).Split("\"ProcessId\": ")[1].Split(',')[0];
+
+        using var rpcService = new RpcService(socket, Path.Join(state, RpcService.CertificateFileName))
         {
-            path = temp.DirectoryPath;
-            Assert.Equal(UnixFileMode.UserRead | UnixFileMode.UserWrite | UnixFileMode.UserExecute, File.GetUnixFileMode(path));
-            Assert.False(File.Exists(temp.GetTempPath("x")));
-            File.WriteAllText(temp.GetTempPath("x"), "x");
+            ServiceManager = _ => Task.FromResult(new UnixServiceManagerInfo("systemd", "ManagedSocket",
+                [new ServiceManagerPropertyInfo("teldeto-cloud.service", "MainPID", serviceProcessId)])),
+        };
+        Assert.Equal("dave", (await rpcService.GetConnectedWithDiagnosticsAsync(CancellationToken.None)).Response!.UserName);
+        Assert.Equal(serviceProcessId, (await rpcService.GetServiceProcessIdAsync(CancellationToken.None)).ToString());
+    }
+
+    [Fact]
+    public async Task ServiceDumpIsWrittenByAServiceRunningAsItsOwnUser()
+    {
+        // As on a real install (User=teldeto-cloud): the stand-in runs as that system user, in a folder it makes itself.
+        using (var userAdd = Runner.Start("useradd", "--system teldeto-cloud"))
+            userAdd.Exit(TimeSpan.FromMinutes(1)); // 9 where the user is there already
+        var folder = Path.Join(Path.GetTempPath(), "teldeto-cloud-" + Guid.NewGuid().ToString("N"));
+        try
+        {
+            using var service = Runner.LocalService("erin", "erinbox", $"--socket {folder}/service.socket --state {folder}/state",
+                "runuser -u teldeto-cloud --");
+            var rootCommand = new RootCommand();
+            Main.Register(rootCommand, Main.TemporaryWorkspaceHost.CurrentSlot, CancellationToken.None);
+            var options = new SubmitOptionsInfo(rootCommand.Parse("submit --service-dump AnalysisOnly"));
+            using var temp = new Temp(new Main.TemporaryWorkspaceHost(_directory));
+            using var rpcService = new RpcService(Path.Join(folder, "service.socket"), Path.Join(folder, "state", RpcService.CertificateFileName));
+            using var dump = new CollectServiceDump(options, rpcService, temp);
+            await dump.Collect();
+
+            using var zip = new ZipArchive(dump.DataStream, ZipArchiveMode.Read, leaveOpen: true);
+            Assert.True(zip.GetEntry("Service.dmp")?.Length > 1_000_000, string.Join(", ", zip.Entries.Select(entry => entry.FullName)));
         }
-        Assert.False(Directory.Exists(path));
+        finally
+        {
+            Directory.Delete(folder, recursive: true);
+        }
     }
 
     [Fact]

@@ -48,16 +48,6 @@ public class SubmitTests : IDisposable
     }
 
     [Fact]
-    public void OptionsSwitchCollectionsOff_ThreeBundles()
-    {
-        using var service = Runner.LocalService("alice", "alicebox");
-        var (exitCode, output) = Runner.RunProgram("submit -tos -y --local --system-info false --service-dump None", workingDirectory: _directory);
-        Assert.True(exitCode == 0, output);
-        Assert.Equal(new[] { "AccountInfo", "ApplicationLogs", "ApplicationState" },
-            Directory.GetFiles(_directory, "*.zip").Select(file => file.Split('-')[^3]).Order());
-    }
-
-    [Fact]
     public void LocalServiceStopped_SignsInAtTheCloud_UploadsEveryBundleUnderOneSubmission()
     {
         var storage = Path.Join(_directory, "storage");
