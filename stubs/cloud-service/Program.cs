@@ -2,9 +2,12 @@
 // name when TELDETO_CLOUD_HOST=local): the OAuth 2.0 device flow (discovery, device authorization,
 // token; every device code is approved at once, there being no one to sign in), the account and
 // troubleshoot API the program calls, and the form upload target that keeps the uploaded files.
+// It also stands in for the cloud API that the client library (005) calls on the host its
+// Service/Api/Naming.cs gives for local (local.service-host.example, port 443): see ClientApi.cs.
 //
 // Arguments: --user <name> [--user-id <id>] --storage <folder> --certs <folder holding cert.pem and key.pem>
 //            [--host local.service.example] [--address 127.0.0.1] [--sign-in-port 443] [--api-port 4443]
+//            and the client API's options listed in ClientApi.cs
 using System.Collections.Concurrent;
 using System.Buffers.Text;
 using System.Net;
@@ -48,7 +51,7 @@ var log = app.Logger;
 
 const string DeviceCodeGrant = "urn:ietf:params:oauth:grant-type:device_code";
 var deviceCodes = new ConcurrentDictionary<string, string>();             // device code -> scope
-var accessTokens = new ConcurrentDictionary<string, DateTimeOffset>();    // token -> expiry
+var accessTokens = new ConcurrentDictionary<string, DateTimeOffset>();    // token -> expiry (sign-in and client API)
 var uploadTokens = new ConcurrentDictionary<string, string>();            // submission id -> upload token
 var signingKey = RSA.Create(2048);
 var idPattern = new Regex("^[A-Za-z0-9-]{1,64}$");
@@ -132,18 +135,24 @@ app.MapPost("/OAuth2/v1/Troubleshoot/SubmissionUrl", (HttpContext context, Submi
         return Results.Unauthorized();
     if (string.IsNullOrEmpty(body.Name) || string.IsNullOrEmpty(body.DeviceName))
         return Results.BadRequest("Name and DeviceName are required.");
-    var id = string.IsNullOrEmpty(body.Id) ? Guid.NewGuid().ToString() : body.Id;
+    return Submission(body.Id, body.Name, body.DeviceName);
+});
+
+// The client library's Troubleshoot/GetSubmissionUrl (ClientApi.cs) hands out the same submissions.
+IResult Submission(string? requestedId, string name, string? deviceName)
+{
+    var id = string.IsNullOrEmpty(requestedId) ? Guid.NewGuid().ToString() : requestedId;
     if (!idPattern.IsMatch(id))
         return Results.BadRequest("Malformed submission Id.");
     var uploadToken = uploadTokens.GetOrAdd(id, _ => NewSecret());
-    log.LogInformation("Submission {Id} for {Name} on {DeviceName}", id, body.Name, body.DeviceName);
+    log.LogInformation("Submission {Id} for {Name} on {DeviceName}", id, name, deviceName);
     return Results.Json(new
     {
         Id = id,
         Url = $"{apiBase}/Upload/{id}",
         Fields = new Dictionary<string, string> { ["SubmissionId"] = id, ["UploadToken"] = uploadToken },
     });
-});
+}
 
 // ---- Upload target ----
 
@@ -169,6 +178,8 @@ app.MapPost("/Upload/{id}", async (string id, HttpRequest request) =>
     }
     return Results.NoContent();
 }).DisableAntiforgery();
+
+ClientApi.Map(app, config, userName, userId, accessTokens, IsAuthorized, Submission);
 
 log.LogInformation("Cloud service stand-in for {UserName} ({UserId}): issuer {Issuer}, API {Api}, storage {Storage}", userName, userId, issuer, apiBase, storage);
 app.Run();
