@@ -74,9 +74,9 @@ internal sealed class Runner : IDisposable
         return service;
     }
 
-    public static Runner CloudService(string userName, string storage, string certificates)
+    public static Runner CloudService(string userName, string storage, string certificates, string more = "")
     {
-        var service = Start("/bin/sh", $"{Root}/stubs/cloud-service/start.sh {userName} {storage} {certificates}");
+        var service = Start("/bin/sh", $"{Root}/stubs/cloud-service/start.sh {userName} {storage} {certificates} {more}");
         Assert.True(service.WaitFor("Application started", TimeSpan.FromMinutes(5)), service.Output);
         return service;
     }
