@@ -1,5 +1,5 @@
 // The host's part of the client library, against the cloud stand-in (stubs/cloud-service) and the signal stand-in
-// (stubs/signal-server):
+// (stubs/signal-server, sharing the tokens through --signal-keys / --keys-file):
 //   TELDETO_CLOUD_HOST=local SSL_CERT_FILE=/tmp/cloud-service-certs/trust.pem \
 //       dotnet run --project examples/ClientLibrary -- <folder> [signal host:port]
 // It keeps its store in <folder>/store (a JsonNodeStore) and the data-protection certificate in <folder>/keys,
@@ -60,6 +60,8 @@ else
 WaitFor(() => Main.StoreSynchronizationService.IsStarted && Main.AppStatesService.IsConnected);
 var globalState = store.GetFirstObject<GlobalStateInfo>();
 Console.WriteLine($"4. Synchronization started: {Main.StoreSynchronizationService.IsStarted}, account features from the cloud: Plus {globalState?.Features.Plus}, DiskScanner {globalState?.Features.DiskScanner}");
+WaitFor(() => CyleNor.Client.Controller?.IsConnected == true, 10);
+Console.WriteLine($"   Signal server {string.Join(':', signal)} connected: {CyleNor.Client.Controller?.IsConnected == true} (app states and metrics go by it when it is)");
 
 var note = store.GetFirstObject<ExampleNote>();
 if (note == null)

@@ -13,7 +13,9 @@
 //   --bitflock-rate 10/60            BitFlock answers at most this many requests per this many seconds, then
 //                                    NotAvailable with RetryAfter the rest of the window
 //   --token-lifetime 3600            seconds an access token lives
-//   --valid-for 0                    seconds a stored item stays valid before the client checks it again (0: always)
+//   --valid-for 0                    seconds a stored item stays valid before the client checks it again (0: no limit)
+//   --signal-keys <file>             where the tokens last issued are written for the signal stand-in (--keys-file),
+//                                    as the cloud and the signal server share their tokens
 // SMART meanings come from the small table below (the common ATA attributes, the same for every model).
 using System.Collections.Concurrent;
 using System.Security.Cryptography;
@@ -148,6 +150,11 @@ static class ClientApi
             accessTokens[accessToken] = DateTimeOffset.UtcNow + tokenLifetime;
             tokenInstallations[accessToken] = installation;
             log.LogInformation("Issued an API access token for {Installation}, expires after {Lifetime}", installation, tokenLifetime);
+            if (config["signal-keys"] is { } signalKeys)
+            {
+                File.WriteAllText(signalKeys + ".new", $"{accessToken} {link.RefreshToken}");
+                File.Move(signalKeys + ".new", signalKeys, true);
+            }
             return Json(new { AccessToken = accessToken, NewRefreshToken = (string?)null, ExpiresAfter = tokenLifetime });
         });
 

@@ -106,6 +106,15 @@ public sealed class SignalServer : IDisposable
     }
 
     /// <summary>
+    /// Takes the tokens the cloud issued since (the key it shares with the cloud).
+    /// </summary>
+    public void SetTokens(string accessToken, string refreshToken)
+    {
+        lock (_key)
+            (_key.AccessToken, _key.RefreshToken) = (accessToken, refreshToken);
+    }
+
+    /// <summary>
     /// Numbers, secures and sends a packet to the last client heard from; returns the datagram sent.
     /// </summary>
     public byte[] Send(PacketInfo packet)
