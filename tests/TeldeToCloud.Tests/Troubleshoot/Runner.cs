@@ -18,6 +18,16 @@ internal sealed class Runner : IDisposable
         Assert.True(build.Exit(TimeSpan.FromMinutes(5)) == 0, build.Output);
         return Path.Join(Root, "stubs/local-service/bin", Configuration, "net10.0/LocalService");
     });
+    /// <summary>
+    /// The built stand-in copied to the temp folder, where a launcher's other user may run it: the checkout may not be theirs to read.
+    /// </summary>
+    private static readonly Lazy<string> LocalServiceCopyFolder = new(() =>
+    {
+        var folder = Path.Join(Path.GetTempPath(), "teldeto-local-service-" + Guid.NewGuid().ToString("N"));
+        using var copy = Start("cp", $"-r {Path.GetDirectoryName(LocalServicePath.Value)} {folder}");
+        Assert.True(copy.Exit(TimeSpan.FromMinutes(1)) == 0, copy.Output);
+        return folder;
+    });
 
     private readonly Process _process;
     private readonly StringBuilder _output = new();
@@ -72,9 +82,11 @@ internal sealed class Runner : IDisposable
     /// </summary>
     public static Runner LocalService(string userName, string deviceName, string more = "", string launcher = "")
     {
-        var command = $"{launcher} {LocalServicePath.Value} --user-name {userName} --user-id {userName}-id --device-name {deviceName} {more}"
+        var folder = launcher == "" ? null : LocalServiceCopyFolder.Value;
+        var path = folder == null ? LocalServicePath.Value : Path.Join(folder, "LocalService");
+        var command = $"{launcher} {path} --user-name {userName} --user-id {userName}-id --device-name {deviceName} {more}"
             .Trim().Split(' ', 2);
-        var service = Start(command[0], command[1]);
+        var service = Start(command[0], command[1], folder);
         Assert.True(service.WaitFor("Local service stand-in", TimeSpan.FromSeconds(60)), service.Output);
         return service;
     }

@@ -184,7 +184,8 @@ public class SubmitRuleTests : IDisposable
         }
         finally
         {
-            Directory.Delete(folder, recursive: true);
+            if (Directory.Exists(folder))
+                Directory.Delete(folder, recursive: true);
         }
     }
 
