@@ -28,7 +28,7 @@ cat /etc/ssl/certs/ca-certificates.crt "$certs/cert.pem" > "$certs/trust.pem" 2>
     || cp "$certs/cert.pem" "$certs/trust.pem"
 
 for name in $host $api_host; do
-    grep -Eq "^[[:space:]]*127\.0\.0\.1[[:space:]].*[[:space:]]$name([[:space:]]|\$)" /etc/hosts \
+    grep -Eq "^[[:space:]]*127\.0\.0\.1([[:space:]].*)?[[:space:]]$name([[:space:]]|\$)" /etc/hosts \
         || echo "127.0.0.1 $name" >> /etc/hosts
 done
 
