@@ -5,7 +5,8 @@
 // It keeps its store in <folder>/store (a JsonNodeStore) and the data-protection certificate in <folder>/keys,
 // links the device, syncs a note of its own type to the cloud, reads back a change made in the cloud (the user's edit
 // on the dashboard, which the stand-in offers as POST /Dashboard/Store/{key}), sets an app state, sends a metric and
-// stops. Run it twice on one folder: the second run finds the link kept.
+// stops. Run it twice on one folder: the second run finds the link kept. The stand-in's account has no paid feature, so
+// the library keeps app states and metrics off and both report false.
 using System.Diagnostics;
 using System.Net;
 using BelviRo.OmniStore;
@@ -57,7 +58,7 @@ if (!Main.IsLinked)
 }
 else
     Console.WriteLine($"3. Link kept from the last run: {connect.Connected?.UserName} ({connect.Connected?.UserId})");
-WaitFor(() => Main.StoreSynchronizationService.IsStarted && Main.AppStatesService.IsConnected);
+WaitFor(() => Main.StoreSynchronizationService.IsStarted && store.GetFirstObject<GlobalStateInfo>() != null);
 var globalState = store.GetFirstObject<GlobalStateInfo>();
 Console.WriteLine($"4. Synchronization started: {Main.StoreSynchronizationService.IsStarted}, account features from the cloud: Plus {globalState?.Features.Plus}, DiskScanner {globalState?.Features.DiskScanner}");
 WaitFor(() => CyleNor.Client.Controller?.IsConnected == true, 10);
@@ -82,10 +83,11 @@ Console.WriteLine($"7. Note read back after forced synchronization: '{store.GetF
 
 var stateSet = Main.AppStatesService.SetState(AppStatesService.Categories.Activity, "ExampleNote",
     new AppStatesService.KeyedValue(new { Text = store.GetFirstObject<ExampleNote>()?.Text }, DateTime.Now.Ticks.ToString()), null);
-Console.WriteLine($"8. App state Activity.ExampleNote set: {stateSet}");
+// App states and metrics are for accounts with a paid feature; the stand-in's account has none (it answers unpaid).
+Console.WriteLine($"8. App state Activity.ExampleNote set: {stateSet} (app states on: {Main.AppStatesService.IsConnected})");
 
 var metricSent = Main.MetricsService.SendMetrics(store.GetFirstObject<InstallationIdInfo>().InstallationId, [new MetricsService.Metric(false, 1, 42)]);
-Console.WriteLine($"9. Metric category 1 = 42 sent: {metricSent}");
+Console.WriteLine($"9. Metric category 1 = 42 sent: {metricSent} (metrics on: {Main.MetricsService.IsConnected})");
 
 Main.Stop();
 Thread.Sleep(1000); // the store writes its files in the background

@@ -7,7 +7,8 @@
 // (nothing calls them).
 //
 // The cloud's own knowledge comes from these options, not from the client:
-//   --features Plus,DiskScanner      the account's features (Hello, GetGlobalState, the GlobalStateInfo in its store)
+//   --features Plus,DiskScanner      the account's paid features (Hello, GetGlobalState, the GlobalStateInfo in its
+//                                    store); none by default: the account is unpaid, and only a test's own call sets them
 //   --notifications Email,Sms        the notification channels enabled (Sms, Email, Twitter, Pushover)
 //   --usb-methods 152d:0578=p,...    USB passthrough methods by vendor:product (others get t, the client's default)
 //   --bitflock-rate 10/60            BitFlock answers at most this many requests per this many seconds, then
@@ -50,7 +51,7 @@ static class ClientApi
         var log = app.Logger;
         var accountId = Guid.TryParse(userId, out var guid) ? guid : new Guid(MD5.HashData(Encoding.UTF8.GetBytes(userId)));
         string[] List(string key, string fallback) => (config[key] ?? fallback).Split(',', StringSplitOptions.RemoveEmptyEntries | StringSplitOptions.TrimEntries);
-        var features = List("features", "Plus,DiskScanner");
+        var features = List("features", "");
         var notifications = List("notifications", "Email");
         var usbMethods = List("usb-methods", "152d:0578=p,0bda:9210=m").Select(m => m.Split('=')).ToDictionary(m => m[0].ToLowerInvariant(), m => m[1]);
         var rate = (config["bitflock-rate"] ?? "10/60").Split('/').Select(int.Parse).ToArray();

@@ -52,7 +52,7 @@ public class CloudJobTests(CloudJobTests.LinkedClient client) : IClassFixture<Cl
         {
             Storage = Path.Join(_directory.FullName, "storage");
             Cloud = Runner.CloudService("alice", Storage, Path.Join(_directory.FullName, "certs"),
-                "--notifications Email,Pushover --bitflock-rate 1/2");
+                "--features Plus,DiskScanner --notifications Email,Pushover --bitflock-rate 1/2");
             // The stand-in's certificate is trusted for this user while the class runs (the program takes SSL_CERT_FILE).
             _certificate = X509CertificateLoader.LoadCertificateFromFile(Path.Join(_directory.FullName, "certs/cert.pem"));
             using (var root = new X509Store(StoreName.Root, StoreLocation.CurrentUser, OpenFlags.ReadWrite))
