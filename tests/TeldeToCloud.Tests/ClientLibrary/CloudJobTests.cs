@@ -86,6 +86,7 @@ public class CloudJobTests(CloudJobTests.LinkedClient client) : IClassFixture<Cl
     [Fact]
     public void Link_waits_once_then_links_and_tokens_refresh()
     {
+        Assert.True(SpinWait.SpinUntil(() => client.Cloud.Output.Contains("Linked "), Wait));
         var output = client.Cloud.Output;
         Assert.True(output.IndexOf("waits for authorization") < output.IndexOf("Linked "), output);
         Assert.Equal("alice", client.Connect.Connected.UserName);
@@ -105,9 +106,11 @@ public class CloudJobTests(CloudJobTests.LinkedClient client) : IClassFixture<Cl
     [Fact]
     public void Store_sync_sends_a_local_item_and_takes_a_change_made_in_the_cloud()
     {
-        var note = new Note();
+        var sent = Main.StoreSynchronizationService.SynchronizedToCloudCount;
+        var note = new Note { Text = "written here" };
         Main.Store.AddPersistent(note);
-        note.Text = "written here";
+        // The count grows once the cloud's revision is kept locally, so the cloud's edit below comes after it.
+        Assert.True(SpinWait.SpinUntil(() => Main.StoreSynchronizationService.SynchronizedToCloudCount > sent, Wait));
         Assert.True(SpinWait.SpinUntil(() => client.Cloud.Output.Contains("\"Text\":\"written here\""), Wait), client.Cloud.Output);
 
         using var http = new HttpClient();
@@ -178,6 +181,7 @@ public class CloudJobTests(CloudJobTests.LinkedClient client) : IClassFixture<Cl
         Assert.Null(await Main.BitFlockService.LookupUsbPassthroughMethodAsync("152d", "0578", null));
         Assert.True(client.Connect.TimeoutFreePeriod > TimeSpan.Zero);
         Assert.Equal("t", await Main.BitFlockService.LookupUsbPassthroughMethodAsync("152d", "0578", null));
+        Assert.True(SpinWait.SpinUntil(() => client.Cloud.Output.Contains("NotAvailable for"), Wait), client.Cloud.Output);
         Assert.Single(client.Cloud.Output.Split("NotAvailable for").Skip(1));
 
         Assert.True(SpinWait.SpinUntil(() => client.Connect.TimeoutFreePeriod == TimeSpan.Zero, Wait));
