@@ -16,6 +16,7 @@ using TeldeTo.Cloud.ClientLibrary.Comm.Info;
 using TeldeTo.Cloud.ClientLibrary.Service;
 using TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization;
 using TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization.Attributes;
+using ClientLibraryExample;
 
 if (args.Length is < 1 or > 2)
 {
@@ -55,6 +56,12 @@ if (!Main.IsLinked)
         return connect.IsConnected;
     });
     Console.WriteLine($"3. Linked: {connect.IsConnected}, as {connect.Connected?.UserName} ({connect.Connected?.UserId}), states seen: {string.Join(", ", states)}");
+    if (!connect.IsConnected)
+    {
+        Console.WriteLine("   The link failed: is the cloud stand-in (stubs/cloud-service) running? Stopping.");
+        Main.Stop();
+        return 1;
+    }
 }
 else
     Console.WriteLine($"3. Link kept from the last run: {connect.Connected?.UserName} ({connect.Connected?.UserId})");
@@ -94,33 +101,37 @@ Thread.Sleep(1000); // the store writes its files in the background
 Console.WriteLine($"10. Stopped; the store folder holds {folder.GetDirectories("store")[0].GetFiles("*.json").Length} files");
 return connect.IsConnected ? 0 : 1;
 
-/// <summary>
-/// The host's own storable: one note, kept in the store and synchronized both ways with the cloud.
-/// </summary>
-[Serializable]
-[CloudSynchronizationRule(SynchronizationType = SynchronizationTypes.Single, SynchronizationDirection = SynchronizationDirections.TwoWay,
-    ConflictResolution = SynchronizationConflictResolutions.CloudWins)]
-public class ExampleNote : ICloudStorable
+// The note is declared in a namespace: the JsonNodeStore names a node's file from its type's namespace.
+namespace ClientLibraryExample
 {
-    string? _text;
-    public string? Text
+    /// <summary>
+    /// The host's own storable: one note, kept in the store and synchronized both ways with the cloud.
+    /// </summary>
+    [Serializable]
+    [CloudSynchronizationRule(SynchronizationType = SynchronizationTypes.Single, SynchronizationDirection = SynchronizationDirections.TwoWay,
+        ConflictResolution = SynchronizationConflictResolutions.CloudWins)]
+    public class ExampleNote : ICloudStorable
     {
-        get => _text;
-        set
+        string? _text;
+        public string? Text
         {
-            _text = value;
-            // A new ChangeId marks the edit for synchronization (only a stored note has listeners).
-            if (Changed != null)
+            get => _text;
+            set
             {
-                ChangeId = Guid.NewGuid();
-                Changed(this);
+                _text = value;
+                // A new ChangeId marks the edit for synchronization (only a stored note has listeners).
+                if (Changed != null)
+                {
+                    ChangeId = Guid.NewGuid();
+                    Changed(this);
+                }
             }
         }
+        public Guid ChangeId { get; set; } = Guid.NewGuid();
+        public string GetCloudPersistentKey() => "ExampleNote";
+        public string GetParentLocalPersistentKeyFromCloudPersistentKey(string cloudPersistentKey) => cloudPersistentKey;
+        public object Clone() => MemberwiseClone();
+        [field: NonSerialized]
+        public event IStorable.ChangedEventHandler? Changed;
     }
-    public Guid ChangeId { get; set; } = Guid.NewGuid();
-    public string GetCloudPersistentKey() => "ExampleNote";
-    public string GetParentLocalPersistentKeyFromCloudPersistentKey(string cloudPersistentKey) => cloudPersistentKey;
-    public object Clone() => MemberwiseClone();
-    [field: NonSerialized]
-    public event IStorable.ChangedEventHandler? Changed;
 }

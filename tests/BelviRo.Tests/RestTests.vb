@@ -70,6 +70,7 @@ Public Class RestTests
         Dim Cisco = Info.Oui.LookupOrganization(&HC)
         Assert.Equal("Cisco Systems, Inc", Cisco.Name)
         Assert.Contains(vbLf & "US", Cisco.Address)
+        Assert.StartsWith("C\Alcala 268", Info.Oui.LookupOrganization(&H1301).Address)
     End Sub
 
     Private Interface IGreeter

@@ -81,6 +81,8 @@ public class BlockDeviceViewTests
 
         _store.Remove(device);
         Assert.Equal((ScannerConditions.NeverChecked, "N/A"), (status.ScannerStatus.Condition, status.ScannerStatus.ShortText));
+        Assert.Equal("N/A", status.ShortText);
+        Assert.Equal(HealthCheckConditions.NotAvailable, status.HealthCheckStatus.Condition);
     }
 
     [Fact]

@@ -186,6 +186,9 @@ namespace TeldeTo.Cloud.Comm.DataInfo.DiskScanner
             {
                 using var l = Store.UsingLockContext();
 
+                if (!Store.IsInStore(Item))
+                    return "N/A";
+
                 var deviceIdInfo = DeviceIdInfo;
                 var controllerInfo = ControllerInfo;
                 var scannerInfo = DiskScanInfo;
@@ -906,9 +909,12 @@ namespace TeldeTo.Cloud.Comm.DataInfo.DiskScanner
             {
                 using var l = Store.UsingLockContext();
 
+                if (!Store.IsInStore(Item))
+                    return new StatusInfo<HealthCheckConditions>(HealthCheckConditions.NotAvailable, "na", "N/A", "N/A");
+
                 var nvmeHealthInfo = NvmeHealthInfo;
 
-                if (!Store.IsInStore(Item) || nvmeHealthInfo == null)
+                if (nvmeHealthInfo == null)
                     return new StatusInfo<HealthCheckConditions>(HealthCheckConditions.NotAvailable, "na", "N/A", "N/A");
 
                 // NVMe results are used whenever the NVMe check is available; otherwise the SMART
