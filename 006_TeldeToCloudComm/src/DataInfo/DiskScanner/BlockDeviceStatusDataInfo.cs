@@ -909,10 +909,8 @@ namespace TeldeTo.Cloud.Comm.DataInfo.DiskScanner
             {
                 using var l = Store.UsingLockContext();
 
-                if (!Store.IsInStore(Item))
-                    return new StatusInfo<HealthCheckConditions>(HealthCheckConditions.NotAvailable, "na", "N/A", "N/A");
-
-                var nvmeHealthInfo = NvmeHealthInfo;
+                // A removed disk's records are not read.
+                var nvmeHealthInfo = Store.IsInStore(Item) ? NvmeHealthInfo : null;
 
                 if (nvmeHealthInfo == null)
                     return new StatusInfo<HealthCheckConditions>(HealthCheckConditions.NotAvailable, "na", "N/A", "N/A");
