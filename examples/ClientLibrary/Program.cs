@@ -68,6 +68,12 @@ else
 WaitFor(() => Main.StoreSynchronizationService.IsStarted && store.GetFirstObject<GlobalStateInfo>() != null);
 var globalState = store.GetFirstObject<GlobalStateInfo>();
 Console.WriteLine($"4. Synchronization started: {Main.StoreSynchronizationService.IsStarted}, account features from the cloud: Plus {globalState?.Features.Plus}, DiskScanner {globalState?.Features.DiskScanner}");
+if (!Main.StoreSynchronizationService.IsStarted)
+{
+    Console.WriteLine("   The cloud cannot be reached: is the cloud stand-in (stubs/cloud-service) running? Stopping.");
+    Main.Stop();
+    return 1;
+}
 WaitFor(() => CyleNor.Client.Controller?.IsConnected == true, 10);
 Console.WriteLine($"   Signal server {string.Join(':', signal)} connected: {CyleNor.Client.Controller?.IsConnected == true} (app states and metrics go by it when it is)");
 
