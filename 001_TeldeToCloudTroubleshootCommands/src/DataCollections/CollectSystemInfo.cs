@@ -1004,6 +1004,9 @@ namespace TeldeTo.Cloud.TroubleshootCommands.DataCollections
 
             try
             {
+                var logBinary = await MacOS.ResolveAppleToolAsync("log", ["/usr/bin/log"], cancellationToken)
+                    ?? throw new InvalidOperationException("macOS log tool is unavailable.");
+
                 var errorTempFile = Temp.GetTempPath("log-show-error.txt");
 
                 await SafeRunNamedAsync(
@@ -1011,7 +1014,7 @@ namespace TeldeTo.Cloud.TroubleshootCommands.DataCollections
                     "/bin/sh",
                     [
                         "-lc",
-                        $"log show --style syslog --last {MacOS.LogErrorSinceDays}d --predicate 'messageType == error' > {ShQuote(errorTempFile)}"
+                        $"{ShQuote(logBinary)} show --style syslog --last {MacOS.LogErrorSinceDays}d --predicate 'messageType == error' > {ShQuote(errorTempFile)}"
                     ],
                     cancellationToken);
 
@@ -1026,7 +1029,7 @@ namespace TeldeTo.Cloud.TroubleshootCommands.DataCollections
                     "/bin/sh",
                     [
                         "-lc",
-                        $"log show --style syslog --last {MacOS.LogFaultSinceDays}d --predicate 'messageType == fault' > {ShQuote(faultTempFile)}"
+                        $"{ShQuote(logBinary)} show --style syslog --last {MacOS.LogFaultSinceDays}d --predicate 'messageType == fault' > {ShQuote(faultTempFile)}"
                     ],
                     cancellationToken);
 
@@ -1187,9 +1190,10 @@ namespace TeldeTo.Cloud.TroubleshootCommands.DataCollections
             public static string? ResolveDotnetMicrosoftOnly()
             {
                 // Only the installer's own location is accepted. The /usr/local paths are checked
-                // here without the Homebrew rejection and ownership checks used for Apple tools.
+                // here without the Homebrew rejection used for Apple tools, but with the same
+                // permission and ownership checks.
                 var official = ResolveFinalFile("/usr/local/share/dotnet/dotnet");
-                if (official != null && official.Exists)
+                if (official != null && official.Exists && IsRootOwnedAndNotWritable(official))
                     return official.FullName;
 
                 // The wrapper counts only when its final target is exactly the installer path. For
@@ -1197,10 +1201,28 @@ namespace TeldeTo.Cloud.TroubleshootCommands.DataCollections
                 // and returns null.
                 var wrapper = ResolveFinalFile("/usr/local/bin/dotnet");
                 if (wrapper != null && wrapper.Exists &&
-                    string.Equals(wrapper.FullName, "/usr/local/share/dotnet/dotnet", StringComparison.Ordinal))
+                    string.Equals(wrapper.FullName, "/usr/local/share/dotnet/dotnet", StringComparison.Ordinal) &&
+                    IsRootOwnedAndNotWritable(wrapper))
                     return wrapper.FullName;
 
                 return null;
+            }
+
+            // The file and its directory must not be group/other-writable and must be owned by root.
+            static bool IsRootOwnedAndNotWritable(FileInfo file)
+            {
+                var dir = file.Directory;
+                if (dir == null || IsGroupOrOtherWritable(file.UnixFileMode) || IsGroupOrOtherWritable(dir.UnixFileMode))
+                    return false;
+
+                foreach (var p in new[] { file.FullName, dir.FullName })
+                {
+                    var r = "/bin/sh".ExecuteProcessAsync(["-lc", "/usr/bin/stat -f '%u' -- " + ShQuote(p)], CancellationToken.None).GetAwaiter().GetResult();
+                    if (r.ExitCode != 0 || !int.TryParse((r.Output ?? "").Trim(), out var uid) || uid != 0)
+                        return false;
+                }
+
+                return true;
             }
         }
     }
