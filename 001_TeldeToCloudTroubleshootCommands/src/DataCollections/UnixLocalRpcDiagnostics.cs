@@ -354,7 +354,7 @@ namespace TeldeTo.Cloud.TroubleshootCommands.DataCollections {
             // The "--" on Linux stops a path being taken as an option.
             var arguments = OperatingSystem.IsLinux()
                 ? new[] { "-c", "%F|%u|%g|%a", "--", pathSpecification.Path }
-                : new[] { "-f", "%HT|%u|%g|%Lp", pathSpecification.Path };
+                : new[] { "-f", "%HT|%u|%g|%Mp%Lp", pathSpecification.Path };
 
             var result = await ExecuteToolAsync(
                 statTool,
