@@ -121,6 +121,10 @@ public class SetAppStatePacketInfo : PacketInfo
 
         if (AppStateBson is not null)
         {
+            if (AppStateBson.Length > ushort.MaxValue)
+            {
+                throw new Exception("AppStateBson is too long.");
+            }
             ms.Write(BitConverter.GetBytes((ushort)AppStateBson.Length));
             ms.Write(AppStateBson);
         }
