@@ -36,6 +36,7 @@ namespace CyleNor.Util.Collections
 
         public void Add(KeyValuePair<TKey, TValue> item)
         {
+            ExpireOld();
             if (_Data.ContainsKey(item.Key))
                 throw new ArgumentException("Key already exists.", nameof(item));
 
