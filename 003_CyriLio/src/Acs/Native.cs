@@ -631,10 +631,10 @@ public class Native
 			CommandSetEnabled4 = (CommandSets4)Ptr.GetUShortAt(ptr, Word(120));
 			SecurityStatus = (SecurityStatusFlags)Ptr.GetUShortAt(ptr, Word(128));
 
-			// The form factor is the low nibble of the high byte of word 168, so values 6 to 15
+			// The form factor is the low nibble of the low byte of word 168, so values 6 to 15
 			// all map to Reserved.
 			DeviceNominalFormFactor = ToDeviceNominalFormFactors(
-					Ptr.GetNibbleAt(ptr, Word(168) + 1, 0));
+					Ptr.GetNibbleAt(ptr, Word(168), 0));
 
 			DataSetManagement = (DataSetManagementSupport)Ptr.GetByteAt(ptr, Word(169));
 			AdditionalProductIdentifier = Str.TrimNonPrintableAscii(
