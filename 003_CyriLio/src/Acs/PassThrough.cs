@@ -1620,6 +1620,12 @@ public class PassThrough : IDisposable
                 return false;
             }
 
+            if (sendCdbCommand.ScsiStatus != 0)
+            {
+                Logger.Verbose("While querying {Path} via SCSI pass through (Jmicron). SCSI status is incorrect. (Got={ScsiStatus}, Expected=0)", DevicePath, sendCdbCommand.ScsiStatus);
+                return false;
+            }
+
             switch (smartStatus.Status)
             {
                 // 0x4F/0xC2 is the ATA signature for "thresholds not exceeded". 0xF4/0x2C means a
@@ -1640,8 +1646,7 @@ public class PassThrough : IDisposable
                     break;
             }
 
-            // This branch returns without checking SCSI status, and without reading back the other
-            // registers.
+            // This branch returns without reading back the other registers.
             return true;
         }
 
