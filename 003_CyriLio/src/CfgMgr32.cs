@@ -13,7 +13,7 @@ namespace CyriLio
         /// the garbage collector may free it while native code can still call it.
         /// </summary>
         [DllImport("CfgMgr32.dll", CharSet = CharSet.Unicode)]
-        public static extern CR CM_Register_Notification(CM_NOTIFY_FILTER pFilter, nint pContext, CM_NOTIFY_CALLBACK pCallback, out nint pNotifyContext);
+        public static extern CR CM_Register_Notification(in CM_NOTIFY_FILTER pFilter, nint pContext, CM_NOTIFY_CALLBACK pCallback, out nint pNotifyContext);
 
         [DllImport("CfgMgr32.dll")]
         public static extern CR CM_Unregister_Notification(nint hNotify);

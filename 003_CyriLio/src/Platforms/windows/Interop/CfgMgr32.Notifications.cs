@@ -3,14 +3,10 @@ using System.Runtime.InteropServices;
 namespace CyriLio;
 
 /// <summary>
-/// The notification registration that passes the filter by pointer, as cfgmgr32.h declares it, and
-/// the event data of a notification (CM_NOTIFY_EVENT_DATA), read into managed form.
+/// The event data of a notification (CM_NOTIFY_EVENT_DATA), read into managed form.
 /// </summary>
 public static partial class CfgMgr32
 {
-    [DllImport("CfgMgr32.dll", CharSet = CharSet.Unicode)]
-    public static extern CR CM_Register_Notification(in CM_NOTIFY_FILTER pFilter, nint pContext, CM_NOTIFY_CALLBACK pCallback, out nint pNotifyContext);
-
     /// <summary>
     /// Only the member of u that FilterType names is filled.
     /// </summary>
