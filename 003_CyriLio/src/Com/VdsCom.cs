@@ -1395,11 +1395,11 @@ public class VdsCom
     public struct CREATE_PARTITION_PARAMETERS_MbrPartInfo
     {
         /// <summary>
-        /// partitionType is one byte and bootIndicator is a 4-byte BOOL. The union overlays this
+        /// partitionType is one byte and bootIndicator is a 1-byte BOOLEAN. The union overlays this
         /// MBR block with the GPT block, so the union is as large as the GPT member.
         /// </summary>
         public byte partitionType;
-        [MarshalAs(UnmanagedType.Bool)]
+        [MarshalAs(UnmanagedType.U1)]
         public Boolean bootIndicator;
     }
     /// <summary>
