@@ -1,4 +1,5 @@
 using System.Collections.Concurrent;
+using System.Runtime.ExceptionServices;
 
 namespace CyriLio.Extensions;
 
@@ -34,8 +35,10 @@ public static class ForEachAsyncExtension
         // throttles the producer. A bufferSize below 1 makes the BlockingCollection constructor
         // throw.
         var queue = new BlockingCollection<T>(bufferSize);
+        var producerCts = CancellationTokenSource.CreateLinkedTokenSource(cancellationToken);
+        Exception? producerError = null;
 
-        _ = Task.Run(() =>
+        var producer = Task.Run(() =>
         {
             try
             {
@@ -43,9 +46,13 @@ public static class ForEachAsyncExtension
                 {
                     // If the token is cancelled while Add is blocked on a full queue, Add throws
                     // OperationCanceledException; the finally block still completes the queue.
-                    queue.Add(item, cancellationToken);
-                    if (cancellationToken.IsCancellationRequested) break;
+                    queue.Add(item, producerCts.Token);
+                    if (producerCts.Token.IsCancellationRequested) break;
                 }
+            }
+            catch (Exception ex)
+            {
+                producerError = ex;
             }
             finally
             {
@@ -57,7 +64,28 @@ public static class ForEachAsyncExtension
 
         // The consuming enumeration is lazy. Cancelling the token makes it throw
         // OperationCanceledException instead of returning the remaining items.
-        return queue.GetConsumingEnumerable(cancellationToken);
+        return ConsumeBuffered(queue, producer, producerCts, () => producerError, cancellationToken);
+    }
+
+    private static IEnumerable<T> ConsumeBuffered<T>(BlockingCollection<T> queue, Task producer,
+        CancellationTokenSource producerCts, Func<Exception?> producerError, CancellationToken cancellationToken)
+    {
+        try
+        {
+            foreach (var item in queue.GetConsumingEnumerable(cancellationToken))
+                yield return item;
+            var error = producerError();
+            if (error != null) ExceptionDispatchInfo.Capture(error).Throw();
+        }
+        finally
+        {
+            producerCts.Cancel();
+            producer.ContinueWith(_ =>
+            {
+                queue.Dispose();
+                producerCts.Dispose();
+            }, TaskScheduler.Default);
+        }
     }
 
     /// <summary>
