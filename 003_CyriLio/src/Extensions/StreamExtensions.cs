@@ -41,7 +41,10 @@ public static class StreamExtensions
         {
             byte[] data = new byte[stream.Length];
             long position = stream.Position;
-            stream.Read(data, 0, data.Length);
+            stream.Position = 0;
+            int total = 0, read;
+            while (total < data.Length && (read = stream.Read(data, total, data.Length - total)) > 0)
+                total += read;
             // The position is restored so the seekable path leaves the stream where it found it.
             stream.Position = position;
             return data;
