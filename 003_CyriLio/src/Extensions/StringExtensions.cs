@@ -449,9 +449,13 @@ public static class StringExtensions
             }
         }
 
-        // A separator at the start is skipped by the search, but the index refers to the trimmed
-        // string while the slice below is taken from the untrimmed one.
-        var index = pathFullName.EnsureNoSlashAtStart().IndexOf(Path.DirectorySeparatorChar);
+        // On Windows a separator at the start is removed so the first component is the drive;
+        // elsewhere the leading separator itself is the root.
+        if (OperatingSystem.IsWindows())
+        {
+            pathFullName = pathFullName.EnsureNoSlashAtStart();
+        }
+        var index = pathFullName.IndexOf(Path.DirectorySeparatorChar);
         if (index < 0)
         {
             return null;
@@ -594,9 +598,8 @@ public static class StringExtensions
         var result = _driveRegEx.Match(pathFullName);
         if (result.Success)
         {
-            // The first group is group 0, the whole match, so a prefixed input returns "\\?\C:"
-            // and not just "C:".
-            return result.Groups.Cast<Group>().First().Value;
+            // Group 1 holds only the drive letter, so a prefixed input returns just "C:".
+            return result.Groups[1].Value;
         }
         return null;
     }
