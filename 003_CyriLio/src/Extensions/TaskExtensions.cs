@@ -18,10 +18,11 @@ public static class TaskExtensions
         // caller's token unchanged, with no timer.
         if (cancellationToken.IsCancellationRequested || timeout is null || timeout.Value <= TimeSpan.Zero)
             return cancellationToken;
-        // Neither source is disposed here, so both timer resources live until they fire or are
-        // collected.
+        // Both sources are disposed once the linked token is canceled, which the timer
+        // guarantees.
         var timeoutSource = new CancellationTokenSource(timeout.Value);
         var timeoutLinkedSource = CancellationTokenSource.CreateLinkedTokenSource(cancellationToken, timeoutSource.Token);
+        timeoutLinkedSource.Token.Register(() => { timeoutLinkedSource.Dispose(); timeoutSource.Dispose(); });
         return timeoutLinkedSource.Token;
     }
 
@@ -44,6 +45,7 @@ public static class TaskExtensions
         // Only the timer token is exposed; if it is canceled, the timeout fired and not the
         // caller.
         timeoutCancellationToken = timeoutSource.Token;
+        timeoutLinkedSource.Token.Register(() => { timeoutLinkedSource.Dispose(); timeoutSource.Dispose(); });
         return timeoutLinkedSource.Token;
     }
 
