@@ -167,25 +167,26 @@ public sealed class DeviceRemoveGuard : IDisposable
 
     private void DoUnregisterAndFree()
     {
+        nint hNotify;
         lock (_sync)
         {
-            if (_hNotify != nint.Zero)
+            // Cleared before the unregister call, so the handle is never passed to CM
+            // a second time.
+            hNotify = _hNotify;
+            _hNotify = nint.Zero;
+        }
+
+        if (hNotify != nint.Zero)
+        {
+            try
             {
-                try
-                {
-                    // CM_Unregister_Notification waits for any in-flight
-                    // callback to return before yielding.
-                    CM_Unregister_Notification(_hNotify);
-                }
-                catch
-                {
-                }
-                finally
-                {
-                    // Cleared even when the unregister throws, so the handle is never passed to CM
-                    // a second time.
-                    _hNotify = nint.Zero;
-                }
+                // CM_Unregister_Notification waits for any in-flight
+                // callback to return before yielding; it runs outside the
+                // lock so that callback can still take it.
+                CM_Unregister_Notification(hNotify);
+            }
+            catch
+            {
             }
         }
     }
