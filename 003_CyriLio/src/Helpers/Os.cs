@@ -349,7 +349,16 @@ public static class Os
         using (proc)
         {
             var priority = (int)ioPriority;
-            var res = NtSetInformationProcess(proc.Handle.ToPointer(),
+            void* hProcess;
+            try
+            {
+                hProcess = proc.Handle.ToPointer();
+            }
+            catch (Exception)
+            {
+                return false;
+            }
+            var res = NtSetInformationProcess(hProcess,
                                                Ntdll.PROCESS_INFORMATION_CLASS.ProcessIoPriority,
                                                (void*)&priority,
                                                (uint)sizeof(int));
@@ -382,7 +391,16 @@ public static class Os
         using (proc)
         {
             var priority = (int)memoryPriority;
-            var res = NtSetInformationProcess(proc.Handle.ToPointer(),
+            void* hProcess;
+            try
+            {
+                hProcess = proc.Handle.ToPointer();
+            }
+            catch (Exception)
+            {
+                return false;
+            }
+            var res = NtSetInformationProcess(hProcess,
                                                Ntdll.PROCESS_INFORMATION_CLASS.ProcessPagePriority,
                                                (void*)&priority,
                                                (uint)sizeof(int));
