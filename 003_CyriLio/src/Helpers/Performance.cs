@@ -117,6 +117,7 @@ public static class Performance
                     // The old buffer is freed before a new one is allocated, so that only the
                     // current buffer is freed in finally.
                     Marshal.FreeHGlobal(buffer);
+                    buffer = IntPtr.Zero;
                     //https://docs.microsoft.com/en-us/windows/desktop/api/ntddk/ns-ntddk-_system_pagefile_information
                     if (bufferSize >= 10 * 1024 * 1024)
                     {
@@ -140,6 +141,10 @@ public static class Performance
                 }
                 else
                 {
+                    if (Ntstatus.NT_SUCCESS(ret) && returnLength == 0)
+                    {
+                        return Array.Empty<SYSTEM_PAGEFILE_INFORMATION>();
+                    }
                     break;
                 }
             }
@@ -156,8 +161,8 @@ public static class Performance
             while (true)
             {
                 // Entries form a chain linked by byte offsets from each entry's start, and an
-                // offset of 0 ends the chain. The first entry is always read, even if the call
-                // returned no pagefiles.
+                // offset of 0 ends the chain. The first entry is always read, as a call that
+                // returned no pagefiles has already returned an empty array.
                 var pagefile = Marshal.PtrToStructure<SYSTEM_PAGEFILE_INFORMATION>(pagefilePointer);
                 pagefiles.Add(pagefile);
                 if (pagefile.NextEntryOffset == 0)
