@@ -44,13 +44,6 @@ public static class StartMenu
 		if (!string.IsNullOrEmpty(folderPath))
 		{
 			fullFolderPath = Path.Combine(programsFolderPath, folderPath);
-			if (!Directory.Exists(fullFolderPath))
-			{
-				// Missing subfolders are created as a side effect of computing the path, even when
-				// the caller is only deleting or reading a shortcut.
-				Directory.CreateDirectory(fullFolderPath);
-				_logger.Information("Created subfolder(s) '{fullFolderPath}' in Start Menu.", fullFolderPath);
-			}
 		}
 		// The ".lnk" extension is always appended, so the name passed in should not already
 		// include it.
@@ -71,6 +64,13 @@ public static class StartMenu
 		}
 
 		string shortcutPath = GetShortcutPath(shortcutName, out string simpleShortcutName);
+		// Missing subfolders are created only when a shortcut is being created.
+		string? fullFolderPath = Path.GetDirectoryName(shortcutPath);
+		if (!string.IsNullOrEmpty(fullFolderPath) && !Directory.Exists(fullFolderPath))
+		{
+			Directory.CreateDirectory(fullFolderPath);
+			_logger.Information("Created subfolder(s) '{fullFolderPath}' in Start Menu.", fullFolderPath);
+		}
 		// The WSH COM objects are created and used on an STA thread through Sta.Run.
 		Sta.Run(() =>
 		{
