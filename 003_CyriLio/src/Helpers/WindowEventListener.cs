@@ -28,6 +28,9 @@ public static class WindowEventListener
 	// Store the handle to the hidden window for message loop
 	private static nint _windowHandle;
 
+	// Keeps the window procedure delegate reachable for as long as the window can receive messages
+	private static WndClass _wndClass;
+
 	// Event to signal when the window has been created
 	private static readonly ManualResetEvent _windowCreatedEvent = new ManualResetEvent(false);
 
@@ -86,6 +89,8 @@ public static class WindowEventListener
 			lpfnWndProc = WindowProc,
 			lpszClassName = "HiddenWindowClass",
 		};
+
+		_wndClass = wndClass;
 
 		// Register the window class
 		var classId = User32.RegisterClass(ref wndClass);
