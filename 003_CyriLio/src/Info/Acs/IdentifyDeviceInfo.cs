@@ -95,29 +95,10 @@ namespace CyriLio.Info.Acs
             get
             {
                 ACS_IDENTIFY_DEVICE identifyDeviceResponse = this.Native;
-                // The generation of the standard is decided first. For versions 5 to 7 only the
-                // SATA capabilities word tells serial from indeterminate, and a parallel result is
-                // never returned here.
-                if (identifyDeviceResponse.MajorVersion.IsFlagSet(MajorVersions.ATA_ATAPI_5) ||
-                    identifyDeviceResponse.MajorVersion.IsFlagSet(MajorVersions.ATA_ATAPI_6) ||
-                    identifyDeviceResponse.MajorVersion.IsFlagSet(MajorVersions.ATA_ATAPI_7))
-                {
-                    if (identifyDeviceResponse.SataCapabilitiesKnown)
-                        return SataCompliances.Sata;
-                    return SataCompliances.Indeterminate;
-                }
-                // Versions 1 to 4 are reported as parallel without looking at any capability or
-                // transport field.
-                if (identifyDeviceResponse.MajorVersion.IsFlagSet(MajorVersions.ATA_ATAPI_4) ||
-                    identifyDeviceResponse.MajorVersion.IsFlagSet(MajorVersions.ATA_3) ||
-                    identifyDeviceResponse.MajorVersion.IsFlagSet(MajorVersions.ATA_2) ||
-                    identifyDeviceResponse.MajorVersion.IsFlagSet(MajorVersions.ATA_1))
-                {
-                    return SataCompliances.Pata;
-                }
-                // For the newer version bits, the transport field is checked first when it is
-                // known. Only a serial or parallel transport gives a direct answer. Any other
-                // transport, such as PCIe, falls through to the capabilities test below.
+                // The newer version bits are decided first, as such drives may set older bits too.
+                // The transport field is checked first when it is known. Only a serial or parallel
+                // transport gives a direct answer. Any other transport, such as PCIe, falls through to
+                // the capabilities test below.
                 if (identifyDeviceResponse.MajorVersion.IsFlagSet(MajorVersions.ATA8_ACS) ||
                     identifyDeviceResponse.MajorVersion.IsFlagSet(MajorVersions.ACS_2) ||
                     identifyDeviceResponse.MajorVersion.IsFlagSet(MajorVersions.ACS_3) ||
@@ -135,6 +116,25 @@ namespace CyriLio.Info.Acs
                         return SataCompliances.Sata;
                     // With no transport answer and no SATA capabilities, the device is assumed to
                     // be parallel rather than indeterminate.
+                    return SataCompliances.Pata;
+                }
+                // For versions 5 to 7 only the SATA capabilities word tells serial from
+                // indeterminate, and a parallel result is never returned here.
+                if (identifyDeviceResponse.MajorVersion.IsFlagSet(MajorVersions.ATA_ATAPI_5) ||
+                    identifyDeviceResponse.MajorVersion.IsFlagSet(MajorVersions.ATA_ATAPI_6) ||
+                    identifyDeviceResponse.MajorVersion.IsFlagSet(MajorVersions.ATA_ATAPI_7))
+                {
+                    if (identifyDeviceResponse.SataCapabilitiesKnown)
+                        return SataCompliances.Sata;
+                    return SataCompliances.Indeterminate;
+                }
+                // Versions 1 to 4 are reported as parallel without looking at any capability or
+                // transport field.
+                if (identifyDeviceResponse.MajorVersion.IsFlagSet(MajorVersions.ATA_ATAPI_4) ||
+                    identifyDeviceResponse.MajorVersion.IsFlagSet(MajorVersions.ATA_3) ||
+                    identifyDeviceResponse.MajorVersion.IsFlagSet(MajorVersions.ATA_2) ||
+                    identifyDeviceResponse.MajorVersion.IsFlagSet(MajorVersions.ATA_1))
+                {
                     return SataCompliances.Pata;
                 }
 
