@@ -918,11 +918,11 @@ public class SmartVendorAttribute
 
                     break;
 
-                // Treats the raw number minus 100 as life remaining. Example: 180 means 80
+                // Treats the Value byte minus 100 as life remaining. Example: 180 means 80
                 // remaining and 20 used, which does not warn.
                 case WarningTypes.SsdLifePercentRemaining_Value_200_to_100:
                 {
-                    var v = 100 - (Raw6Value - 100d);
+                    var v = 100 - (_nativeValue.Value - 100d);
 
                     if (v >= 90)
                         ret.Result = true;
@@ -1104,7 +1104,7 @@ public class SmartVendorAttribute
 
                 case WarningTypes.SsdLifePercentRemaining_Value_200_to_100:
                 {
-                    var v = Raw6Value - 100d;
+                    var v = _nativeValue.Value - 100d;
 
                     if (v > 0)
                         return $"There is only {v:0}% life left on this SSD disk. Make sure that you have a backup of all of the data on it.";
@@ -1145,6 +1145,9 @@ public class SmartVendorAttribute
 
             case WarningTypes.SsdLifePercentRemaining_Value:
                 return _nativeValue.Value;
+
+            case WarningTypes.SsdLifePercentRemaining_Value_200_to_100:
+                return _nativeValue.Value - 100d;
 
             case WarningTypes.SsdReadFailureBlockCount:
             case WarningTypes.SsdWriteFailureBlockCount:
