@@ -170,15 +170,16 @@ namespace CyriLio.Info.Vds
 
 		public void Resize( ulong newSize )
 		{
-			// Sizes are compared against VolumeProperties, which is read only in the constructor.
-			if( newSize == VolumeProperties.ullSize )
+			// Sizes are compared against the volume's current properties, read again on each call.
+			IVdsVolume vol = (IVdsVolume)_volumeMF;
+			ulong currentSize = vol.GetProperties().ullSize;
+			if( newSize == currentSize )
 				return;
 
-			IVdsVolume vol = (IVdsVolume)_volumeMF;
-			if( newSize < VolumeProperties.ullSize )
+			if( newSize < currentSize )
 			{
 				IVdsVolumeShrink shrinkMf = (IVdsVolumeShrink)_volumeMF;
-				ulong            sizeNeeded = VolumeProperties.ullSize - newSize;
+				ulong            sizeNeeded = currentSize - newSize;
 				// Passing the same value as desired and minimum asks for exactly this many bytes
 				// to be reclaimed.
 				shrinkMf.Shrink( sizeNeeded, sizeNeeded );
@@ -191,7 +192,7 @@ namespace CyriLio.Info.Vds
 					diskId   = PlexDiskExtents.Single().diskId,
 					plexId   = PlexProperties.id,
 					memberIdx = PlexDiskExtents.Single().memberIdx,
-					ullSize  = newSize - VolumeProperties.ullSize
+					ullSize  = newSize - currentSize
 				};
 
 				var diskInputArr = new []
