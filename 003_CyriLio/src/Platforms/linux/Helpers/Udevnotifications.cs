@@ -119,12 +119,11 @@ public class UdevNotifications : IDisposableSafe
                     continue;
                 }
 
-                // ERR, HUP or NVAL only log a warning and the loop keeps polling. If the condition
-                // persists, this repeats on every iteration.
+                // ERR, HUP or NVAL log a warning and end the loop for good, like a poll error.
                 if ((pfd[0].revents & (Libc.PollREvents.ERR | Libc.PollREvents.HUP | Libc.PollREvents.NVAL)) != 0)
                 {
-                    Logger.Warning("Error polling udev monitor. (revents: {revents})", pfd[0].revents);
-                    continue;
+                    Logger.Warning("Error polling udev monitor. (revents: {revents}) Not processing additional notifications.", pfd[0].revents);
+                    return;
                 }
 
                 if ((pfd[0].revents & (Libc.PollREvents.IN | Libc.PollREvents.PRI)) != 0)
