@@ -31,8 +31,8 @@ namespace CyriLio.Platforms.linux
         /// </summary>
         public enum BLKID_FLTR
         {
-            NOTIN = 0,
-            ONLYIN = 1
+            NOTIN = 1,
+            ONLYIN = 2
         }
 
         [System.Flags]
