@@ -268,8 +268,9 @@ public static class IORegistry
             Service? parent = GetParent();
             while (parent != null)
             {
+                Service? next = parent.GetParent();
                 yield return parent;
-                parent = parent.GetParent();
+                parent = next;
             }
         }
 
