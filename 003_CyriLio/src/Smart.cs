@@ -595,7 +595,7 @@ namespace CyriLio
             public byte Reserved1;
             public ERROR_LOG_OUTPUT_REGISTERS Registers;
 
-            [MarshalAs(UnmanagedType.ByValArray, SizeConst = 18)]
+            [MarshalAs(UnmanagedType.ByValArray, SizeConst = 19)]
             public byte[] ExtendedInformationVendor;
             /// <summary>
             /// The raw state byte is kept here. The conversion to the enum happens in ToManaged.
@@ -621,9 +621,9 @@ namespace CyriLio
 
             public void FromManaged(ERROR_LOG_ERROR TheManagedType)
             {
-                // The vendor block is always 18 bytes. Shorter input is zero-padded and longer
+                // The vendor block is always 19 bytes. Shorter input is zero-padded and longer
                 // input is cut off.
-                this.ExtendedInformationVendor = new byte[18];
+                this.ExtendedInformationVendor = new byte[19];
                 if (TheManagedType.ExtendedInformationVendor != null) Array.Copy(TheManagedType.ExtendedInformationVendor, this.ExtendedInformationVendor, Math.Min(this.ExtendedInformationVendor.Length, TheManagedType.ExtendedInformationVendor.Length));
                 this.Reserved1 = TheManagedType.Reserved1;
                 this.Registers = TheManagedType.Registers;
