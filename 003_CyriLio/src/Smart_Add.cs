@@ -1364,7 +1364,7 @@ namespace CyriLio
                     this.SolidStateDeviceLog = Marshal.PtrToStructure<DEVICE_STATISTICS_SOLID_STATE_DEVICE_LOG>(ptr);
                 }
 
-                ++DynamicPageIndex;
+                DynamicPageIndex = 0x80 + 1;
                 if (this._pageCount < DynamicPageIndex)
                 {
                     return;
