@@ -11,36 +11,37 @@ public class DeferredAsyncActions
     }
 
     private ConcurrentQueue<Tuple<Delegate, object?[]?>> _actions = new();
+    private readonly object _lock = new();
 
     public void Enqueue(Func<Task> func)
     {
-        _actions.Enqueue(new Tuple<Delegate, object?[]?>(func, null));
+        lock (_lock) _actions.Enqueue(new Tuple<Delegate, object?[]?>(func, null));
     }
 
     public void Enqueue<T>(Func<T, Task> func, T param)
     {
-        _actions.Enqueue(new Tuple<Delegate, object?[]?>(func, [param]));
+        lock (_lock) _actions.Enqueue(new Tuple<Delegate, object?[]?>(func, [param]));
     }
 
     public void Enqueue<T1, T2>(Func<T1, T2, Task> func, T1 param1, T2 param2)
     {
-        _actions.Enqueue(new Tuple<Delegate, object?[]?>(func, [param1, param2]));
+        lock (_lock) _actions.Enqueue(new Tuple<Delegate, object?[]?>(func, [param1, param2]));
     }
 
     public void Enqueue<T1, T2, T3>(Func<T1, T2, T3, Task> func, T1 param1, T2 param2, T3 param3)
     {
-        _actions.Enqueue(new Tuple<Delegate, object?[]?>(func, [param1, param2, param3]));
+        lock (_lock) _actions.Enqueue(new Tuple<Delegate, object?[]?>(func, [param1, param2, param3]));
     }
 
     public void Enqueue<T1, T2, T3, T4>(Func<T1, T2, T3, T4, Task> func, T1 param1, T2 param2, T3 param3, T4 param4)
     {
-        _actions.Enqueue(new Tuple<Delegate, object?[]?>(func, [param1, param2, param3, param4]));
+        lock (_lock) _actions.Enqueue(new Tuple<Delegate, object?[]?>(func, [param1, param2, param3, param4]));
     }
 
     public void Enqueue<T1, T2, T3, T4, T5>(Func<T1, T2, T3, T4, T5, Task> func, T1 param1, T2 param2, T3 param3,
         T4 param4, T5 param5)
     {
-        _actions.Enqueue(new Tuple<Delegate, object?[]?>(func, [param1, param2, param3, param4, param5]));
+        lock (_lock) _actions.Enqueue(new Tuple<Delegate, object?[]?>(func, [param1, param2, param3, param4, param5]));
     }
 
     /// <summary>
@@ -51,7 +52,7 @@ public class DeferredAsyncActions
     {
         IEnumerable<Tuple<Delegate, object?[]?>> toRun;
 
-        lock (_actions)
+        lock (_lock)
         {
             toRun = _actions;
             _actions = new ConcurrentQueue<Tuple<Delegate, object?[]?>>();
