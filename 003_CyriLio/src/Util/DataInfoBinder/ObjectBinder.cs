@@ -192,6 +192,14 @@ public abstract class ObjectBinder : IDisposableSafe
             if (sourcePropertyValue == null)
             {
                 SetTargetProperty(property.Name, sourcePropertyValue);
+                if (_boundEnumerablePropertyChildren.TryGetValue(property.Name, out IList<ObjectBinder>? oldItemBinders))
+                {
+                    foreach (var oldItemBinder in oldItemBinders)
+                    {
+                        oldItemBinder.Dispose();
+                    }
+                    _boundEnumerablePropertyChildren.Remove(property.Name);
+                }
                 // NOTE this will leave behind registrations that have been changed.
                 _registeredCollectionChangeNotify.Remove(property.Name);
                 _registeredPropertyChangedNotify.Remove(property.Name);
