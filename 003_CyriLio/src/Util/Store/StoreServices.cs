@@ -101,9 +101,9 @@ namespace CyriLio.Util.Store
                     // item is unlinked at once, not just the ones read.
                     _links.Remove(storable);
                 }
-                // Returns the live value collection, which is enumerated after the lock is
-                // released.
-                return dictionary.Values;
+                // Returns a copy of the value collection, taken while the lock is held, so it
+                // can be enumerated after the lock is released.
+                return new List<object>(dictionary.Values);
             }
         }
     }
