@@ -53,6 +53,7 @@ public class ThreadState<T>
             if (priority > state.ValuePriority)
             {
                 state.Value = value;
+                state.ValuePriority = priority;
             }
             else if (RecursionBehavior == RecursionBehaviors.LastValueWins)
             {
