@@ -114,10 +114,10 @@ public static partial class WinNt
     }
 
     /// <summary>
-    /// The four pointer fields follow the header directly, so the struct's size depends on the
-    /// process's pointer width.
+    /// The four pointer fields follow the header at their natural alignment, so the struct's size
+    /// depends on the process's pointer width.
     /// </summary>
-    [StructLayout(LayoutKind.Sequential, Pack = 1)]
+    [StructLayout(LayoutKind.Sequential)]
     public struct SECURITY_DESCRIPTOR
     {
         public byte Revision;
