@@ -111,9 +111,9 @@ public static class Winioctl
     public static readonly Int32 SMART_OFFLINE_ROUTINE_OFFLINE = 0;
     public static readonly Int32 SMART_SHORT_SELFTEST_OFFLINE = 1;
     public static readonly Int32 SMART_EXTENDED_SELFTEST_OFFLINE = 2;
-    public static readonly Int32 SMART_ABORT_OFFLINE_SELFTEST = 295;
-    public static readonly Int32 SMART_SHORT_SELFTEST_CAPTIVE = 297;
-    public static readonly Int32 SMART_EXTENDED_SELFTEST_CAPTIVE = 304;
+    public static readonly Int32 SMART_ABORT_OFFLINE_SELFTEST = 127;
+    public static readonly Int32 SMART_SHORT_SELFTEST_CAPTIVE = 129;
+    public static readonly Int32 SMART_EXTENDED_SELFTEST_CAPTIVE = 130;
 
     /// <summary>
     /// Device type used as the high word of the generic storage control codes.
@@ -1537,11 +1537,11 @@ public static class Winioctl
         EXTENDED = 0x05,
         HUGE = 0x06,
         IFS = 0x07,
-        OS2BOOTMGR = 0x00,
-        FAT32 = 0x00,
-        FAT32_XINT13 = 0x00,
-        XINT13 = 0x00,
-        XINT13_EXTENDED = 0x00,
+        OS2BOOTMGR = 0x0A,
+        FAT32 = 0x0B,
+        FAT32_XINT13 = 0x0C,
+        XINT13 = 0x0E,
+        XINT13_EXTENDED = 0x0F,
         PREP = 0x41,
         LDM = 0x42,
         UNIX = 0x63
