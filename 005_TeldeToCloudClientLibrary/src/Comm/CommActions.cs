@@ -32,11 +32,6 @@ namespace TeldeTo.Cloud.ClientLibrary.Comm
                         using (Main.Store.UsingLockContext())
                         {
                             var oldStorable = Main.Store.GetObjectById(objectId);
-                            if (oldStorable != null)
-                            {
-                                Main.Store.Remove(oldStorable);
-                            }
-
                             Main.Store.Exchange(oldStorable, storable);
                         }
                     },
