@@ -47,7 +47,7 @@ public static class BsonExtensions
     }
     public static T? FromBson<T>(this Stream stream)
     {
-        using BsonDataReader bsonReader = new(stream);
+        using BsonDataReader bsonReader = new(new KeepOpenStream(stream));
         var serializer = JsonSerializer.Create(_serializerSettings);
 
         return serializer.Deserialize<T>(bsonReader);
