@@ -174,7 +174,10 @@ public abstract class HttpApiBase
             // disposal.
             var streamContent = new StreamContent(attachedFile.SeekableFileData);
             streamContent.Headers.ContentType = new MediaTypeHeaderValue(@"application/octet-stream");
-            content.Add(streamContent, attachedFile.Name, attachedFile.FileName);
+            if (attachedFile.Name == null)
+                content.Add(streamContent);
+            else
+                content.Add(streamContent, attachedFile.Name, attachedFile.FileName);
         }
 
         request.Content = content;
@@ -775,6 +778,7 @@ public abstract class HttpApiBase
 
                     var memStream = new MemoryStream();
                     fileData.CopyTo(memStream, 1024 * 1024, fileLength.Value);
+                    memStream.Position = 0;
                     this.SeekableFileData = memStream;
                 }
                 else
