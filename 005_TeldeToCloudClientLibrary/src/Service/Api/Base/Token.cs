@@ -166,7 +166,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.Api.Base
 
       // Publishes the expiry so other parts can read it without locking the secret; for example,
       // issued 10:00 with 60 minutes gives 11:00.
-      _connectInfo.TokenExpiresAtUtc = _secret.IssuedAtUtc + _secret.ExpiresIn;
+      _connectInfo.TokenExpiresAtUtc = _secret.ExpiresIn >= DateTime.MaxValue - _secret.IssuedAtUtc ? DateTime.MaxValue : _secret.IssuedAtUtc + _secret.ExpiresIn;
 
       _connectInfo.IsTokenRefreshing = false;
 
@@ -556,7 +556,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.Api.Base
         // Secret takes the lock itself, so this reads a consistent issue time and lifetime even
         // after a failure.
         var secret = Secret;
-        _connectInfo.TokenExpiresAtUtc = secret.IssuedAtUtc + secret.ExpiresIn;
+        _connectInfo.TokenExpiresAtUtc = secret.ExpiresIn >= DateTime.MaxValue - secret.IssuedAtUtc ? DateTime.MaxValue : secret.IssuedAtUtc + secret.ExpiresIn;
       }
     }
 
@@ -716,7 +716,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.Api.Base
       }
     }
 
-    protected override Task<TResponse> RequestBlockAsync<TResponse>(HttpMethod method, String fullUrl, Func<HttpRequestMessage, Task<TResponse>> func, NotFoundBehavior notFoundBehavior = NotFoundBehavior.ThrowException)
+    protected override async Task<TResponse> RequestBlockAsync<TResponse>(HttpMethod method, String fullUrl, Func<HttpRequestMessage, Task<TResponse>> func, NotFoundBehavior notFoundBehavior = NotFoundBehavior.ThrowException)
     {
       var token = this.Token ?? throw new SecurityException();
 
@@ -736,11 +736,11 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.Api.Base
         return await func(request);
       };
 
-      // This catch only sees exceptions thrown while the task is being created, not faults from
-      // awaiting the returned task.
+      // The task is awaited inside the try, so this catch also sees faults from the returned
+      // task.
       try
       {
-        return base.RequestBlockAsync<TResponse>(method, fullUrl, func2, notFoundBehavior);
+        return await base.RequestBlockAsync<TResponse>(method, fullUrl, func2, notFoundBehavior);
       }
       catch (SecurityException)
       {
@@ -755,7 +755,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.Api.Base
           }
         }
 
-        return base.RequestBlockAsync<TResponse>(method, fullUrl, func2, notFoundBehavior: NotFoundBehavior.ThrowException);
+        return await base.RequestBlockAsync<TResponse>(method, fullUrl, func2, notFoundBehavior: NotFoundBehavior.ThrowException);
       }
     }
 
