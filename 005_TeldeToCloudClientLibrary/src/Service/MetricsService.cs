@@ -47,7 +47,7 @@ public class MetricsService : IDisposableSafe
             Value = value;
             Data = data;
 
-            PacketMetric = new CyleNor.Info.Packets.MetricsPacketInfo.Metric(realTime, category, valueType, value, ToDataBson(data));
+            PacketMetric = new CyleNor.Info.Packets.MetricsPacketInfo.Metric(realTime, category, valueType, value, data as byte[] ?? ToDataBson(data));
         }
 
         public Metric(bool realTime, int category, bool value, object? data = null)
@@ -740,6 +740,10 @@ public class MetricsService : IDisposableSafe
         if (dataO == null)
         {
             return null;
+        }
+        if (dataO is byte[] bson)
+        {
+            return Convert.ToBase64String(bson);
         }
 
         using (var ms = new MemoryStream())
