@@ -295,7 +295,14 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization
 
                 // Update validity
                 if (update.SynchronizationInfo != null)
-                    _cloudStoreSync.Get(update.TypeName, update.CloudPersistentKey, update.CloudParentPersistentKey).ExpiresAtUtc = checkReturn.ValidFor != null ? (DateTime.UtcNow + checkReturn.ValidFor.Value) : (DateTime?)null;
+                {
+                    using (Main.Store.UsingLockContext())
+                    {
+                        var syncInfo = _cloudStoreSync.Get(update.TypeName, update.CloudPersistentKey, update.CloudParentPersistentKey);
+                        if (syncInfo != null)
+                            syncInfo.ExpiresAtUtc = checkReturn.ValidFor != null ? (DateTime.UtcNow + checkReturn.ValidFor.Value) : (DateTime?)null;
+                    }
+                }
             }
         }
 
