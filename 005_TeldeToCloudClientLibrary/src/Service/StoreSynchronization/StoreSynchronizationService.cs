@@ -231,7 +231,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization
         {
             lock (_lock)
             {
-                if (!_connectInfo.Item.IsConnected)
+                if (!(_connectInfo.Item?.IsConnected ?? false))
                 {
                     Stop();
 
