@@ -497,22 +497,18 @@ namespace TeldeTo.Cloud.Comm.DataInfo.DiskScanner
                 if (IsEmpty)
                     return null;
 
-                // A temperature is returned only when both an NvmeHealthInfo and a SmartHealthInfo
-                // child exist. If either is missing, the result is null even when the other has a
-                // reading.
+                // A temperature is returned when either an NvmeHealthInfo or a SmartHealthInfo
+                // child has a reading. If both are missing, the result is null.
                 var nvmeHealthInfo = Store.GetFirstObject<NvmeHealthInfo>(Item);
-                if (nvmeHealthInfo == null)
-                    return null;
-
                 var smartHealthInfo = Store.GetFirstObject<SmartHealthInfo>(Item);
-                if (smartHealthInfo == null)
+                if (nvmeHealthInfo == null && smartHealthInfo == null)
                     return null;
 
-                var smartMeanings = Store.GetFirstObject<SmartMeaningsInfo>(smartHealthInfo);
+                var smartMeanings = smartHealthInfo != null ? Store.GetFirstObject<SmartMeaningsInfo>(smartHealthInfo) : null;
                 var settings = Store.GetFirstObject<BlockDeviceSettingsInfo>(Item);
 
-                var smartTemp = smartHealthInfo.GetTemperatureC(smartMeanings, settings);
-                var nvmeTemp = nvmeHealthInfo.TemperatureC;
+                var smartTemp = smartHealthInfo?.GetTemperatureC(smartMeanings, settings);
+                var nvmeTemp = nvmeHealthInfo?.TemperatureC;
 
                 // The SMART reading wins over the NVMe reading when both are present.
                 if (smartTemp is not null)
