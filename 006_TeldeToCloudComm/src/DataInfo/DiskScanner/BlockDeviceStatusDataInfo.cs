@@ -37,7 +37,7 @@ namespace TeldeTo.Cloud.Comm.DataInfo.DiskScanner
             RegisterChildWatchType<NvmeHealthIgnoreAttributeInfo>("Condition", "ImageName", "ShortText", "HealthCheckStatus");
             RegisterChildWatchType<SmartHealthInfo>("Condition", "ImageName", "ShortText", "HealthCheckStatus");
             RegisterChildWatchType<SmartMeaningsInfo>("Condition", "ImageName", "ShortText", "HealthCheckStatus");
-            RegisterChildWatchType<VolumeInfo>("Condition", "ImageName", "VolumeStatus");
+            RegisterChildWatchType<VolumeInfo>("Condition", "ImageName", "ShortText", "VolumeStatus");
             RegisterWatchType<SettingsInfo>("HealthCheckStatus", "ShortText");
 
             // Changes from the many watched record types are coalesced, so one burst of updates
@@ -691,10 +691,10 @@ namespace TeldeTo.Cloud.Comm.DataInfo.DiskScanner
                 if (!nvmeHealthInfo.IsAvailable || attributes == null || !attributes.Any())
                     return new StatusInfo<HealthCheckConditions>(HealthCheckConditions.NotAvailable, "na", "The NVMe health check is not available.", "N/A");
 
-                // Only the first critical attribute and the first warning attribute are examined.
-                // If that first attribute is ignored, its level is skipped entirely.
-                var criticalAttribute = attributes.FirstOrDefault(na => na.HealthCondition == NvmeHealthInfoExtensions.NvmeAttribute.HealthConditions.Critical);
-                var warningAttribute = attributes.FirstOrDefault(na => na.HealthCondition == NvmeHealthInfoExtensions.NvmeAttribute.HealthConditions.Warning);
+                // Only the first critical attribute and the first warning attribute that are not
+                // ignored are examined.
+                var criticalAttribute = attributes.FirstOrDefault(na => na.HealthCondition == NvmeHealthInfoExtensions.NvmeAttribute.HealthConditions.Critical && !na.IsIgnored(Main.Store));
+                var warningAttribute = attributes.FirstOrDefault(na => na.HealthCondition == NvmeHealthInfoExtensions.NvmeAttribute.HealthConditions.Warning && !na.IsIgnored(Main.Store));
 
                 // The temperature check runs once and its result is reused by the warning and hot
                 // branches.
