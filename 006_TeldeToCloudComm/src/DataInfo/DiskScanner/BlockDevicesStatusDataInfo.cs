@@ -125,9 +125,22 @@ namespace TeldeTo.Cloud.Comm.DataInfo.DiskScanner
 
             var items = this.Items.ToArray();
             // With no disks, each check gets a fixed "No disks." state; the previous worst-disk
-            // references are left as they were.
+            // references are released and cleared.
             if (!items.Any())
             {
+                this.WorstConditionDisk?.Dispose();
+                this.WorstConditionDisk = null;
+                this.WorstConditionDiskPersistentKey = null;
+                this.WorstScannerConditionDisk?.Dispose();
+                this.WorstScannerConditionDisk = null;
+                this.WorstScannerConditionDiskPersistentKey = null;
+                this.WorstVolumeConditionDisk?.Dispose();
+                this.WorstVolumeConditionDisk = null;
+                this.WorstVolumeConditionDiskPersistentKey = null;
+                this.WorstHealthCheckConditionDisk?.Dispose();
+                this.WorstHealthCheckConditionDisk = null;
+                this.WorstHealthCheckConditionDiskPersistentKey = null;
+
                 this.Condition = BlockDeviceStatusDataInfo.OverallConditions.Unknown;
 
                 this.ScannerStatus.Condition = BlockDeviceStatusDataInfo.ScannerConditions.NeverChecked;
@@ -144,6 +157,7 @@ namespace TeldeTo.Cloud.Comm.DataInfo.DiskScanner
                 this.HealthCheckStatus.ImageName = "na";
                 this.HealthCheckStatus.ShortText = "None";
                 this.HealthCheckStatus.Text = "No disks.";
+                this.PropertyChanged?.Invoke(this, new(String.Empty));
                 return;
             }
 
