@@ -207,7 +207,7 @@ public class SettingsDataInfo : BaseItemDataInfo<SettingsInfo>
                return false;
             }
 
-            if ( sysPowerCaps.RtcWake != SYSTEM_POWER_STATE.PowerSystemUnspecified )
+            if ( sysPowerCaps.RtcWake == SYSTEM_POWER_STATE.PowerSystemUnspecified )
             {
                return false;
             }
