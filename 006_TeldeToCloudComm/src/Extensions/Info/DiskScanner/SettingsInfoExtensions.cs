@@ -142,7 +142,7 @@ namespace TeldeTo.Cloud.Comm.Extensions.Info.DiskScanner
             // whether it runs now.
             if (scanStartTimeOfDay == scanStopTimeOfDay)
             {
-                if (!settings.IsScanningAutomaticallyToday())
+                if (!settings.IsScanningAutomaticallyToday(fromDate))
                 {
                     // Automatic scanning is not scheduled for today.
                     // We'll return the time till midnight here.
@@ -168,9 +168,9 @@ namespace TeldeTo.Cloud.Comm.Extensions.Info.DiskScanner
             // inside the window.
             if (fromTimeOfDay >= scanStartTimeOfDay && fromTimeOfDay <= scanStopTimeOfDay)
             {
-                // The weekday is checked for the local date of now. For a window past midnight
-                // this is the day after the one it started on.
-                if (settings.IsScanningAutomaticallyToday())
+                // The weekday is checked for the local date of the given time. For a window past
+                // midnight this is the day after the one it started on.
+                if (settings.IsScanningAutomaticallyToday(fromDate))
                 {
                     // We're already in scan time.
                     return TimeSpan.Zero;
@@ -215,7 +215,7 @@ namespace TeldeTo.Cloud.Comm.Extensions.Info.DiskScanner
 
             if (fromTimeOfDay >= scanStartTimeOfDay && fromTimeOfDay <= scanStopTimeOfDay)
             {
-                if (settings.IsScanningAutomaticallyToday())
+                if (settings.IsScanningAutomaticallyToday(fromDate))
                     return scanStopTimeOfDay - fromTimeOfDay;
             }
 
