@@ -95,10 +95,11 @@ public class BlockDeviceScanInfo : StorableInfo
         {
             switch (ScanStatus)
             {
-                // Stopping is still counted as active until the status moves on; Measuring and
-                // NotScanning fall through to false.
+                // Stopping is still counted as active until the status moves on; NotScanning
+                // falls through to false.
                 case ScanStatuses.Stopping:
                 case ScanStatuses.Starting:
+                case ScanStatuses.Measuring:
                 case ScanStatuses.ScanningThrottling:
                 case ScanStatuses.Scanning:
                     return true;
