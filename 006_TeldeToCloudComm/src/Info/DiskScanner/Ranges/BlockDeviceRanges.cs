@@ -104,15 +104,13 @@ namespace TeldeTo.Cloud.Comm.Info.DiskScanner.Ranges
 		}
 		void Union(BlockDeviceRanges o2, bool compactRanges, bool noRaiseChanges)
 		{
+			// The other set is snapshotted under its own lock before ours is taken, so the two
+			// locks are never held together.
+			BlockDeviceRange[] values = o2.Values;
 			lock (_lock)
 			{
-				// Locks are taken this-then-other; two threads unioning or differencing two sets
-				// in opposite directions can deadlock.
-				lock (o2._lock)
-				{
-					foreach (BlockDeviceRange range in o2.Values)
-						Union(range, compactRanges, noRaiseChanges: true);
-				}
+				foreach (BlockDeviceRange range in values)
+					Union(range, compactRanges, noRaiseChanges: true);
 			}
 
 			if (!noRaiseChanges)
@@ -159,14 +157,12 @@ namespace TeldeTo.Cloud.Comm.Info.DiskScanner.Ranges
 		}
 		void Difference(BlockDeviceRanges o2, bool noRaiseChanges)
 		{
+			BlockDeviceRange[] values = o2.Values;
 			lock (_lock)
 			{
-				lock (o2._lock)
+				foreach (BlockDeviceRange range in values)
 				{
-					foreach (BlockDeviceRange range in o2.Values)
-					{
-						Difference(range, noRaiseChanges: true);
-					}
+					Difference(range, noRaiseChanges: true);
 				}
 			}
 
