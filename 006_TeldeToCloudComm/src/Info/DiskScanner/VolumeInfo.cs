@@ -232,6 +232,7 @@ public class VolumeInfo : CloudStorableChildInfo<BlockDeviceInfo>
         // Reflection means new properties are copied automatically, so a property that must not be
         // copied needs its own exclusion here.
         var properties = typeof(VolumeInfo).GetProperties(BindingFlags.Instance | BindingFlags.Public);
+        var wasMounted = MountPoints.Any();
         foreach (var property in properties)
         {
             if (!property.CanWrite || !property.CanRead || property.Name == nameof(Id))
@@ -239,19 +240,19 @@ public class VolumeInfo : CloudStorableChildInfo<BlockDeviceInfo>
                 continue;
             }
             // MountPoints may already have been copied from other before this property comes up,
-            // because reflection order is not guaranteed. When that happens the two sides look the
-            // same and UnmountedAt stays unchanged.
+            // because reflection order is not guaranteed, so the mount state of this volume is
+            // taken before the loop.
             if (property.Name == nameof(UnmountedAt))
             {
                 // Special handling.
                 //   The rule is that if this volume is no longer mounted and the other volume is mounted, we need to set the UnmountedAt to the current time.
                 //   If this volume is mounted and the other volume is not, we need to clear the UnmountedAt.
-                if (MountPoints.Any() && 
+                if (wasMounted && 
                     !other.MountPoints.Any())
                 {
                     UnmountedAt = DateTime.UtcNow;
                 }
-                else if (!MountPoints.Any() && 
+                else if (!wasMounted && 
                     other.MountPoints.Any())
                 {
                     UnmountedAt = null;
