@@ -57,6 +57,10 @@ public class BlockDeviceViewTests
         Assert.True(SpinWait.SpinUntil(() => changed.Contains(nameof(view.IsScanningOrWaiting)), 3000));
         Assert.True(view.IsScanningOrWaiting);
         Assert.Equal("disk0", view.DeviceId);
+
+        // Measuring is the first phase of a running scan.
+        scan.ScanStatus = BlockDeviceScanInfo.ScanStatuses.Measuring;
+        Assert.True(view.IsScanningOrWaiting);
     }
 
     [Fact]
@@ -118,6 +122,13 @@ public class BlockDeviceViewTests
         Assert.Equal(ScannerConditions.Bad, rollUp.ScannerStatus.Condition);
         Assert.StartsWith("A disk is experiencing the following:", rollUp.ScannerStatus.Text);
         Assert.Equal(device.GetPersistentKey(), rollUp.WorstScannerConditionDiskPersistentKey);
+
+        var changed = new ConcurrentQueue<string>();
+        rollUp.PropertyChanged += (_, e) => changed.Enqueue(e.PropertyName!);
+        foreach (var disk in _store.GetObjects<BlockDeviceInfo>(_controller).ToArray())
+            _store.Remove(disk);
+        Assert.True(SpinWait.SpinUntil(() => !changed.IsEmpty, 3000));
+        Assert.Equal(("No disks.", null), (rollUp.ScannerStatus.Text, rollUp.WorstScannerConditionDiskPersistentKey));
     }
 
     [Fact]
@@ -144,7 +155,6 @@ public class BlockDeviceViewTests
         var log = new byte[512];
         BitConverter.GetBytes((ushort)310).CopyTo(log, 1);
         _store.Add(new NvmeHealthInfo { PersistentKeyValue = "nvme0", Data = log }, device);
-        _store.Add(new SmartHealthInfo { PersistentKeyValue = "smart0" }, device);
 
         var view = new BlockDeviceDataInfo(_store, device);
 
