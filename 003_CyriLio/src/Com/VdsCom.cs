@@ -1377,7 +1377,7 @@ public class VdsCom
         /// </summary>
         [StructLayout(LayoutKind.Sequential, CharSet = CharSet.Unicode, Size = 36 * 4)]
         [UnsafeValueType]
-        public struct gq
+        public struct NameBuffer
         {
             public char FixedElementField;
         }
@@ -1386,7 +1386,7 @@ public class VdsCom
         /// marshalled string.
         /// </summary>
         [SuppressMessage("Design", "CA1051:Do not declare visible instance fields", Justification = "<Pending>")]
-        private gq name;
+        private NameBuffer name;
     }
     /// <summary>
     /// VdsCom MbrPartitionStruct
