@@ -8,7 +8,7 @@ using ProgramSettings = TeldeTo.Cloud.Troubleshoot.Settings;
 namespace TeldeToCloud.Tests.Troubleshoot;
 
 /// <summary>
-/// The program's start (issue 3), run as users run it.
+/// The program's start, run as users run it.
 /// </summary>
 [Collection("Troubleshoot program")]
 public class ProgramStartTests

@@ -3,7 +3,7 @@ using System.IO.Compression;
 namespace TeldeToCloud.Tests.Troubleshoot;
 
 /// <summary>
-/// The submit command end to end (issue 4), run as users run it, with the stand-ins started here.
+/// The submit command end to end, run as users run it, with the stand-ins started here.
 /// </summary>
 [Collection("Troubleshoot program")]
 public class SubmitTests : IDisposable
