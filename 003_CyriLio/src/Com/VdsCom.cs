@@ -1379,7 +1379,7 @@ public class VdsCom
         [UnsafeValueType]
         public struct NameBuffer
         {
-            public char FixedElementField;
+            public char FirstChar;
         }
         /// <summary>
         /// Kept inline, so the name occupies fixed bytes inside the struct rather than being a

@@ -87,19 +87,19 @@ public static class Acs
 
     public static unsafe int ioctl(int fd, nuint request, ref sg_io_hdr cmd)
     {
-        int __ret;
-        int __errno;
+        int result;
+        int errno;
         // The struct is pinned so the kernel can read and write it in place during the call.
-        fixed (sg_io_hdr* __arg_cmd = &cmd)
+        fixed (sg_io_hdr* cmdPtr = &cmd)
         {
             // errno is cleared first so a stale value is not reported when the call sets none.
-            global::System.Runtime.InteropServices.Marshal.SetLastSystemError(0);
-            __ret = IoctlNative(fd, request, __arg_cmd);
-            __errno = global::System.Runtime.InteropServices.Marshal.GetLastSystemError();
+            Marshal.SetLastSystemError(0);
+            result = IoctlNative(fd, request, cmdPtr);
+            errno = Marshal.GetLastSystemError();
         }
         // errno is stored as the last P/Invoke error so Marshal.GetLastPInvokeError reports it to
         // callers.
-        global::System.Runtime.InteropServices.Marshal.SetLastPInvokeError(__errno);
-        return __ret;
+        Marshal.SetLastPInvokeError(errno);
+        return result;
     }
 }

@@ -87,8 +87,8 @@ namespace CyriLio.Platforms.macos
             {
                 // A nonzero result is an IOKit return code; any such code becomes a general
                 // exception without the code.
-                int __result0 = IORegistryEntryGetName(entry, (nint)bufferPtr);
-                if (__result0 != 0)
+                int result = IORegistryEntryGetName(entry, (nint)bufferPtr);
+                if (result != 0)
                 {
                     throw new Exception("Failed to get name for service.");
                 }
@@ -118,8 +118,8 @@ namespace CyriLio.Platforms.macos
             Span<byte> buffer = stackalloc byte[512];
             fixed (byte* bufferPtr = &buffer.GetPinnableReference())
             {
-                int __result0 = IORegistryEntryGetPath(entry, plane, (nint)bufferPtr);
-                if (__result0 != 0)
+                int result = IORegistryEntryGetPath(entry, plane, (nint)bufferPtr);
+                if (result != 0)
                 {
                     throw new Exception("Failed to get path for service.");
                 }
