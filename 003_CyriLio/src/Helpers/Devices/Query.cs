@@ -2,7 +2,6 @@ using System.Collections.Generic;
 using System.ComponentModel;
 using System.Runtime.InteropServices;
 using System.Runtime.Versioning;
-using Microsoft.VisualBasic.CompilerServices;
 using Microsoft.Win32;
 
 
@@ -62,23 +61,23 @@ public class Query
 			return;
 		}
 
-		uint num = 0u;
+		uint TheMemberIndex = 0u;
 		Setupapi.SP_DEVINFO_DATA TheDevInfo = default;
 		// One native buffer is reused for every index; cbSize must be set before the first call or
 		// the API rejects it.
-		IntPtr allocHGlobal = Marshal.AllocHGlobal(TheDevInfo.ToSizeOf());
+		IntPtr TheDevInfoPtr = Marshal.AllocHGlobal(TheDevInfo.ToSizeOf());
 
 		try
 		{
 			TheDevInfo.cbSize = (uint)TheDevInfo.ToSizeOf();
 
-			TheDevInfo.ToNative(allocHGlobal);
+			TheDevInfo.ToNative(TheDevInfoPtr);
 
 			while (true)
 			{
-				if (Setupapi.SetupDiEnumDeviceInfo((nint)TheHDevInfo, num, allocHGlobal))
+				if (Setupapi.SetupDiEnumDeviceInfo(TheHDevInfo, TheMemberIndex, TheDevInfoPtr))
 				{
-					TheDevInfo.FromNative(allocHGlobal);
+					TheDevInfo.FromNative(TheDevInfoPtr);
 
 					Action(TheHDevInfo, TheDevInfo);
 				}
@@ -92,12 +91,12 @@ public class Query
 					break;
 				}
 
-				num = checked( num + 1u );
+				TheMemberIndex = checked( TheMemberIndex + 1u );
 			}
 		}
 		finally
 		{
-			Marshal.FreeHGlobal(allocHGlobal);
+			Marshal.FreeHGlobal(TheDevInfoPtr);
 		}
 	}
 
@@ -164,23 +163,22 @@ public class Query
 			return;
 		}
 
-		IntPtr intPtr = IntPtr.Zero;
+		IntPtr TheDevInfoPtr = IntPtr.Zero;
 		if (TheDevInfo != null)
 		{
-			Setupapi.SP_DEVINFO_DATA value = TheDevInfo.Value;
+			Setupapi.SP_DEVINFO_DATA devInfo = TheDevInfo.Value;
 
-			intPtr = Marshal.AllocHGlobal(value.ToSizeOf());
+			TheDevInfoPtr = Marshal.AllocHGlobal(devInfo.ToSizeOf());
 			try
 			{
-				value.cbSize = (uint)value.ToSizeOf();
-				value.ToNative(intPtr);
+				devInfo.cbSize = (uint)devInfo.ToSizeOf();
+				devInfo.ToNative(TheDevInfoPtr);
 			}
-			catch (Exception exception)
+			catch (Exception)
 			{
 				// The device info buffer is freed here only when marshalling fails; otherwise the
 				// outer finally frees it.
-				ProjectData.SetProjectError(exception);
-				Marshal.FreeHGlobal(intPtr);
+				Marshal.FreeHGlobal(TheDevInfoPtr);
 				throw;
 			}
 		}
@@ -200,7 +198,7 @@ public class Query
 				{
 					// The class GUID is converted each iteration; the index restarts at 0 on every
 					// call.
-					if (Setupapi.SetupDiEnumDeviceInterfaces(TheHDevInfo, intPtr, TheInterfaceClassGuid.ToByteArray(), TheMemberIndex, ptr))
+					if (Setupapi.SetupDiEnumDeviceInterfaces(TheHDevInfo, TheDevInfoPtr, TheInterfaceClassGuid.ToByteArray(), TheMemberIndex, ptr))
 					{
 						TheDevInterface.FromNative(ptr);
 						Action(TheHDevInfo, TheDevInterface);
@@ -225,9 +223,9 @@ public class Query
 		}
 		finally
 		{
-			if (intPtr != IntPtr.Zero)
+			if (TheDevInfoPtr != IntPtr.Zero)
 			{
-				Marshal.FreeHGlobal(intPtr);
+				Marshal.FreeHGlobal(TheDevInfoPtr);
 			}
 		}
 	}

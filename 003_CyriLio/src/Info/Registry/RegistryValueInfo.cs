@@ -36,9 +36,9 @@ namespace CyriLio.Info.Registry
 					case WinNt.REG.DWORD_BIG_ENDIAN:
 						// Reverses the whole buffer, so the value converts correctly only when
 						// TheLength is 4 on a little-endian host.
-						byte[] buffer1 = Ptr.GetBytes( TheData, 0, checked( ( int )TheLength ) );
-						Array.Reverse( buffer1 );
-						ValueValue = Conversions.ToString( BitConverter.ToUInt32( buffer1, 0 ) );
+						byte[] bigEndianBytes = Ptr.GetBytes( TheData, 0, checked( ( int )TheLength ) );
+						Array.Reverse( bigEndianBytes );
+						ValueValue = Conversions.ToString( BitConverter.ToUInt32( bigEndianBytes, 0 ) );
 						break;
 
 					case WinNt.REG.SZ:
@@ -58,9 +58,9 @@ namespace CyriLio.Info.Registry
 						break;
 
 					default:
-						byte[] buffer2 = Ptr.GetBytes( TheData, 0, checked( ( int )TheLength ) );
+						byte[] rawBytes = Ptr.GetBytes( TheData, 0, checked( ( int )TheLength ) );
 						// Any other registry type is shown as a hex dump of the raw bytes.
-						ValueValue = "0x" + Str.HexFromBytes( buffer2, 0, 0 );
+						ValueValue = "0x" + Str.HexFromBytes( rawBytes, 0, 0 );
 						break;
 				}
 			}
