@@ -228,11 +228,11 @@ public class SmartVendorAttribute
                 // Two 16-bit numbers, followed by bytes 4 and 5 shown one by one in parentheses.
                 case RawHumanFormats.Raw2_2_1_1:
                 {
-                    var num = Memory.Ptr.GetUShortAt(_nativeValue.Raw, 0).ToString();
-                    var num2 = Memory.Ptr.GetUShortAt(_nativeValue.Raw, 2).ToString();
-                    var hex = _nativeValue.Raw[4];
-                    var hex2 = _nativeValue.Raw[5];
-                    return num + ", " + num2 + ", (" + hex + ", " + hex2 + ")";
+                    var word0 = Memory.Ptr.GetUShortAt(_nativeValue.Raw, 0).ToString();
+                    var word1 = Memory.Ptr.GetUShortAt(_nativeValue.Raw, 2).ToString();
+                    var byte4 = _nativeValue.Raw[4];
+                    var byte5 = _nativeValue.Raw[5];
+                    return word0 + ", " + word1 + ", (" + byte4 + ", " + byte5 + ")";
                 }
                 
                 case RawHumanFormats.Default:
@@ -288,10 +288,10 @@ public class SmartVendorAttribute
                 // 0.5 s.
                 case RawHumanFormats.Hours4Milliseconds3:
                 {
-                    var hours1 = Raw7Value & 0xFFFFffff;
-                    var milliseconds2 = Raw7Value >> 32;
+                    var hours = Raw7Value & 0xFFFFffff;
+                    var milliseconds = Raw7Value >> 32;
 
-                    return Str.ToHumanTimespan(TimeSpan.FromHours(hours1) + TimeSpan.FromMilliseconds(milliseconds2));
+                    return Str.ToHumanTimespan(TimeSpan.FromHours(hours) + TimeSpan.FromMilliseconds(milliseconds));
                 }
 
                 // Current temperature is the low 16 bits. Min is byte 2, and max is the larger of
@@ -379,10 +379,10 @@ public class SmartVendorAttribute
                 // load first.
                 case RawHumanFormats.Load3Unload3: //TheoUnload:
                 {
-                    var a = Raw6Value & 0xFFFFFF;
-                    var b = (Raw6Value >> 24) & 0xFFFFFF;
+                    var unloads = Raw6Value & 0xFFFFFF;
+                    var loads = (Raw6Value >> 24) & 0xFFFFFF;
 
-                    return b + " Load / " + a + " Unload";
+                    return loads + " Load / " + unloads + " Unload";
                 }
 
                 // Reads 3 bytes of corrected count, then 4 bytes of total from Raw7Value, which
@@ -526,18 +526,18 @@ public class SmartVendorAttribute
                 // little-endian buffer. Example: Raw 01 02 03 gives Row 0x010203.
                 case RawHumanFormats.JM_EccFailRecord: //= 0xE1,
                 {
-                    var a = _nativeValue.Minimum.ToString();
+                    var failNumber = _nativeValue.Minimum.ToString();
                     var bytes = new byte[4];
                     bytes[2] = _nativeValue.Raw[0];
                     bytes[1] = _nativeValue.Raw[1];
                     bytes[0] = _nativeValue.Raw[2];
 
-                    var t = BinaryPrimitives.ReadUInt32LittleEndian(bytes);
+                    var row = BinaryPrimitives.ReadUInt32LittleEndian(bytes);
 
-                    var c = _nativeValue.Raw[3].ToString();
-                    var b = _nativeValue.Raw[4].ToString();
+                    var channel = _nativeValue.Raw[3].ToString();
+                    var bank = _nativeValue.Raw[4].ToString();
 
-                    return $"Fail #: {a}, Row: 0x{t:X6}, Channel: {c}, Bank: {b}";
+                    return $"Fail #: {failNumber}, Row: 0x{row:X6}, Channel: {channel}, Bank: {bank}";
                 }
 
                 // Two 3-byte big-endian counts. The average is read from Minimum, Raw[0] and
@@ -654,9 +654,9 @@ public class SmartVendorAttribute
                 // prints with more than two digits.
                 case RawHumanFormats.Percent_Float_Raw2_Raw2:
                 {
-                    var i = (Raw6Value >> 16) & 0xffff; //# whole part
-                    var j = Raw6Value & 0xffff; //# decimal part
-                    return $"{i:0}.{j:00}%";
+                    var wholePart = (Raw6Value >> 16) & 0xffff; //# whole part
+                    var hundredths = Raw6Value & 0xffff; //# decimal part
+                    return $"{wholePart:0}.{hundredths:00}%";
                 }
             }
 
@@ -1217,10 +1217,10 @@ public class SmartVendorAttribute
 
                         case RawHumanFormats.Hours4Milliseconds3:
                         {
-                            var hours1 = Raw7Value & 0xFFFFffff;
-                            var milliseconds2 = Raw7Value >> 32;
+                            var hours = Raw7Value & 0xFFFFffff;
+                            var milliseconds = Raw7Value >> 32;
 
-                            return (TimeSpan.FromHours(hours1) + TimeSpan.FromMilliseconds(milliseconds2)).TotalMilliseconds;
+                            return (TimeSpan.FromHours(hours) + TimeSpan.FromMilliseconds(milliseconds)).TotalMilliseconds;
                         }
 
                         // Minute-based Lifetime
