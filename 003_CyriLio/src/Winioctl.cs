@@ -436,9 +436,9 @@ public static class Winioctl
         {
             // Only Geometry and DiskSize come from the fixed head. The tail is read by hand
             // because its length is set by the data.
-            var o = Marshal.PtrToStructure<DISK_GEOMETRY_EX_Marshal>(ptr);
-            Geometry = o.Geometry;
-            DiskSize = o.DiskSize;
+            var native = Marshal.PtrToStructure<DISK_GEOMETRY_EX_Marshal>(ptr);
+            Geometry = native.Geometry;
+            DiskSize = native.DiskSize;
 
             // 40 - 8 = 32, the offset of Data, so the tail starts directly after DiskSize.
             var pData = ptr + FromSizeOf() - 8;
@@ -449,8 +449,8 @@ public static class Winioctl
 
             // Detection information starts SizeOfPartitionInfo bytes into the tail, whatever the
             // partition style.
-            var pNext1 = ptr + FromSizeOf() - 8 + Convert.ToInt32(DiskPartitionInfoMbr.SizeOfPartitionInfo);
-            DiskDetectionInfo = Marshal.PtrToStructure<DISK_DETECTION_INFO>(pNext1);
+            var pDetectionInfo = ptr + FromSizeOf() - 8 + Convert.ToInt32(DiskPartitionInfoMbr.SizeOfPartitionInfo);
+            DiskDetectionInfo = Marshal.PtrToStructure<DISK_DETECTION_INFO>(pDetectionInfo);
         }
 
         public Int32 FromSizeOf()
@@ -1140,11 +1140,11 @@ public static class Winioctl
         {
             // Both views are read from the same bytes. The first supplies the common fields and
             // the MBR block, and the second supplies the GPT block.
-            var structDataGpt = Marshal.PtrToStructure<DRIVE_LAYOUT_INFORMATION_EX_Mbr_Marshal>(ptr);
-            var structDataMbr = Marshal.PtrToStructure<DRIVE_LAYOUT_INFORMATION_EX_Gpt_Marshal>(ptr);
+            var structDataMbr = Marshal.PtrToStructure<DRIVE_LAYOUT_INFORMATION_EX_Mbr_Marshal>(ptr);
+            var structDataGpt = Marshal.PtrToStructure<DRIVE_LAYOUT_INFORMATION_EX_Gpt_Marshal>(ptr);
 
-            PartitionStyle = structDataGpt.PartitionStyle;
-            PartitionCount = structDataGpt.PartitionCount;
+            PartitionStyle = structDataMbr.PartitionStyle;
+            PartitionCount = structDataMbr.PartitionCount;
 
             var structSize = 0;
             switch (PartitionStyle)
@@ -1156,7 +1156,7 @@ public static class Winioctl
                     MbrPartitionEntries = [];
                     structSize = Marshal.SizeOf<PARTITION_INFORMATION_EX_Gpt>();
 
-                    Gpt = structDataMbr.Gpt;
+                    Gpt = structDataGpt.Gpt;
 
                     break;
 
@@ -1165,7 +1165,7 @@ public static class Winioctl
                     MbrPartitionEntries = new PARTITION_INFORMATION_EX_Mbr[PartitionCount - 1 + 1];
                     structSize = Marshal.SizeOf<PARTITION_INFORMATION_EX_Mbr>();
 
-                    Mbr = structDataGpt.Mbr;
+                    Mbr = structDataMbr.Mbr;
 
                     break;
 

@@ -2193,13 +2193,13 @@ public class PassThrough : IDisposable
                 }
 
                 // Bit 7 of byte 0 is masked off, so both 0xF2 and 0x72 count as descriptor format.
-                byte rc0 = (byte)(senseArray[0] & 0x7F);
-                bool isDescriptor = (rc0 == 0x72 || rc0 == 0x73);
-                bool isFixed = (rc0 == 0x70 || rc0 == 0x71);
+                byte responseCode = (byte)(senseArray[0] & 0x7F);
+                bool isDescriptor = (responseCode == 0x72 || responseCode == 0x73);
+                bool isFixed = (responseCode == 0x70 || responseCode == 0x71);
 
                 if (!isDescriptor && !isFixed)
                 {
-                    Logger.Verbose("While querying {DevicePath} via SCSI pass through, sense format unknown. (0x{rc:X})", rc0);
+                    Logger.Verbose("While querying {DevicePath} via SCSI pass through, sense format unknown. (0x{rc:X})", responseCode);
                     return false;
                 }
 
@@ -2222,8 +2222,8 @@ public class PassThrough : IDisposable
 
                     // Bit 0 of byte 2 is the EXTEND flag. When it is set, the upper register bytes
                     // are meaningful, and that case is rejected here.
-                    byte du = desc[2];
-                    bool extend = ((du & 0x1) != 0);
+                    byte extendByte = desc[2];
+                    bool extend = ((extendByte & 0x1) != 0);
 
                     if (extend)
                     {
@@ -2233,27 +2233,27 @@ public class PassThrough : IDisposable
 
                     if (command.Is48Bits)
                     {
-                        command.OutRegisters_48.Err = (byte)desc[3];
+                        command.OutRegisters_48.Err = desc[3];
                         // 48-bit values are (previous << 8) | current. For example, desc[4]=0x01
                         // and desc[5]=0x20 give Count 0x0120.
                         command.OutRegisters_48.Count = (ushort)((desc[4] << 8) | desc[5]);
                         command.OutRegisters_48.LbaLow = (ushort)((desc[6] << 8) | desc[7]);
                         command.OutRegisters_48.LbaMid = (ushort)((desc[8] << 8) | desc[9]);
                         command.OutRegisters_48.LbaHigh = (ushort)((desc[10] << 8) | desc[11]);
-                        command.OutRegisters_48.Device = (byte)desc[12];
-                        command.OutRegisters_48.Status = (byte)desc[13];
+                        command.OutRegisters_48.Device = desc[12];
+                        command.OutRegisters_48.Status = desc[13];
                     }
                     else
                     {
-                        command.OutRegisters_28.Err = (byte)desc[3];
+                        command.OutRegisters_28.Err = desc[3];
                         // A 28-bit result uses only the odd (current) byte of each register pair.
                         // The even (previous) bytes are ignored.
-                        command.OutRegisters_28.Count = (byte)desc[5];
-                        command.OutRegisters_28.LbaLow = (byte)desc[7];
-                        command.OutRegisters_28.LbaMid = (byte)desc[9];
-                        command.OutRegisters_28.LbaHigh = (byte)desc[11];
-                        command.OutRegisters_28.Device = (byte)desc[12];
-                        command.OutRegisters_28.Status = (byte)desc[13];
+                        command.OutRegisters_28.Count = desc[5];
+                        command.OutRegisters_28.LbaLow = desc[7];
+                        command.OutRegisters_28.LbaMid = desc[9];
+                        command.OutRegisters_28.LbaHigh = desc[11];
+                        command.OutRegisters_28.Device = desc[12];
+                        command.OutRegisters_28.Status = desc[13];
                     }
                 }
                 else

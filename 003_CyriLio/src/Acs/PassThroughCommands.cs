@@ -25,7 +25,7 @@ namespace CyriLio.Acs {
 
         public PassThrough.PassThroughMethods? LastSuccessfulPassThroughMethod => _lastSuccessfulPassThroughMethodValue;
 
-        private readonly Dictionary<byte, PassThrough.PassThroughMethods> _myLastSuccessfulCommands = new();
+        private readonly Dictionary<byte, PassThrough.PassThroughMethods> _lastSuccessfulMethodByCommand = new();
 
         public bool ForcePassThroughMethodHint { get; set; } = false;
 
@@ -69,8 +69,8 @@ namespace CyriLio.Acs {
             // The key is only the command byte. All SMART subcommands share the opcode
             // Winioctl.SMART_CMD and differ only by Feature, so they share one entry. The same
             // holds for everything sent with 0x2F or 0x3F.
-            if (_myLastSuccessfulCommands.TryGetValue(command, out var yepItWorkedBefore)) {
-                return yepItWorkedBefore;
+            if (_lastSuccessfulMethodByCommand.TryGetValue(command, out var lastMethod)) {
+                return lastMethod;
             }
             return _lastSuccessfulPassThroughMethodValue;
 
@@ -85,7 +85,7 @@ namespace CyriLio.Acs {
             if (passThroughMethod == null) {
                 return;
             }
-            _myLastSuccessfulCommands[command] = passThroughMethod.Value;
+            _lastSuccessfulMethodByCommand[command] = passThroughMethod.Value;
             _lastSuccessfulPassThroughMethodValue = passThroughMethod;
         }
         /// <summary>
@@ -950,16 +950,16 @@ namespace CyriLio.Acs {
         /// </summary>
         private bool TryDataOut<T>(PassThrough.OutCommand_28<T> command) where T : struct, IFromNative {
             lock (_commandLockValue) {
-                var command2 = command;
+                var sentCommand = command;
                 try {
-                    using PassThrough pt = new(DevicePath, GetCommandLastSuccessfulPassthroughMethod(command2.InRegisters.Command), ForcePassThroughMethodHint, trySca: true) {
+                    using PassThrough pt = new(DevicePath, GetCommandLastSuccessfulPassthroughMethod(sentCommand.InRegisters.Command), ForcePassThroughMethodHint, trySca: true) {
                         UnsafeDirectIo = UnsafeDirectIo, OnlyUsb = IsUsb, OnlyNonUsb = !IsUsb
                     };
-                    if (!pt.TrySendCommand(ref command2)) {
+                    if (!pt.TrySendCommand(ref sentCommand)) {
                         return false;
                     }
-                    if (Ptr.IsFlagSet(command2.OutRegisters.Status, (byte)0x01)) {
-                        Logger.Verbose("Unable to read data using ATA pass through. Drive returned error 0x{Err:X}. (DevicePath={DevicePath}, GeneralErr={GeneralErr})", command2.OutRegisters.Err, DevicePath, command2.OutRegisters.GeneralErr);
+                    if (Ptr.IsFlagSet(sentCommand.OutRegisters.Status, (byte)0x01)) {
+                        Logger.Verbose("Unable to read data using ATA pass through. Drive returned error 0x{Err:X}. (DevicePath={DevicePath}, GeneralErr={GeneralErr})", sentCommand.OutRegisters.Err, DevicePath, sentCommand.OutRegisters.GeneralErr);
                         return false;
                     }
                     SetCommandLastSuccessfulPassthroughMethod(command.InRegisters.Command, pt.LastSuccessfulPassThroughMethod);
@@ -978,16 +978,16 @@ namespace CyriLio.Acs {
         /// </summary>
         private bool TryDataIn<T>(PassThrough.InCommand_28<T> command) where T : struct, IToNative {
             lock (_commandLockValue) {
-                var command2 = command;
+                var sentCommand = command;
                 try {
-                    using PassThrough pt = new(DevicePath, GetCommandLastSuccessfulPassthroughMethod(command2.InRegisters.Command), ForcePassThroughMethodHint, trySca: true) {
+                    using PassThrough pt = new(DevicePath, GetCommandLastSuccessfulPassthroughMethod(sentCommand.InRegisters.Command), ForcePassThroughMethodHint, trySca: true) {
                         UnsafeDirectIo = UnsafeDirectIo, OnlyUsb = IsUsb, OnlyNonUsb = !IsUsb
                     };
-                    if (!pt.TrySendCommand(ref command2)) {
+                    if (!pt.TrySendCommand(ref sentCommand)) {
                         return false;
                     }
-                    if (Ptr.IsFlagSet(command2.OutRegisters.Status, (byte)0x01)) {
-                        Logger.Verbose("Unable to write data using ATA pass through. Drive returned error 0x{Err:X}. (DevicePath={DevicePath}, GeneralErr={GeneralErr})", command2.OutRegisters.Err, DevicePath, command2.OutRegisters.GeneralErr);
+                    if (Ptr.IsFlagSet(sentCommand.OutRegisters.Status, (byte)0x01)) {
+                        Logger.Verbose("Unable to write data using ATA pass through. Drive returned error 0x{Err:X}. (DevicePath={DevicePath}, GeneralErr={GeneralErr})", sentCommand.OutRegisters.Err, DevicePath, sentCommand.OutRegisters.GeneralErr);
                         return false;
                     }
                     SetCommandLastSuccessfulPassthroughMethod(command.InRegisters.Command, pt.LastSuccessfulPassThroughMethod);

@@ -245,9 +245,9 @@ public abstract class ObjectBinder : IDisposableSafe
             else
             {
                 // Convert.
-                if (Binder.Converters.TryGetValue(property.PropertyType, out var converter2))
+                if (Binder.Converters.TryGetValue(property.PropertyType, out var valueConverter))
                 {
-                    sourcePropertyValue = converter2.Convert(sourcePropertyValue);
+                    sourcePropertyValue = valueConverter.Convert(sourcePropertyValue);
                 }
 
                 SetTargetProperty(property.Name, sourcePropertyValue);
@@ -363,9 +363,9 @@ public abstract class ObjectBinder : IDisposableSafe
             {
                 // One unbindable item drops all item binders, so the property falls back to value
                 // copying.
-                foreach (var r2 in itemBinders)
+                foreach (var createdBinder in itemBinders)
                 {
-                    r2.Dispose();
+                    createdBinder.Dispose();
                 }
                 itemBinders.Clear();
                 return false;
