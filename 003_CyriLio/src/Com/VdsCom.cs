@@ -1138,7 +1138,7 @@ public class VdsCom
     /// </summary>
     public struct VDS_ASYNC_OUTPUT_IU
     {
-        public nint pUnkown;
+        public nint pUnknown;
     }
     /// <summary>
     /// Bytes actually freed by a shrink.
@@ -1676,7 +1676,7 @@ public class VdsCom
     /// VdsCom VDS_FORMAT_OPTION_FLAGS
     /// </summary>
     [Flags]
-    public enum VSD_FORMAT_OPTION_FLAGS : uint
+    public enum VDS_FORMAT_OPTION_FLAGS : uint
     {
         /// <summary>
         /// Combinable flags passed to IVdsVolumeMF3.FormatEx.
@@ -2127,7 +2127,7 @@ public class VdsCom
         /// Flags replace the separate BOOLs of IVdsVolumeMF2.FormatEx. VDS_FSOF_NONE requests no
         /// options.
         /// </summary>
-        void FormatEx([MarshalAs(UnmanagedType.LPWStr)] string pwszFileSystemTypeName, UInt16 usFileSystemRevision, UInt32 ulDesiredUnitAllocationSize, [MarshalAs(UnmanagedType.LPWStr)] string pwszLabel, VSD_FORMAT_OPTION_FLAGS options, out IVdsAsync ppAsync);
+        void FormatEx([MarshalAs(UnmanagedType.LPWStr)] string pwszFileSystemTypeName, UInt16 usFileSystemRevision, UInt32 ulDesiredUnitAllocationSize, [MarshalAs(UnmanagedType.LPWStr)] string pwszLabel, VDS_FORMAT_OPTION_FLAGS options, out IVdsAsync ppAsync);
         void OfflineVolume();
     }
     /// <summary>

@@ -428,7 +428,7 @@ namespace CyriLio.Extensions
             if (hr != 0) throw Marshal.GetExceptionForHR((int)hr) ?? new Exception($"Error waiting for volume creation. (HR: {hr})");
             // The created volume is only valid after a successful wait. It is read from the union
             // member for volume output.
-            return (IVdsVolume)Marshal.GetObjectForIUnknown(vdsAsyncOutput.cv.pUnkown);
+            return (IVdsVolume)Marshal.GetObjectForIUnknown(vdsAsyncOutput.cv.pUnknown);
         }
 
         /// <summary>

@@ -11,6 +11,6 @@ public class Errors
         EPERM = 1,
         ENOENT = 2,
         EIO = 5,
-        EACCESS = 13
+        EACCES = 13
     }
 }

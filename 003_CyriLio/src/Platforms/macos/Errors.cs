@@ -13,7 +13,7 @@ namespace CyriLio.Platforms.macos
             EPERM = 1,
             ENOENT = 2,
             EIO = 5,
-            EACCESS = 13
+            EACCES = 13
         }
     }
 }
