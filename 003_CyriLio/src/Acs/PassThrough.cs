@@ -1632,13 +1632,13 @@ public class PassThrough : IDisposable
                 // threshold was exceeded. Any other status yields 0/0, which matches neither.
                 case 0x1:
                 case 0xC2:
-                    command.OutRegisters_28.LbaMid = 0x4F;
-                    command.OutRegisters_28.LbaHigh = 0xC2;
+                    command.OutRegisters_28.LbaMid = Winioctl.SMART_CYL_LOW;
+                    command.OutRegisters_28.LbaHigh = Winioctl.SMART_CYL_HI;
                     break;
                 case 0x00:
                 case 0x2c:
-                    command.OutRegisters_28.LbaMid = 0xF4;
-                    command.OutRegisters_28.LbaHigh = 0x2C;
+                    command.OutRegisters_28.LbaMid = Winioctl.SMART_CYL_LOW_THRESHOLD_EXCEEDED;
+                    command.OutRegisters_28.LbaHigh = Winioctl.SMART_CYL_HI_THRESHOLD_EXCEEDED;
                     break;
                 default:
                     command.OutRegisters_28.LbaMid = 0x00;
@@ -2121,7 +2121,7 @@ public class PassThrough : IDisposable
             {
                 interface_id = 83, // 'S'
 
-                dxfer_direction = (dxferLen == 0) ? -1 : (outBytes > 0 ? -3 : -2),
+                dxfer_direction = (dxferLen == 0) ? CyriLio.Platforms.linux.Acs.SG_DXFER_NONE : (outBytes > 0 ? CyriLio.Platforms.linux.Acs.SG_DXFER_FROM_DEV : CyriLio.Platforms.linux.Acs.SG_DXFER_TO_DEV),
 
                 cmd_len = (byte)cdbLen,
                 mx_sb_len = (byte)senseArray.Length,
@@ -2140,7 +2140,7 @@ public class PassThrough : IDisposable
             // SG_IO is issued on the raw descriptor. The error code is read on the very next line,
             // before any other call can overwrite it. A nonzero return means the ioctl itself
             // failed; it says nothing about the device's ATA status.
-            int rc = CyriLio.Platforms.linux.Acs.ioctl(usedHandle.DangerousGetHandle().ToInt32(), (nuint)0x2285 /* SG_IO */, ref io);
+            int rc = CyriLio.Platforms.linux.Acs.ioctl(usedHandle.DangerousGetHandle().ToInt32(), CyriLio.Platforms.linux.Acs.SG_IO, ref io);
             int sysErr = Marshal.GetLastWin32Error();
 
             if (rc != 0)
@@ -2326,7 +2326,7 @@ public class PassThrough : IDisposable
             in Winioctl.IDEREGS_28 r)
     {
         cdb.Clear();
-        cdb[0] = 0x85; // ATA PASS-THROUGH (16)
+        cdb[0] = CyriLio.Platforms.linux.Acs.SCSI_OPCODE_ATA_PT16;
 
         // Byte 1 holds the protocol in bits 1 to 5. Bit 0 (EXTEND) stays clear for 28-bit
         // commands.
@@ -2355,7 +2355,7 @@ public class PassThrough : IDisposable
             in Winioctl.IDEREGS_48 r)
     {
         cdb.Clear();
-        cdb[0] = 0x85; // ATA PASS-THROUGH (16)
+        cdb[0] = CyriLio.Platforms.linux.Acs.SCSI_OPCODE_ATA_PT16;
 
         // Bit 0 of byte 1 sets EXTEND, which marks the command as 48-bit.
         cdb[1] = (byte)((((byte)protocol & 0x1F) << 1) | 1);
@@ -2385,7 +2385,7 @@ public class PassThrough : IDisposable
     private static int BuildAtaPt12Cdb(Span<byte> cdb, SatProtocol protocol, byte ck_cond, byte t_dir, byte byte_block, byte t_length, in Winioctl.IDEREGS_28 r)
     {
         cdb.Clear();
-        cdb[0] = 0xA1; // ATA PASS-THROUGH (12)
+        cdb[0] = CyriLio.Platforms.linux.Acs.SCSI_OPCODE_ATA_PT12;
         cdb[1] = (byte)(((byte)protocol & 0x1F) << 1);
         cdb[2] = (byte)(((ck_cond & 0x1) << 5) | ((t_dir & 0x1) << 3) |
                           ((byte_block & 0x1) << 2) | (t_length & 0x3));

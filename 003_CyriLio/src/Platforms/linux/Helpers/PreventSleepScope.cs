@@ -202,9 +202,9 @@ public sealed class PreventSleepScope : BinaryScope<PreventSleepScope>
                 Why
             );
         }
-        catch (Win32Exception ex) when (ex.NativeErrorCode == 2)
+        catch (Win32Exception ex) when (ex.NativeErrorCode == (int)Errors.POSIX.ENOENT)
         {
-            // ERROR_FILE_NOT_FOUND: systemd-inhibit binary not found
+            // ENOENT: systemd-inhibit binary not found
             _logger.Warning(ex, "systemd-inhibit not found in PATH; sleep will not be inhibited.");
         }
         catch (Exception ex)

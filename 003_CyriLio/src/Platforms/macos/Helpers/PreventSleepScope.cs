@@ -54,7 +54,7 @@ public sealed class PreventSleepScope : BinaryScope<PreventSleepScope>
 
         var result = IOKit.IOPMAssertionCreateWithName(
             assertionType: pAssertionType,
-            assertionLevel: 255u,
+            assertionLevel: IOKit.kIOPMAssertionLevelOn,
             assertionName: pAssertionName,
             out var assertionId);
 

@@ -59,7 +59,7 @@ public class ConfigurationManagerNotifications : IDisposableSafe
 		_callback = Callback;
 		// A nonzero CONFIGRET result means no registration exists, so the constructor throws and
 		// the instance is never handed out.
-		if (CfgMgr32.CM_Register_Notification(in notifyFilter, nint.Zero, _callback, out _notifyContext) != 0)
+		if (CfgMgr32.CM_Register_Notification(in notifyFilter, nint.Zero, _callback, out _notifyContext) != CfgMgr32.CR.SUCCESS)
 		{
 			throw new InvalidOperationException("Failed to register for device notifications.");
 		}
@@ -178,7 +178,7 @@ public class ConfigurationManagerNotifications : IDisposableSafe
 	void IDisposableSafe.DisposeNative()
 	{
 		// A failure here is only logged, so disposal still finishes.
-		if (CfgMgr32.CM_Unregister_Notification(_notifyContext) != 0)
+		if (CfgMgr32.CM_Unregister_Notification(_notifyContext) != CfgMgr32.CR.SUCCESS)
 		{
 			Logger.Warning("Failed to unregister from device notifications.");
 		}
