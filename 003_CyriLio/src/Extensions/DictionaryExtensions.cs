@@ -26,7 +26,7 @@ public static class DictionaryExtensions
         Action<TValue> addNew,
         Action<TValue> removeOld)
     {
-        var itemsToRemove = new List<(TValue NewValue, TValue TargetValue)>();
+        var itemsToUpdate = new List<(TValue NewValue, TValue TargetValue)>();
         var newItemMap = new Dictionary<TKey, TValue>();
 
         foreach (var item in newItems)
@@ -46,7 +46,7 @@ public static class DictionaryExtensions
             {
                 // Despite the list's name, these matched pairs (new item, existing value) are
                 // updated, not removed.
-                itemsToRemove.Add((sourceValue, kv.Value));
+                itemsToUpdate.Add((sourceValue, kv.Value));
             }
             else
             {
@@ -64,7 +64,7 @@ public static class DictionaryExtensions
         }
 
         // Update existing items
-        foreach ((TValue source, TValue target) in itemsToRemove)
+        foreach ((TValue source, TValue target) in itemsToUpdate)
         {
             // The existing instance stays in the dictionary; only its contents change through
             // updateExisting.

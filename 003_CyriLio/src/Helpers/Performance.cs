@@ -93,12 +93,12 @@ public static class Performance
     {
         // Same sum as the used bytes, but from TotalSize. No pagefiles gives 0.
         var pagefiles = GetSystemPageFilesInformation();
-        ulong totalPageFileUsedBytes = 0;
+        ulong totalPageFileBytes = 0;
         foreach (var pagefile in pagefiles)
         {
-            totalPageFileUsedBytes += (ulong)pagefile.TotalSize * Os.PageSize.Value;
+            totalPageFileBytes += (ulong)pagefile.TotalSize * Os.PageSize.Value;
         }
-        return totalPageFileUsedBytes;
+        return totalPageFileBytes;
     }
 
     public static unsafe SYSTEM_PAGEFILE_INFORMATION[] GetSystemPageFilesInformation()

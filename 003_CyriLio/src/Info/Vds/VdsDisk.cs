@@ -58,8 +58,8 @@ namespace CyriLio.Info.Vds
             // back to GetProperties and copies the fields both sets share.
             try
             {
-                var disk2 = (VdsCom.IVdsDisk3)disk;
-                this.DiskProperties2 = disk2.GetProperties2();
+                var disk3 = (VdsCom.IVdsDisk3)disk;
+                this.DiskProperties2 = disk3.GetProperties2();
             }
             catch
             {

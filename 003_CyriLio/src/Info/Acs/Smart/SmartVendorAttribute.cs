@@ -1183,10 +1183,9 @@ public class SmartVendorAttribute
                         // Temperatures
                         case RawHumanFormats.TemperatureCWithMinMax:
                         {
-                            // This is the current temperature in the low 16 bits, not a maximum,
-                            // despite the name.
-                            var maxTemp = Raw6Value & 0xFFFF;
-                            return maxTemp;
+                            // This is the current temperature in the low 16 bits.
+                            var currentTemp = Raw6Value & 0xFFFF;
+                            return currentTemp;
                         }
 
                         case RawHumanFormats.TemperatureC_x10:

@@ -16,16 +16,16 @@ internal static class ProcessHelper
         // In/out: on entry it holds the buffer capacity; the call fails with a nonzero result if
         // the path does not fit.
         uint bufsize = (uint)PathMax;
-        var pCwd = stackalloc byte[PathMax];
+        var pExecutablePath = stackalloc byte[PathMax];
 
-        if (LibSystem._NSGetExecutablePath((byte*)pCwd, ref bufsize) != 0)
+        if (LibSystem._NSGetExecutablePath((byte*)pExecutablePath, ref bufsize) != 0)
         {
             return null;
         }
 
         // A null buffer makes realpath allocate the result itself, which must then be freed with
         // free.
-        IntPtr pRealpath = Libc.realpath((nint)pCwd, IntPtr.Zero);
+        IntPtr pRealpath = Libc.realpath((nint)pExecutablePath, IntPtr.Zero);
 
         if (pRealpath == 0)
         {
