@@ -44,8 +44,7 @@ public static class DictionaryExtensions
         {
             if (newItemMap.TryGetValue(kv.Key, out TValue? sourceValue))
             {
-                // Despite the list's name, these matched pairs (new item, existing value) are
-                // updated, not removed.
+                // These matched pairs (new item, existing value) are updated.
                 itemsToUpdate.Add((sourceValue, kv.Value));
             }
             else
