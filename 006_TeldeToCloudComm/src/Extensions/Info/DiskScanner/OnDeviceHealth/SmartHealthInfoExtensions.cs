@@ -444,15 +444,15 @@ namespace TeldeTo.Cloud.Comm.Extensions.Info.DiskScanner.OnDeviceHealth
 
             // A null result here means either the attribute or threshold data is missing, or the
             // drive does not report the attribute.
-            var totalLbasWritten = info.GetSmartAttributeThresholdData(meanings, deviceSettings)?.
+            var totalBytesWritten = info.GetSmartAttributeThresholdData(meanings, deviceSettings)?.
                 SmartAttributeData.GetAttributeTypeNormalizedValue(SmartVendorAttribute.AttributeTypes.Writes);
 
-            if (totalLbasWritten != null)
+            if (totalBytesWritten != null)
                 try 
                 {
                     // If converting the attribute value overflows, null is returned instead of
                     // throwing.
-                    return new DataSourceResult<ulong>(DataSources.SmartAttribute, (ulong)totalLbasWritten.Value);
+                    return new DataSourceResult<ulong>(DataSources.SmartAttribute, (ulong)totalBytesWritten.Value);
                 }
                 catch (OverflowException)
                 { 
@@ -488,14 +488,14 @@ namespace TeldeTo.Cloud.Comm.Extensions.Info.DiskScanner.OnDeviceHealth
                     );
             }
 
-            var totalLbasReads = info.GetSmartAttributeThresholdData(meanings, deviceSettings)?
+            var totalBytesRead = info.GetSmartAttributeThresholdData(meanings, deviceSettings)?
                 .SmartAttributeData.GetAttributeTypeNormalizedValue(SmartVendorAttribute.AttributeTypes.Reads);
-            if (totalLbasReads != null)
+            if (totalBytesRead != null)
                 try
                 {
                     // If converting the attribute value overflows, null is returned instead of
                     // throwing.
-                    return new DataSourceResult<ulong>(DataSources.SmartAttribute, (ulong)totalLbasReads.Value);
+                    return new DataSourceResult<ulong>(DataSources.SmartAttribute, (ulong)totalBytesRead.Value);
                 }
                 catch (OverflowException)
                 {
