@@ -14,7 +14,7 @@ public static class CloudFileCryptography
   // [4]     version = 1
   // [5]     alg id  = 1 (RSA-OAEP-SHA1 + AES-256-CBC + HMAC-SHA256, Encrypt-then-MAC)
   // [6..7]  hdrLen (BE)
-  // [..]    wrapped keys (RSA-OAEP-SHA1): xD (32B) || xE (32B)
+  // [..]    wrapped keys (RSA-OAEP-SHA1): aesKey (32B) || hmacKey (32B)
   // [..]    ivLen   (1B; fixed 16)
   // [..]    iv      (16B)
   // [..]    ctLen   (4B BE)
@@ -38,21 +38,21 @@ public static class CloudFileCryptography
     ArgumentNullException.ThrowIfNull(recipientPublicKey);
 
     // Generate random keys
-    Span<byte> xD = stackalloc byte[AesKeyLen];
-    Span<byte> xE = stackalloc byte[HmacKeyLen];
+    Span<byte> aesKey = stackalloc byte[AesKeyLen];
+    Span<byte> hmacKey = stackalloc byte[HmacKeyLen];
     Span<byte> iv = stackalloc byte[IvLen];
 
-    RandomNumberGenerator.Fill(xD);
-    RandomNumberGenerator.Fill(xE);
+    RandomNumberGenerator.Fill(aesKey);
+    RandomNumberGenerator.Fill(hmacKey);
     RandomNumberGenerator.Fill(iv);
 
     // Encrypt data with AES-CBC
-    byte[] ciphertext = AesCbcEncrypt(xD, iv, plaintext);
+    byte[] ciphertext = AesCbcEncrypt(aesKey, iv, plaintext);
 
-    // Wrap (xD||xE) with RSA-OAEP-SHA1
+    // Wrap (aesKey||hmacKey) with RSA-OAEP-SHA1
     Span<byte> wrappedKeys = stackalloc byte[AesKeyLen + HmacKeyLen];
-    xD.CopyTo(wrappedKeys.Slice(0, AesKeyLen));
-    xE.CopyTo(wrappedKeys.Slice(AesKeyLen, HmacKeyLen));
+    aesKey.CopyTo(wrappedKeys.Slice(0, AesKeyLen));
+    hmacKey.CopyTo(wrappedKeys.Slice(AesKeyLen, HmacKeyLen));
     // With a 2048-bit key the wrapped block is 256 bytes, which must fit the 16-bit HdrLen field.
     byte[] wrappedEnc = recipientPublicKey.Encrypt(wrappedKeys.ToArray(), RSAEncryptionPadding.OaepSHA1);
 
@@ -70,15 +70,15 @@ public static class CloudFileCryptography
 
     // The MAC is taken over a snapshot of the stream before the tag fields are appended; the magic
     // is excluded by slicing from Magic.Length.
-    byte[] mac = ms.ToArray();
-    byte[] tag = ComputeHmacSha256(xE, mac.AsSpan(Magic.Length)); // MAC over ver..ct
+    byte[] macInput = ms.ToArray();
+    byte[] tag = ComputeHmacSha256(hmacKey, macInput.AsSpan(Magic.Length)); // MAC over ver..ct
 
     ms.WriteByte(TagLen);                  // TagLen
     ms.Write(tag);                         // TAG
 
     // Zero sensitive locals (best-effort)
-    CryptographicOperations.ZeroMemory(xD);
-    CryptographicOperations.ZeroMemory(xE);
+    CryptographicOperations.ZeroMemory(aesKey);
+    CryptographicOperations.ZeroMemory(hmacKey);
     CryptographicOperations.ZeroMemory(wrappedKeys);
 
     return ms.ToArray();
@@ -145,20 +145,20 @@ public static class CloudFileCryptography
     byte[] wrappedPlain = recipientPrivateKey.Decrypt(wrappedEnc, RSAEncryptionPadding.OaepSHA1);
     // Exactly 64 bytes are expected: a 32-byte AES key followed by a 32-byte HMAC key, matching
     // the order used when wrapping.
-    if (wrappedPlain.Length != 64)
+    if (wrappedPlain.Length != AesKeyLen + HmacKeyLen)
     {
       throw new CryptographicException("Invalid key material length.");
     }
 
-    Span<byte> xD = stackalloc byte[32];
-    Span<byte> xE = stackalloc byte[32];
-    wrappedPlain.AsSpan(0, 32).CopyTo(xD);
-    wrappedPlain.AsSpan(32, 32).CopyTo(xE);
+    Span<byte> aesKey = stackalloc byte[AesKeyLen];
+    Span<byte> hmacKey = stackalloc byte[HmacKeyLen];
+    wrappedPlain.AsSpan(0, AesKeyLen).CopyTo(aesKey);
+    wrappedPlain.AsSpan(AesKeyLen, HmacKeyLen).CopyTo(hmacKey);
 
     // Verify MAC over ver..ct
     int macEndExclusive = blob.Length - (1 /*TagLen byte*/ + TagLen);
     var contentToMac = blob.Slice(Magic.Length, (macEndExclusive - Magic.Length));
-    var tagCalc = ComputeHmacSha256(xE, contentToMac);
+    var tagCalc = ComputeHmacSha256(hmacKey, contentToMac);
 
     // The tag is checked in constant time and before any decryption, so tampered ciphertext never
     // reaches the CBC padding check.
@@ -168,11 +168,11 @@ public static class CloudFileCryptography
     }
 
     // Decrypt ciphertext
-    byte[] pt = AesCbcDecrypt(xD, iv, ct);
+    byte[] pt = AesCbcDecrypt(aesKey, iv, ct);
 
     // Zero sensitive locals
-    CryptographicOperations.ZeroMemory(xD);
-    CryptographicOperations.ZeroMemory(xE);
+    CryptographicOperations.ZeroMemory(aesKey);
+    CryptographicOperations.ZeroMemory(hmacKey);
     CryptographicOperations.ZeroMemory(wrappedPlain);
 
     return pt;
