@@ -74,7 +74,7 @@ internal class Program
     /// <summary>
     /// Debug builds always pause on exit so the output stays on screen.
     /// </summary>
-    private static bool _exitPause = Settings.IsDebug ? true : false;
+    private static bool _exitPause = Settings.IsDebug;
 
     #endregion
 

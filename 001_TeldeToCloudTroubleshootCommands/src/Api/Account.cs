@@ -31,13 +31,11 @@ internal class Account : ApiBase
     {
         // The task is returned unawaited, so HTTP and JSON errors come out when the caller awaits
         // it.
-        var localJsonNode = InvokeApiAsync<UserInfoReturn>(
+        return InvokeApiAsync<UserInfoReturn>(
             "GET",
             $"{ApiBasePath}/UserInfo",
             cancellationToken
         );
-
-        return (localJsonNode);
     }
 
     #endregion

@@ -64,14 +64,12 @@ internal class Troubleshoot : ApiBase
     {
         // Returns the task unawaited, so failures come out when the caller awaits it; a JSON null
         // body gives a null result.
-        var localJsonNode = InvokeApiAsync<GetSubmissionUrlInfo, GetSubmissionUrlReturnInfo?>(
+        return InvokeApiAsync<GetSubmissionUrlInfo, GetSubmissionUrlReturnInfo?>(
             "POST",
             $"{ApiBasePath}/SubmissionUrl",
             info,
             cancellationToken
         );
-
-        return (localJsonNode);
     }
 
     #endregion

@@ -1169,10 +1169,10 @@ namespace TeldeTo.Cloud.TroubleshootCommands.DataCollections
                 // the order of the array is the order of preference.
                 foreach (var candidate in candidates)
                 {
-                    var fFileName = await ValidateAppleToolAsync(candidate, ct);
-                    if (fFileName != null)
+                    var validatedPath = await ValidateAppleToolAsync(candidate, ct);
+                    if (validatedPath != null)
                     {
-                        resolved = fFileName;
+                        resolved = validatedPath;
                         break;
                     }
                 }

@@ -33,11 +33,11 @@ internal static class EncryptionExtensions
             }
 
             var updateSignatureBytes = Convert.FromBase64String(updateSignature);
-            using (var rsaCSP = RSA.Create())
+            using (var rsa = RSA.Create())
             {
-                rsaCSP.FromXmlString(PublicRsaKey);
+                rsa.FromXmlString(PublicRsaKey);
 
-                if (!rsaCSP.VerifyHash(hashValue, updateSignatureBytes, HashAlgorithmName.SHA512, RSASignaturePadding.Pss))
+                if (!rsa.VerifyHash(hashValue, updateSignatureBytes, HashAlgorithmName.SHA512, RSASignaturePadding.Pss))
                 {
                     throw new Exception();
                 }
@@ -61,8 +61,7 @@ internal static class EncryptionExtensions
         var contentsStream = await VerifySignatureAndGetContentsAsync(signedStream, cancellationToken);
         await using var _ = contentsStream;
         using var sr = new StreamReader(contentsStream, encoding ?? Encoding.UTF8);
-        var str1 = await sr.ReadToEndAsync(cancellationToken);
-        return str1;
+        return await sr.ReadToEndAsync(cancellationToken);
     }
 
     internal static async Task<Stream> VerifySignatureAndGetContentsAsync(this Stream signedStream, CancellationToken cancellationToken)
