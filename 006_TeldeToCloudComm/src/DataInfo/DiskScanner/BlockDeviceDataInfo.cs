@@ -378,16 +378,16 @@ namespace TeldeTo.Cloud.Comm.DataInfo.DiskScanner
                 var oldest = checkInfo.OldestReadableUtc();
                 if (oldest < DateTime.MaxValue)
                 {
-                    var lastScanned = (DateTime.UtcNow - oldest);
+                    var timeSinceLastScan = (DateTime.UtcNow - oldest);
                     // Each branch arms the timer that matches how coarse its text is. "Just now"
                     // is checked again in a minute, "Today" in an hour, and older texts daily.
                     // Arming happens on read, so a text that nobody reads is never refreshed.
-                    if (lastScanned < TimeSpan.FromMinutes(1))
+                    if (timeSinceLastScan < TimeSpan.FromMinutes(1))
                     {
                         _updateLastScannedMinute.CallDelayed();
                         return "Just now";
                     }
-                    else if (lastScanned < TimeSpan.FromDays(1))
+                    else if (timeSinceLastScan < TimeSpan.FromDays(1))
                     {
                         _updateLastScannedHour.CallDelayed();
                         return "Today";
@@ -395,7 +395,7 @@ namespace TeldeTo.Cloud.Comm.DataInfo.DiskScanner
                     else
                     {
                         _updateLastScannedDay.CallDelayed();
-                        return $"{(lastScanned).ToHumanTimespan()} ago";
+                        return $"{(timeSinceLastScan).ToHumanTimespan()} ago";
                     }
                 }
 

@@ -790,7 +790,7 @@ namespace TeldeTo.Cloud.Comm.DataInfo.DiskScanner
 
                 if (smartHealthInfo.IsPastThresholdAdvisory(smartMeaningsInfo, diskSettingsInfo))
                 {
-                    var checkIsHot = Item.IsHot(Main.Store);
+                    var isHotResult = Item.IsHot(Main.Store);
                     // The advisory branch keeps the "warning" icon even when the disk is hot. The
                     // warning-attribute and SSD-life branches switch to the "hot" icon instead.
                     var info = new StatusInfo<HealthCheckConditions>()
@@ -798,11 +798,11 @@ namespace TeldeTo.Cloud.Comm.DataInfo.DiskScanner
                         ImageName = "warning"
                     };
 
-                    if (checkIsHot.Result)
+                    if (isHotResult.Result)
                     {
                         info.Condition = HealthCheckConditions.SuspiciousHot;
                         // The temperature is appended only when a maximum temperature is known.
-                        info.Text = checkIsHot.MaximumTemperatureC != null ? "The SMART health check is not predicting imminent disk failure. However, some attributes are operating past manufacturer specified tolerances. The disk is also running hot at a temperature of " + checkIsHot.CurrentTemperatureC?.ToTemperatureText() + "." : "The SMART health check is not predicting imminent disk failure. However, some attributes are operating past manufacturer specified tolerances. The disk is also running hot.";
+                        info.Text = isHotResult.MaximumTemperatureC != null ? "The SMART health check is not predicting imminent disk failure. However, some attributes are operating past manufacturer specified tolerances. The disk is also running hot at a temperature of " + isHotResult.CurrentTemperatureC?.ToTemperatureText() + "." : "The SMART health check is not predicting imminent disk failure. However, some attributes are operating past manufacturer specified tolerances. The disk is also running hot.";
                         info.ShortText = "Suspicious";
                     }
                     else
@@ -819,14 +819,14 @@ namespace TeldeTo.Cloud.Comm.DataInfo.DiskScanner
                 {
                     // Each branch queries the temperature only once it has been reached, so a disk
                     // with no SMART findings never runs these lookups.
-                    var checkIsHot = Item.IsHot(Main.Store);
+                    var isHotResult = Item.IsHot(Main.Store);
                     var info = new StatusInfo<HealthCheckConditions>();
 
-                    if (checkIsHot.Result)
+                    if (isHotResult.Result)
                     {
                         info.Condition = HealthCheckConditions.SuspiciousHot;
                         info.ImageName = "hot";
-                        info.Text = checkIsHot.MaximumTemperatureC != null ? "The SMART health check is not predicting imminent disk failure. However, some attributes are showing signs that the disk could be failing. The disk is also running hot at a temperature of " + checkIsHot.CurrentTemperatureC?.ToTemperatureText() + "." : "The SMART health check is not predicting imminent disk failure. However, some attributes are showing signs that the disk could be failing. The disk is also running hot.";
+                        info.Text = isHotResult.MaximumTemperatureC != null ? "The SMART health check is not predicting imminent disk failure. However, some attributes are showing signs that the disk could be failing. The disk is also running hot at a temperature of " + isHotResult.CurrentTemperatureC?.ToTemperatureText() + "." : "The SMART health check is not predicting imminent disk failure. However, some attributes are showing signs that the disk could be failing. The disk is also running hot.";
                         info.ShortText = "Suspicious";
                     }
                     else
@@ -844,14 +844,14 @@ namespace TeldeTo.Cloud.Comm.DataInfo.DiskScanner
 
                 if (warningText != null)
                 {
-                    var checkIsHot = Item.IsHot(Main.Store);
+                    var isHotResult = Item.IsHot(Main.Store);
                     var info = new StatusInfo<HealthCheckConditions>();
 
-                    if (checkIsHot.Result)
+                    if (isHotResult.Result)
                     {
                         info.Condition = HealthCheckConditions.SuspiciousHot;
                         info.ImageName = "hot";
-                        info.Text = checkIsHot.MaximumTemperatureC != null ? $"{warningText} The disk is also running hot at a temperature of " + checkIsHot.CurrentTemperatureC?.ToTemperatureText() + "." : $"{warningText} The disk is also running hot.";
+                        info.Text = isHotResult.MaximumTemperatureC != null ? $"{warningText} The disk is also running hot at a temperature of " + isHotResult.CurrentTemperatureC?.ToTemperatureText() + "." : $"{warningText} The disk is also running hot.";
                         info.ShortText = "Suspicious";
                     }
                     else

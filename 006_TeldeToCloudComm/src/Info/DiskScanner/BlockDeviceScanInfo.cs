@@ -133,14 +133,14 @@ public class BlockDeviceScanInfo : StorableInfo
             return 0f;
 
         // The clone keeps the unions below from changing the shared condition set.
-        var ranges1 = ranges.OfCondition(BlockDeviceRange.Conditions.CurrentlyScanningScanned).CloneMe();
+        var coveredRanges = ranges.OfCondition(BlockDeviceRange.Conditions.CurrentlyScanningScanned).CloneMe();
 
-        ranges1.Union(ranges.OfCondition(BlockDeviceRange.Conditions.Readable));
-        ranges1.Union(ranges.OfCondition(BlockDeviceRange.Conditions.Unreadable));
+        coveredRanges.Union(ranges.OfCondition(BlockDeviceRange.Conditions.Readable));
+        coveredRanges.Union(ranges.OfCondition(BlockDeviceRange.Conditions.Unreadable));
 
         // Covered is scanned plus readable plus unreadable. For example, 250 covered out of 1000
         // gives 0.25, which becomes 25 after the multiply.
-        return (float)ranges1.Size / ranges.Size;
+        return (float)coveredRanges.Size / ranges.Size;
     }) * 100; // as percentage
 
     public BlockDeviceScanInfo()

@@ -183,9 +183,9 @@ public class NvmeHealthDataInfo : BaseSpecificItemDataInfo<BlockDeviceInfo>
             // converted yields no text instead of an exception.
             try
             {
-                ulong unit = (ulong)logHealthInfo.DataUnitsWritten;
+                ulong bytesWritten = (ulong)logHealthInfo.DataUnitsWritten;
 
-                return $"Lifetime writes: {unit.ToHumanSize()} ({unit:#,0} Bytes)";
+                return $"Lifetime writes: {bytesWritten.ToHumanSize()} ({bytesWritten:#,0} Bytes)";
             }
             catch (OverflowException)
             {

@@ -575,8 +575,8 @@ public class SmartHealthDataInfo : BaseSpecificItemDataInfo<BlockDeviceInfo>
                 return null;
             }
 
-            var bd = DiskSettings;
-            if (bd is null)
+            var diskSettings = DiskSettings;
+            if (diskSettings is null)
             {
                 return null;
             }
@@ -591,7 +591,7 @@ public class SmartHealthDataInfo : BaseSpecificItemDataInfo<BlockDeviceInfo>
 
             // Null when the device is empty, lacks settings or health info, or no used-life figure
             // can be derived.
-            var usedResult = info.GetSsdLifePercentUsed(meaningsInfo, bd);
+            var usedResult = info.GetSsdLifePercentUsed(meaningsInfo, diskSettings);
             if (usedResult is not null)
             {
                 return usedResult.Source;
@@ -612,8 +612,8 @@ public class SmartHealthDataInfo : BaseSpecificItemDataInfo<BlockDeviceInfo>
                 return null;
             }
 
-            var bd = DiskSettings;
-            if (bd is null)
+            var diskSettings = DiskSettings;
+            if (diskSettings is null)
             {
                 return null;
             }
@@ -626,7 +626,7 @@ public class SmartHealthDataInfo : BaseSpecificItemDataInfo<BlockDeviceInfo>
 
             var meaningsInfo = SmartMeanings;
 
-            var usedResult = info.GetSsdLifePercentUsed(meaningsInfo, bd);
+            var usedResult = info.GetSsdLifePercentUsed(meaningsInfo, diskSettings);
 
             return usedResult?.Value;
         }
@@ -660,8 +660,8 @@ public class SmartHealthDataInfo : BaseSpecificItemDataInfo<BlockDeviceInfo>
                 return "BrushOnBackground";
             }
 
-            var bd = DiskSettings;
-            if (bd is null)
+            var diskSettings = DiskSettings;
+            if (diskSettings is null)
             {
                 return "BrushOnBackground";
             }
@@ -682,7 +682,7 @@ public class SmartHealthDataInfo : BaseSpecificItemDataInfo<BlockDeviceInfo>
                 return "BrushOnBackground";
             }
 
-            if (info.HasSsdLifeWarning(meaningsInfo, bd))
+            if (info.HasSsdLifeWarning(meaningsInfo, diskSettings))
             {
                 // It means that we are running low on SSD life
                 return "BrushOnBackgroundCritical";
@@ -703,8 +703,8 @@ public class SmartHealthDataInfo : BaseSpecificItemDataInfo<BlockDeviceInfo>
                 return string.Empty;
             }
 
-            var bd = DiskSettings;
-            if (bd is null)
+            var diskSettings = DiskSettings;
+            if (diskSettings is null)
             {
                 return string.Empty;
             }
@@ -717,7 +717,7 @@ public class SmartHealthDataInfo : BaseSpecificItemDataInfo<BlockDeviceInfo>
 
             var meaningsInfo = SmartMeanings;
 
-            var writesResult = info.GetBytesWritten(Item, meaningsInfo, bd);
+            var writesResult = info.GetBytesWritten(Item, meaningsInfo, diskSettings);
             if (writesResult == null)
             {
                 return string.Empty;
@@ -753,8 +753,8 @@ public class SmartHealthDataInfo : BaseSpecificItemDataInfo<BlockDeviceInfo>
                 return false;
             }
 
-            var bd = DiskSettings;
-            if (bd is null)
+            var diskSettings = DiskSettings;
+            if (diskSettings is null)
             {
                 return false;
             }
@@ -767,7 +767,7 @@ public class SmartHealthDataInfo : BaseSpecificItemDataInfo<BlockDeviceInfo>
 
             var meaningsInfo = SmartMeanings;
 
-            var writtenResult = info.GetBytesWritten(Item, meaningsInfo, bd);
+            var writtenResult = info.GetBytesWritten(Item, meaningsInfo, diskSettings);
 
             return writtenResult is not null;
         }
@@ -784,8 +784,8 @@ public class SmartHealthDataInfo : BaseSpecificItemDataInfo<BlockDeviceInfo>
                 return string.Empty;
             }
 
-            var bd = DiskSettings;
-            if (bd is null)
+            var diskSettings = DiskSettings;
+            if (diskSettings is null)
             {
                 return string.Empty;
             }
@@ -798,7 +798,7 @@ public class SmartHealthDataInfo : BaseSpecificItemDataInfo<BlockDeviceInfo>
 
             var meaningsInfo = SmartMeanings;
 
-            var readsResult = info.GetBytesRead(Item, meaningsInfo, bd);
+            var readsResult = info.GetBytesRead(Item, meaningsInfo, diskSettings);
             if (readsResult == null)
             {
                 return string.Empty;
@@ -832,8 +832,8 @@ public class SmartHealthDataInfo : BaseSpecificItemDataInfo<BlockDeviceInfo>
                 return false;
             }
 
-            var bd = DiskSettings;
-            if (bd is null)
+            var diskSettings = DiskSettings;
+            if (diskSettings is null)
             {
                 return false;
             }
@@ -846,7 +846,7 @@ public class SmartHealthDataInfo : BaseSpecificItemDataInfo<BlockDeviceInfo>
 
             var meaningsInfo = SmartMeanings;
 
-            var readsResult = info.GetBytesRead(Item, meaningsInfo, bd);
+            var readsResult = info.GetBytesRead(Item, meaningsInfo, diskSettings);
 
             return readsResult is not null;
         }

@@ -93,12 +93,12 @@ public static class BlockDeviceCheckInfoExtensions
         }
 
         // This is all in # of LBAs
-        var neverChecked = info.Ranges.CloneMe();
+        var checkedRanges = info.Ranges.CloneMe();
         // The clone keeps info.Ranges unchanged; removing the never-checked part leaves every
         // range that has been checked, readable or not.
-        neverChecked.Difference(neverChecked.OfCondition(BlockDeviceRange.Conditions.NeverChecked));
+        checkedRanges.Difference(checkedRanges.OfCondition(BlockDeviceRange.Conditions.NeverChecked));
 
-        long good = neverChecked.Size;
+        long checkedLbas = checkedRanges.Size;
         // Same rounded-up LBA total as HealthyRatio, so the two ratios share a denominator.
         double total = Math.Ceiling((double)deviceIdInfo.Size / blockDeviceInfo.LogicalBlockSize);
 
@@ -109,7 +109,7 @@ public static class BlockDeviceCheckInfoExtensions
         }
 
         // Must clamp between 0.0 and 1.0 since the ranges are floored.
-        var result = good / total;
+        var result = checkedLbas / total;
 
         if (!double.IsFinite(result))
         {
@@ -141,15 +141,15 @@ public static class BlockDeviceCheckInfoExtensions
     public static DateTime OldestReadableUtc(this BlockDeviceCheckInfo info)
     {
         // Only readable ranges are looked at; unreadable ones never set the oldest time.
-        var lastRange = info.Ranges.OfCondition(BlockDeviceRange.Conditions.Readable);
+        var readableRanges = info.Ranges.OfCondition(BlockDeviceRange.Conditions.Readable);
 
-        if (lastRange.Values.Length == 0) // Empty ranges imply never checked
+        if (readableRanges.Values.Length == 0) // Empty ranges imply never checked
         {
             return DateTime.MaxValue;
         }
 
         // Ranges without a CheckedDate count as MaxValue, so the result is MaxValue only when no
         // readable range has a date.
-        return lastRange.Values.Min(r => r.CheckedDate ?? DateTime.MaxValue);
+        return readableRanges.Values.Min(r => r.CheckedDate ?? DateTime.MaxValue);
     }
 }

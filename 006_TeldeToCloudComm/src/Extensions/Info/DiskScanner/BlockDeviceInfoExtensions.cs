@@ -60,15 +60,15 @@ public static class BlockDeviceInfoExtensions
         if (deviceSettingsInfo != null && !string.IsNullOrEmpty(deviceSettingsInfo.NameAlias))
             return deviceSettingsInfo.NameAlias;
 
-        var deviceIdInfos = GetDeviceId(info, store);
+        var deviceIdInfo = GetDeviceId(info, store);
 
-        if (deviceIdInfos == null)
+        if (deviceIdInfo == null)
         {
             // Without a device id, the raw Id is returned even for a cloud drive.
             return info.Id;
         }
 
-        var model = deviceIdInfos.Model?.Trim();
+        var model = deviceIdInfo.Model?.Trim();
 
         if (info.IsCloudDrive)
         {
@@ -189,7 +189,7 @@ public static class BlockDeviceInfoExtensions
         // read from one consistent store.
         using var _ = store.UsingLockContext();
 
-        var deviceInfo = store.GetFirstObject<BlockDeviceSettingsInfo>(blockDeviceInfo);
+        var deviceSettings = store.GetFirstObject<BlockDeviceSettingsInfo>(blockDeviceInfo);
         // The null-forgiving operators only silence the compiler; the null check below still
         // covers a missing object.
         var settingsInfo = store.GetFirstObject<SettingsInfo>()!;
@@ -197,7 +197,7 @@ public static class BlockDeviceInfoExtensions
 
         // A missing per-disk settings, global settings or scan record counts as not hot, not as an
         // error.
-        if (deviceInfo == null || settingsInfo == null || deviceScanInfo == null)
+        if (deviceSettings == null || settingsInfo == null || deviceScanInfo == null)
         {
             return new IsHotResult(); // Not hot if we don't have the data to check.
         }
@@ -209,7 +209,7 @@ public static class BlockDeviceInfoExtensions
         if (smartHealthInfo != null)
         {
             // SMART is tried first; its result is kept only when it found a temperature source.
-            var result = smartHealthInfo.IsHot(blockDeviceInfo, smartMeaningsInfo, deviceInfo, deviceScanInfo, settingsInfo, diskTemperatureOffsetC);
+            var result = smartHealthInfo.IsHot(blockDeviceInfo, smartMeaningsInfo, deviceSettings, deviceScanInfo, settingsInfo, diskTemperatureOffsetC);
 
             if (result.TemperatureSource != IsHotResult.TemperatureSources.NotAvailable)
             {
@@ -220,7 +220,7 @@ public static class BlockDeviceInfoExtensions
         if (nvmeHealthInfo != null)
         {
             // NVMe health is the fallback when SMART is missing or gave no temperature.
-            var result = nvmeHealthInfo.IsHot(blockDeviceInfo, deviceInfo, deviceScanInfo, settingsInfo, diskTemperatureOffsetC);
+            var result = nvmeHealthInfo.IsHot(blockDeviceInfo, deviceSettings, deviceScanInfo, settingsInfo, diskTemperatureOffsetC);
 
             if (result.TemperatureSource != IsHotResult.TemperatureSources.NotAvailable)
             {
@@ -357,11 +357,11 @@ public static class BlockDeviceInfoExtensions
     {
         // SMART data takes priority; when it exists, NVMe health is never consulted, even if SMART
         // yields no time.
-        var shi = store.GetFirstObject<SmartHealthInfo>(deviceInfo);
+        var smartHealthInfo = store.GetFirstObject<SmartHealthInfo>(deviceInfo);
 
-        if (shi != null)
+        if (smartHealthInfo != null)
         {
-            var meanings = store.GetFirstObject<SmartMeaningsInfo>(shi);
+            var meanings = store.GetFirstObject<SmartMeaningsInfo>(smartHealthInfo);
 
             var deviceSettings = store.GetFirstObject<BlockDeviceSettingsInfo>(deviceInfo);
 
@@ -372,15 +372,15 @@ public static class BlockDeviceInfoExtensions
                 return null;
             }
 
-            return shi.GetPowerOnTime(meanings, deviceSettings);
+            return smartHealthInfo.GetPowerOnTime(meanings, deviceSettings);
         }
 
-        var nhi = store.GetFirstObject<NvmeHealthInfo>(deviceInfo);
+        var nvmeHealthInfo = store.GetFirstObject<NvmeHealthInfo>(deviceInfo);
 
-        if (nhi != null)
+        if (nvmeHealthInfo != null)
         {
             // Null when the NVMe record has no parsed health log.
-            return nhi.HealthInfo?.PowerOnTime;
+            return nvmeHealthInfo.HealthInfo?.PowerOnTime;
         }
 
         return null;

@@ -94,19 +94,19 @@ namespace TeldeTo.Cloud.Comm.Info.DiskScanner.Ranges
 		/// The context argument is only a marker: it selects the no-compact, no-notify path and is
 		/// otherwise unused.
 		/// </summary>
-		public void Union(DiskRangesChangeContext change, BlockDeviceRanges o2)
+		public void Union(DiskRangesChangeContext change, BlockDeviceRanges other)
 		{
-			Union(o2, compactRanges: false, noRaiseChanges: true);
+			Union(other, compactRanges: false, noRaiseChanges: true);
 		}
-		public void Union(BlockDeviceRanges o2)
+		public void Union(BlockDeviceRanges other)
 		{
-			Union(o2, compactRanges: true, noRaiseChanges: false);
+			Union(other, compactRanges: true, noRaiseChanges: false);
 		}
-		void Union(BlockDeviceRanges o2, bool compactRanges, bool noRaiseChanges)
+		void Union(BlockDeviceRanges other, bool compactRanges, bool noRaiseChanges)
 		{
 			// The other set is snapshotted under its own lock before ours is taken, so the two
 			// locks are never held together.
-			BlockDeviceRange[] values = o2.Values;
+			BlockDeviceRange[] values = other.Values;
 			lock (_lock)
 			{
 				foreach (BlockDeviceRange range in values)
@@ -117,27 +117,27 @@ namespace TeldeTo.Cloud.Comm.Info.DiskScanner.Ranges
 				SendOnChanged(false);
 		}
 
-		public void Union(BlockDeviceRange o2)
+		public void Union(BlockDeviceRange other)
 		{
-			Union(o2, compactRanges: true, noRaiseChanges: false);
+			Union(other, compactRanges: true, noRaiseChanges: false);
 		}
-		public void Union(DiskRangesChangeContext change, BlockDeviceRange o2)
+		public void Union(DiskRangesChangeContext change, BlockDeviceRange other)
 		{
-			Union(o2, compactRanges: false, noRaiseChanges: true);
+			Union(other, compactRanges: false, noRaiseChanges: true);
 		}
-		void Union(BlockDeviceRange o2, bool compactRanges, bool noRaiseChanges)
+		void Union(BlockDeviceRange other, bool compactRanges, bool noRaiseChanges)
 		{
 			lock (_lock)
 			{
 				// Zero or negative lengths are ignored and raise no change.
-				if (o2.Length <= 0)
+				if (other.Length <= 0)
 					return;
 
 				// We must first remove any overlapping ranges so they don't conflict with the new union.
-				Difference(o2, noRaiseChanges: true);
-				// After Difference no stored range overlaps o2, so the incoming range replaces
+				Difference(other, noRaiseChanges: true);
+				// After Difference no stored range overlaps other, so the incoming range replaces
 				// whatever condition the overlapped part had.
-				Add(o2);
+				Add(other);
 
 				if (compactRanges)
 					Compact(noRaiseChanges: true);
@@ -147,17 +147,17 @@ namespace TeldeTo.Cloud.Comm.Info.DiskScanner.Ranges
 				SendOnChanged(false);
 		}
 
-		public void Difference(DiskRangesChangeContext change, BlockDeviceRanges o2)
+		public void Difference(DiskRangesChangeContext change, BlockDeviceRanges other)
 		{
-			Difference(o2, noRaiseChanges: true);
+			Difference(other, noRaiseChanges: true);
 		}
-		public void Difference(BlockDeviceRanges o2)
+		public void Difference(BlockDeviceRanges other)
 		{
-			Difference(o2, noRaiseChanges: false);
+			Difference(other, noRaiseChanges: false);
 		}
-		void Difference(BlockDeviceRanges o2, bool noRaiseChanges)
+		void Difference(BlockDeviceRanges other, bool noRaiseChanges)
 		{
-			BlockDeviceRange[] values = o2.Values;
+			BlockDeviceRange[] values = other.Values;
 			lock (_lock)
 			{
 				foreach (BlockDeviceRange range in values)
@@ -170,23 +170,23 @@ namespace TeldeTo.Cloud.Comm.Info.DiskScanner.Ranges
 				SendOnChanged(false);
 		}
 
-		public void Difference(DiskRangesChangeContext change, BlockDeviceRange o2)
+		public void Difference(DiskRangesChangeContext change, BlockDeviceRange other)
 		{
-			Difference(o2, noRaiseChanges: true);
+			Difference(other, noRaiseChanges: true);
 		}
-		public void Difference(BlockDeviceRange o2)
+		public void Difference(BlockDeviceRange other)
 		{
-			Difference(o2, noRaiseChanges: false);
+			Difference(other, noRaiseChanges: false);
 		}
 		/// <summary>
-		/// Each overlapping range is replaced by what remains after subtracting o2, e.g. stored
+		/// Each overlapping range is replaced by what remains after subtracting other, e.g. stored
 		/// 0..99 minus 40..59 leaves 0..39 and 60..99.
 		/// </summary>
-		void Difference(BlockDeviceRange o2, bool noRaiseChanges)
+		void Difference(BlockDeviceRange other, bool noRaiseChanges)
 		{
 			lock (_lock)
 			{
-				if (o2.Length <= 0)
+				if (other.Length <= 0)
 					return;
 
 				Queue<long> toRemove = new Queue<long>();
@@ -194,11 +194,11 @@ namespace TeldeTo.Cloud.Comm.Info.DiskScanner.Ranges
 
 				foreach (BlockDeviceRange p in _ranges.Values)
 				{
-					if (!p.Overlaps(o2))
+					if (!p.Overlaps(other))
 						continue;
 
 					toRemove.Enqueue(p.Offset);
-					diffs.AddRange(p - o2);
+					diffs.AddRange(p - other);
 				}
 
 				// Removal and re-adding happen after enumeration because the dictionary cannot be

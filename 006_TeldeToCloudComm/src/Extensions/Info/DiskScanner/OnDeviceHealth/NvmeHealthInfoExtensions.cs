@@ -26,27 +26,27 @@ public static class NvmeHealthInfoExtensions
         if (info.HealthInfo == null || info.HealthInfo.CompositeTemperature == 0)
             return new BlockDeviceInfoExtensions.IsHotResult();
 
-        var dc = new TemperatureInfo(info.HealthInfo.CompositeTemperature, TemperatureInfo.TemperatureTypes.Kelvin).ValueCelsius;
+        var compositeTemperatureC = new TemperatureInfo(info.HealthInfo.CompositeTemperature, TemperatureInfo.TemperatureTypes.Kelvin).ValueCelsius;
         // An offset of zero is treated as "not given", so an explicit 0 while scanning or waiting
-        // still becomes -3. Every result passes dc - temperatureOffsetC, so the reading reported
+        // still becomes -3. Every result passes compositeTemperatureC - temperatureOffsetC, so the reading reported
         // back is the unadjusted one. Only the comparisons use the shifted value.
         if (temperatureOffsetC == 0 && scanInfo.IsScanningOrWaiting)
         {
             temperatureOffsetC = -3.0;
         }
-        dc += temperatureOffsetC;
+        compositeTemperatureC += temperatureOffsetC;
 
         // A per-disk override takes precedence over both the drive's own limits and the general
         // SSD limit. Both limits are checked with strict greater-than, so a reading equal to the
         // limit is not hot.
         if (deviceSettings.TemperatureOverrideC != null)
         {
-            if (dc > deviceSettings.TemperatureOverrideC.Value)
+            if (compositeTemperatureC > deviceSettings.TemperatureOverrideC.Value)
             {
-                return new BlockDeviceInfoExtensions.IsHotResult(true, dc - temperatureOffsetC, deviceSettings.TemperatureOverrideC.Value,
+                return new BlockDeviceInfoExtensions.IsHotResult(true, compositeTemperatureC - temperatureOffsetC, deviceSettings.TemperatureOverrideC.Value,
                     BlockDeviceInfoExtensions.IsHotResult.TemperatureSources.DiskSettings);
             }
-            return new BlockDeviceInfoExtensions.IsHotResult(false, dc - temperatureOffsetC, deviceSettings.TemperatureOverrideC.Value,
+            return new BlockDeviceInfoExtensions.IsHotResult(false, compositeTemperatureC - temperatureOffsetC, deviceSettings.TemperatureOverrideC.Value,
                 BlockDeviceInfoExtensions.IsHotResult.TemperatureSources.DiskSettings);
         }
 
@@ -56,9 +56,9 @@ public static class NvmeHealthInfoExtensions
         {
             var temperatureOffset = settings.AutoMaximumOperatingTemperatureThresholdCSsd;
 
-            var hifw = device.GetNvmeControllerIdentify();
-            var warningThresAbsoluteTempK = hifw?.WarningCompositeTemperatureThreshold;
-            var criticalThresAbsoluteTempK = hifw?.CriticalCompositeTemperatureThreshold;
+            var controllerIdentify = device.GetNvmeControllerIdentify();
+            var warningThresAbsoluteTempK = controllerIdentify?.WarningCompositeTemperatureThreshold;
+            var criticalThresAbsoluteTempK = controllerIdentify?.CriticalCompositeTemperatureThreshold;
 
             if (warningThresAbsoluteTempK > 0 && criticalThresAbsoluteTempK > 0)
             {
@@ -77,17 +77,17 @@ public static class NvmeHealthInfoExtensions
                     }
                 }
 
-                if (dc > criticalThresTempC)
+                if (compositeTemperatureC > criticalThresTempC)
                 {
-                    return new BlockDeviceInfoExtensions.IsHotResult(true, dc - temperatureOffsetC, criticalThresTempC, warningThresTempC,
+                    return new BlockDeviceInfoExtensions.IsHotResult(true, compositeTemperatureC - temperatureOffsetC, criticalThresTempC, warningThresTempC,
                         BlockDeviceInfoExtensions.IsHotResult.TemperatureSources.NvmeHealthLog);
                 }
-                if (dc > warningThresTempC)
+                if (compositeTemperatureC > warningThresTempC)
                 {
-                    return new BlockDeviceInfoExtensions.IsHotResult(true, dc - temperatureOffsetC, criticalThresTempC, warningThresTempC,
+                    return new BlockDeviceInfoExtensions.IsHotResult(true, compositeTemperatureC - temperatureOffsetC, criticalThresTempC, warningThresTempC,
                         BlockDeviceInfoExtensions.IsHotResult.TemperatureSources.NvmeHealthLog);
                 }
-                return new BlockDeviceInfoExtensions.IsHotResult(false, dc - temperatureOffsetC, criticalThresTempC, warningThresTempC,
+                return new BlockDeviceInfoExtensions.IsHotResult(false, compositeTemperatureC - temperatureOffsetC, criticalThresTempC, warningThresTempC,
                     BlockDeviceInfoExtensions.IsHotResult.TemperatureSources.NvmeHealthLog);
             }
             else if (criticalThresAbsoluteTempK > 0)
@@ -103,17 +103,17 @@ public static class NvmeHealthInfoExtensions
                     warningThresTempC = criticalThresTempC - temperatureOffset.Value;
                 }
 
-                if (dc > criticalThresTempC)
+                if (compositeTemperatureC > criticalThresTempC)
                 {
-                    return new BlockDeviceInfoExtensions.IsHotResult(true, dc - temperatureOffsetC, criticalThresTempC, warningThresTempC,
+                    return new BlockDeviceInfoExtensions.IsHotResult(true, compositeTemperatureC - temperatureOffsetC, criticalThresTempC, warningThresTempC,
                         BlockDeviceInfoExtensions.IsHotResult.TemperatureSources.NvmeHealthLog);
                 }
-                if (warningThresTempC != null && dc > warningThresTempC)
+                if (warningThresTempC != null && compositeTemperatureC > warningThresTempC)
                 {
-                    return new BlockDeviceInfoExtensions.IsHotResult(true, dc - temperatureOffsetC, criticalThresTempC, warningThresTempC,
+                    return new BlockDeviceInfoExtensions.IsHotResult(true, compositeTemperatureC - temperatureOffsetC, criticalThresTempC, warningThresTempC,
                         BlockDeviceInfoExtensions.IsHotResult.TemperatureSources.NvmeHealthLog);
                 }
-                return new BlockDeviceInfoExtensions.IsHotResult(false, dc - temperatureOffsetC, criticalThresTempC, warningThresTempC,
+                return new BlockDeviceInfoExtensions.IsHotResult(false, compositeTemperatureC - temperatureOffsetC, criticalThresTempC, warningThresTempC,
                     BlockDeviceInfoExtensions.IsHotResult.TemperatureSources.NvmeHealthLog);
             }
             else if (warningThresAbsoluteTempK > 0)
@@ -129,32 +129,32 @@ public static class NvmeHealthInfoExtensions
                     criticalThresTempC = warningThresTempC - temperatureOffset.Value;
                 }
 
-                if (dc > warningThresTempC)
+                if (compositeTemperatureC > warningThresTempC)
                 {
                     // The argument order differs from the other branches: the reported warning
                     // limit fills the first threshold argument and the derived value fills the
                     // second.
-                    return new BlockDeviceInfoExtensions.IsHotResult(true, dc - temperatureOffsetC, warningThresTempC, criticalThresTempC,
+                    return new BlockDeviceInfoExtensions.IsHotResult(true, compositeTemperatureC - temperatureOffsetC, warningThresTempC, criticalThresTempC,
                         BlockDeviceInfoExtensions.IsHotResult.TemperatureSources.NvmeHealthLog);
                 }
-                if (criticalThresTempC != null && dc > criticalThresTempC)
+                if (criticalThresTempC != null && compositeTemperatureC > criticalThresTempC)
                 {
-                    return new BlockDeviceInfoExtensions.IsHotResult(true, dc - temperatureOffsetC, warningThresTempC, criticalThresTempC,
+                    return new BlockDeviceInfoExtensions.IsHotResult(true, compositeTemperatureC - temperatureOffsetC, warningThresTempC, criticalThresTempC,
                         BlockDeviceInfoExtensions.IsHotResult.TemperatureSources.NvmeHealthLog);
                 }
-                return new BlockDeviceInfoExtensions.IsHotResult(false, dc - temperatureOffsetC, warningThresTempC, criticalThresTempC,
+                return new BlockDeviceInfoExtensions.IsHotResult(false, compositeTemperatureC - temperatureOffsetC, warningThresTempC, criticalThresTempC,
                     BlockDeviceInfoExtensions.IsHotResult.TemperatureSources.NvmeHealthLog);
             }
         }
 
         // This is reached when there is no override, when automatic limits are off, or when the
         // drive reports no usable limits.
-        if (dc > settings.MaximumTemperatureCSsd)
+        if (compositeTemperatureC > settings.MaximumTemperatureCSsd)
         {
-            return new BlockDeviceInfoExtensions.IsHotResult(true, dc - temperatureOffsetC, settings.MaximumTemperatureCSsd,
+            return new BlockDeviceInfoExtensions.IsHotResult(true, compositeTemperatureC - temperatureOffsetC, settings.MaximumTemperatureCSsd,
                 BlockDeviceInfoExtensions.IsHotResult.TemperatureSources.ScannerSettings);
         }
-        return new BlockDeviceInfoExtensions.IsHotResult(false, dc - temperatureOffsetC, settings.MaximumTemperatureCSsd,
+        return new BlockDeviceInfoExtensions.IsHotResult(false, compositeTemperatureC - temperatureOffsetC, settings.MaximumTemperatureCSsd,
             BlockDeviceInfoExtensions.IsHotResult.TemperatureSources.ScannerSettings);
     }
 
