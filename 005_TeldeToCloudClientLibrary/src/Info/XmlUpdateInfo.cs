@@ -24,11 +24,11 @@ namespace TeldeTo.Cloud.ClientLibrary.Info
 
       var version = doc.Root.Element("Version")?.Value;
       // A missing element gives null, which TryParse rejects, so this throws as well.
-      if (!Version.TryParse(version, out Version versioNumber))
+      if (!Version.TryParse(version, out Version versionNumber))
       {
         throw new Exception("Unable to get update information (cannot parse Version).");
       }
-      updateInfo.Version = versioNumber;
+      updateInfo.Version = versionNumber;
 
       // Version, SignatureRsa2 and DownloadUrl are required; Changes and UpdaterUpdateInfoUrl may
       // be null.

@@ -160,7 +160,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service
 
                     var security = new Security();
                     var deviceName = Environment.MachineName;
-                    var linkComputreInfo = new LinkComputerInfo
+                    var linkComputerInfo = new LinkComputerInfo
                     {
                         InstallationId = _installationIdInfo.Item.InstallationId,
                         AppName = Main.ApplicationAssembly.GetName().Name,
@@ -173,7 +173,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service
 
                         Computer = ComputerInfo.Create()
                     };
-                    var linkComputerReturnInfo = security.LinkComputer(linkComputreInfo);
+                    var linkComputerReturnInfo = security.LinkComputer(linkComputerInfo);
 
                     _connectInfo.Item.Connected = new(deviceName, linkComputerReturnInfo.UserName, linkComputerReturnInfo.UserId);
 

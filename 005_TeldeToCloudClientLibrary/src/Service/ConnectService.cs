@@ -146,7 +146,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service
 
                 var security = new Security();
                 var deviceName = Environment.MachineName;
-                var linkComputreInfo = new LinkComputerInfo
+                var linkComputerInfo = new LinkComputerInfo
                 {
                     InstallationId = _installationIdInfo.Item.InstallationId,
                     AppName = Main.ApplicationAssembly.GetName().Name,
@@ -155,7 +155,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service
 
                     Computer = ComputerInfo.Create()
                 };
-                var linkComputerReturnInfo = security.LinkComputer(linkComputreInfo);
+                var linkComputerReturnInfo = security.LinkComputer(linkComputerInfo);
 
                 _connectInfo.Item.Connected = new(deviceName, linkComputerReturnInfo.UserName, linkComputerReturnInfo.UserId);
 
@@ -321,7 +321,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service
 
             _trace.Verbose("Sending Hello API...");
 
-            var helloReturanInfo = app.Hello(new Api.Info.App.HelloInfo
+            var helloReturnInfo = app.Hello(new Api.Info.App.HelloInfo
             {
                 InstallationId = installationIdInfo.InstallationId,
                 AppName = Main.ApplicationAssembly.GetName().Name,
@@ -333,12 +333,12 @@ namespace TeldeTo.Cloud.ClientLibrary.Service
             var connectInfo = Main.Store.GetFirstObject<ConnectInfo>();
 
             // The store objects may be absent, in which case these updates are skipped.
-            connectInfo?.Connected = new(deviceName, helloReturanInfo.UserName, helloReturanInfo.UserId);
+            connectInfo?.Connected = new(deviceName, helloReturnInfo.UserName, helloReturnInfo.UserId);
 
-            Api.Naming.Features = helloReturanInfo.Features;
+            Api.Naming.Features = helloReturnInfo.Features;
 
             var serviceStatusInfoSync = Main.Store.GetObjects<ServiceStatusInfo>().FirstOrDefault(s => s.Service == ServiceStatusInfo.Services.Connect);
-            serviceStatusInfoSync?.SetRunningStatus(helloReturanInfo.UserName!, $"User name: {helloReturanInfo.UserName}", true);
+            serviceStatusInfoSync?.SetRunningStatus(helloReturnInfo.UserName!, $"User name: {helloReturnInfo.UserName}", true);
         }
 
         #endregion

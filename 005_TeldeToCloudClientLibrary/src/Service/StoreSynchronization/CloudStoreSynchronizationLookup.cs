@@ -83,8 +83,8 @@ internal class CloudStoreSynchronizationLookup : BelviRo.Disposable.IDisposableS
             // arrived.
             while (_toSetAfterInitialize.Count > 0)
             {
-                var i = _toSetAfterInitialize.Dequeue();
-                Set(i.Item1, i.Item2);
+                var pending = _toSetAfterInitialize.Dequeue();
+                Set(pending.Item1, pending.Item2);
             }
         }
     }

@@ -73,7 +73,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization
 
                     if (cspTypes.Any())
                     {
-                        var bgai = new TeldeTo.Cloud.ClientLibrary.Service.Api.Info.Store.BatchInfo<TeldeTo.Cloud.ClientLibrary.Service.Api.Info.Store.GetAllInfo>()
+                        var getAllBatchInfo = new TeldeTo.Cloud.ClientLibrary.Service.Api.Info.Store.BatchInfo<TeldeTo.Cloud.ClientLibrary.Service.Api.Info.Store.GetAllInfo>()
                         {
                             Batch = cspTypes
                                 .Select(f => new TeldeTo.Cloud.ClientLibrary.Service.Api.Info.Store.GetAllInfo()
@@ -85,7 +85,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization
                         };
                         // The batch results are read by position below, so they must come back in
                         // the same order as cspTypes.
-                        var bgao = storeApi.GetAllBatch(bgai);
+                        var getAllBatchResult = storeApi.GetAllBatch(getAllBatchInfo);
 
                         for (int i = 0; i < cspTypes.Length; i++)
                         {
@@ -93,7 +93,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization
 
                             // Type.GetType returns null for a name it cannot resolve, and
                             // SynchronizeChildren then reads childType.Name.
-                            SynchronizeChildren(cspType.parent, Type.GetType(cspType.cspt), noSyncIfAnyLocals, deferOneWayToCloud, bgao.BatchResults.ElementAt(i), periodicAction);
+                            SynchronizeChildren(cspType.parent, Type.GetType(cspType.cspt), noSyncIfAnyLocals, deferOneWayToCloud, getAllBatchResult.BatchResults.ElementAt(i), periodicAction);
                         }
                     }
         }
@@ -106,7 +106,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization
 
             // Get the local children of the cloud storable parent.
             //
-            var localChildrenWithMetadataq = Main.Store
+            var localChildrenWithMetadata = Main.Store
                 .GetObjects(cloudStorableParent, childType)
                 .OfType<ICloudStorable>()
                 .Where(cs => !IsIgnoredLocalStorable(cs))
@@ -123,7 +123,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization
 
             // noSyncIfAnyLocals
             //
-            if (noSyncIfAnyLocals && localChildrenWithMetadataq.Any())
+            if (noSyncIfAnyLocals && localChildrenWithMetadata.Any())
             {
                 _trace.Information("Locals found, not synchronizing children.");
                 return;
@@ -131,11 +131,11 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization
 
             // Log all locals.
             //
-            if (localChildrenWithMetadataq.Any())
+            if (localChildrenWithMetadata.Any())
             {
                 _trace.Verbose("Local:");
 
-                foreach (var storable in localChildrenWithMetadataq)
+                foreach (var storable in localChildrenWithMetadata)
                     _trace.Verbose("  Key: {key}", storable.CloudPersistentKey);
             }
 
@@ -165,7 +165,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization
             // This weird condition is basically "DoesEitherSideHaveAnything".
             // Avoids going through all of the code unnecessarily.
             //
-            if (!localChildrenWithMetadataq.Any() && getAllReturn.CloudStorables?.Any() != true)
+            if (!localChildrenWithMetadata.Any() && getAllReturn.CloudStorables?.Any() != true)
             {
                 _trace.Information("No cloud / locals found, nothing to synchronize.");
                 return;
@@ -177,7 +177,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization
             {
                 Key = childType.GetPartialAssemblyQualifiedName() + "~" + cloudStorableParent.GetCloudPersistentKey(),
 
-                Local = localChildrenWithMetadataq,
+                Local = localChildrenWithMetadata,
                 Cloud = getAllReturn.CloudStorables
             };
 

@@ -391,9 +391,9 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization
             // with any key.
             var deleteResult = cloudStore.DeleteAllBatch(new Info.Store.BatchInfo<Info.Store.DeleteAllInfo>
             {
-                Batch = Settings.EnumerateTemporaryTypes().Select(tt => new Info.Store.DeleteAllInfo
+                Batch = Settings.EnumerateTemporaryTypes().Select(temporaryType => new Info.Store.DeleteAllInfo
                 {
-                    Type = tt.GetPartialAssemblyQualifiedName(),
+                    Type = temporaryType.GetPartialAssemblyQualifiedName(),
                     ParentKeyAny = true,
                     KeyAny = true
                 })
@@ -416,16 +416,16 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization
             using var _ = this.UsingNoChangeTracking();
 
             // Get the type, if we can't then we should skip this.
-            var ty = storableGroup.CreateType();
+            var storableType = storableGroup.CreateType();
             // A group whose type cannot be created is skipped without changes on either side.
-            if (ty == null)
+            if (storableType == null)
             {
                 // Type is gone, skip it.
                 return;
             }
 
             // Get the synchronization type of the store.
-            var rule = Settings.GetRule(ty);
+            var rule = Settings.GetRule(storableType);
 
             // If cloud type has any local items, save it as this is a good opportunity to
             // upload the correct local data. This is done first to ensure any local changes
@@ -557,11 +557,11 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization
             {
                 // Already exists on local and cloud.
                 _trace.Verbose("Exists on local and cloud");
-                var t = g.Cloud.First();
-                var m = g.Local.First();
+                var cloud = g.Cloud.First();
+                var local = g.Local.First();
 
                 // Run integrated synchronization.
-                this.SynchronizeCloudVsLocal(cloudStore, rule, m, t);
+                this.SynchronizeCloudVsLocal(cloudStore, rule, local, cloud);
             }
             else if (g.Cloud.Any())
             {
@@ -572,8 +572,8 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization
                     // types. Otherwise it is left alone.
                     _trace.Verbose("Exists on cloud only");
                     _trace.Verbose("Synchronizing cloud -> local");
-                    var t = g.Cloud.First();
-                    SynchronizeSingleCloudToLocal(cloudStore, t, null);
+                    var cloud = g.Cloud.First();
+                    SynchronizeSingleCloudToLocal(cloudStore, cloud, null);
                 }
             }
             else if (g.Local.Any())
@@ -581,9 +581,9 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization
                 // Exists locally.
                 _trace.Verbose("Exists on local only");
                 _trace.Verbose("Synchronizing local -> cloud");
-                var m = g.Local.First();
+                var local = g.Local.First();
                 // A local-only instance is uploaded whatever the synchronization direction is.
-                this.SynchronizeSingleLocalToCloud(cloudStore, null, m);
+                this.SynchronizeSingleLocalToCloud(cloudStore, null, local);
             }
         }
     }

@@ -117,11 +117,11 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.Api.Base
 
     public event EventHandler<System.Security.SecurityException> SecurityExceptionRaised;
 
-    protected void RaiseSecurityException(object sender, SecurityException sex)
+    protected void RaiseSecurityException(object sender, SecurityException securityException)
     {
       if (this.SecurityExceptionRaised != null)
       {
-        this.SecurityExceptionRaised(sender, sex);
+        this.SecurityExceptionRaised(sender, securityException);
       }
     }
 
@@ -680,7 +680,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.Api.Base
       var accessToken = token.AccessToken;
       var overriddenUrl = this.OverrideUrlAccessTokenInsertion(ref fullUrl, token.AccessToken);
 
-      Func<HttpRequestMessage, TResponse> func2 = (request) =>
+      Func<HttpRequestMessage, TResponse> authorizedFunc = (request) =>
       {
         // HTTP GET cannot override request. Hence it should overrides the Url.
 
@@ -695,7 +695,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.Api.Base
 
       try
       {
-        return base.RequestBlock<TResponse>(method, fullUrl, func2, notFoundBehavior);
+        return base.RequestBlock<TResponse>(method, fullUrl, authorizedFunc, notFoundBehavior);
       }
       catch (SecurityException)
       {
@@ -712,7 +712,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.Api.Base
         }
 
         // The retry always throws on not found, whatever behaviour the caller asked for.
-        return base.RequestBlock<TResponse>(method, fullUrl, func2, notFoundBehavior: NotFoundBehavior.ThrowException);
+        return base.RequestBlock<TResponse>(method, fullUrl, authorizedFunc, notFoundBehavior: NotFoundBehavior.ThrowException);
       }
     }
 
@@ -723,7 +723,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.Api.Base
       var accessToken = token.AccessToken;
       var overriddenUrl = this.OverrideUrlAccessTokenInsertion(ref fullUrl, token.AccessToken);
 
-      Func<HttpRequestMessage, Task<TResponse>> func2 = async (request) =>
+      Func<HttpRequestMessage, Task<TResponse>> authorizedFunc = async (request) =>
       {
         // HTTP GET cannot override request. Hence it should overrides the Url.
 
@@ -740,7 +740,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.Api.Base
       // task.
       try
       {
-        return await base.RequestBlockAsync<TResponse>(method, fullUrl, func2, notFoundBehavior);
+        return await base.RequestBlockAsync<TResponse>(method, fullUrl, authorizedFunc, notFoundBehavior);
       }
       catch (SecurityException)
       {
@@ -755,7 +755,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.Api.Base
           }
         }
 
-        return await base.RequestBlockAsync<TResponse>(method, fullUrl, func2, notFoundBehavior: NotFoundBehavior.ThrowException);
+        return await base.RequestBlockAsync<TResponse>(method, fullUrl, authorizedFunc, notFoundBehavior: NotFoundBehavior.ThrowException);
       }
     }
 
