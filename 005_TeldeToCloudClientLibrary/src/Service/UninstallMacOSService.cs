@@ -116,7 +116,7 @@ class UninstallMacOSService : IDisposableSafe
         var processResult = await updaterLauncherPath.ExecuteProcessAsync(["--from-service", "uninstall"]);
         // Exit code 3 is the only value taken as success; the uninstalled event is raised either
         // way.
-        if (processResult.ExitCode != 3)
+        if (processResult.ExitCode != (int)UpdateService.UpdaterExitCodes.Uninstalled)
         {
             _logger.Warning("Uninstallation failed with exit code {ExitCode}.", processResult.ExitCode);
         }

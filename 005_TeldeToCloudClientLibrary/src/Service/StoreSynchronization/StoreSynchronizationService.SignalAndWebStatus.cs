@@ -68,7 +68,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization
                 {
                     if (SignalConnected && _lastSeenOnWeb)
                         return true;
-                    if (StartedAt != null && StartedAt.ElapsedMilliseconds > 60 * 1000)
+                    if (StartedAt != null && StartedAt.ElapsedMilliseconds > SeenOnWebAfterStartMS)
                         return false;
 
                     return true;
@@ -479,7 +479,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization
             // Remove any locally stored GlobalStateInfo that has an outdated local version.
             foreach (var globalStateInfo in Main.Store.GetObjects<GlobalStateInfo>())
             {
-                if (globalStateInfo.LocalVersion != 3)
+                if (globalStateInfo.LocalVersion != GlobalStateInfo.CurrentLocalVersion)
                 {
                     Main.Store.Remove(globalStateInfo);
                     _cloudStoreSync.Clear(globalStateInfo, (ICloudStorableParent)null);
