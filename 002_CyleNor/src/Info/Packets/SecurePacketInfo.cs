@@ -282,7 +282,7 @@ namespace CyleNor.Info.Packets
             lock (keyInfo)
             {
                 protocolVersion = keyInfo.ProtocolVersion
-                    ?? 11;
+                    ?? WrapPacketInfo.LatestVersion;
             }
             switch (protocolVersion - 8)
             {
@@ -508,7 +508,7 @@ namespace CyleNor.Info.Packets
             var ms = new System.IO.MemoryStream();
 
             ms.Write(BitConverter.GetBytes((uint)10));
-            ms.WriteByte((byte)(int)WrapPackets.Secure);
+            ms.WriteByte((byte)WrapPackets.Secure);
 
             ms.WriteGuid(keyInfo.InstallationId);
 
@@ -777,7 +777,7 @@ namespace CyleNor.Info.Packets
 
                         Packet = new ArraySegment<byte>(
                             ms.GetBuffer(),
-                            (int)0,
+                            0,
                             (int)ms.Length);
                     }
                 });
@@ -861,7 +861,7 @@ namespace CyleNor.Info.Packets
 
                         Packet = new ArraySegment<byte>(
                             ms.GetBuffer(),
-                            (int)0,
+                            0,
                             (int)ms.Length);
                     }
                 });
