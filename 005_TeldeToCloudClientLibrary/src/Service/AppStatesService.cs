@@ -433,14 +433,14 @@ public class AppStatesService : IDisposableSafe
             // step. A previous value above zero that is later than this call's stamp means the
             // clock moved backwards (for example last=1000, now=900). All server state is then
             // wiped and listeners are told, and the caller gets false.
-            long timeStampUtcTicks = Interlocked.Exchange(ref _lastSetStateTimeStampTicks, timeStampUtc.Value.Ticks);
+            long previousTimeStampTicks = Interlocked.Exchange(ref _lastSetStateTimeStampTicks, timeStampUtc.Value.Ticks);
 
-            if (timeStampUtcTicks > 0)
+            if (previousTimeStampTicks > 0)
             {
-                if (timeStampUtcTicks > timeStampUtc.Value.Ticks)
+                if (previousTimeStampTicks > timeStampUtc.Value.Ticks)
                 {
                     _trace.Warning("Time shift detected. (LastSetStateTimeStampTicks={lastSetStateTimeStampTicks}, SetStateTimeStampTicks={timeStampUtcTicks})",
-                        timeStampUtcTicks, timeStampUtc.Value.Ticks);
+                        previousTimeStampTicks, timeStampUtc.Value.Ticks);
 
                     // ClearAllApi calls the server synchronously under _setStateLock. Every other
                     // SetState caller waits until it returns.

@@ -36,8 +36,8 @@ public class NotificationsService
 
             try
             {
-                var apiOptions = new Api.Notifications();
-                _enabledResult = apiOptions.GetEnabled();
+                var notificationsApi = new Api.Notifications();
+                _enabledResult = notificationsApi.GetEnabled();
                 _enabledResultLastUpdate = DateTime.UtcNow;
                 return _enabledResult;
             }

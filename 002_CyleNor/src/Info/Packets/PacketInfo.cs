@@ -101,13 +101,13 @@ public class PacketInfo
             return false;
         }
 
-        var bytePacketType =
+        var rawPacketType =
             BitConverter.ToInt32(
                 data.Array!,
                 data.Offset);
 
         var packetType =
-            (PacketTypes) bytePacketType;
+            (PacketTypes) rawPacketType;
 
         var index = 0;
 

@@ -196,7 +196,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization
         {
             int processedStoreChangesCount = 0;
 
-            var only3rdPartyHasWorkInProgress = false;
+            var didWork = false;
             var anyThrottledWaiting = false;
 
             try
@@ -225,7 +225,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization
 
                         while (storeChanges.Any())
                         {
-                            only3rdPartyHasWorkInProgress = true;
+                            didWork = true;
 
                             var addedChangedStoreChanges = new Queue<StoreChange>();
                             StoreChange removedStoreChange = null;
@@ -286,7 +286,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization
 
                         if (parentAdded is not null)
                         {
-                            only3rdPartyHasWorkInProgress = true;
+                            didWork = true;
                             ProcessParentAdded(parentAdded.Value);
                             processedStoreChangesCount++;
                         }
@@ -346,7 +346,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization
                 // Fast polling when work was done this pass, or when a throttled change is waiting
                 // and the client is seen on web; otherwise the slow timer. A null timer means
                 // tracking has stopped.
-                var changeTracking = only3rdPartyHasWorkInProgress || anyThrottledWaiting && SeenOnWeb
+                var changeTracking = didWork || anyThrottledWaiting && SeenOnWeb
                     ? _changeTracking
                     : _changeTrackingSlow;
 
@@ -608,14 +608,14 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization
             var sw = System.Diagnostics.Stopwatch.StartNew();
             // Runs even when every change was skipped as unchanged, in which case the batch is
             // empty.
-            var batchInfos = storeApi.SetBatch(queuedChanges.Select(item => item.Item3), queuedChanges.Select(item => item.Item4));
+            var batchResults = storeApi.SetBatch(queuedChanges.Select(item => item.Item3), queuedChanges.Select(item => item.Item4));
             sw.Stop();
 
             int index = 0;
             // SetBatch results are matched to queuedChanges by position, so the batch call must
             // return one result per queued item in the same order. Skipped unchanged items never
             // reach queuedChanges, which keeps the two sequences aligned.
-            foreach (var batchInfo in batchInfos)
+            foreach (var batchInfo in batchResults)
             {
                 var tuple = queuedChanges.ElementAt(index);
 

@@ -100,7 +100,7 @@ public partial class StoreSynchronizationService : IDisposableSafe
 
                         Main.Store.Exchange(storeChange.Item, betterStorable);
 
-                        var betterSetInfo = new CloudStoreSynchronizationInfo
+                        var betterSyncInfo = new CloudStoreSynchronizationInfo
                         {
                             Type = setReturn.Type, Key = setReturn.CloudStorable.Key,
                             ParentKey = setReturn.CloudStorable.ParentKey,
@@ -112,7 +112,7 @@ public partial class StoreSynchronizationService : IDisposableSafe
                             ChangeId = betterStorable.ChangeId
                         };
 
-                        _cloudStoreSync.Set(betterSetInfo, betterStorable, setReturn.CloudStorable.ParentKey);
+                        _cloudStoreSync.Set(betterSyncInfo, betterStorable, setReturn.CloudStorable.ParentKey);
                     }
                 }
 
@@ -146,7 +146,7 @@ public partial class StoreSynchronizationService : IDisposableSafe
             using (Main.Store.UsingLockContext())
             using (_ = UsingNoChangeTracking())
             {
-                var setInfo = new CloudStoreSynchronizationInfo
+                var syncInfo = new CloudStoreSynchronizationInfo
                 {
                     Type = setReturn.Type, Key = setReturn.CloudStorable.Key,
                     ParentKey = setReturn.CloudStorable.ParentKey,
@@ -157,7 +157,7 @@ public partial class StoreSynchronizationService : IDisposableSafe
                 };
 
                 if (Main.Store.IsInStore(storeChange.Item))
-                    _cloudStoreSync.Set(setInfo, storeChange.Item, storeChange.CloudParentPersistentKey);
+                    _cloudStoreSync.Set(syncInfo, storeChange.Item, storeChange.CloudParentPersistentKey);
 
                 //
                 // If we had a change queued for this item, then update its sync info
@@ -173,7 +173,7 @@ public partial class StoreSynchronizationService : IDisposableSafe
                             "Updated newer {typeName} ({objectId}) SyncInfo (CloudRevision={cloudRevision})",
                             storeChange.ItemType.Name, storeChange.StoreObjectId, setReturn.CloudStorable.CloudRevision);
 
-                        newerStoreChange.SyncInfo = setInfo;
+                        newerStoreChange.SyncInfo = syncInfo;
                     }
                 }
             }

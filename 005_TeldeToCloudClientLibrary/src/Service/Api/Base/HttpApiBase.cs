@@ -484,9 +484,9 @@ public abstract class HttpApiBase
                     // Retry-After is read only when the inner exception is HttpResponseException,
                     // which carries the response headers. Any other inner exception gives
                     // retryInSecond = 0.
-                    if (ex.InnerException is HttpResponseException httpProtocolException)
+                    if (ex.InnerException is HttpResponseException responseException)
                     {
-                        var headers = httpProtocolException.HttpResponseHeaders;
+                        var headers = responseException.HttpResponseHeaders;
                         if (headers.RetryAfter?.Delta != null)
                         {
                             // This response contains Retry-After
