@@ -432,7 +432,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization
                     _traceSignal.Information("Connected to Signal server ({ServerIpEndPoint}).", CyleNor.Client.Controller?.ServerIpEndPoint);
                     _signalConnected = true;
 
-                    // Update the CoveService status
+                    // Update the Signal service status
                     _serviceStatusInfoSignal.IsStarting = false;
                     _serviceStatusInfoSignal.IsRunning = true;
                     _serviceStatusInfoSignal.IsErrorRunning = false;
@@ -521,7 +521,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization
                     _traceSignal.Warning("Disconnected from real-time notification Signal server. Will perform periodic polling.");
                     _signalConnected = false;
 
-                    // Update the CoveService status
+                    // Update the Signal service status
                     _serviceStatusInfoSignal.IsStarting = false;
                     _serviceStatusInfoSignal.IsRunning = false;
                     _serviceStatusInfoSignal.IsErrorRunning = true;
@@ -590,7 +590,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization
             ForceSynchronize(cs);
         }
 
-        private void CloudStorablesObject_Changed(CloudStorableObjectChangeTypes changeType)
+        private void CloudStorableObjects_Changed(CloudStorableObjectChangeTypes changeType)
         {
             if (!IsStarted)
                 return;

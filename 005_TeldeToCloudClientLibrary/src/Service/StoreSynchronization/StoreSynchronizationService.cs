@@ -433,7 +433,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization
                 SignalServer_Connected = SignalServer_Connected,
                 SignalServer_Disconnected = SignalServer_Disconnected,
                 CloudStorableKeyedObject_Changed = CloudStorableKeyedObject_Changed,
-                CloudStorableObjects_Changed = CloudStorablesObject_Changed,
+                CloudStorableObjects_Changed = CloudStorableObjects_Changed,
                 App_Disconnected = App_Disconnected,
                 App_SeenOnWeb = App_SeenOnWeb,
                 App_NotSeenOnWeb = App_NotSeenOnWeb,
