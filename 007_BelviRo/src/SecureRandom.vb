@@ -92,7 +92,7 @@ Public Class SecureRandom
         _Rnd.GetBytes(b)
 
         ' The divisor is 2^64, which is UInt64.MaxValue plus one, as a Double.
-        Return CDbl(BitConverter.ToUInt64(b, 0)) / (CDbl(&HFFFFFFFFFFFFFFFFUL) + 1)
+        Return CDbl(BitConverter.ToUInt64(b, 0)) / (CDbl(ULong.MaxValue) + 1)
     End Function
 
     ''' <summary>

@@ -176,11 +176,11 @@ Public Class DelayedAction
   ''' <summary>
   ''' This is the worker thread logic for CallSoon and any continuation CallSoonWork logic.
   ''' </summary>
-  ''' <param name="WeakActionO">The action to run (as a WeakReference or Action object</param>
-  Private Sub CallSoonWork(WeakActionO As Object)
+  ''' <param name="ActionOrWeakReference">The action to run (as a WeakReference or Action object</param>
+  Private Sub CallSoonWork(ActionOrWeakReference As Object)
     ' Get the parameters
-    Dim WeakAction As WeakReference = TryCast(WeakActionO, WeakReference)
-    Dim TheAction As Action = TryCast(WeakActionO, Action)
+    Dim WeakAction As WeakReference = TryCast(ActionOrWeakReference, WeakReference)
+    Dim TheAction As Action = TryCast(ActionOrWeakReference, Action)
 
     ' Update the statistics to indicate that the work is no longer in the queue
     SyncLock StatisticsLock

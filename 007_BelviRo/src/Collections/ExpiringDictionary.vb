@@ -94,10 +94,10 @@ Public Class ExpiringDictionary(Of TKey, TValue)
           ' collection without it.
           _Data.Remove(Data.Key)
           _DataByTime.RemoveFirst()
-          Dim d1 As IDisposable = TryCast(Data.Key, IDisposable)
-          If d1 IsNot Nothing Then d1.Dispose()
-          d1 = TryCast(Data.Value, IDisposable)
-          If d1 IsNot Nothing Then d1.Dispose()
+          Dim Disposable As IDisposable = TryCast(Data.Key, IDisposable)
+          If Disposable IsNot Nothing Then Disposable.Dispose()
+          Disposable = TryCast(Data.Value, IDisposable)
+          If Disposable IsNot Nothing Then Disposable.Dispose()
           ' Age is in seconds. 450,000,000 ticks at 10,000,000 per second gives 45 seconds.
           RaiseEvent ItemExpired(Me, New ItemEventArgs With {.Key = Data.Key, .Value = Data.Value,
                                                              .Age = TimeSpan.FromSeconds((ThisTimestamp - Data.InsertedAt) / Stopwatch.Frequency)})

@@ -88,14 +88,14 @@ Public Class ExpiringHashSet(Of T)
         ' Timestamp order lets the scan stop at the first item that has not expired.
         If _SetByTime.First.Value.InsertedAt <= Threshhold Then
           Dim Data = _SetByTime.First.Value
-          Dim k = Data.Item
+          Dim ExpiredItem = Data.Item
           ' The item leaves both structures before Dispose and the event, so handlers see the set
           ' without it.
-          _Set.Remove(k)
+          _Set.Remove(ExpiredItem)
           _SetByTime.RemoveFirst()
-          Dim db As IDisposable = TryCast(k, IDisposable)
-          If db IsNot Nothing Then db.Dispose()
-          RaiseEvent ItemExpired(Me, New ItemEventArgs With {.Item = k,
+          Dim Disposable As IDisposable = TryCast(ExpiredItem, IDisposable)
+          If Disposable IsNot Nothing Then Disposable.Dispose()
+          RaiseEvent ItemExpired(Me, New ItemEventArgs With {.Item = ExpiredItem,
                                                              .Age = TimeSpan.FromSeconds((ThisTimestamp - Data.InsertedAt) / Stopwatch.Frequency)})
         Else
           Exit Do

@@ -227,12 +227,12 @@ Namespace Collections
             If Node.IsInserted = False Then Throw New ArgumentException("Node cannot be removed from skip list, it was already removed.")
 
             'Adjust pointers.
-            For Level02 As Integer = 0 To Node.Level
+            For LevelIndex As Integer = 0 To Node.Level
                 ' Each level the node occupies is unlinked: the successor points back to the
                 ' node's predecessor, and the predecessor points forward to the node's successor.
                 ' The predecessor is never Nothing, since the header stands before every node.
-                If Node.SubNodes(Level02).NextNode IsNot Nothing Then Node.SubNodes(Level02).NextNode.SubNodes(Level02).PreviousNode = Node.SubNodes(Level02).PreviousNode
-                Node.SubNodes(Level02).PreviousNode.SubNodes(Level02).NextNode = Node.SubNodes(Level02).NextNode
+                If Node.SubNodes(LevelIndex).NextNode IsNot Nothing Then Node.SubNodes(LevelIndex).NextNode.SubNodes(LevelIndex).PreviousNode = Node.SubNodes(LevelIndex).PreviousNode
+                Node.SubNodes(LevelIndex).PreviousNode.SubNodes(LevelIndex).NextNode = Node.SubNodes(LevelIndex).NextNode
             Next
 
             'Mark node as removed.
@@ -282,7 +282,7 @@ Namespace Collections
         ''' </summary>
         Public ReadOnly Property Count As Integer
             Get
-                Return CInt(Me.CountValue)
+                Return Me.CountValue
             End Get
         End Property
         Private CountValue As Integer
@@ -678,9 +678,9 @@ Namespace Collections
         Protected Overridable Sub Dispose(disposing As Boolean)
             If Not Me.disposedValue Then
                 If disposing Then
-                    Dim CTL As SkipList(Of TKey, TValue) = Me._SkipList
+                    Dim OwnerList As SkipList(Of TKey, TValue) = Me._SkipList
                     ' Unsubscribing lets the list drop its reference to this enumerator.
-                    RemoveHandler CTL.Collection_ChangedWeak, AddressOf Me.Collection_Changed
+                    RemoveHandler OwnerList.Collection_ChangedWeak, AddressOf Me.Collection_Changed
                 End If
             End If
             ' From here on Current, MoveNext and Reset throw ObjectDisposedException.
@@ -772,8 +772,8 @@ Namespace Collections
             ' Slots 0 to MaximumLevel exist from the start. Level -1 means none are in use yet, as
             ' in the header of an empty list.
             ReDim Me.SubNodes(MaximumLevel)
-            For Level01 As Integer = 0 To MaximumLevel
-                Me.SubNodes(Level01) = New SkipListSubNode(Of TKey, TValue)
+            For LevelIndex As Integer = 0 To MaximumLevel
+                Me.SubNodes(LevelIndex) = New SkipListSubNode(Of TKey, TValue)
             Next
         End Sub
 
@@ -788,8 +788,8 @@ Namespace Collections
             'Populate layers.
             Me.Level = -1
             ReDim Me.SubNodes(MaximumLevel)
-            For Level01 As Integer = 0 To MaximumLevel
-                Me.SubNodes(Level01) = New SkipListSubNode(Of TKey, TValue)
+            For LevelIndex As Integer = 0 To MaximumLevel
+                Me.SubNodes(LevelIndex) = New SkipListSubNode(Of TKey, TValue)
             Next
 
             'Set key and value.

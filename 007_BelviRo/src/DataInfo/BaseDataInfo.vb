@@ -55,16 +55,16 @@ Public MustInherit Class BaseDataInfo
                 ' Takes the SequenceEqual overload without a comparer, so elements use their
                 ' default equality. If no such overload is found, the property falls back to
                 ' identity comparison.
-                Dim SequenceEquaul = GetType(Enumerable).GetMember("SequenceEqual", BindingFlags.Static Or BindingFlags.Public).Cast(Of MethodInfo) _
+                Dim SequenceEqualMethod = GetType(Enumerable).GetMember("SequenceEqual", BindingFlags.Static Or BindingFlags.Public).Cast(Of MethodInfo) _
                             .Where(Function(M) M.GetParameters.Count = 2) _
                             .SingleOrDefault
 
-                If (Not SequenceEquaul Is Nothing) AndAlso (SequenceEquaul.GetGenericArguments.Count = 1) Then
-                    SequenceEquaul = SequenceEquaul.MakeGenericMethod({EnumerableType})
+                If (Not SequenceEqualMethod Is Nothing) AndAlso (SequenceEqualMethod.GetGenericArguments.Count = 1) Then
+                    SequenceEqualMethod = SequenceEqualMethod.MakeGenericMethod({EnumerableType})
 
                     Me.LastPropertyValues(PI.Name) = New LastPropertyValue With {.PropertyInfo = PI,
                                                                                  .IsIEnumerable = True,
-                                                                                 .EnumerableSequenceEqual = SequenceEquaul}
+                                                                                 .EnumerableSequenceEqual = SequenceEqualMethod}
                 Else
                     Me.LastPropertyValues(PI.Name) = New LastPropertyValue With {.PropertyInfo = PI, .IsValueType = PI.PropertyType.IsValueType}
                 End If
@@ -129,8 +129,7 @@ Public MustInherit Class BaseDataInfo
 
 #Region " Watch Types "
     Protected Sub RegisterWatchType(Of WatchT As {Class, IStorable})(ByVal ParamArray PropertyNames As String())
-        ' &HFF sets every flag, the same as PropertyChangeTypes.All.
-        Me.RegisterWatchType(Of WatchT)(CType(&HFF, PropertyChangeTypes), PropertyNames)
+        Me.RegisterWatchType(Of WatchT)(PropertyChangeTypes.All, PropertyNames)
     End Sub
 
     ''' <summary>

@@ -13,8 +13,8 @@ Namespace Info
         ''' before multiplying, since 2^40 does not fit UInteger.
         ''' </summary>
         Public Const TBBinary As ULong = CULng(GBBinary) * KBBinary
-        Public Const PBBinary As ULong = CULng(TBBinary) * KBBinary
-        Public Const EBBinary As ULong = CULng(PBBinary) * KBBinary
+        Public Const PBBinary As ULong = TBBinary * KBBinary
+        Public Const EBBinary As ULong = PBBinary * KBBinary
 
         Public Const KBDecimal As UInteger = 1000
         Public Const MBDecimal As UInteger = KBDecimal * KBDecimal
@@ -24,8 +24,8 @@ Namespace Info
         ''' it is widened to ULong first.
         ''' </summary>
         Public Const TBDecimal As ULong = CULng(GBDecimal) * KBDecimal
-        Public Const PBDecimal As ULong = CULng(TBDecimal) * KBDecimal
-        Public Const EBDecimal As ULong = CULng(PBDecimal) * KBDecimal
+        Public Const PBDecimal As ULong = TBDecimal * KBDecimal
+        Public Const EBDecimal As ULong = PBDecimal * KBDecimal
 
         Private _Size As ULong
         Private _IsNegative As Boolean

@@ -98,7 +98,7 @@ Namespace OmniStore
       If ChangeType.HasFlag(ChangeTypes.Reset) Then _Store_StoreReset = Store.Message_StoreReset.CreateListener(TheStore, AddressOf StoreValue_Reset, False)
     End Sub
 
-#Region " Storeservations "
+#Region " Store listeners "
 
     Private Sub ReportChanged(ChangeType As ChangeTypes, Optional Item As T = Nothing)
       ' The version wraps from ULong.MaxValue back to 0 instead of overflowing. It is bumped

@@ -397,15 +397,15 @@ Namespace OmniStore
         Public Function TestIsEquivalent(TheOtherStore As Store) As Boolean
 
             If MyTypeStore.Count <> TheOtherStore.MyTypeStore.Count Then Return False
-            For Each dicTI In Me.MyTypeStore
+            For Each Entry In Me.MyTypeStore
                 Dim theOtherCol As ICollection(Of Guid) = Nothing
-                If Not TheOtherStore.MyTypeStore.TryGetValue(dicTI.Key, theOtherCol) Then Return False
+                If Not TheOtherStore.MyTypeStore.TryGetValue(Entry.Key, theOtherCol) Then Return False
                 'Confirm each value approximately matches (not true equality)
-                If theOtherCol.Count <> dicTI.Value.Count Then Return False
-                For Each TheInt In dicTI.Value
+                If theOtherCol.Count <> Entry.Value.Count Then Return False
+                For Each TheId In Entry.Value
                     Dim EntryFound As Boolean = False
-                    For Each TheOtherInt In theOtherCol
-                        If TheInt.Equals(TheOtherInt) Then
+                    For Each TheOtherId In theOtherCol
+                        If TheId.Equals(TheOtherId) Then
                             EntryFound = True
                             Exit For
                         End If
@@ -415,32 +415,32 @@ Namespace OmniStore
             Next
 
             If MyStoreNodes.Count <> TheOtherStore.MyStoreNodes.Count Then Return False
-            For Each dicTI In Me.MyStoreNodes
+            For Each Entry In Me.MyStoreNodes
                 Dim theOtherVal As StoreNode = Nothing
-                If Not TheOtherStore.MyStoreNodes.TryGetValue(dicTI.Key, theOtherVal) Then Return False
+                If Not TheOtherStore.MyStoreNodes.TryGetValue(Entry.Key, theOtherVal) Then Return False
                 'Confirm each value approximately matches (not true equality)
-                If Not theOtherVal.Equals(dicTI.Value) Then Return False
+                If Not theOtherVal.Equals(Entry.Value) Then Return False
             Next
 
             If MyStoreNodesByItem.Count <> TheOtherStore.MyStoreNodesByItem.Count Then Return False
-            For Each dicTI In Me.MyStoreNodesByItem
+            For Each Entry In Me.MyStoreNodesByItem
                 Dim ItemKey As IStorable = Nothing
                 For Each TheOtherKey In TheOtherStore.MyStoreNodesByItem
-                    If TheOtherKey.Key.Equals(dicTI.Key) Then
-                        ItemKey = dicTI.Key
+                    If TheOtherKey.Key.Equals(Entry.Key) Then
+                        ItemKey = Entry.Key
                     End If
                 Next
                 If ItemKey Is Nothing Then Return False
-                If Not TheOtherStore.MyStoreNodesByItem(ItemKey).Equals(dicTI.Value) Then Return False
+                If Not TheOtherStore.MyStoreNodesByItem(ItemKey).Equals(Entry.Value) Then Return False
             Next
 
             If MyStoreNodesBySeekingPersistentKey.Count <> TheOtherStore.MyStoreNodesBySeekingPersistentKey.Count Then Return False
-            For Each dicTI In Me.MyStoreNodesBySeekingPersistentKey
+            For Each Entry In Me.MyStoreNodesBySeekingPersistentKey
                 Dim theOtherVal As IList(Of StoreNode) = Nothing
-                If Not TheOtherStore.MyStoreNodesBySeekingPersistentKey.TryGetValue(dicTI.Key, theOtherVal) Then Return False
+                If Not TheOtherStore.MyStoreNodesBySeekingPersistentKey.TryGetValue(Entry.Key, theOtherVal) Then Return False
                 'Confirm each value approximately matches (not true equality)
-                If theOtherVal.Count <> dicTI.Value.Count Then Return False
-                For Each TheNode In dicTI.Value
+                If theOtherVal.Count <> Entry.Value.Count Then Return False
+                For Each TheNode In Entry.Value
                     Dim EntryFound As Boolean = False
                     For Each TheOtherNode In theOtherVal
                         If TheNode.Equals(TheOtherNode) Then
@@ -453,11 +453,11 @@ Namespace OmniStore
             Next
 
             If MyStoreNodesByPersistentKey.Count <> TheOtherStore.MyStoreNodesByPersistentKey.Count Then Return False
-            For Each dicTI In Me.MyStoreNodesByPersistentKey
+            For Each Entry In Me.MyStoreNodesByPersistentKey
                 Dim theOtherVal As StoreNode = Nothing
-                If Not TheOtherStore.MyStoreNodesByPersistentKey.TryGetValue(dicTI.Key, theOtherVal) Then Return False
+                If Not TheOtherStore.MyStoreNodesByPersistentKey.TryGetValue(Entry.Key, theOtherVal) Then Return False
                 'Confirm each value approximately matches (not true equality)
-                If Not theOtherVal.Equals(dicTI.Value) Then Return False
+                If Not theOtherVal.Equals(Entry.Value) Then Return False
             Next
 
             Return True

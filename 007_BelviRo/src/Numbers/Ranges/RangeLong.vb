@@ -26,11 +26,11 @@ Namespace Numbers.Ranges
                 End If
 
                 'Is the range too large to be capable of this offset?
-                Dim MaxOffsetValue As Long = If(Value > 0, Long.MaxValue - Value, Long.MaxValue)
+                Dim LargestLength As Long = If(Value > 0, Long.MaxValue - Value, Long.MaxValue)
                 ' Offset + Length must not exceed Long.MaxValue. For an offset of zero or below,
                 ' Long.MaxValue - Value would itself overflow, so the bound is clamped to
                 ' Long.MaxValue. Example: offset 100 allows a length up to Long.MaxValue - 100.
-                If Length > MaxOffsetValue Then
+                If Length > LargestLength Then
                     Throw New ArithmeticException("Cannot adjust offset of range. Length of range is too large and would overflow.")
                 End If
 
@@ -49,10 +49,10 @@ Namespace Numbers.Ranges
                 End If
 
                 'Is the range too large to be capable of this length?
-                Dim MaxLengthValue As Long = Long.MaxValue - Value
+                Dim LargestOffset As Long = Long.MaxValue - Value
                 ' The same bound checked from the other side: Offset plus the new Length must stay
                 ' at or below Long.MaxValue.
-                If Offset > MaxLengthValue Then
+                If Offset > LargestOffset Then
                     Throw New ArithmeticException("Cannot adjust length of range. Offset of range is too large and would overflow.")
                 End If
 
@@ -106,8 +106,8 @@ Namespace Numbers.Ranges
         Friend Sub SetOffsetLength(ByVal NewOffset As Long, ByVal NewLength As Long)
 
             'Is the range too large to be capable of this length?
-            Dim MaxLengthValue As Long = Long.MaxValue - NewLength
-            If NewOffset > MaxLengthValue Then
+            Dim LargestOffset As Long = Long.MaxValue - NewLength
+            If NewOffset > LargestOffset Then
                 Throw New ArithmeticException("Cannot adjust Offset / Length of range. Range is too large and would overflow.")
             End If
 

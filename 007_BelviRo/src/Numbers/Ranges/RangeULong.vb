@@ -22,10 +22,10 @@ Namespace Numbers.Ranges
                 End If
 
                 'Is the range too large to be capable of this offset?
-                Dim MaxOffsetValue As ULong = ULong.MaxValue - Value
+                Dim LargestLength As ULong = ULong.MaxValue - Value
                 ' ULong.MaxValue - Value cannot underflow for any ULong, so no clamp is needed.
                 ' Example: offset 100 allows a Length up to ULong.MaxValue - 100.
-                If Length > MaxOffsetValue Then
+                If Length > LargestLength Then
                     Throw New ArithmeticException("Cannot adjust offset of range. Length of range is too large and would overflow.")
                 End If
 
@@ -44,9 +44,9 @@ Namespace Numbers.Ranges
                 End If
 
                 'Is the range too large to be capable of this length?
-                Dim MaxLengthValue As ULong = ULong.MaxValue - Value
+                Dim LargestOffset As ULong = ULong.MaxValue - Value
                 ' Offset plus the new Length must stay at or below ULong.MaxValue.
-                If Offset > MaxLengthValue Then
+                If Offset > LargestOffset Then
                     Throw New ArithmeticException("Cannot adjust length of range. Offset of range is too large and would overflow.")
                 End If
 
@@ -97,8 +97,8 @@ Namespace Numbers.Ranges
         Friend Sub SetOffsetLength(ByVal NewOffset As ULong, ByVal NewLength As ULong)
 
             'Is the range too large to be capable of this length?
-            Dim MaxLengthValue As ULong = ULong.MaxValue - NewLength
-            If NewOffset > MaxLengthValue Then
+            Dim LargestOffset As ULong = ULong.MaxValue - NewLength
+            If NewOffset > LargestOffset Then
                 Throw New ArithmeticException("Cannot adjust Offset / Length of range. Range is too large and would overflow.")
             End If
 
