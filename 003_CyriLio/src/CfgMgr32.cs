@@ -78,7 +78,7 @@ namespace CyriLio
                 [FieldOffset(0)]
                 public nint hTarget;
                 [FieldOffset(0)]
-                public unsafe fixed char InstanceId[200];
+                public unsafe fixed char InstanceId[MAX_DEVICE_ID_LEN];
             }
         }
 

@@ -1798,17 +1798,17 @@ public class PassThrough : IDisposable
             // Input takes priority if both sizes are nonzero.
             if (inBufferSize > 0)
             {
-                scsiPassThrough.DataIn = 0;
+                scsiPassThrough.DataIn = Ntddscsi.SCSI_IOCTL_DATA_OUT;
                 scsiPassThrough.DataTransferLength = (uint)inBufferSize;
             }
             else if (outBufferSize > 0)
             {
-                scsiPassThrough.DataIn = 1;
+                scsiPassThrough.DataIn = Ntddscsi.SCSI_IOCTL_DATA_IN;
                 scsiPassThrough.DataTransferLength = (uint)outBufferSize;
             }
             else
             {
-                scsiPassThrough.DataIn = 2;
+                scsiPassThrough.DataIn = Ntddscsi.SCSI_IOCTL_DATA_UNSPECIFIED;
                 scsiPassThrough.DataTransferLength = 0;
             }
 

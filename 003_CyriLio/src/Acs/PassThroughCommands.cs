@@ -577,7 +577,7 @@ namespace CyriLio.Acs {
                 PassThrough.InCommand_48<Smart.SCT_COMMAND> command = new();
                 command.Buffer = data;
                 command.InRegisters.Count = 0x01;
-                command.InRegisters.LbaLow = 0xE0;
+                command.InRegisters.LbaLow = (byte)Smart.GeneralPurposeLogAddresses.SctCommandStatus;
                 command.InRegisters.LbaMid = 0x00;
                 command.InRegisters.Command = 0x3F;
                 try {
@@ -624,7 +624,7 @@ namespace CyriLio.Acs {
 
                 PassThrough.OutCommand_48<Smart.SCT_STATUS> command = new();
                 command.InRegisters.Count = 0x01;
-                command.InRegisters.LbaLow = 0xE0;
+                command.InRegisters.LbaLow = (byte)Smart.GeneralPurposeLogAddresses.SctCommandStatus;
                 command.InRegisters.LbaHigh = 0x00;
                 command.InRegisters.Command = 0x2F;
                 try {
@@ -661,7 +661,7 @@ namespace CyriLio.Acs {
             lock (_commandLockValue) {
                 PassThrough.OutCommand_48<SctDataT> command = new();
                 command.InRegisters.Count = pageCount;
-                command.InRegisters.LbaLow = 0xE1;
+                command.InRegisters.LbaLow = (byte)Smart.GeneralPurposeLogAddresses.SctDataTransfer;
                 command.InRegisters.LbaMid = 0x00;
                 command.InRegisters.Command = 0x2F;
                 try {
@@ -780,7 +780,7 @@ namespace CyriLio.Acs {
                     // table request. Otherwise it describes some other SCT command, and waiting on
                     // it would be meaningless.
                     if (sctGetStatus.Value.FunctionCode != 0x0001 ||
-                        sctGetStatus.Value.ActionCode != 0x0005) {
+                        sctGetStatus.Value.ActionCode != (ushort)Smart.ActionCodes.SctDataTables) {
                         Logger.Verbose("Incorrect action / function waiting for SCT status retrieving HDA temperature. (DevicePath={DevicePath})", DevicePath);
                         result = default;
                         return false;
