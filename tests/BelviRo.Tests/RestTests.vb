@@ -92,7 +92,7 @@ Public Class RestTests
         Assert.False(Dependencies.IsRegistered(Of IGreeter)())
     End Sub
 
-    Public Class Flag
+    Public Class FailingDisposable
         Implements IDisposable
         Public Count As Integer
         Public Sub Dispose() Implements IDisposable.Dispose
@@ -106,13 +106,13 @@ Public Class RestTests
         ' DisposeAll ends the process's registrations for good, so it runs on a private copy of the library.
         Dim Context As New AssemblyLoadContext("disposables", True)
         Try
-            Dim Module1 = Context.LoadFromAssemblyPath(GetType(Str).Assembly.Location).GetType("BelviRo.Disposables")
-            Dim A As New Flag, B As New Flag, Late As New Flag
-            Module1.GetMethod("Register").Invoke(Nothing, {A})
-            Module1.GetMethod("Register").Invoke(Nothing, {B})
-            Module1.GetMethod("DisposeAll").Invoke(Nothing, Nothing)
-            Module1.GetMethod("Register").Invoke(Nothing, {Late})
-            Module1.GetMethod("DisposeAll").Invoke(Nothing, Nothing)
+            Dim DisposablesModule = Context.LoadFromAssemblyPath(GetType(Str).Assembly.Location).GetType("BelviRo.Disposables")
+            Dim A As New FailingDisposable, B As New FailingDisposable, Late As New FailingDisposable
+            DisposablesModule.GetMethod("Register").Invoke(Nothing, {A})
+            DisposablesModule.GetMethod("Register").Invoke(Nothing, {B})
+            DisposablesModule.GetMethod("DisposeAll").Invoke(Nothing, Nothing)
+            DisposablesModule.GetMethod("Register").Invoke(Nothing, {Late})
+            DisposablesModule.GetMethod("DisposeAll").Invoke(Nothing, Nothing)
             Assert.Equal({1, 1, 0}, {A.Count, B.Count, Late.Count})
         Finally
             Context.Unload()

@@ -1,6 +1,7 @@
 using System.Collections.Concurrent;
 using System.Net;
 using CyleNor;
+using CyleNor.Info;
 using CyleNor.Info.Packets;
 using CyleNor.SignalClient;
 using CyleNor.SignalClient.Settings;
@@ -152,10 +153,10 @@ public class SignalClientTests : IDisposable
         _server.SendRaw(datagram);
         Assert.True(SpinWait.SpinUntil(() => _server.Received.Count(p => p is AcknowledgePacketInfo && p.PacketId == seen.PacketId) == 2, Wait));
 
-        // 64 newer packets move the window past the first one.
-        for (var i = 0; i < 64; i++)
+        // A window of newer packets moves it past the first one.
+        for (var i = 0; i < PacketKeyInfo.PastReceivedPacketIndexesBitCount; i++)
             _server.Send(new PongPacketInfo { Id = Guid.NewGuid() });
-        Assert.True(SpinWait.SpinUntil(() => delivered.Count(p => p is PongPacketInfo) == 65, Wait));
+        Assert.True(SpinWait.SpinUntil(() => delivered.Count(p => p is PongPacketInfo) == PacketKeyInfo.PastReceivedPacketIndexesBitCount + 1, Wait));
         _server.SendRaw(datagram);
         Assert.True(SpinWait.SpinUntil(() => _server.Received.Count(p => p is AcknowledgePacketInfo && p.PacketId == seen.PacketId) == 3, Wait));
 

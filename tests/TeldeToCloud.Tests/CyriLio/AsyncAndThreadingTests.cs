@@ -154,7 +154,7 @@ public class AsyncAndThreadingTests
     {
         bool condition = false;
         int created = 0, disposed = 0;
-        using (var scope = new ConditionalScope(() => condition, _ => { created++; return new Counter(() => disposed++); }, TimeSpan.FromHours(1)))
+        using (var scope = new ConditionalScope(() => condition, _ => { created++; return new DisposeCallback(() => disposed++); }, TimeSpan.FromHours(1)))
         {
             Assert.Equal(0, created);
             condition = true;
@@ -168,10 +168,10 @@ public class AsyncAndThreadingTests
             scope.ReEvaluate();
         }
         Assert.Equal(2, disposed);
-        Assert.Throws<ArgumentOutOfRangeException>(() => new ConditionalScope(() => true, _ => new Counter(() => { }), TimeSpan.Zero));
+        Assert.Throws<ArgumentOutOfRangeException>(() => new ConditionalScope(() => true, _ => new DisposeCallback(() => { }), TimeSpan.Zero));
 
         int deferredDisposed = 0;
-        var deferred = new DeferredScope(() => new Counter(() => deferredDisposed++));
+        var deferred = new DeferredScope(() => new DisposeCallback(() => deferredDisposed++));
         for (int i = 0; i < 100 && deferred.Scope == null; i++)
             await Task.Delay(5);
         Assert.NotNull(deferred.Scope);
@@ -228,7 +228,7 @@ public class AsyncAndThreadingTests
         while (value > (current = Volatile.Read(ref target)) && Interlocked.CompareExchange(ref target, value, current) != current) { }
     }
 
-    private sealed class Counter(Action onDispose) : IDisposable
+    private sealed class DisposeCallback(Action onDispose) : IDisposable
     {
         public void Dispose() => onDispose();
     }
