@@ -86,6 +86,11 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.Api.Base
       public TimeSpan ExpiresIn { get; set; }
 
       /// <summary>
+      /// A lifetime that would pass the largest date, such as a never-expiring one, gives DateTime.MaxValue.
+      /// </summary>
+      public DateTime ExpiresAtUtc => ExpiresIn >= DateTime.MaxValue - IssuedAtUtc ? DateTime.MaxValue : IssuedAtUtc + ExpiresIn;
+
+      /// <summary>
       /// Reads and unprotects the stored secret, so it cannot run inside a Store lock context; the
       /// check throws instead.
       /// </summary>
@@ -166,7 +171,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.Api.Base
 
       // Publishes the expiry so other parts can read it without locking the secret; for example,
       // issued 10:00 with 60 minutes gives 11:00.
-      _connectInfo.TokenExpiresAtUtc = _secret.ExpiresIn >= DateTime.MaxValue - _secret.IssuedAtUtc ? DateTime.MaxValue : _secret.IssuedAtUtc + _secret.ExpiresIn;
+      _connectInfo.TokenExpiresAtUtc = _secret.ExpiresAtUtc;
 
       _connectInfo.IsTokenRefreshing = false;
 
@@ -555,8 +560,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.Api.Base
         var dummyRef = _connectInfo.IsTokenRefreshing = false;
         // Secret takes the lock itself, so this reads a consistent issue time and lifetime even
         // after a failure.
-        var secret = Secret;
-        _connectInfo.TokenExpiresAtUtc = secret.ExpiresIn >= DateTime.MaxValue - secret.IssuedAtUtc ? DateTime.MaxValue : secret.IssuedAtUtc + secret.ExpiresIn;
+        _connectInfo.TokenExpiresAtUtc = Secret.ExpiresAtUtc;
       }
     }
 
