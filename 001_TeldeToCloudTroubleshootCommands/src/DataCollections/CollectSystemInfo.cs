@@ -892,7 +892,7 @@ namespace TeldeTo.Cloud.TroubleshootCommands.DataCollections
             await SafeAddFileAsync("/etc/resolv.conf", "etc/resolv.conf.txt", cancellationToken);
             await SafeAddFileAsync("/etc/nsswitch.conf", "etc/nsswitch.conf.txt", cancellationToken);
 
-            var dotnetPath = MacOS.ResolveDotnetMicrosoftOnly();
+            var dotnetPath = await MacOS.ResolveDotnetMicrosoftOnlyAsync(cancellationToken);
 
             // -----------------------------
             // Collect outputs from safe commands
@@ -1102,17 +1102,26 @@ namespace TeldeTo.Cloud.TroubleshootCommands.DataCollections
                 if (targetFile == null || !targetFile.Exists)
                     return null;
 
+                return await IsRootOwnedAndNotWritableAsync(targetFile, ct) ? targetFile.FullName : null;
+            }
+
+            /// <summary>
+            /// True only when the file and its directory are not group/other-writable and both are
+            /// owned by root; only stat's process errors propagate.
+            /// </summary>
+            static async Task<bool> IsRootOwnedAndNotWritableAsync(FileInfo targetFile, CancellationToken ct)
+            {
                 // 1) The final target must not be group/other-writable
                 if (IsGroupOrOtherWritable(targetFile.UnixFileMode))
-                    return null;
+                    return false;
 
                 var targetDir = targetFile.Directory;
                 if (targetDir == null)
-                    return null;
+                    return false;
 
                 // 2) The final target's directory must not be group/other-writable
                 if (IsGroupOrOtherWritable(targetDir.UnixFileMode))
-                    return null;
+                    return false;
 
                 // The owner uid is read through /usr/bin/stat with the path single-quoted by
                 // ShQuote, so a space or quote in the path stays one argument.
@@ -1126,7 +1135,7 @@ namespace TeldeTo.Cloud.TroubleshootCommands.DataCollections
                 // The tool is accepted only when stat exits 0 and prints a numeric owner of 0
                 // (root); a non-zero exit, unparsable output or any other owner rejects it.
                 if (targetUidResult.ExitCode != 0 || !int.TryParse((targetUidResult.Output ?? "").Trim(), out var targetUid) || targetUid != 0)
-                    return null;
+                    return false;
 
                 var dirUidResult = await "/bin/sh".ExecuteProcessAsync(
                     [
@@ -1138,9 +1147,9 @@ namespace TeldeTo.Cloud.TroubleshootCommands.DataCollections
                 // The containing directory must also be owned by root, so a root-owned binary
                 // inside a user-owned directory is still rejected.
                 if (dirUidResult.ExitCode != 0 || !int.TryParse((dirUidResult.Output ?? "").Trim(), out var dirUid) || dirUid != 0)
-                    return null;
+                    return false;
 
-                return targetFile.FullName;
+                return true;
             }
 
             /// <summary>
@@ -1187,13 +1196,13 @@ namespace TeldeTo.Cloud.TroubleshootCommands.DataCollections
             // Microsoft installer layout:
             // /usr/local/bin/dotnet -> /usr/local/share/dotnet/dotnet
             // Validate only those known final paths. Never broaden to arbitrary "/".
-            public static string? ResolveDotnetMicrosoftOnly()
+            public static async Task<string?> ResolveDotnetMicrosoftOnlyAsync(CancellationToken ct)
             {
                 // Only the installer's own location is accepted. The /usr/local paths are checked
                 // here without the Homebrew rejection used for Apple tools, but with the same
                 // permission and ownership checks.
                 var official = ResolveFinalFile("/usr/local/share/dotnet/dotnet");
-                if (official != null && official.Exists && IsRootOwnedAndNotWritable(official))
+                if (official != null && official.Exists && await IsRootOwnedAndNotWritableAsync(official, ct))
                     return official.FullName;
 
                 // The wrapper counts only when its final target is exactly the installer path. For
@@ -1202,27 +1211,10 @@ namespace TeldeTo.Cloud.TroubleshootCommands.DataCollections
                 var wrapper = ResolveFinalFile("/usr/local/bin/dotnet");
                 if (wrapper != null && wrapper.Exists &&
                     string.Equals(wrapper.FullName, "/usr/local/share/dotnet/dotnet", StringComparison.Ordinal) &&
-                    IsRootOwnedAndNotWritable(wrapper))
+                    await IsRootOwnedAndNotWritableAsync(wrapper, ct))
                     return wrapper.FullName;
 
                 return null;
-            }
-
-            // The file and its directory must not be group/other-writable and must be owned by root.
-            static bool IsRootOwnedAndNotWritable(FileInfo file)
-            {
-                var dir = file.Directory;
-                if (dir == null || IsGroupOrOtherWritable(file.UnixFileMode) || IsGroupOrOtherWritable(dir.UnixFileMode))
-                    return false;
-
-                foreach (var p in new[] { file.FullName, dir.FullName })
-                {
-                    var r = "/bin/sh".ExecuteProcessAsync(["-lc", "/usr/bin/stat -f '%u' -- " + ShQuote(p)], CancellationToken.None).GetAwaiter().GetResult();
-                    if (r.ExitCode != 0 || !int.TryParse((r.Output ?? "").Trim(), out var uid) || uid != 0)
-                        return false;
-                }
-
-                return true;
             }
         }
     }
