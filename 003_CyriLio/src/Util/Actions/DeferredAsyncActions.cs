@@ -13,35 +13,42 @@ public class DeferredAsyncActions
     private ConcurrentQueue<Tuple<Delegate, object?[]?>> _actions = new();
     private readonly object _lock = new();
 
+    // Taken under the lock that RunAllQueuedAsync swaps the queue under, so no item lands in a
+    // queue that is already being run.
+    private void Enqueue(Delegate func, object?[]? parameters)
+    {
+        lock (_lock) _actions.Enqueue(new Tuple<Delegate, object?[]?>(func, parameters));
+    }
+
     public void Enqueue(Func<Task> func)
     {
-        lock (_lock) _actions.Enqueue(new Tuple<Delegate, object?[]?>(func, null));
+        Enqueue(func, null);
     }
 
     public void Enqueue<T>(Func<T, Task> func, T param)
     {
-        lock (_lock) _actions.Enqueue(new Tuple<Delegate, object?[]?>(func, [param]));
+        Enqueue(func, [param]);
     }
 
     public void Enqueue<T1, T2>(Func<T1, T2, Task> func, T1 param1, T2 param2)
     {
-        lock (_lock) _actions.Enqueue(new Tuple<Delegate, object?[]?>(func, [param1, param2]));
+        Enqueue(func, [param1, param2]);
     }
 
     public void Enqueue<T1, T2, T3>(Func<T1, T2, T3, Task> func, T1 param1, T2 param2, T3 param3)
     {
-        lock (_lock) _actions.Enqueue(new Tuple<Delegate, object?[]?>(func, [param1, param2, param3]));
+        Enqueue(func, [param1, param2, param3]);
     }
 
     public void Enqueue<T1, T2, T3, T4>(Func<T1, T2, T3, T4, Task> func, T1 param1, T2 param2, T3 param3, T4 param4)
     {
-        lock (_lock) _actions.Enqueue(new Tuple<Delegate, object?[]?>(func, [param1, param2, param3, param4]));
+        Enqueue(func, [param1, param2, param3, param4]);
     }
 
     public void Enqueue<T1, T2, T3, T4, T5>(Func<T1, T2, T3, T4, T5, Task> func, T1 param1, T2 param2, T3 param3,
         T4 param4, T5 param5)
     {
-        lock (_lock) _actions.Enqueue(new Tuple<Delegate, object?[]?>(func, [param1, param2, param3, param4, param5]));
+        Enqueue(func, [param1, param2, param3, param4, param5]);
     }
 
     /// <summary>
