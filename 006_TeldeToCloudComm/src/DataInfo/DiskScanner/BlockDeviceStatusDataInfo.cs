@@ -702,7 +702,7 @@ namespace TeldeTo.Cloud.Comm.DataInfo.DiskScanner
 
                 // Failing takes precedence over a warning, and a warning takes precedence over
                 // heat alone. A warning on a hot disk becomes SuspiciousHot.
-                if (criticalAttribute != null && !criticalAttribute.IsIgnored(Main.Store))
+                if (criticalAttribute != null)
                 {
                     return new StatusInfo<HealthCheckConditions>()
                     {
@@ -713,7 +713,7 @@ namespace TeldeTo.Cloud.Comm.DataInfo.DiskScanner
                     };
                 }
 
-                if (warningAttribute != null && !warningAttribute.IsIgnored(Main.Store))
+                if (warningAttribute != null)
                 {
                     return new StatusInfo<HealthCheckConditions>()
                     {
