@@ -223,7 +223,6 @@ Public Class DelayedAction
           SyncLock StatisticsLock
             StatisticsSummaryValue.WaitingCount -= 1
           End SyncLock
-          CancelWait.Set()
           Return
         End If
       End SyncLock
@@ -233,6 +232,15 @@ Public Class DelayedAction
 
     ' Statistics - it is about to run
     SyncLock Lock
+      If IsCanceled Then
+        IsCanceled = False
+        IsWaiting = False
+        StartedWaiting = Nothing
+        SyncLock StatisticsLock
+          StatisticsSummaryValue.WaitingCount -= 1
+        End SyncLock
+        Return
+      End If
       ' From here on, CallSoon requests a continuation instead of signaling Wait.
       IsRunning = True
       IsWaiting = False
@@ -263,6 +271,7 @@ Public Class DelayedAction
           StatisticsSummaryValue.RunningCount -= 1
         End SyncLock
         If IsCanceled Then
+          IsCanceled = False
           CancelWait.Set()
         End If
       End SyncLock
@@ -278,6 +287,7 @@ Public Class DelayedAction
         End SyncLock
         ' This releases the CancelAll caller blocked on CancelWait.
         If IsCanceled Then
+          IsCanceled = False
           CancelWait.Set()
           Return
         End If
