@@ -138,6 +138,7 @@ Public Class ExpiringDictionary(Of TKey, TValue)
   End Function
 
   Public Sub Add(item As KeyValuePair(Of TKey, TValue)) Implements ICollection(Of KeyValuePair(Of TKey, TValue)).Add
+    ExpireOld()
     If _Data.ContainsKey(item.Key) Then Throw New ArgumentException("Key already exists.", NameOf(item))
     [Set](item.Key, item.Value)
   End Sub
