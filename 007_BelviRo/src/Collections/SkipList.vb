@@ -74,6 +74,13 @@ Namespace Collections
         ''' Clears the skip list.
         ''' </summary>
         Public Sub Clear()
+            'Mark existing nodes as removed.
+            Dim OldNode As SkipListNode(Of TKey, TValue) = Me._Header.NextNode
+            Do While OldNode IsNot Nothing
+                OldNode.IsInserted = False
+                OldNode = OldNode.NextNode
+            Loop
+
             'Create skip list header.
             Me._Header = New SkipListNode(Of TKey, TValue)(Me.MaximumHeight - 1)
             ' A new header replaces the old one, so no existing node can be reached from this list
@@ -465,7 +472,7 @@ Namespace Collections
             Next
 
             'Determine whether node has returned the smallest key.
-            If ThisNode IsNot Nothing AndAlso ThisNode.Key IsNot Nothing Then
+            If ThisNode IsNot Nothing AndAlso Not ThisNode.IsHeader Then
                 Node = ThisNode
                 Return True
             Else
