@@ -148,7 +148,7 @@ Public MustInherit Class BaseDataInfo
 
         Dim TypePayload As WatchType = Nothing
         If WatchTypes.TryGetValue(WatchedType, TypePayload) Then
-            Dim NewTypePayload As New WatchType With {.TypeToWatch = WatchedType}
+            Dim NewTypePayload As WatchType = TypePayload
 
             If (ThePropertyChangeTypes And PropertyChangeTypes.Add) = PropertyChangeTypes.Add Then
                 NewTypePayload.PropertiesChangedAdd = TypePayload.PropertiesChangedAdd.Union(PropertyNames, StringComparer.OrdinalIgnoreCase).ToArray
@@ -1094,9 +1094,14 @@ Public MustInherit Class BaseDataInfo
             End If
 
             For Each ValueProvider In ValueProviders
-                Me.ValueProviders.Add(ValueProvider, NewChangedAttribute)
+                Dim ExistingNames As String() = Nothing
+                If Me.ValueProviders.TryGetValue(ValueProvider, ExistingNames) Then
+                    Me.ValueProviders(ValueProvider) = ExistingNames.Union(NewChangedAttribute).ToArray
+                Else
+                    Me.ValueProviders.Add(ValueProvider, NewChangedAttribute)
 
-                AddHandler ValueProvider.ValueChanged, AddressOf Me.ValueProvider_ValueChanged
+                    AddHandler ValueProvider.ValueChanged, AddressOf Me.ValueProvider_ValueChanged
+                End If
             Next
         End SyncLock
 
@@ -1191,13 +1196,15 @@ Public MustInherit Class BaseDataInfo
             Return Me.MaintainHistoryValue
         End Get
         Set(ByVal value As Boolean)
-            Me.MaintainHistoryValue = value
+            SyncLock Me.HistoryLock
+                Me.MaintainHistoryValue = value
 
-            If value Then
-                Me.HistoryValue = New Queue(Of HistoryItem)
-            Else
-                Me.HistoryValue = Nothing
-            End If
+                If value Then
+                    Me.HistoryValue = New Queue(Of HistoryItem)
+                Else
+                    Me.HistoryValue = Nothing
+                End If
+            End SyncLock
         End Set
     End Property
 
@@ -1225,6 +1232,8 @@ Public MustInherit Class BaseDataInfo
         If Not Me.MaintainHistoryValue Then Exit Sub
 
         SyncLock Me.HistoryLock
+            If Me.HistoryValue Is Nothing Then Exit Sub
+
             ' Local time.
             Dim NewHistoryItem = New HistoryItem With {.TypeName = TypeName, .Action = Action, .Time = Now}
 
@@ -1391,6 +1400,10 @@ Public MustInherit Class BaseDataInfo
             End If
 
             SyncLock Me.ValueProvidersLock
+                For Each ValueProvider In Me.ValueProviders.Keys
+                    RemoveHandler ValueProvider.ValueChanged, AddressOf Me.ValueProvider_ValueChanged
+                Next
+
                 Me.ValueProvidersByProperty.Clear()
                 Me.ValueProviders.Clear()
             End SyncLock
