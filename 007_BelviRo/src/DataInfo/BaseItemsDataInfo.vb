@@ -13,17 +13,18 @@ Public Class BaseItemsDataInfo(Of T As {Class, IStorable})
 
     Private IncludeWithParentsValue As Boolean
     ''' <summary>
-    ''' True only when Items is Nothing; an empty sequence counts as not empty.
+    ''' True when Items is Nothing or contains no objects.
     ''' </summary>
     Public ReadOnly Property IsEmpty As Boolean
         Get
-            Return Items Is Nothing
+            Dim TheItems = Items
+            Return TheItems Is Nothing OrElse Not TheItems.Any()
         End Get
     End Property
 
     Public ReadOnly Property IsNotEmpty As Boolean
         Get
-            Return Items IsNot Nothing
+            Return Not IsEmpty
         End Get
     End Property
 
