@@ -24,9 +24,13 @@ Public Class DisplayDataItem(Of T)
 
     Public Overrides Function ToString() As String
         Try
-            ' Any exception from the formatter falls back to the value's own ToString.
+            ' Any exception from the formatter falls back to the value's own ToString, or to an
+            ' empty string when the value is Nothing.
             Return _FormatFunc.Invoke(ItemValue)
         Catch ex As Exception
+            If ItemValue Is Nothing Then
+                Return String.Empty
+            End If
             Return ItemValue.ToString()
         End Try
     End Function
