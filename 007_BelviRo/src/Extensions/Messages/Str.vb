@@ -233,7 +233,7 @@ Namespace Extensions.Messages
                     ' characters are kept.
                     Dim cutPoint = maximumCharacters - resultText.Length
                     cutPoint -= 3 ' save some room for the ...
-                    Dim partialToken = tokenizedMessage.Substring(0, cutPoint) & "..."
+                    Dim partialToken = tokenizedMessage.Substring(0, Math.Max(0, cutPoint)) & "...".Substring(0, Math.Max(0, Math.Min(3, cutPoint + 3)))
                     resultText.Append(partialToken)
                 ElseIf tooLongLastIteration Then
                     resultText.Append(tokenizedMessage.TrimEnd(vbLf, " "))
