@@ -99,7 +99,9 @@ Namespace Extensions
         ''' <returns></returns>
         Public Function GetHashString(Text As String) As String
             ' The result is lowercase hex, 64 characters for SHA-256.
-            Return GetHashString(Text, Security.Cryptography.SHA256.Create)
+            Using Algorithm = Security.Cryptography.SHA256.Create
+                Return GetHashString(Text, Algorithm)
+            End Using
         End Function
         ''' <summary>
         ''' Gets the hash string using the specified algorithm
