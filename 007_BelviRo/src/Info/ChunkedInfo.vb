@@ -14,6 +14,7 @@ Public Class ChunkedInfo
     Public ReadOnly Property ChunkCount As ULong?
         Get
             If Not SizeValue.HasValue Then Return Nothing
+            If SizeValue.Value = 0UL Then Return 0UL
             ' Rounds up: Size 10 with ChunkSize 4 gives (9 \ 4) + 1 = 3 chunks.
             Return ((SizeValue.Value - 1) \ ChunkSizeValue) + 1
         End Get
