@@ -159,7 +159,7 @@ Namespace Info
     ''' One temperature held in all three scales, each computed once at construction and read-only
     ''' afterwards.
     ''' </summary>
-    <DebuggerDisplay("ToString()")>
+    <DebuggerDisplay("{ToString()}")>
     Public Structure TemperatureInfo
 
         Private ReadOnly _temperature As Double
