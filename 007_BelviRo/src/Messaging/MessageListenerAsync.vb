@@ -60,7 +60,8 @@ Namespace Messaging
                     Dim tcs As New TaskCompletionSource(Of Boolean)()
                     Dim asyncFunc = Async Sub()
                                         Try
-                                            Await _Func?.Invoke(DirectCast(Args, TMessageArgs))
+                                            Dim func = _Func
+                                            If func IsNot Nothing Then Await func(DirectCast(Args, TMessageArgs))
                                             tcs.SetResult(True)
                                         Catch ex As Exception
                                             tcs.SetException(ex)
@@ -122,7 +123,8 @@ Namespace Messaging
                     Dim tcs As New TaskCompletionSource(Of Boolean)()
                     Dim asyncFunc = Async Sub()
                                         Try
-                                            Await _Func?.Invoke(DirectCast(Args, TMessageArgs))
+                                            Dim func = _Func
+                                            If func IsNot Nothing Then Await func(DirectCast(Args, TMessageArgs))
                                             tcs.SetResult(True)
                                         Catch ex As Exception
                                             tcs.SetException(ex)
