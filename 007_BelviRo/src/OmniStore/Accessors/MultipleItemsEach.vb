@@ -58,6 +58,7 @@ Namespace OmniStore.Accessors
             Else
               ' Items queries the store on every read, and Except and Join are lazy. The array
               ' freezes the current set before the removals and adds below change the store.
+              If value Is Nothing Then value = New T() {}
               Dim CurrentItems As T() = Me.Items.ToArray
               ' From here on, value must not be Nothing, because Except and Join reject a null
               ' sequence. Example with current keys {A, B} and new keys {B, C}: A is removed here,
