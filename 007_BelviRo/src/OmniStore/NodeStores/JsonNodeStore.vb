@@ -119,6 +119,7 @@ Public Class JsonNodeStore
 
     Public Function TryDeleteNode(id As System.Guid) As Boolean Implements INodeStore.TryDeleteNode
         Dim foundAndDeleted = False
+        Dim deleteFailed = False
 
         For Each fi In _StoreLocation.EnumerateFiles("*" & id.ToString.ToUpperInvariant.Trim("{"c, "}"c) & "*")
             Try
@@ -130,11 +131,12 @@ Public Class JsonNodeStore
                                                 End Sub, Options:=Nothing)
             Catch ex As Exception
                 _Trace.Warning(ex, "Error deleting store node. (File={fileFullName})", fi.FullName)
+                deleteFailed = True
             End Try
             foundAndDeleted = True
         Next
 
-        Return foundAndDeleted
+        Return foundAndDeleted AndAlso Not deleteFailed
     End Function
 
     Public Iterator Function LoadNodes(store As Store) As IEnumerable(Of PersistentNode) Implements INodeStore.LoadNodes
