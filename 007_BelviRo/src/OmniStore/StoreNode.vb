@@ -47,6 +47,7 @@ Namespace OmniStore
                                                         ' null list counts as different.
                                                         If Children Is Nothing AndAlso Other.Children Is Nothing Then Return True
                                                         If Children Is Nothing OrElse Other.Children Is Nothing Then Return False
+                                                        If Children.Count <> Other.Children.Count Then Return False
                                                         For Each Child In Children
                                                             If Not Other.Children.Contains(Child) Then Return False
                                                         Next
