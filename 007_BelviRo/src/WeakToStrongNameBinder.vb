@@ -34,8 +34,11 @@ Public Class WeakToStrongNameBinder
             ' Try to locate each search path, stop when found
             If SearchPaths IsNot Nothing Then
                 For Each Path As String In SearchPaths
-                    Temp = BindToPath(Path, TheTypeName, ShortAssemblyName)
-                    If Temp IsNot Nothing Then Return Temp
+                    Try
+                        Temp = BindToPath(Path, TheTypeName, ShortAssemblyName)
+                        If Temp IsNot Nothing Then Return Temp
+                    Catch
+                    End Try
                 Next
             End If
 
@@ -130,7 +133,11 @@ Public Class WeakToStrongNameBinder
             ' wins.
             For Each TheDirectory As IO.DirectoryInfo In SearchDir.EnumerateDirectories
                 ' Go deeper
-                Dim ReturnVal As Type = BindToPath(TheDirectory.FullName, TheTypeName, ShortAssemblyName)
+                Dim ReturnVal As Type = Nothing
+                Try
+                    ReturnVal = BindToPath(TheDirectory.FullName, TheTypeName, ShortAssemblyName)
+                Catch
+                End Try
 
                 ' Return the first one found
                 If ReturnVal IsNot Nothing Then Return ReturnVal
