@@ -74,6 +74,8 @@ Public Class AccessorTests
         Assert.True(S.IsInStore(NewA))
         Assert.False(S.IsInStore(KeptA))
         Assert.True(Wait.Until(Function() Raised > 0))
+        A.Items = Nothing
+        Assert.Empty(A.Items)
     End Sub
 
     <Fact>

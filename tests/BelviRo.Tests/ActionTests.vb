@@ -129,4 +129,26 @@ Public Class ActionTests
         A.Dispose()
     End Sub
 
+    <Fact>
+    Public Sub DelayedActionRunsAgainAfterCancelAllDuringARun()
+        Dim Runs = 0
+        Dim Started As New ManualResetEventSlim
+        Dim A As New DelayedAction(100, 1000)
+        Dim Slow As Action = Sub()
+                                 Started.Set()
+                                 Thread.Sleep(300)
+                                 Interlocked.Increment(Runs)
+                             End Sub
+        A.CallSoon(Slow)
+        A.CancelAll()
+        Thread.Sleep(200)
+        A.CallSoon(Slow)
+        Assert.True(Started.Wait(5000))
+        A.CancelAll()
+        Assert.Equal(1, Runs)
+        A.CallSoon(Slow)
+        Assert.True(Wait.Until(Function() Runs = 2))
+        A.Dispose()
+    End Sub
+
 End Class

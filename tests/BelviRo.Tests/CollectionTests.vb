@@ -22,6 +22,11 @@ Public Class CollectionTests
         Assert.Equal(10, L.First.Key)
         Assert.Equal(50, L.Last.Key)
         Assert.Equal(4, L.Count)
+        Assert.False(L.TryGetNodeLessThan(10, Node))
+        Dim Cleared = L.First
+        L.Clear()
+        Assert.Throws(Of ArgumentException)(Sub() L.Remove(Cleared))
+        Assert.Equal(0, L.Count)
     End Sub
 
     <Fact>
@@ -49,6 +54,9 @@ Public Class CollectionTests
         D.Set("b", 3)
         Assert.False(D.ContainsKey("a"))
         Assert.Equal({"a"}, Expired)
+        Thread.Sleep(150)
+        D.Add(New KeyValuePair(Of String, Integer)("b", 4))
+        Assert.Equal(4, D("b"))
         Dim H As New ExpiringHashSet(Of String)(TimeSpan.FromMilliseconds(100))
         Assert.True(H.Add("x"))
         Assert.False(H.Add("x"))

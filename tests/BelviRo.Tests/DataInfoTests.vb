@@ -96,10 +96,12 @@ Public Class DataInfoTests
         Dim S = Store.Create(True, False)
         Dim Info As New NotesInfo(S)
         Dim Names = Listen(Info)
+        Assert.True(Info.IsEmpty)
         Dim N As New Note("a")
         S.Add(N)
         Assert.True(Wait.Until(Function() Names.Contains("Items")))
         Assert.Single(Info.Items)
+        Assert.True(Info.IsNotEmpty)
     End Sub
 
     <Fact>

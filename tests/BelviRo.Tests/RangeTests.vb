@@ -64,6 +64,7 @@ Public Class RangeTests
     Public Sub ChunkedInfoSplitsAtChunkEnds()
         Dim C As New ChunkedInfo(4L, 20L)
         Assert.Equal(5UL, C.ChunkCount)
+        Assert.Equal(0UL, New ChunkedInfo(4UL, 0UL).ChunkCount)
         Dim Chunks = C.GetChunks(New RangeLong(6, 14)).ToArray
         Assert.Equal({"1:2+2@0", "2:0+4@2", "3:0+3@6"}, Chunks.Select(Function(x) $"{x.ChunkNumber}:{x.ChunkOffset}+{x.ChunkLength}@{x.RequestOffset}"))
         Assert.Equal(6UL, Chunks(0).DataOffset)

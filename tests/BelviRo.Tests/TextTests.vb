@@ -85,6 +85,7 @@ Public Class TextTests
         Assert.EndsWith("word60", Parts(2))
         Assert.Equal({"(1/1)" & vbLf & "abcdefgh..."}, "abcdefghijklmnopqrstu".SplitByCharacterLimit(17))
         Assert.Throws(Of ArgumentException)(Function() "x".SplitByCharacterLimit(5))
+        Assert.All(String.Join(" ", Enumerable.Repeat("abc", 10)).SplitByCharacterLimit(10), Sub(P) Assert.InRange(P.Length, 1, 10))
     End Sub
 
 End Class
