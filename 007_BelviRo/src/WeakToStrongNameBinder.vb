@@ -53,10 +53,10 @@ Public Class WeakToStrongNameBinder
 
     'NOTE This should be moved to seperate common scripts, but we must stop ANY dependancies!
     ' Preference to strong-name assemblies. if it won't (or shouldn't) try to load a weak-name version.
-    Private Function BindToReferencedAssembly(TheAssembly As System.Reflection.Assembly, TheTypeName As String, Optional ByRef TheSeachContext As HashSet(Of String) = Nothing) As Type
+    Private Function BindToReferencedAssembly(TheAssembly As System.Reflection.Assembly, TheTypeName As String, Optional ByRef TheSearchContext As HashSet(Of String) = Nothing) As Type
 
         ' Create the search context if it is not provided - it's provided when it's recursing
-        If TheSeachContext Is Nothing Then TheSeachContext = New HashSet(Of String)
+        If TheSearchContext Is Nothing Then TheSearchContext = New HashSet(Of String)
 
         ' Assume the main assembly has the type and just return it right now. This is likely only once
         Dim Result As Type = TheAssembly.GetType(TheTypeName)
@@ -72,10 +72,10 @@ Public Class WeakToStrongNameBinder
             If Reference.FullName.EndsWith("PublicKeyToken=b03f5f7f11d50a3a") Then Continue For
 
             ' Don't look again if we have already searched
-            If TheSeachContext.Contains(Reference.FullName) Then Continue For
+            If TheSearchContext.Contains(Reference.FullName) Then Continue For
 
             ' We have now searched it
-            TheSeachContext.Add(Reference.FullName)
+            TheSearchContext.Add(Reference.FullName)
 
             ' Try to load. If it can't, do what we can
             Dim TheReference As System.Reflection.Assembly
@@ -89,7 +89,7 @@ Public Class WeakToStrongNameBinder
             End Try
 
             ' Recurse
-            Result = BindToReferencedAssembly(TheReference, TheTypeName, TheSeachContext)
+            Result = BindToReferencedAssembly(TheReference, TheTypeName, TheSearchContext)
             ' The same set is passed down, so an assembly reachable by several paths is searched
             ' once in total.
             If Result IsNot Nothing Then Return Result

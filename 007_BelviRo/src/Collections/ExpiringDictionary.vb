@@ -85,10 +85,10 @@ Public Class ExpiringDictionary(Of TKey, TValue)
     ' Skips the scan until the clock passes the expiry span, which keeps the threshold from going
     ' negative.
     If ThisTimestamp >= _ExpireAfterTicks Then
-      Dim Threshhold As Long = ThisTimestamp - _ExpireAfterTicks
+      Dim Threshold As Long = ThisTimestamp - _ExpireAfterTicks
       ' The list is in timestamp order, so the scan stops at the first entry that has not expired.
       Do While _DataByTime.Count > 0
-        If _DataByTime.First.Value.InsertedAt <= Threshhold Then
+        If _DataByTime.First.Value.InsertedAt <= Threshold Then
           Dim Data = _DataByTime.First.Value
           ' Both structures drop the entry before Dispose and the event, so a handler sees the
           ' collection without it.

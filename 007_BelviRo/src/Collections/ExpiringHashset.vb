@@ -83,10 +83,10 @@ Public Class ExpiringHashSet(Of T)
     ' Skips the scan until the clock passes the expiry span, which keeps the threshold from going
     ' negative.
     If ThisTimestamp >= _ExpireAfterTicks Then
-      Dim Threshhold As Long = ThisTimestamp - _ExpireAfterTicks
+      Dim Threshold As Long = ThisTimestamp - _ExpireAfterTicks
       Do While _SetByTime.Count > 0
         ' Timestamp order lets the scan stop at the first item that has not expired.
-        If _SetByTime.First.Value.InsertedAt <= Threshhold Then
+        If _SetByTime.First.Value.InsertedAt <= Threshold Then
           Dim Data = _SetByTime.First.Value
           Dim ExpiredItem = Data.Item
           ' The item leaves both structures before Dispose and the event, so handlers see the set
