@@ -216,15 +216,7 @@ Public Class DelayedAction
         WaitingAfterRun = False
         ' Cancellation is checked before every wait, including a worker that was queued but had
         ' not yet started.
-        If IsCanceled Then
-          IsCanceled = False
-          IsWaiting = False
-          StartedWaiting = Nothing
-          SyncLock StatisticsLock
-            StatisticsSummaryValue.WaitingCount -= 1
-          End SyncLock
-          Return
-        End If
+        If StopIfCanceled() Then Return
       End SyncLock
 
       ' Wait a while, and/or for the Wait event to be signaled
@@ -232,15 +224,7 @@ Public Class DelayedAction
 
     ' Statistics - it is about to run
     SyncLock Lock
-      If IsCanceled Then
-        IsCanceled = False
-        IsWaiting = False
-        StartedWaiting = Nothing
-        SyncLock StatisticsLock
-          StatisticsSummaryValue.WaitingCount -= 1
-        End SyncLock
-        Return
-      End If
+      If StopIfCanceled() Then Return
       ' From here on, CallSoon requests a continuation instead of signaling Wait.
       IsRunning = True
       IsWaiting = False
@@ -317,6 +301,20 @@ Public Class DelayedAction
 
   Private ReadOnly CancelWait As New Threading.EventWaitHandle(False, Threading.EventResetMode.AutoReset)
   Private IsCanceled As Boolean
+
+  ''' <summary>
+  ''' Called under Lock before the action runs: a canceled worker stops waiting and gets True.
+  ''' </summary>
+  Private Function StopIfCanceled() As Boolean
+    If Not IsCanceled Then Return False
+    IsCanceled = False
+    IsWaiting = False
+    StartedWaiting = Nothing
+    SyncLock StatisticsLock
+      StatisticsSummaryValue.WaitingCount -= 1
+    End SyncLock
+    Return True
+  End Function
 
 #Region "Dispose"
 
