@@ -99,7 +99,7 @@ Namespace Collections
         Private Function GenerateNewLevel() As Integer
 
             'Return forced level during unit tests.
-            If Me.ForceLevel IsNot Nothing Then Return CInt(Me.ForceLevel.Value)
+            If Me.ForceLevel IsNot Nothing Then Return Me.ForceLevel.Value
 
             'Calculate level. Levels are distributed geometrically.
             Dim Count As Integer = 0

@@ -98,7 +98,7 @@ Public Class BaseSpecificItemDataInfo(Of T As {Class, IStorable}) 'lot of specia
     End Sub
 
     Protected Sub RegisterChildWatchType(Of WatchT As {Class, IStorable})(ByVal ParamArray PropertyNames() As String)
-        RegisterChildWatchType(Of WatchT)(CType(&HFF, PropertyChangeTypes), PropertyNames)
+        RegisterChildWatchType(Of WatchT)(PropertyChangeTypes.All, PropertyNames)
     End Sub
 
     Protected Sub RegisterChildWatchType(Of WatchT As {Class, IStorable})(ByVal ThePropertyChangeTypes As PropertyChangeTypes, ByVal ParamArray PropertyNames() As String)
@@ -111,7 +111,7 @@ Public Class BaseSpecificItemDataInfo(Of T As {Class, IStorable}) 'lot of specia
     End Sub
 
     Protected Sub RegisterParentWatchType(Of WatchT As {Class, IStorable})(ByVal ParamArray PropertyNames() As String)
-        RegisterParentWatchType(Of WatchT)(CType(&HFF, PropertyChangeTypes), PropertyNames)
+        RegisterParentWatchType(Of WatchT)(PropertyChangeTypes.All, PropertyNames)
     End Sub
 
     Protected Sub RegisterParentWatchType(Of WatchT As {Class, IStorable})(ByVal ThePropertyChangeTypes As PropertyChangeTypes, ByVal ParamArray PropertyNames() As String)

@@ -48,11 +48,11 @@ Public Class MessageListener(Of TInstance As Class, TMessageArgs As MessageArgs(
 							Sub()
 								' Rechecked when the posted call runs, so anything still queued
 								' after Dispose does nothing.
-								_Action?.Invoke(DirectCast(Args, TMessageArgs))
+								_Action?.Invoke(FilteredArgs)
 							End Sub, Nothing)
 					Else
 						'Call Me Now.
-						_Action?.Invoke(DirectCast(Args, TMessageArgs))
+						_Action?.Invoke(FilteredArgs)
 					End If
 				End If
 			Else

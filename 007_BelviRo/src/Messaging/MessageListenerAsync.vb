@@ -61,7 +61,7 @@ Namespace Messaging
                     Dim asyncFunc = Async Sub()
                                         Try
                                             Dim func = _Func
-                                            If func IsNot Nothing Then Await func(DirectCast(Args, TMessageArgs))
+                                            If func IsNot Nothing Then Await func(casted)
                                             tcs.SetResult(True)
                                         Catch ex As Exception
                                             tcs.SetException(ex)
@@ -71,7 +71,7 @@ Namespace Messaging
                     _SyncContext.Post(Sub(a) asyncFunc(), Nothing)
                     Await tcs.Task
                 Else
-                    Await _Func?.Invoke(DirectCast(Args, TMessageArgs))
+                    Await _Func?.Invoke(casted)
                 End If
             Else
                 Logger.Warning("Received async message of type '{MessageType}' but expected '{ExpectedType}'. Message not delivered.", Args.GetType(), GetType(TMessageArgs))
