@@ -119,8 +119,8 @@ Public Class Str
         ' A zero length means TheBytes.Length bytes counted from TheOffset, so a nonzero offset
         ' needs an explicit length. {&H0A, &HFF} gives "0aff", and an empty array gives "".
         If TheLength = 0 Then TheLength = TheBytes.Length
-        For ByteValue As Integer = TheOffset To (TheOffset + TheLength) - 1
-            TheString.Append(TheBytes(ByteValue).ToString("x2"))
+        For ByteIndex As Integer = TheOffset To (TheOffset + TheLength) - 1
+            TheString.Append(TheBytes(ByteIndex).ToString("x2"))
         Next
         Return TheString.ToString
     End Function

@@ -120,7 +120,7 @@ Public Class RepeatableAction(Of T)
 	''' <param name="CallType">The call type, delayed or throttled.</param>
 	''' <param name="Parameter">The parameter to be used for the next scheduled run.</param>
 	Private Sub CallSoon(CallType As CallTypes, Parameter As T)
-		Dim Throttled As Integer
+		Dim DelayMS As Integer
 		SyncLock _Lock
 			_Parameters.Enqueue(Parameter)
 			If CallType = CallTypes.Delayed Then
@@ -149,9 +149,9 @@ Public Class RepeatableAction(Of T)
 			' the wait is 150 ms.
 			Dim ElapsedSinceLastRunMS = If(_LastCall?.ElapsedMilliseconds, If(CallType = CallTypes.Delayed, 0, Integer.MaxValue))
 			If ElapsedSinceLastRunMS >= ThrottleMS Then
-				Throttled = 0
+				DelayMS = 0
 			Else
-				Throttled = CInt(ThrottleMS - ElapsedSinceLastRunMS)
+				DelayMS = CInt(ThrottleMS - ElapsedSinceLastRunMS)
 			End If
 			' Set before the lock is released so that a concurrent caller cannot start a second
 			' run.
@@ -160,7 +160,7 @@ Public Class RepeatableAction(Of T)
 
 		' Not awaited. Cancellation during the delay ends the call quietly, and action errors are
 		' reported through ExceptionOccurred.
-		CallWorkAsync(Throttled, OriginalContext:=True)
+		CallWorkAsync(DelayMS, OriginalContext:=True)
 	End Sub
 
 	Private Async Function CallWorkAsync(DelayMS As Integer, OriginalContext As Boolean) As Task
@@ -226,13 +226,13 @@ Public Class RepeatableAction(Of T)
 					If isFirst OrElse parmEq Is Nothing Then
 						Params.Enqueue(Param)
 						isFirst = False
-						LastParam = TryCast(Param, IEquivalentParameter(Of T))
+						LastParam = parmEq
 					Else
 						' try to compress.
 						' compare to the last "equivalent" parameter we've seen.
 						If LastParam?.EquivalentParameter(Param) Then
 							' equivalent to a parameter we've already seen; don't bother
-							LastParam = TryCast(Param, IEquivalentParameter(Of T))
+							LastParam = parmEq
 						Else
 							' not equivalent to one we've seen so far... it could be equivalent to one we've previous dropped
 							' but we couldn't have seen it yet because the type comparison routine is not necessarily symetrical.
@@ -241,7 +241,7 @@ Public Class RepeatableAction(Of T)
 							Params.Enqueue(Param)
 							' A parameter that does not implement the interface leaves this
 							' Nothing, so the next parameter is always kept.
-							LastParam = TryCast(Param, IEquivalentParameter(Of T))
+							LastParam = parmEq
 						End If
 					End If
 				Loop

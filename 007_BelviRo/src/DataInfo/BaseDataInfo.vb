@@ -654,9 +654,9 @@ Public MustInherit Class BaseDataInfo
                     Dim RaiseKey = $"{Me.CurrentType.Name} > {PropertyName}"
 
                     Dim RaiseStats As RaiseDelayStatistics = Nothing
-                    If Not BaseDataInfo.RaiseDelayMS.TryGetValue(RaiseKey, RaiseStats) Then
+                    If Not BaseDataInfo.RaiseDelayStatisticsByKey.TryGetValue(RaiseKey, RaiseStats) Then
                         RaiseStats = New RaiseDelayStatistics
-                        BaseDataInfo.RaiseDelayMS(RaiseKey) = RaiseStats
+                        BaseDataInfo.RaiseDelayStatisticsByKey(RaiseKey) = RaiseStats
                     End If
 
                     RaiseStats.DelayMS += SW.ElapsedMilliseconds
@@ -752,9 +752,9 @@ Public MustInherit Class BaseDataInfo
 
         Dim IsWatchType As Boolean = False
         Dim IsFilteredType As Boolean = False
-        Dim ChangedTypes As String() = Nothing
-        Dim CallbackType As Action = Nothing
-        Dim ChangedTypesAll As Boolean = False
+        Dim ChangedProperties As String() = Nothing
+        Dim Callback As Action = Nothing
+        Dim ChangedPropertiesAll As Boolean = False
         Using Me.Store.UsingLockContext
             Dim TypeToWatch = TheItem.GetType
             Dim TypePayload As WatchType = Nothing
@@ -767,9 +767,9 @@ Public MustInherit Class BaseDataInfo
                 If Me.WatchTypes.TryGetValue(TypeToWatch, TypePayload) Then
                     If Not Me.IsFiltered(TheItem) Then
                         IsWatchType = True
-                        ChangedTypes = TypePayload.PropertiesChangedAdd
-                        ChangedTypesAll = TypePayload.PropertiesChangedAddAll
-                        CallbackType = TypePayload.CallbackChangedAdd
+                        ChangedProperties = TypePayload.PropertiesChangedAdd
+                        ChangedPropertiesAll = TypePayload.PropertiesChangedAddAll
+                        Callback = TypePayload.CallbackChangedAdd
 
                         ' Runs inside the store's lock context, before properties are raised and
                         ' before the callback runs. An override can therefore update state that
@@ -777,7 +777,7 @@ Public MustInherit Class BaseDataInfo
                         Me.OnItemAdded(TheItem)
 
                         If Me.ChangeTracing Then
-                            Trace.TraceInformation($"[I:{Me.ChangeTracingIndex}, C:{Me.ChangeTracingCount}]: {Me.GetType.Name}: Added {TypeToWatch.Name} (Properties: {ChangedTypes?.Length}, IsAll: {ChangedTypesAll})")
+                            Trace.TraceInformation($"[I:{Me.ChangeTracingIndex}, C:{Me.ChangeTracingCount}]: {Me.GetType.Name}: Added {TypeToWatch.Name} (Properties: {ChangedProperties?.Length}, IsAll: {ChangedPropertiesAll})")
                             Threading.Interlocked.Increment(Me.ChangeTracingCount)
                         End If
 
@@ -798,21 +798,21 @@ Public MustInherit Class BaseDataInfo
 
         ' History, notifications and the callback run after the store lock context is released.
         If IsWatchType Then
-            Me.AddHistory(TheStoredType.Name, HistoryActions.AddedWatching, ChangedTypes)
+            Me.AddHistory(TheStoredType.Name, HistoryActions.AddedWatching, ChangedProperties)
 
-            If Not ChangedTypes Is Nothing AndAlso ChangedTypes.Any Then
+            If Not ChangedProperties Is Nothing AndAlso ChangedProperties.Any Then
                 ' A registration covering every property collapses to one "all" notification only
                 ' when NoFilter is on. Otherwise the names go through filtering, so only values
                 ' that really changed are raised.
-                If ChangedTypesAll AndAlso Me.NoFilter Then
+                If ChangedPropertiesAll AndAlso Me.NoFilter Then
                     Me.RaiseChangedAll()
                 Else
-                    Me.RaiseChanged(ChangedTypes)
+                    Me.RaiseChanged(ChangedProperties)
                 End If
             End If
 
             ' Runs after the properties are raised, or after they are queued when coalescing.
-            If Not CallbackType Is Nothing Then CallbackType()
+            If Not Callback Is Nothing Then Callback()
         Else
             If IsFilteredType Then
                 Me.AddHistory(TheStoredType.Name, HistoryActions.AddedFiltered)
@@ -846,9 +846,9 @@ Public MustInherit Class BaseDataInfo
 
         Dim IsWatchType As Boolean = False
         Dim IsFilteredType As Boolean = False
-        Dim ChangedTypes As String() = Nothing
-        Dim CallbackType As Action = Nothing
-        Dim ChangedTypesAll As Boolean = False
+        Dim ChangedProperties As String() = Nothing
+        Dim Callback As Action = Nothing
+        Dim ChangedPropertiesAll As Boolean = False
         Using Me.Store.UsingLockContext
             Dim TypeToWatch = TheNewItem.GetType
             Dim TypePayload As WatchType = Nothing
@@ -857,14 +857,14 @@ Public MustInherit Class BaseDataInfo
                 If Me.WatchTypes.TryGetValue(TypeToWatch, TypePayload) Then
                     If (Not Me.IsFiltered(TheNewItem)) AndAlso (Not Me.IsFilteredChanged(TheOldItem, TheNewItem)) Then
                         IsWatchType = True
-                        ChangedTypes = TypePayload.PropertiesChangedChange
-                        ChangedTypesAll = TypePayload.PropertiesChangedChangeAll
-                        CallbackType = TypePayload.CallbackChangedChanged
+                        ChangedProperties = TypePayload.PropertiesChangedChange
+                        ChangedPropertiesAll = TypePayload.PropertiesChangedChangeAll
+                        Callback = TypePayload.CallbackChangedChanged
 
                         Me.OnItemChanged(TheOldItem, TheNewItem)
 
                         If Me.ChangeTracing Then
-                            Trace.TraceInformation($"[I:{Me.ChangeTracingIndex}, C:{Me.ChangeTracingCount}]: {Me.GetType.Name}: Changed {TypeToWatch.Name} (Properties: {ChangedTypes?.Length}, IsAll: {ChangedTypesAll})")
+                            Trace.TraceInformation($"[I:{Me.ChangeTracingIndex}, C:{Me.ChangeTracingCount}]: {Me.GetType.Name}: Changed {TypeToWatch.Name} (Properties: {ChangedProperties?.Length}, IsAll: {ChangedPropertiesAll})")
                             Threading.Interlocked.Increment(Me.ChangeTracingCount)
                         End If
 
@@ -884,17 +884,17 @@ Public MustInherit Class BaseDataInfo
         End Using
 
         If IsWatchType Then
-            Me.AddHistory(TheStoredType.Name, HistoryActions.ChangedWatching, ChangedTypes)
+            Me.AddHistory(TheStoredType.Name, HistoryActions.ChangedWatching, ChangedProperties)
 
-            If Not ChangedTypes Is Nothing AndAlso ChangedTypes.Any Then
-                If ChangedTypesAll AndAlso Me.NoFilter Then
+            If Not ChangedProperties Is Nothing AndAlso ChangedProperties.Any Then
+                If ChangedPropertiesAll AndAlso Me.NoFilter Then
                     Me.RaiseChangedAll()
                 Else
-                    Me.RaiseChanged(ChangedTypes)
+                    Me.RaiseChanged(ChangedProperties)
                 End If
             End If
 
-            If Not CallbackType Is Nothing Then CallbackType()
+            If Not Callback Is Nothing Then Callback()
         Else
             If IsFilteredType Then
                 Me.AddHistory(TheStoredType.Name, HistoryActions.ChangedFiltered)
@@ -923,9 +923,9 @@ Public MustInherit Class BaseDataInfo
         End If
 
         Dim IsWatchType As Boolean = False
-        Dim ChangedTypes As String() = Nothing
-        Dim CallbackType As Action = Nothing
-        Dim ChangedTypesAll As Boolean = False
+        Dim ChangedProperties As String() = Nothing
+        Dim Callback As Action = Nothing
+        Dim ChangedPropertiesAll As Boolean = False
         Using Me.Store.UsingLockContext
             Dim TypeToWatch = TheItem.GetType
             Dim TypePayload As WatchType = Nothing
@@ -933,14 +933,14 @@ Public MustInherit Class BaseDataInfo
             Do
                 If Me.WatchTypes.TryGetValue(TypeToWatch, TypePayload) Then
                     IsWatchType = True
-                    ChangedTypes = TypePayload.PropertiesChangedRemove
-                    ChangedTypesAll = TypePayload.PropertiesChangedRemoveAll
-                    CallbackType = TypePayload.CallbackChangedRemove
+                    ChangedProperties = TypePayload.PropertiesChangedRemove
+                    ChangedPropertiesAll = TypePayload.PropertiesChangedRemoveAll
+                    Callback = TypePayload.CallbackChangedRemove
 
                     Me.OnItemRemoved(TheItem)
 
                     If Me.ChangeTracing Then
-                        Trace.TraceInformation($"[I:{Me.ChangeTracingIndex}, C:{Me.ChangeTracingCount}]: {Me.GetType.Name}: Removed {TypeToWatch.Name} (Properties: {ChangedTypes?.Length}, IsAll: {ChangedTypesAll})")
+                        Trace.TraceInformation($"[I:{Me.ChangeTracingIndex}, C:{Me.ChangeTracingCount}]: {Me.GetType.Name}: Removed {TypeToWatch.Name} (Properties: {ChangedProperties?.Length}, IsAll: {ChangedPropertiesAll})")
                         Threading.Interlocked.Increment(Me.ChangeTracingCount)
                     End If
 
@@ -952,16 +952,16 @@ Public MustInherit Class BaseDataInfo
         End Using
 
         If IsWatchType Then
-            Me.AddHistory(TheStoredType.Name, HistoryActions.RemovedWatching, ChangedTypes)
-            If Not ChangedTypes Is Nothing AndAlso ChangedTypes.Any Then
-                If ChangedTypesAll AndAlso Me.NoFilter Then
+            Me.AddHistory(TheStoredType.Name, HistoryActions.RemovedWatching, ChangedProperties)
+            If Not ChangedProperties Is Nothing AndAlso ChangedProperties.Any Then
+                If ChangedPropertiesAll AndAlso Me.NoFilter Then
                     Me.RaiseChangedAll()
                 Else
-                    Me.RaiseChanged(ChangedTypes)
+                    Me.RaiseChanged(ChangedProperties)
                 End If
             End If
 
-            If Not CallbackType Is Nothing Then CallbackType()
+            If Not Callback Is Nothing Then Callback()
         Else
             Me.AddHistory(TheStoredType.Name, HistoryActions.RemovedNotWatching)
         End If
@@ -987,19 +987,19 @@ Public MustInherit Class BaseDataInfo
 
         ' For example, registrations with reset names {"A","B"} and {"B"} give {"A","B","B"}.
         ' History records that list, and Distinct reduces it to {"A","B"} before raising.
-        Dim TypesToBeReset = Me.WatchTypes.Values.SelectMany(Function(WT) WT.PropertiesChangedReset, Function(WT, P) P).ToArray
+        Dim PropertiesToBeReset = Me.WatchTypes.Values.SelectMany(Function(WT) WT.PropertiesChangedReset, Function(WT, P) P).ToArray
         Dim EventsToRaise = Me.WatchTypes.Values.Select(Function(WT) WT.CallbackChangedReset).ToArray
 
-        Me.AddHistory("[All]", HistoryActions.Reset, TypesToBeReset)
+        Me.AddHistory("[All]", HistoryActions.Reset, PropertiesToBeReset)
 
         If Me.ChangeTracing Then
-            Trace.TraceInformation($"[I:{Me.ChangeTracingIndex}, C:{Me.ChangeTracingCount}]: {Me.GetType.Name}: RESET (Properties: {TypesToBeReset.Count})")
+            Trace.TraceInformation($"[I:{Me.ChangeTracingIndex}, C:{Me.ChangeTracingCount}]: {Me.GetType.Name}: RESET (Properties: {PropertiesToBeReset.Count})")
             Threading.Interlocked.Increment(Me.ChangeTracingCount)
         End If
 
-        If (Not TypesToBeReset Is Nothing) AndAlso TypesToBeReset.Any Then
-            TypesToBeReset = TypesToBeReset.Distinct.ToArray
-            Me.RaiseChanged(TypesToBeReset)
+        If (Not PropertiesToBeReset Is Nothing) AndAlso PropertiesToBeReset.Any Then
+            PropertiesToBeReset = PropertiesToBeReset.Distinct.ToArray
+            Me.RaiseChanged(PropertiesToBeReset)
         End If
 
         If (Not EventsToRaise Is Nothing) AndAlso EventsToRaise.Any Then
@@ -1281,7 +1281,7 @@ Public MustInherit Class BaseDataInfo
         Public DelayMS As Long
         Public Count As Long
     End Class
-    Private Shared RaiseDelayMS As New Generic.Dictionary(Of String, RaiseDelayStatistics)
+    Private Shared RaiseDelayStatisticsByKey As New Generic.Dictionary(Of String, RaiseDelayStatistics)
     Private Shared RaiseDelayStart As Stopwatch = Stopwatch.StartNew()
 
     Private CurrentType As Type
@@ -1350,7 +1350,7 @@ Public MustInherit Class BaseDataInfo
     Public Shared Function GetRaiseDelays(ByRef TimeSinceStartMS As Long) As IEnumerable(Of KeyValuePair(Of String, RaiseDelayStatistics))
         SyncLock BaseDataInfo.RaiseDelayLock
             TimeSinceStartMS = BaseDataInfo.RaiseDelayStart.ElapsedMilliseconds
-            Return BaseDataInfo.RaiseDelayMS.ToArray
+            Return BaseDataInfo.RaiseDelayStatisticsByKey.ToArray
         End SyncLock
     End Function
 #End Region

@@ -201,7 +201,7 @@ Namespace Extensions.Messages
             resultText.Append($"({resultCounter}/{totalResults})" & vbLf)
             ' True while the chunk holds only its header. This skips the overflow test so an
             ' oversize token is cut instead of leaving a header-only chunk.
-            Dim firstPass = True
+            Dim chunkHasOnlyHeader = True
             ' Set when a token fits only without its trailing space or LF. That token is then
             ' appended trimmed.
             Dim tooLongLastIteration As Boolean = False
@@ -211,7 +211,7 @@ Namespace Extensions.Messages
                 Dim tokenizedMessage = token.Replace(vbCrLf, vbLf)
 
                 ' does this token overflow the current message?
-                If firstPass = False AndAlso resultText.Length + tokenizedMessage.Length > maximumCharacters Then
+                If chunkHasOnlyHeader = False AndAlso resultText.Length + tokenizedMessage.Length > maximumCharacters Then
                     ' A token that fits once its trailing separator is removed stays in the
                     ' current chunk.
                     If resultText.Length + tokenizedMessage.TrimEnd(vbLf, " ").Length <= maximumCharacters Then
@@ -222,12 +222,12 @@ Namespace Extensions.Messages
                         resultText = New System.Text.StringBuilder
                         resultCounter += 1
                         resultText.Append($"({resultCounter}/{totalResults})" & vbLf)
-                        firstPass = True
+                        chunkHasOnlyHeader = True
                     End If
                 End If
 
                 ' Now add the token
-                If firstPass AndAlso resultText.Length + tokenizedMessage.Length > maximumCharacters Then
+                If chunkHasOnlyHeader AndAlso resultText.Length + tokenizedMessage.Length > maximumCharacters Then
                     ' A token too long even for a fresh chunk is cut to fit with "..." appended,
                     ' and its remainder is dropped. With limit 20 and a 6-character header, 11
                     ' characters are kept.
@@ -242,7 +242,7 @@ Namespace Extensions.Messages
                     resultText.Append(tokenizedMessage)
                 End If
                 ' After the first append, later tokens are tested for overflow.
-                firstPass = False
+                chunkHasOnlyHeader = False
             Next
 
             ' Add any remainder

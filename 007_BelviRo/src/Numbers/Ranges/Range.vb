@@ -38,7 +38,7 @@ Namespace Numbers.Ranges
         Friend MustOverride Function SplitToNew(OtherRange As Range(Of TValue)) As Range(Of TValue)()
         Friend MustOverride Function IntersectToNew(OtherRange As Range(Of TValue)) As Range(Of TValue)
         ''' <summary>Extends this range in place by an adjacent range; False when they are not adjacent.</summary>
-        Friend MustOverride Function TryMergeToNew(OtherRange As Range(Of TValue)) As Boolean
+        Friend MustOverride Function TryMergeIntoSelf(OtherRange As Range(Of TValue)) As Boolean
 
         Public MustOverride Function IEnumerable_GetEnumerator() As IEnumerator(Of TValue) Implements IEnumerable(Of TValue).GetEnumerator
         Public MustOverride Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator

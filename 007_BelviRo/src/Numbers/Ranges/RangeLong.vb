@@ -271,7 +271,7 @@ Namespace Numbers.Ranges
         ''' change nothing. The MaxValue and MinValue guards stop Last + 1 and First - 1 from
         ''' overflowing.
         ''' </summary>
-        Friend Overrides Function TryMergeToNew(ByVal OtherRange As Range(Of Long)) As Boolean
+        Friend Overrides Function TryMergeIntoSelf(ByVal OtherRange As Range(Of Long)) As Boolean
             If Last < Long.MaxValue AndAlso Last + 1 = OtherRange.First Then
                 Last = OtherRange.Last
                 Return True

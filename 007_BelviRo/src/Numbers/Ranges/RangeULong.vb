@@ -256,7 +256,7 @@ Namespace Numbers.Ranges
         ''' it. Example: 0..4 with 5..9 becomes 0..9. AndAlso short-circuits, so Last + 1 and First
         ''' - 1 are never evaluated at the type's ends.
         ''' </summary>
-        Friend Overrides Function TryMergeToNew(ByVal OtherRange As Range(Of ULong)) As Boolean
+        Friend Overrides Function TryMergeIntoSelf(ByVal OtherRange As Range(Of ULong)) As Boolean
             If Last < ULong.MaxValue AndAlso Last + 1 = OtherRange.First Then
                 Last = OtherRange.Last
                 Return True

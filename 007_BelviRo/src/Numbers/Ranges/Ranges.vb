@@ -218,7 +218,7 @@ Namespace Numbers.Ranges
                 Dim RightNode As SkipListNode(Of RangeKey(Of TValue), Range(Of TValue)) = If(NewAddedRangeNode.NextNode IsNot Nothing, NewAddedRangeNode.NextNode, Nothing)
 
                 ' See if range is adjacent to the left
-                If LeftNode IsNot Nothing AndAlso ClonedRange.TryMergeToNew(LeftNode.Value) Then
+                If LeftNode IsNot Nothing AndAlso ClonedRange.TryMergeIntoSelf(LeftNode.Value) Then
 
                     'We already merged the range, and this range is gone from this set.
                     'So, we just delete it. But we must first reset frozen state AND clear references
@@ -229,7 +229,7 @@ Namespace Numbers.Ranges
                 End If
 
                 ' See if range is adjacent to the right
-                If RightNode IsNot Nothing AndAlso ClonedRange.TryMergeToNew(RightNode.Value) Then
+                If RightNode IsNot Nothing AndAlso ClonedRange.TryMergeIntoSelf(RightNode.Value) Then
 
                     'We already merged the range, and this range is gone from this set.
                     'So, we just delete it. But we must first reset frozen state AND clear references
