@@ -331,13 +331,13 @@ Namespace OmniStore
                 For Each dicTypeVal In MyTypeStore
                     typeCount += dicTypeVal.Value.Count
                 Next
-                Dim permPK As Integer = 0
+                Dim persistentKeyCount As Integer = 0
                 For Each dicNodeVal In MyStoreNodes
-                    If dicNodeVal.Value.PersistentKey IsNot Nothing Then permPK += 1
+                    If dicNodeVal.Value.PersistentKey IsNot Nothing Then persistentKeyCount += 1
                 Next
-                Dim seekingPK As Integer = 0
+                Dim seekingNodeCount As Integer = 0
                 For Each dicSeekVal In MyStoreNodesBySeekingPersistentKey
-                    seekingPK += dicSeekVal.Value.Count
+                    seekingNodeCount += dicSeekVal.Value.Count
                 Next
 
                 'Count number of children seeking a parent
@@ -350,7 +350,7 @@ Namespace OmniStore
 
                 ' Each node is counted once for every type in its base chain, so the type total is
                 ' at least the node count. And, not AndAlso, runs every check.
-                Return typeCount >= MyStoreNodes.Count And typeCount >= MyStoreNodesByItem.Count And permPK = MyStoreNodesByPersistentKey.Count And seekingPK = children And TestParentChildrenConsistent()
+                Return typeCount >= MyStoreNodes.Count And typeCount >= MyStoreNodesByItem.Count And persistentKeyCount = MyStoreNodesByPersistentKey.Count And seekingNodeCount = children And TestParentChildrenConsistent()
             End SyncLock
         End Function
 
@@ -516,42 +516,42 @@ Namespace OmniStore
             Dim WasParentNodeLoaded As New System.Collections.Generic.HashSet(Of Guid)
 
             If NodeStore IsNot Nothing Then
-                Dim storedChildren As IEnumerable(Of PersistentNode) = Nothing
+                Dim storedNodes As IEnumerable(Of PersistentNode) = Nothing
                 Try
                     ' A failure to read the node store is logged and sent through
                     ' Message_LoadPersistentItemFailed. The store then starts with no persisted
                     ' items instead of failing Create.
-                    storedChildren = NodeStore.LoadNodes(Me).ToList()
+                    storedNodes = NodeStore.LoadNodes(Me).ToList()
                 Catch ex As Exception
                     _Trace.Warning(ex, "Error deserializing persistent nodes from persistent node store.")
                     Message_LoadPersistentItemFailed.SendMessage(New LoadPersistentItemFailedMessageArgs(Me) With {.LoadError = ex})
                 End Try
 
-                If storedChildren IsNot Nothing Then
-                    For Each ChldNode In storedChildren
+                If storedNodes IsNot Nothing Then
+                    For Each LoadedNode In storedNodes
 
-                        If WasParentNodeLoaded.Contains(ChldNode.Node.Id) Then Continue For
+                        If WasParentNodeLoaded.Contains(LoadedNode.Node.Id) Then Continue For
 
                         ' Bad entries are reported and skipped one at a time, so one bad entry
                         ' does not stop the rest.
-                        If ChldNode.Item Is Nothing OrElse ChldNode.Node Is Nothing Then
-                            _Trace.Warning("Error deserializing persistent node from persistent node store. Item or Node is nothing. (Item={item}, Node={node})", ChldNode.Item, ChldNode.Node)
+                        If LoadedNode.Item Is Nothing OrElse LoadedNode.Node Is Nothing Then
+                            _Trace.Warning("Error deserializing persistent node from persistent node store. Item or Node is nothing. (Item={item}, Node={node})", LoadedNode.Item, LoadedNode.Node)
                             Message_LoadPersistentItemFailed.SendMessage(New LoadPersistentItemFailedMessageArgs(Me) With {.LoadError = New Exception("Item or Node is nothing.")})
                             Continue For
                         End If
 
-                        Dim ChldSN As StoreNode = ChldNode.Node
+                        Dim LoadedStoreNode As StoreNode = LoadedNode.Node
 
                         'Make sure is not a parent-child relationships
-                        ChldSN.Parent = Nothing
-                        ChldSN.Children = Nothing
-                        ChldSN.ItemType = ChldNode.Item.GetType
-                        ChldSN.Item = ChldNode.Item
+                        LoadedStoreNode.Parent = Nothing
+                        LoadedStoreNode.Children = Nothing
+                        LoadedStoreNode.ItemType = LoadedNode.Item.GetType
+                        LoadedStoreNode.Item = LoadedNode.Item
 
                         Try
                             ' Added at the store's current version. A child whose parent key loads
                             ' later still attaches through the seeking index.
-                            AddToStore(ChldSN, True)
+                            AddToStore(LoadedStoreNode, True)
                         Catch ex As StoreArgumentException
                             _Trace.Warning(ex, "Error adding persistent node to store (node store).")
                             Message_LoadPersistentItemFailed.SendMessage(New LoadPersistentItemFailedMessageArgs(Me) With {.LoadError = ex})
@@ -560,7 +560,7 @@ Namespace OmniStore
 
                         ' Instance events cannot have handlers yet because Create has not
                         ' returned. Only shared message senders see these loads and adds.
-                        Message_LoadedPersistentItem.SendMessage(New LoadedPersistentItemMessageArgs(Me) With {.Item = ChldSN.Item})
+                        Message_LoadedPersistentItem.SendMessage(New LoadedPersistentItemMessageArgs(Me) With {.Item = LoadedStoreNode.Item})
                     Next
                 End If
             End If
@@ -589,18 +589,18 @@ Namespace OmniStore
                                                                  ' CanSave is checked on the pool thread, and types
                                                                  ' the node store refuses are not written.
                                                                  If NodeStore.CanSave(NodeToSave.ItemType) Then
-                                                                     Dim chld As New PersistentNode
-                                                                     chld.Node = NodeToSave.CloneMe(True)
-                                                                     chld.Item = chld.Node.Item
-                                                                     chld.Node.Parent = Nothing  ' Don't save these, don't trust them, recreate.
-                                                                     chld.Node.Children = Nothing
+                                                                     Dim PersistentNodeToSave As New PersistentNode
+                                                                     PersistentNodeToSave.Node = NodeToSave.CloneMe(True)
+                                                                     PersistentNodeToSave.Item = PersistentNodeToSave.Node.Item
+                                                                     PersistentNodeToSave.Node.Parent = Nothing  ' Don't save these, don't trust them, recreate.
+                                                                     PersistentNodeToSave.Node.Children = Nothing
                                                                      ' ItemType and Item are cleared on the saved node
-                                                                     ' because the item travels in chld.Item. Loading
+                                                                     ' because the item travels in PersistentNodeToSave.Item. Loading
                                                                      ' restores ItemType from the item's runtime type.
-                                                                     chld.Node.ItemType = Nothing
-                                                                     chld.Node.Item = Nothing
+                                                                     PersistentNodeToSave.Node.ItemType = Nothing
+                                                                     PersistentNodeToSave.Node.Item = Nothing
 
-                                                                     NodeStore.TrySaveNode(chld.Node.Id, chld)
+                                                                     NodeStore.TrySaveNode(PersistentNodeToSave.Node.Id, PersistentNodeToSave)
                                                                  End If
                                                              End Sub,
                                                              Sub(C As RetryBlock.RetryControl(Of Exception))
@@ -2228,12 +2228,12 @@ Namespace OmniStore
                     ElseIf TheNode.Value.ChangedMetadataVersion > SinceVersion Then
 
                         'Add metadata changes to output (for items that were not otherwise changed)
-                        Dim Child As StoreNode = TheNode.Value.CloneMe(True)
+                        Dim MetadataNode As StoreNode = TheNode.Value.CloneMe(True)
                         ' Only parent, children or key metadata changed here. The item is left
                         ' out, and ApplyChangeToStore then updates metadata only, keeping the
                         ' reader's own item reference.
-                        Child.Item = Nothing
-                        Result.Changes.Add(Child)
+                        MetadataNode.Item = Nothing
+                        Result.Changes.Add(MetadataNode)
                     End If
                 Next
 
@@ -2265,7 +2265,6 @@ Namespace OmniStore
         ''' <summary>Gets all the current data changes, then restarts the data change version counter.</summary>
         Public Function VersionReset(SinceVersion As ULong) As StoreChanges
             Dim LastChanges As StoreChanges
-            Dim Result As StoreChanges
             If Not IsWritable Then Throw New InvalidOperationException("Cannot version reset on store, not writable.")
 
             SyncLock MyLock
@@ -2287,11 +2286,9 @@ Namespace OmniStore
                 ' discarded along with the version.
                 MyRemovedNodes.Clear()
                 OldestHistoricVersionValue = 0
-
-                Result = LastChanges
             End SyncLock
 
-            Return Result
+            Return LastChanges
         End Function
 
         ''' <summary>
