@@ -1201,8 +1201,7 @@ public static class Winioctl
         /// </summary>
         public Int32 FromSizeOf()
         {
-            var structSizeCommon = Marshal.SizeOf(typeof(DRIVE_LAYOUT_INFORMATION_EX_Gpt_Marshal));
-            return structSizeCommon;
+            return Marshal.SizeOf(typeof(DRIVE_LAYOUT_INFORMATION_EX_Gpt_Marshal));
         }
 
         public void ToNative(IntPtr ptr)

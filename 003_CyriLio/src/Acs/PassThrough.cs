@@ -1074,7 +1074,7 @@ public class PassThrough : IDisposable
             return false;
         }
 
-        byte operationCode = 0xA1;
+        byte operationCode = CyriLio.Platforms.linux.Acs.SCSI_OPCODE_ATA_PT12;
         byte multiple_Count = 0;
         byte protocol = 0;
         byte off_Line = 0;
@@ -1228,7 +1228,7 @@ public class PassThrough : IDisposable
     {
         Logger.Verbose("Attempting to query {Path} with SCSI pass through 48-bit...", DevicePath);
 
-        byte operationCode = 0x85;
+        byte operationCode = CyriLio.Platforms.linux.Acs.SCSI_OPCODE_ATA_PT16;
         byte multiple_Count = 0;
         byte protocol = 0;
         byte off_Line = 0;

@@ -514,7 +514,7 @@ namespace CyriLio.Acs {
                     using PassThrough pt = new(DevicePath, GetCommandLastSuccessfulPassthroughMethod(command.InRegisters.Command), ForcePassThroughMethodHint, trySca: true) {
                         UnsafeDirectIo = UnsafeDirectIo, OnlyUsb = IsUsb, OnlyNonUsb = !IsUsb
                     };
-                    if (!pt.TrySendCommand(ref command) || Ptr.IsFlagSet((byte)command.OutRegisters.GeneralStatus, (byte)0x01)) {
+                    if (!pt.TrySendCommand(ref command) || Ptr.IsFlagSet((byte)command.OutRegisters.GeneralStatus, (byte)Winioctl.IdeReturnGeneralStatus.StatusError)) {
                         Logger.Verbose("Read general error log command failed using ATA pass through. (DevicePath={DevicePath})", DevicePath);
                         return false;
                     }
@@ -551,7 +551,7 @@ namespace CyriLio.Acs {
                     using PassThrough pt = new(DevicePath, GetCommandLastSuccessfulPassthroughMethod(command.InRegisters.Command), ForcePassThroughMethodHint, trySca: true) {
                         UnsafeDirectIo = UnsafeDirectIo, OnlyUsb = IsUsb, OnlyNonUsb = !IsUsb
                     };
-                    if (!pt.TrySendCommand(ref command) || Ptr.IsFlagSet((byte)command.OutRegisters.GeneralStatus, (byte)0x01)) {
+                    if (!pt.TrySendCommand(ref command) || Ptr.IsFlagSet((byte)command.OutRegisters.GeneralStatus, (byte)Winioctl.IdeReturnGeneralStatus.StatusError)) {
                         Logger.Verbose("Write general error log command failed using ATA pass through. (DevicePath={DevicePath})", DevicePath);
                         return false;
                     }
@@ -588,7 +588,7 @@ namespace CyriLio.Acs {
                     // zero. This means the drive-level status is only available when the write
                     // itself was accepted.
                     if (!pt.TrySendCommand(ref command) ||
-                        Ptr.IsFlagSet((byte)command.OutRegisters.GeneralStatus, (byte)0x01)) {
+                        Ptr.IsFlagSet((byte)command.OutRegisters.GeneralStatus, (byte)Winioctl.IdeReturnGeneralStatus.StatusError)) {
                         sctStatus = 0;
                         outRegisters = default;
                         Logger.Verbose("SCT command failed using ATA pass through. (DevicePath={DevicePath})", DevicePath);
@@ -632,7 +632,7 @@ namespace CyriLio.Acs {
                         UnsafeDirectIo = UnsafeDirectIo, OnlyUsb = IsUsb, OnlyNonUsb = !IsUsb
                     };
                     if (!pt.TrySendCommand(ref command) ||
-                        Ptr.IsFlagSet((byte)command.OutRegisters.GeneralStatus, (byte)0x01)) {
+                        Ptr.IsFlagSet((byte)command.OutRegisters.GeneralStatus, (byte)Winioctl.IdeReturnGeneralStatus.StatusError)) {
                         Logger.Verbose("Get SCT status command failed using ATA pass through. (DevicePath={DevicePath})", DevicePath);
                         result = default;
                         return false;
@@ -669,7 +669,7 @@ namespace CyriLio.Acs {
                         UnsafeDirectIo = UnsafeDirectIo, OnlyUsb = IsUsb, OnlyNonUsb = !IsUsb
                     };
                     if (!pt.TrySendCommand(ref command) ||
-                        Ptr.IsFlagSet((byte)command.OutRegisters.GeneralStatus, (byte)0x01)) {
+                        Ptr.IsFlagSet((byte)command.OutRegisters.GeneralStatus, (byte)Winioctl.IdeReturnGeneralStatus.StatusError)) {
                         Logger.Verbose("Read SCT data command failed using ATA pass through. (DevicePath={DevicePath})", DevicePath);
                         result = default;
                         return false;
@@ -898,7 +898,7 @@ namespace CyriLio.Acs {
 
                     // The transport can succeed while the drive still reports an error. Only a
                     // clear error bit counts as success, and only then is the method recorded.
-                    if (Ptr.IsFlagSet(command.OutRegisters.Status, (byte)0x01)) {
+                    if (Ptr.IsFlagSet(command.OutRegisters.Status, (byte)Winioctl.IdeReturnGeneralStatus.StatusError)) {
                         Logger.Verbose("Unable to read verify sector using ATA pass through. Drive returned error 0x{Err:X}. (DevicePath={DevicePath})", command.OutRegisters.Err, DevicePath);
                         return false;
                     }
@@ -929,7 +929,7 @@ namespace CyriLio.Acs {
                     if (!pt.TrySendCommand(ref nonDataCommand)) {
                         return false;
                     }
-                    if (Ptr.IsFlagSet(nonDataCommand.OutRegisters.Status, (byte)0x01)) {
+                    if (Ptr.IsFlagSet(nonDataCommand.OutRegisters.Status, (byte)Winioctl.IdeReturnGeneralStatus.StatusError)) {
                         Logger.Verbose("Unable to execute non data command 0x{Command:X} using ATA pass through. Drive returned error 0x{Err:X}. (DevicePath={DevicePath}, GeneralErr={GeneralErr})", nonDataCommand.InRegisters.Command, nonDataCommand.OutRegisters.Err, DevicePath, nonDataCommand.OutRegisters.GeneralErr);
                         return false;
                     }
@@ -958,7 +958,7 @@ namespace CyriLio.Acs {
                     if (!pt.TrySendCommand(ref sentCommand)) {
                         return false;
                     }
-                    if (Ptr.IsFlagSet(sentCommand.OutRegisters.Status, (byte)0x01)) {
+                    if (Ptr.IsFlagSet(sentCommand.OutRegisters.Status, (byte)Winioctl.IdeReturnGeneralStatus.StatusError)) {
                         Logger.Verbose("Unable to read data using ATA pass through. Drive returned error 0x{Err:X}. (DevicePath={DevicePath}, GeneralErr={GeneralErr})", sentCommand.OutRegisters.Err, DevicePath, sentCommand.OutRegisters.GeneralErr);
                         return false;
                     }
@@ -986,7 +986,7 @@ namespace CyriLio.Acs {
                     if (!pt.TrySendCommand(ref sentCommand)) {
                         return false;
                     }
-                    if (Ptr.IsFlagSet(sentCommand.OutRegisters.Status, (byte)0x01)) {
+                    if (Ptr.IsFlagSet(sentCommand.OutRegisters.Status, (byte)Winioctl.IdeReturnGeneralStatus.StatusError)) {
                         Logger.Verbose("Unable to write data using ATA pass through. Drive returned error 0x{Err:X}. (DevicePath={DevicePath}, GeneralErr={GeneralErr})", sentCommand.OutRegisters.Err, DevicePath, sentCommand.OutRegisters.GeneralErr);
                         return false;
                     }

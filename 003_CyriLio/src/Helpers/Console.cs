@@ -59,11 +59,11 @@ public static class Console
         const uint FILE_GENERIC_READ = 0x120089;
         var hConsole = Kernel32.CreateFile("CONIN$", FILE_GENERIC_READ, (uint)(Winbase.EFileShare.FILE_SHARE_READ | Winbase.EFileShare.FILE_SHARE_WRITE),
                                     lpSecurityAttributes: null, (uint)Winbase.ECreationDisposition.OPEN_EXISTING, 0, null);
-        if ((nint)hConsole == (nint)Kernel32.INVALID_HANDLE_VALUE)
+        if (hConsole == Kernel32.INVALID_HANDLE_VALUE)
         {
             throw new Win32Exception(Marshal.GetLastWin32Error());
         }
-        return (nint)hConsole;
+        return hConsole;
     }
     /// <summary>
     /// Opens the console output buffer the same way, with write access and shared read and write.
@@ -73,11 +73,11 @@ public static class Console
         const uint FILE_GENERIC_WRITE = 0x120116;
         var hConsole = Kernel32.CreateFile("CONOUT$", FILE_GENERIC_WRITE, (uint)(Winbase.EFileShare.FILE_SHARE_READ | Winbase.EFileShare.FILE_SHARE_WRITE),
                                     lpSecurityAttributes: null, (uint)Winbase.ECreationDisposition.OPEN_EXISTING, 0, null);
-        if ((nint)hConsole == (nint)Kernel32.INVALID_HANDLE_VALUE)
+        if (hConsole == Kernel32.INVALID_HANDLE_VALUE)
         {
             throw new Win32Exception(Marshal.GetLastWin32Error());
         }
-        return (nint)hConsole;
+        return hConsole;
     }
     /// <summary>
     /// Gets a value indicating whether the current process was launched inside a new console window.

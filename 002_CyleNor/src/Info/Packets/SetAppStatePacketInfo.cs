@@ -50,45 +50,43 @@ public class SetAppStatePacketInfo : PacketInfo
         TimeStampUtc = DateTime.FromBinary(BitConverter.ToInt64(data.Array, data.Offset + index));
         index += 8;
 
-        var dataToProcess = data;
-
-        if (!dataToProcess.HasMoreDataAt(index, 2))
+        if (!data.HasMoreDataAt(index, 2))
             return false;
 
-        int keyLength = BitConverter.ToUInt16(dataToProcess.Array, dataToProcess.Offset + index);
+        int keyLength = BitConverter.ToUInt16(data.Array, data.Offset + index);
         index += 2;
 
-        if (!dataToProcess.HasMoreDataAt(index, keyLength))
+        if (!data.HasMoreDataAt(index, keyLength))
             return false;
 
-        Key = Encoding.UTF8.GetString(dataToProcess.Array, dataToProcess.Offset + index, keyLength);
+        Key = Encoding.UTF8.GetString(data.Array, data.Offset + index, keyLength);
         index += keyLength;
 
-        if (!dataToProcess.HasMoreDataAt(index, 2))
+        if (!data.HasMoreDataAt(index, 2))
             return false;
 
-        int categoryLength = BitConverter.ToUInt16(dataToProcess.Array, dataToProcess.Offset + index);
+        int categoryLength = BitConverter.ToUInt16(data.Array, data.Offset + index);
         index += 2;
 
-        if (!dataToProcess.HasMoreDataAt(index, categoryLength))
+        if (!data.HasMoreDataAt(index, categoryLength))
             return false;
 
-        Category = Encoding.UTF8.GetString(dataToProcess.Array, dataToProcess.Offset + index, categoryLength);
+        Category = Encoding.UTF8.GetString(data.Array, data.Offset + index, categoryLength);
         index += categoryLength;
 
-        if (!dataToProcess.HasMoreDataAt(index, 2))
+        if (!data.HasMoreDataAt(index, 2))
             return false;
 
-        int appStateBsonLength = BitConverter.ToUInt16(dataToProcess.Array, dataToProcess.Offset + index);
+        int appStateBsonLength = BitConverter.ToUInt16(data.Array, data.Offset + index);
         index += 2;
 
-        if (!dataToProcess.HasMoreDataAt(index, appStateBsonLength))
+        if (!data.HasMoreDataAt(index, appStateBsonLength))
             return false;
 
         if (appStateBsonLength > 0)
         {
             AppStateBson = new byte[appStateBsonLength];
-            Buffer.BlockCopy(dataToProcess.Array, dataToProcess.Offset + index, AppStateBson, 0, appStateBsonLength);
+            Buffer.BlockCopy(data.Array, data.Offset + index, AppStateBson, 0, appStateBsonLength);
             index += appStateBsonLength;
         }
 

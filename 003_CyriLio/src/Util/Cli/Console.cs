@@ -13,8 +13,6 @@ public static class Console
         bool ignoreCase = true,
         CancellationToken cancellationToken = default)
     {
-        var ignoreCaseFlag = ignoreCase;
-
         // Redirected input has no KeyAvailable or ReadKey, so a whole line is read instead and
         // must be exactly one allowed character, or empty when a default exists.
         if (System.Console.IsInputRedirected)
@@ -32,7 +30,7 @@ public static class Console
             {
                 char inputChar = input[0];
 
-                var matches = allowedChars.Where(ac => ignoreCaseFlag
+                var matches = allowedChars.Where(ac => ignoreCase
                     ? char.ToUpperInvariant(ac) == char.ToUpperInvariant(inputChar)
                     : ac == inputChar);
 
@@ -99,7 +97,7 @@ public static class Console
 
                 // Only the first accepted key is kept; further keys are ignored until Backspace
                 // clears it.
-                if (chord is null && allowedChars.Where(ac => ignoreCaseFlag
+                if (chord is null && allowedChars.Where(ac => ignoreCase
                         ? char.ToUpperInvariant(ac) == char.ToUpperInvariant(keyInfo.KeyChar)
                         : ac == keyInfo.KeyChar) is { } matches2
                     && matches2.Any())

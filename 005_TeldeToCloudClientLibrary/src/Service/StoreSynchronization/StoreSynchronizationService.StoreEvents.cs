@@ -33,7 +33,10 @@ public partial class StoreSynchronizationService : IDisposableSafe
         _traceChangeTracking.Verbose("{typeName} {changeType}, synchronizing to cloud", storeChange.ItemType.Name,
             storeChange.ChangeType);
 
-        var tmp = new SetInfo(rule)
+        //
+        // Return the sync info for the next phase
+        //
+        setInfo = new SetInfo(rule)
         {
             Type = storeChange.ItemType.GetPartialAssemblyQualifiedName(),
             CloudRevision = storeChange.SyncInfo?.CloudRevision,
@@ -42,11 +45,6 @@ public partial class StoreSynchronizationService : IDisposableSafe
             Key = storeChange.CloudPersistentKey,
             CloudObjectId = storeChange.Item.GetCloudObjectId(storeChange.CloudParentPersistentKey)
         };
-
-        //
-        // Return the sync info for the next phase
-        //
-        setInfo = tmp;
     }
 
     private void ProcessStoreAddedOrChangedResult(StoreChange storeChange,
@@ -404,7 +402,7 @@ public partial class StoreSynchronizationService : IDisposableSafe
         if (IsIgnoredLocalStorable(cloudStorable))
         {
             _traceChangeTracking.Verbose("[added] Ignoring local storable {typeName} with key {key} (ignored by rule).",
-                ((ICloudStorable)cloudStorable).GetType().GetPartialAssemblyQualifiedName(),
+                cloudStorable.GetType().GetPartialAssemblyQualifiedName(),
                 ((ICloudStorableParent)cloudStorable).GetCloudPersistentKey());
             return;
         }
@@ -470,7 +468,7 @@ public partial class StoreSynchronizationService : IDisposableSafe
         {
             _traceChangeTracking.Verbose(
                 "[changed] Ignoring local storable {typeName} with key {key} (ignored by rule).",
-                ((ICloudStorable)cloudStorable).GetType().GetPartialAssemblyQualifiedName(),
+                cloudStorable.GetType().GetPartialAssemblyQualifiedName(),
                 ((ICloudStorableParent)cloudStorable).GetCloudPersistentKey());
             return;
         }
@@ -524,7 +522,7 @@ public partial class StoreSynchronizationService : IDisposableSafe
         if (IsIgnoredLocalStorable(cloudStorable))
         {
             _traceChangeTracking.Verbose("[remove] Ignoring local storable {typeName} with key {key} (ignored by rule).",
-                ((ICloudStorable)cloudStorable).GetType().GetPartialAssemblyQualifiedName(),
+                cloudStorable.GetType().GetPartialAssemblyQualifiedName(),
                 ((ICloudStorableParent)cloudStorable).GetCloudPersistentKey());
             return;
         }

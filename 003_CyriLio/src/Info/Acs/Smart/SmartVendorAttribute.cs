@@ -1139,8 +1139,7 @@ public class SmartVendorAttribute
 
             case WarningTypes.SsdLifePercentRemaining_Raw8:
             {
-                var v = Raw8Value;
-                return (double) v;
+                return Raw8Value;
             }
 
             case WarningTypes.SsdLifePercentRemaining_Value:

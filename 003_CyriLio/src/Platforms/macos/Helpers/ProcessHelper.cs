@@ -18,7 +18,7 @@ internal static class ProcessHelper
         uint bufsize = (uint)PathMax;
         var pExecutablePath = stackalloc byte[PathMax];
 
-        if (LibSystem._NSGetExecutablePath((byte*)pExecutablePath, ref bufsize) != 0)
+        if (LibSystem._NSGetExecutablePath(pExecutablePath, ref bufsize) != 0)
         {
             return null;
         }

@@ -598,7 +598,7 @@ public static class Devices
 		{
 			// Every query uses a standard property query with 10248 bytes of slack, because
 			// storage descriptors can carry variable-length data after their fixed part.
-			output = DeviceIoControlGet<STORAGE_PROPERTY_QUERY, OutputType>(deviceHandle, (int)Winioctl.IOCTL_STORAGE_QUERY_PROPERTY, new STORAGE_PROPERTY_QUERY { PropertyId = propertyId, QueryType = STORAGE_QUERY_TYPE.PropertyStandardQuery }, allocationSlack: 10248);
+			output = DeviceIoControlGet<STORAGE_PROPERTY_QUERY, OutputType>(deviceHandle, Winioctl.IOCTL_STORAGE_QUERY_PROPERTY, new STORAGE_PROPERTY_QUERY { PropertyId = propertyId, QueryType = STORAGE_QUERY_TYPE.PropertyStandardQuery }, allocationSlack: 10248);
 			return true;
 		}
 		catch (Exception ex)

@@ -453,7 +453,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.Api.Base
 
         // Set outside the lock so other readers see a refresh in progress; the finally block
         // always clears it.
-        var dummyRef = _connectInfo.IsTokenRefreshing = true;
+        _connectInfo.IsTokenRefreshing = true;
 
         lock (_secretLock)
         {
@@ -557,7 +557,7 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.Api.Base
       }
       finally
       {
-        var dummyRef = _connectInfo.IsTokenRefreshing = false;
+        _connectInfo.IsTokenRefreshing = false;
         // Secret takes the lock itself, so this reads a consistent issue time and lifetime even
         // after a failure.
         _connectInfo.TokenExpiresAtUtc = Secret.ExpiresAtUtc;
