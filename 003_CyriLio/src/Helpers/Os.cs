@@ -218,17 +218,17 @@ public static class Os
         {
             // An empty process name is treated as an exited process.
             if (proc.ProcessName == "") return false; // process exited
-            IEnumerable<ProcessThread> proccessThreads;
+            IEnumerable<ProcessThread> processThreads;
             try
             {
                 // The thread list is copied right away because reading it can throw once the
                 // process exits.
-                proccessThreads = proc.Threads.Cast<ProcessThread>().ToArray();
+                processThreads = proc.Threads.Cast<ProcessThread>().ToArray();
             }
             catch { return false; } // process exited
 
             // enumerates all of the process threads and suspends them
-            foreach (ProcessThread pt in proccessThreads)
+            foreach (ProcessThread pt in processThreads)
             {
                 // Threads that cannot be opened, for example ones that exited or are denied, are
                 // skipped without failing the call.
@@ -261,13 +261,13 @@ public static class Os
     private static unsafe bool EnsureSuspended(Process proc)
     {
         var result = true;
-        IEnumerable<ProcessThread> proccessThreads;
+        IEnumerable<ProcessThread> processThreads;
         try
         {
-            proccessThreads = proc.Threads.Cast<ProcessThread>().ToArray();
+            processThreads = proc.Threads.Cast<ProcessThread>().ToArray();
         }
         catch { return result; }
-        foreach (ProcessThread pt in proccessThreads)
+        foreach (ProcessThread pt in processThreads)
         {
             var hThread = Kernel32.OpenThread(Kernel32.ThreadAccess.SUSPEND_RESUME, false, (uint)pt.Id);
             if (hThread == IntPtr.Zero)
@@ -307,14 +307,14 @@ public static class Os
         using (proc)
         {
             if (proc.ProcessName == string.Empty) return false;
-            IEnumerable<ProcessThread> proccessThreads;
+            IEnumerable<ProcessThread> processThreads;
             try
             {
-                proccessThreads = proc.Threads.Cast<ProcessThread>().ToArray();
+                processThreads = proc.Threads.Cast<ProcessThread>().ToArray();
             }
             catch { return false; }
 
-            foreach (ProcessThread pt in proccessThreads)
+            foreach (ProcessThread pt in processThreads)
             {
                 var hThread = Kernel32.OpenThread(Kernel32.ThreadAccess.SUSPEND_RESUME, false, (uint)pt.Id);
                 if (hThread == IntPtr.Zero)
@@ -485,7 +485,7 @@ public static class Os
     {
         // The raw handle is used without adding a reference, so the SafeHandle must stay open
         // during the call.
-        if (!Kernel32.GetProcessTimes((IntPtr)processHandle.DangerousGetHandle(), out creationTime, out exitTime, out kernelTime, out userTime))
+        if (!Kernel32.GetProcessTimes(processHandle.DangerousGetHandle(), out creationTime, out exitTime, out kernelTime, out userTime))
         {
             throw new Win32Exception(Marshal.GetLastWin32Error());
         }

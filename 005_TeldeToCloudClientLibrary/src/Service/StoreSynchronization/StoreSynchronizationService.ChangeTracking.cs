@@ -466,11 +466,11 @@ namespace TeldeTo.Cloud.ClientLibrary.Service.StoreSynchronization
             // the list and are skipped over, not blocking the ones after them.
             while (true)
             {
-                var selectedStorageChange = ChangeTrackingGetNextStoreChange(utcNow, options, isSubscribedWithFeatures, ref anyThrottledWaiting);
-                if (selectedStorageChange is null)
+                var nextStoreChange = ChangeTrackingGetNextStoreChange(utcNow, options, isSubscribedWithFeatures, ref anyThrottledWaiting);
+                if (nextStoreChange is null)
                     break;
 
-                selectedStoreChanges.Enqueue(selectedStorageChange);
+                selectedStoreChanges.Enqueue(nextStoreChange);
             }
 
             return selectedStoreChanges;

@@ -105,11 +105,11 @@ namespace TeldeTo.Cloud.Comm.DataInfo.DiskScanner
                 if (IsEmpty)
                     return Guid.Empty.ToString();
 
-                var devicemetrics = Store.GetObjects<MetricsInfo>(Item).FirstOrDefault();
-                if (devicemetrics == null)
+                var deviceMetrics = Store.GetObjects<MetricsInfo>(Item).FirstOrDefault();
+                if (deviceMetrics == null)
                     return Guid.Empty.ToString();
 
-                var cloudObjectId = devicemetrics.GetCloudObjectId(Item);
+                var cloudObjectId = deviceMetrics.GetCloudObjectId(Item);
 
                 return cloudObjectId.ToString();
             }

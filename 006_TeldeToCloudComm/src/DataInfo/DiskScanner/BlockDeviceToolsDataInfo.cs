@@ -49,20 +49,20 @@ public class BlockDeviceToolsDataInfo : BaseSpecificItemDataInfo<BlockDeviceInfo
 
             // Builds "Case X, Bay Y". The comma is added only when both parts are present, and if
             // neither is set the result is an empty string, not null.
-            var sb = "";
+            var location = "";
 
             if ( !string.IsNullOrEmpty(dsInfo.LocationCase) )
-               sb += "Case " + dsInfo.LocationCase;
+               location += "Case " + dsInfo.LocationCase;
 
             if ( !string.IsNullOrEmpty(dsInfo.LocationBay) )
             {
-               if ( !string.IsNullOrEmpty(sb) )
-                  sb += ", ";
+               if ( !string.IsNullOrEmpty(location) )
+                  location += ", ";
 
-               sb += "Bay " + dsInfo.LocationBay;
+               location += "Bay " + dsInfo.LocationBay;
             }
 
-            return sb.Trim();
+            return location.Trim();
          }
       }
    }

@@ -78,7 +78,7 @@ public class ConfigurationManagerNotifications : IDisposableSafe
 		// parsed or published once disposal has started. Returning 0 reports success to the
 		// configuration manager.
 		if(_disposableSafe.IsDisposed) return 0; // If disposed, ignore further notifications.
-		var eventdata = CfgMgr32.CM_NOTIFY_EVENT_DATA_UnmanagedToManaged_Marshaller.ConvertToManaged(pEventData);
+		var eventData = CfgMgr32.CM_NOTIFY_EVENT_DATA_UnmanagedToManaged_Marshaller.ConvertToManaged(pEventData);
 
 		OnNotificationMessageArgs messageArgs;
 		// The first switch only logs and filters actions: anything other than arrival or removal
@@ -102,10 +102,10 @@ public class ConfigurationManagerNotifications : IDisposableSafe
 		// Only device interface events carry a class GUID and symbolic link. Handle, instance and
 		// unknown events are still published, but with Guid.Empty and a null link, so subscribers
 		// must handle both.
-		switch (eventdata.FilterType)
+		switch (eventData.FilterType)
 		{
 			case CfgMgr32.CM_NOTIFY_FILTER_TYPE.DEVICEINTERFACE:
-				CfgMgr32.CM_NOTIFY_EVENT_DATA.DeviceInterfaceStruct deviceInterfaceData = eventdata.u.DeviceInterface;
+				CfgMgr32.CM_NOTIFY_EVENT_DATA.DeviceInterfaceStruct deviceInterfaceData = eventData.u.DeviceInterface;
 				Logger.Debug("  + Device Interface Event:");
 				Logger.Debug("    - Class GUID: {ClassGuid}", deviceInterfaceData.ClassGuid);
 				Logger.Debug("    - Symbolic Link: {SymbolicLink}", deviceInterfaceData.SymbolicLink);
@@ -117,7 +117,7 @@ public class ConfigurationManagerNotifications : IDisposableSafe
 				break;
 
 			case CfgMgr32.CM_NOTIFY_FILTER_TYPE.DEVICEHANDLE:
-				CfgMgr32.CM_NOTIFY_EVENT_DATA.DeviceHandleStruct deviceHandleData = eventdata.u.DeviceHandle;
+				CfgMgr32.CM_NOTIFY_EVENT_DATA.DeviceHandleStruct deviceHandleData = eventData.u.DeviceHandle;
 				Logger.Debug("  + Device Handle Event:");
 				Logger.Debug("    - Event GUID: {EventGuid}", deviceHandleData.EventGuid);
 				Logger.Debug("    - Name Offset: {NameOffset}", deviceHandleData.NameOffset);
@@ -131,9 +131,9 @@ public class ConfigurationManagerNotifications : IDisposableSafe
 				break;
 
 			case CfgMgr32.CM_NOTIFY_FILTER_TYPE.DEVICEINSTANCE:
-				CfgMgr32.CM_NOTIFY_EVENT_DATA.DeviceInstanceStruct deviceInstanceData = eventdata.u.DeviceInstance;
+				CfgMgr32.CM_NOTIFY_EVENT_DATA.DeviceInstanceStruct deviceInstanceData = eventData.u.DeviceInstance;
 				Logger.Debug("  + Device Instance Event:");
-				Logger.Debug("    - Instance ID: {InstanceId}", eventdata.u.DeviceInstance.InstanceId);
+				Logger.Debug("    - Instance ID: {InstanceId}", eventData.u.DeviceInstance.InstanceId);
 
 				messageArgs = new(this)
 				{
