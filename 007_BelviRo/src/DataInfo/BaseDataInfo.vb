@@ -148,28 +148,24 @@ Public MustInherit Class BaseDataInfo
 
         Dim TypePayload As WatchType = Nothing
         If WatchTypes.TryGetValue(WatchedType, TypePayload) Then
-            Dim NewTypePayload As WatchType = TypePayload
-
             If (ThePropertyChangeTypes And PropertyChangeTypes.Add) = PropertyChangeTypes.Add Then
-                NewTypePayload.PropertiesChangedAdd = TypePayload.PropertiesChangedAdd.Union(PropertyNames, StringComparer.OrdinalIgnoreCase).ToArray
-                NewTypePayload.PropertiesChangedAddAll = AllPropertiesChanged
+                TypePayload.PropertiesChangedAdd = TypePayload.PropertiesChangedAdd.Union(PropertyNames, StringComparer.OrdinalIgnoreCase).ToArray
+                TypePayload.PropertiesChangedAddAll = AllPropertiesChanged
             End If
 
             If (ThePropertyChangeTypes And PropertyChangeTypes.Remove) = PropertyChangeTypes.Remove Then
-                NewTypePayload.PropertiesChangedRemove = TypePayload.PropertiesChangedRemove.Union(PropertyNames, StringComparer.OrdinalIgnoreCase).ToArray
-                NewTypePayload.PropertiesChangedRemoveAll = AllPropertiesChanged
+                TypePayload.PropertiesChangedRemove = TypePayload.PropertiesChangedRemove.Union(PropertyNames, StringComparer.OrdinalIgnoreCase).ToArray
+                TypePayload.PropertiesChangedRemoveAll = AllPropertiesChanged
             End If
 
             If (ThePropertyChangeTypes And PropertyChangeTypes.Change) = PropertyChangeTypes.Change Then
-                NewTypePayload.PropertiesChangedChange = TypePayload.PropertiesChangedChange.Union(PropertyNames, StringComparer.OrdinalIgnoreCase).ToArray
-                NewTypePayload.PropertiesChangedChangeAll = AllPropertiesChanged
+                TypePayload.PropertiesChangedChange = TypePayload.PropertiesChangedChange.Union(PropertyNames, StringComparer.OrdinalIgnoreCase).ToArray
+                TypePayload.PropertiesChangedChangeAll = AllPropertiesChanged
             End If
 
             If (ThePropertyChangeTypes And PropertyChangeTypes.Reset) = PropertyChangeTypes.Reset Then
-                NewTypePayload.PropertiesChangedReset = TypePayload.PropertiesChangedReset.Union(PropertyNames, StringComparer.OrdinalIgnoreCase).ToArray
+                TypePayload.PropertiesChangedReset = TypePayload.PropertiesChangedReset.Union(PropertyNames, StringComparer.OrdinalIgnoreCase).ToArray
             End If
-
-            Me.WatchTypes(WatchedType) = NewTypePayload
         Else
             Dim NewTypePayload As New WatchType With {.TypeToWatch = WatchedType}
 
