@@ -34,6 +34,28 @@ Public Class Folder
     End Function
 End Class
 
+''' <summary>A storable item equal to every other Tag of the same name.</summary>
+Public Class Tag
+    Implements IStorable
+    Public Property Name As String
+    Public Event Changed As IStorable.ChangedEventHandler Implements IStorable.Changed
+    Public Sub New(Name As String)
+        Me.Name = Name
+    End Sub
+    Public Sub RaiseChanged()
+        RaiseEvent Changed(Me)
+    End Sub
+    Public Overrides Function Equals(obj As Object) As Boolean
+        Return TypeOf obj Is Tag AndAlso DirectCast(obj, Tag).Name = Name
+    End Function
+    Public Overrides Function GetHashCode() As Integer
+        Return Name.GetHashCode
+    End Function
+    Public Function Clone() As Object Implements ICloneable.Clone
+        Return MemberwiseClone()
+    End Function
+End Class
+
 Module Wait
     ''' <summary>Polls until the condition holds or five seconds pass; returns the condition.</summary>
     Function Until(Condition As Func(Of Boolean), Optional Seconds As Integer = 5) As Boolean

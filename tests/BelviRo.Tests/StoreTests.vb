@@ -19,6 +19,26 @@ Public Class StoreTests
         Assert.True(S.Remove(F))
         Assert.False(S.IsInStore(N1))
         Assert.True(S.IsInStore(N2))
+        For Each T In S.Types
+            S.Add(New Tag(T.Name))
+        Next
+        Assert.Contains(GetType(Tag), S.Types)
+    End Sub
+
+    <Fact>
+    Public Sub LinkAndRefusedExchangeKeepTheIndexesRight()
+        Dim S = Store.Create(True, False)
+        Dim A As New Folder("a"), B As New Folder("b"), Child As New Note("c")
+        S.AddPersistent(A)
+        S.AddPersistent(B)
+        S.AddPersistent(Child, "Folder:missing")
+        S.Link(A, Child)
+        Assert.Empty(S.GetSeekingPersistentParent())
+        Assert.Same(A, S.GetParent(Child))
+        Assert.Throws(Of InvalidOperationException)(Sub() S.Exchange(A, New Folder("c")))
+        Assert.Throws(Of InvalidOperationException)(Sub() S.Exchange(A, New Folder("b"), True))
+        Assert.True(S.IsInStore(A))
+        Assert.Equal({"a", "b"}, S.GetObjects(Of Folder)().Select(Function(F) F.Name).OrderBy(Function(x) x))
     End Sub
 
     <Fact>
@@ -98,6 +118,27 @@ Public Class StoreTests
     End Sub
 
     <Fact>
+    Public Sub LockContextChangeIdGoesWithTheEventsMadeInIt()
+        Dim S = Store.Create(True, False)
+        Dim Id = Guid.NewGuid
+        Dim Got As New Concurrent.ConcurrentDictionary(Of String, Guid?)
+        Dim L = Store.Message_ItemAdded.CreateListener(S, Sub(e) Got(DirectCast(e.Item, Note).Text) = e.ChangeId)
+        Using S.UsingLockContext(Id)
+            S.Add(New Note("inside"))
+        End Using
+        S.Add(New Note("after"))
+        Using S.UsingLockContext(Id)
+            S.UsingLockContext().Dispose()
+            S.Add(New Note("nested"))
+        End Using
+        Assert.True(Wait.Until(Function() Got.Count = 3))
+        Assert.Equal(Id, Got("inside"))
+        Assert.Null(Got("after"))
+        Assert.Equal(Id, Got("nested"))
+        GC.KeepAlive(L)
+    End Sub
+
+    <Fact>
     Public Sub ChangesOfOneItemWaitingToBeSentMerge()
         Dim S = Store.Create(True, False)
         Dim N As New Note("n"), Last As Note = Nothing, Count = 0
@@ -158,6 +199,50 @@ Public Class StoreTests
     End Sub
 
     <Fact>
+    Public Sub ReplicaFollowsChangesAfterAVersionReset()
+        Dim Source = Store.Create(True, True), Replica = Store.Create(False, False)
+        Dim P As New Folder("p"), A As New Note("a"), B As New Note("b")
+        Source.Add(P)
+        Dim First = Source.GetChanges(0)
+        Source.Add(A, P)
+        Source.Add(B, P)
+        Dim Second = Source.GetChanges(First.LastVersion)
+        Replica.ApplyChanges(First)
+        Replica.ApplyChanges(Second)
+        Dim Reset = Source.VersionReset(Second.LastVersion)
+        Replica.ApplyChanges(Reset)
+        A.Text = "a2"
+        A.RaiseChanged()
+        Source.Remove(B)
+        Dim Third = Source.GetChanges(Reset.LastVersion)
+        Replica.ApplyChanges(Third)
+        Assert.Equal({"a2"}, Replica.GetObjects(Of Note)(True).Select(Function(N) N.Text))
+        Assert.Empty(Source.GetChanges(Third.LastVersion).Changes)
+    End Sub
+
+    <Fact>
+    Public Sub EqualItemsKeepTheirOwnNodesInReplicasAndSnapshots()
+        Dim Source = Store.Create(True, True), Replica = Store.Create(False, False)
+        Source.Add(New Tag("same"))
+        Source.AddPersistent(New Tag("orphan"), "Folder:missing")
+        Replica.ApplyChanges(Source.GetChanges(0))
+        Assert.True(Source.TestIsEquivalent(Replica))
+        Source.Add(New Tag("same"))
+        Dim Changes = Source.GetChanges(0)
+        Dim Raised = 0
+        AddHandler Replica.ItemChanged_Synchronous, Sub(sender, e) Interlocked.Increment(Raised)
+        Changes.TrackingReset = True
+        Replica.ApplyChanges(Changes)
+        Replica.ApplyChanges(Changes)
+        Assert.Equal(3, Replica.GetObjects(Of Tag)().Count)
+        Replica.GetObjects(Of Tag)().First.RaiseChanged()
+        Assert.Equal(1, Raised)
+        Dim Copy = Source.AsSnapshot
+        Assert.Equal(3, Copy.GetObjects(Of Tag)().Count)
+        Assert.Equal("Folder:missing", Copy.GetSeekingPersistentParent().Single.Key)
+    End Sub
+
+    <Fact>
     Public Sub JsonNodeStoreReadsLegacyNamesAndDropsDamagedFiles()
         Dim Dir = Directory.CreateTempSubdirectory("belviro")
         Try
@@ -172,6 +257,8 @@ Public Class StoreTests
             Dim Id = Kept.Name.Split("_"c)(2).Replace(".json", "")
             Kept.MoveTo(Path.Combine(Dir.FullName, $"{Id}_Note.json"))
             File.WriteAllText(Path.Combine(Dir.FullName, "damaged.json"), "{")
+            ' Reads as a node entry with neither node nor item; it is reported and skipped.
+            File.WriteAllText(Path.Combine(Dir.FullName, $"{Guid.NewGuid}_Note.json"), "{}")
             Dim S2 = Store.Create(True, False, New JsonNodeStore(Dir, JsonNodeStore.DamagedNodesOnLoadBehavior.DeleteAndIgnore))
             Assert.Equal("kept", S2.GetSingleObject(Of Note)().Text)
             Assert.False(File.Exists(Path.Combine(Dir.FullName, "damaged.json")))

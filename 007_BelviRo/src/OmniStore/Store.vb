@@ -141,7 +141,7 @@ Namespace OmniStore
         Public ReadOnly Property Types As IEnumerable(Of Type)
             Get
                 SyncLock MyLock
-                    Return MyTypeStore.Keys.Distinct
+                    Return MyTypeStore.Keys.Distinct.ToList
                 End SyncLock
             End Get
         End Property
@@ -427,7 +427,7 @@ Namespace OmniStore
                 Dim ItemKey As IStorable = Nothing
                 For Each TheOtherKey In TheOtherStore.MyStoreNodesByItem
                     If TheOtherKey.Key.Equals(Entry.Key) Then
-                        ItemKey = Entry.Key
+                        ItemKey = TheOtherKey.Key
                     End If
                 Next
                 If ItemKey Is Nothing Then Return False
@@ -530,7 +530,7 @@ Namespace OmniStore
                 If storedNodes IsNot Nothing Then
                     For Each LoadedNode In storedNodes
 
-                        If WasParentNodeLoaded.Contains(LoadedNode.Node.Id) Then Continue For
+                        If LoadedNode.Node IsNot Nothing AndAlso WasParentNodeLoaded.Contains(LoadedNode.Node.Id) Then Continue For
 
                         ' Bad entries are reported and skipped one at a time, so one bad entry
                         ' does not stop the rest.
@@ -1230,6 +1230,8 @@ Namespace OmniStore
                     Throw New InvalidOperationException("Cannot link parent and child. Child is persistent, and parent has no persistent key.")
                 End If
 
+                ' A child still seeking a parent key stops seeking, as it now has its parent.
+                If ChildNode.ParentPersistentKey IsNot Nothing Then RemoveFromSeekingPersistentKey(ChildNode)
                 ChildNode.Parent = ParentNode.Id
                 ChildNode.ChangedMetadataVersion = CurrentVersion
                 AddToParent(ParentNode, ChildNode.Id)
@@ -1865,6 +1867,22 @@ Namespace OmniStore
                 TheStoreNode = GetStoreNodeFor(TheObjectInStore)
                 If TheStoreNode Is Nothing Then Throw New InvalidOperationException("Cannot exchange object. Object not in store.")
 
+                Dim TheOldPersistent As IPersistentStorableParent = TryCast(TheObjectInStore, IPersistentStorableParent)
+                Dim TheNewPersistent As IPersistentStorableParent = TryCast(TheNewObject, IPersistentStorableParent)
+                Dim OldPersistentKey As String = If(TheOldPersistent Is Nothing, Nothing, TheOldPersistent.GetPersistentKey)
+                Dim NewPersistentKey As String = If(TheNewPersistent Is Nothing, Nothing, TheNewPersistent.GetPersistentKey)
+
+                ' A refused key change throws here, before anything in the store has changed.
+                If OldPersistentKey <> NewPersistentKey Then
+
+                    ' Nothing and "" compare equal in VB, so moving between no key and an empty
+                    ' key does not count as a key change.
+                    If Not AllowPersistentKeyChanges Then Throw New InvalidOperationException("Cannot exchange persistent storable. Persistent keys do not match.")
+
+                    ' Confirm we don't have a collision of the NEW persistent key.
+                    If MyStoreNodesByPersistentKey.ContainsKey(NewPersistentKey) Then Throw New InvalidOperationException("Cannot exchange persistent storable. New persistent key is already in use.")
+                End If
+
                 'This parent always remains the same
                 MyStoreNodesByItem.Remove(TheStoreNode.Item)
                 ' The node keeps its Id, links and type store entries; only the item it holds
@@ -1883,20 +1901,8 @@ Namespace OmniStore
                 'Update version for change tracking
                 TheStoreNode.ChangedVersion = CurrentVersion
 
-                Dim TheOldPersistent As IPersistentStorableParent = TryCast(TheObjectInStore, IPersistentStorableParent)
-                Dim TheNewPersistent As IPersistentStorableParent = TryCast(TheNewObject, IPersistentStorableParent)
-                Dim OldPersistentKey As String = If(TheOldPersistent Is Nothing, Nothing, TheOldPersistent.GetPersistentKey)
-                Dim NewPersistentKey As String = If(TheNewPersistent Is Nothing, Nothing, TheNewPersistent.GetPersistentKey)
-
                 'Deal with child persistent parent only support exchange when key hasn't changed
                 If OldPersistentKey <> NewPersistentKey Then
-
-                    ' Nothing and "" compare equal in VB, so moving between no key and an empty
-                    ' key does not count as a key change.
-                    If Not AllowPersistentKeyChanges Then Throw New InvalidOperationException("Cannot exchange persistent storable. Persistent keys do not match.")
-
-                    ' Confirm we don't have a collision of the NEW persistent key.
-                    If MyStoreNodesByPersistentKey.ContainsKey(NewPersistentKey) Then Throw New InvalidOperationException("Cannot exchange persistent storable. New persistent key is already in use.")
 
                     ' We don't have a collision and the persistent key has changed. Update store and child version.
                     TheStoreNode.ChangedMetadataVersion = CurrentVersion
@@ -2161,11 +2167,11 @@ Namespace OmniStore
             Try
 
                 Dim TrackingReset As Boolean = False
-                ' Once the oldest kept removal version has reached the current version, the
-                ' removal history can no longer be trusted to be complete. The reader then gets
-                ' every node with TrackingReset set and must purge first.
-                If CurrentVersion <= OldestHistoricVersion Then
-                    'The history no longer covers the current version.
+                ' Once removals after SinceVersion have been trimmed from the history, the reader
+                ' can no longer be told of them all. The reader then gets every node with
+                ' TrackingReset set and must purge first.
+                If SinceVersion < OldestHistoricVersion Then
+                    'The history no longer covers SinceVersion.
                     TrackingReset = True
                 End If
 
@@ -2274,13 +2280,17 @@ Namespace OmniStore
                 '2) Reset version back to some starting value
                 CurrentVersionValue = 1UL
                 ' Readers applying this set continue from LastVersion 1, and every node's
-                ' ChangedVersion is set to match.
+                ' versions are set to match.
                 LastChanges.LastVersion = CurrentVersion
 
-                '3) For all items in the store, reset ChangedVersion
+                '3) For all items in the store, reset ChangedVersion, ChangedMetadataVersion and CreatedVersion
                 For Each TheNode In MyStoreNodes
                     TheNode.Value.ChangedVersion = CurrentVersion
+                    TheNode.Value.ChangedMetadataVersion = CurrentVersion
+                    TheNode.Value.CreatedVersion = CurrentVersion
                 Next
+                ' As in GetChanges, edits from here on get a version above the readers' LastVersion.
+                CurrentVersionValue += 1UL
 
                 ' Kept removals carry DeletedVersions from the old numbering, so they are
                 ' discarded along with the version.
@@ -2454,10 +2464,14 @@ Namespace OmniStore
             If IsWritable Then Throw New InvalidOperationException("Cannot reset writable store.")
             Monitor.Enter(MyLock)
             Try
+                ' The items leave the store, so their change handlers go with them.
+                For Each TheNode In MyStoreNodes.Values
+                    RemoveHandler TheNode.Item.Changed, AddressOf Item_Changed
+                Next
                 ' New collections replace the old ones instead of being cleared.
                 MyTypeStore = New Dictionary(Of Type, ICollection(Of Guid))
                 MyStoreNodes = New Dictionary(Of Guid, StoreNode)
-                MyStoreNodesByItem = New Dictionary(Of IStorable, StoreNode)
+                MyStoreNodesByItem = New Dictionary(Of IStorable, StoreNode)(New ItemEqualityComparer)
                 MyStoreNodesBySeekingPersistentKey = New Dictionary(Of String, IList(Of StoreNode))
                 MyStoreNodesByPersistentKey = New Dictionary(Of String, StoreNode)
                 MyRemovedNodes = New Queue(Of RemovedStoreNode)
@@ -2561,10 +2575,13 @@ Namespace OmniStore
             End If
 
             ' ChangeId is set once the lock is held. Events built while the lock is held carry it
-            ' in their ChangeId.
-            _ChangeId = ChangeId
+            ' in their ChangeId. A nested context without one keeps the outer id, and each
+            ' context gives back the id it found when it is disposed.
+            Dim OuterChangeId As Guid? = _ChangeId
+            _ChangeId = If(ChangeId, OuterChangeId)
             Return New DisposableContext(
                 Sub()
+                    _ChangeId = OuterChangeId
                     _LockThreadId = Nothing
                     Monitor.Exit(MyLock)
                 End Sub, False)
@@ -2597,8 +2614,9 @@ Namespace OmniStore
 
                 NewStore.MyStoreNodes = MyStoreNodes.ToDictionary(Function(KV) KV.Key, Function(KV) KV.Value.CloneMe(False))
                 NewStore.MyTypeStore = MyTypeStore.ToDictionary(Function(KV) KV.Key, Function(KV) DirectCast(New System.Collections.Generic.HashSet(Of Guid)(KV.Value), ICollection(Of Guid)))
-                NewStore.MyStoreNodesByItem = NewStore.MyStoreNodes.ToDictionary(Function(KV) KV.Value.Item, Function(KV) KV.Value)
+                NewStore.MyStoreNodesByItem = NewStore.MyStoreNodes.ToDictionary(Function(KV) KV.Value.Item, Function(KV) KV.Value, New ItemEqualityComparer)
                 NewStore.MyStoreNodesByPersistentKey = MyStoreNodesByPersistentKey.ToDictionary(Function(KV) KV.Key, Function(KV) NewStore.MyStoreNodes(KV.Value.Id))
+                NewStore.MyStoreNodesBySeekingPersistentKey = MyStoreNodesBySeekingPersistentKey.ToDictionary(Function(KV) KV.Key, Function(KV) DirectCast(KV.Value.Select(Function(N) NewStore.MyStoreNodes(N.Id)).ToList, IList(Of StoreNode)))
 
                 Return NewStore
             End SyncLock
