@@ -40,9 +40,9 @@ Public Class SecureRandom
             Throw New ArgumentException()
         End If
 
-        ' CInt rounds to nearest. For example, MaxValue 10 gives 0 through 9, and MaxValue 1
-        ' always gives 0.
-        Return CInt(NextDouble() * (MaxValue - 1))
+        ' Rounds down, so each result is equally likely. For example, MaxValue 10 gives 0
+        ' through 9, and MaxValue 1 always gives 0.
+        Return CInt(Math.Floor(NextDouble() * MaxValue))
     End Function
 
     ''' <summary>
@@ -68,7 +68,7 @@ Public Class SecureRandom
         End If
 
         ' Rounds the same way as the Integer overload. MaxValue 1 always gives 0.
-        Return CLng(NextDouble() * (MaxValue - 1))
+        Return CLng(Math.Floor(NextDouble() * MaxValue))
     End Function
 
     ''' <summary>

@@ -55,6 +55,11 @@ Public Class RestTests
             Dim Ints = Enumerable.Range(0, 2000).Select(Function(i) R.Next(5, 15)).ToArray
             Assert.Equal(5, Ints.Min)
             Assert.Equal(14, Ints.Max)
+            ' Each of 0, 1 and 2 comes up about a third of the time, the ends as often as the middle.
+            Dim Counts = Enumerable.Range(0, 30000).Select(Function(i) R.Next(3)).GroupBy(Function(v) v).ToDictionary(Function(g) g.Key, Function(g) g.Count)
+            Assert.All({0, 1, 2}, Sub(v) Assert.InRange(Counts(v), 9000, 11000))
+            Dim LongCounts = Enumerable.Range(0, 30000).Select(Function(i) R.Next(3L)).GroupBy(Function(v) v).ToDictionary(Function(g) g.Key, Function(g) g.Count)
+            Assert.All({0L, 1L, 2L}, Sub(v) Assert.InRange(LongCounts(v), 9000, 11000))
             Assert.All(Enumerable.Range(0, 500).Select(Function(i) R.Next(-3L, 3L)), Sub(v) Assert.InRange(v, -3L, 2L))
             Assert.All(Enumerable.Range(0, 500).Select(Function(i) R.NextDouble()), Sub(v) Assert.InRange(v, 0.0, 0.9999999999))
             Dim Doubles = Enumerable.Range(0, 500).Select(Function(i) R.Next(2.0, 2.5)).ToArray
