@@ -199,12 +199,19 @@ public class DecodingTests
         Encoding.ASCII.GetBytes("TEST NVME DRIVE 1TB".PadRight(40)).CopyTo(identify, 0x18);
         Encoding.ASCII.GetBytes("FW-0001A").CopyTo(identify, 0x40);
         identify[0x4D] = 5;
+        BitConverter.GetBytes(200_000u).CopyTo(identify, 0x54);  // RTD3 resume latency in microseconds
+        BitConverter.GetBytes(70_000u).CopyTo(identify, 0x58);   // RTD3 entry latency in microseconds
+        identify[0x104] = 0x02;                                   // one firmware slot, slot 1 writable
         var controller = new ControllerIdentifyInfo(identify);
         Assert.Equal(0x1234, controller.VendorID);
         Assert.Equal("SN-TEST-0001", controller.SerialNumber);
         Assert.Equal("TEST NVME DRIVE 1TB", controller.ModelNumber);
         Assert.Equal("FW-0001A", controller.FirmwareRevision);
         Assert.Equal(new BigInteger(32), controller.MaximumDataTransferSize);
+        Assert.Equal(TimeSpan.FromMilliseconds(200), controller.Rtd3ResumeLatency);
+        Assert.Equal(TimeSpan.FromMilliseconds(70), controller.Rtd3EntryLatency);
+        Assert.Equal(1, controller.FirmwareSlotCount);
+        Assert.False(controller.FirmwareUpdates.HasFlag(ControllerIdentifyInfo.FirmwareUpdatesEnum.FirstFirmwareSlot1IsReadOnly));
         Assert.ThrowsAny<Exception>(() => new ControllerIdentifyInfo(new byte[512]));
 
         var log = new byte[512];

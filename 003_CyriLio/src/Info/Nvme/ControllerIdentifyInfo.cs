@@ -87,13 +87,13 @@ public sealed class ControllerIdentifyInfo : BinaryDataInfo
     /// Zero means not reported and yields null.
     /// </summary>
     public TimeSpan? Rtd3ResumeLatency =>
-        ToUInt16(0x54) != 0
-            ? TimeSpan.FromMilliseconds((double)ToUInt16(0x54) * 1000)
+        ToUInt32(0x54) != 0
+            ? TimeSpan.FromMicroseconds(ToUInt32(0x54))
             : null;
 
     public TimeSpan? Rtd3EntryLatency =>
-        ToUInt16(0x58) != 0
-            ? TimeSpan.FromMilliseconds((double)ToUInt16(0x58) * 1000)
+        ToUInt32(0x58) != 0
+            ? TimeSpan.FromMicroseconds(ToUInt32(0x58))
             : null;
 
     [Flags]
@@ -153,14 +153,14 @@ public sealed class ControllerIdentifyInfo : BinaryDataInfo
     public enum FirmwareUpdatesEnum : byte
     {
         FirmwareActivationWithoutAReset = 0x10,
-        FirstFirmwareSlot1IsReadOnly = 0x02
+        FirstFirmwareSlot1IsReadOnly = 0x01
     }
 
     public FirmwareUpdatesEnum FirmwareUpdates => (FirmwareUpdatesEnum)Data[0x104];
 
     /// <summary>
     /// Bits 1 to 3 hold the slot count. For example, 0x06 gives (0x06 &gt;&gt; 1) &amp; 7 = 3.
-    /// These bits overlap the FirmwareUpdates flags read from the same byte.
+    /// The FirmwareUpdates flags read bits 0 and 4 of the same byte.
     /// </summary>
     public byte FirmwareSlotCount => (byte)((Data[0x104] >> 1) & 0x07);
 
