@@ -458,9 +458,10 @@ namespace TeldeTo.Cloud.TroubleshootCommands.DataCollections
                         if (f.Length <= 0)
                             continue;
 
-                        // Size budget enforcement
+                        // Size budget enforcement: a file that does not fit is skipped, and older
+                        // ones that fit are still taken.
                         if (totalBytes + f.Length > maxTotalBytes)
-                            break;
+                            continue;
 
                         await AddFileAsync(zip, f, zipDir + "/" + f.Name, ct);
                         totalBytes += f.Length;
@@ -868,9 +869,10 @@ namespace TeldeTo.Cloud.TroubleshootCommands.DataCollections
                         if (f.Length <= 0)
                             continue;
 
-                        // Size budget enforcement
+                        // Size budget enforcement: a file that does not fit is skipped, and older
+                        // ones that fit are still taken.
                         if (totalBytes + f.Length > maxTotalBytes)
-                            break;
+                            continue;
 
                         await AddFileAsync(zip, f, zipDir + "/" + f.Name, ct);
                         totalBytes += f.Length;

@@ -19,8 +19,17 @@ public class SubmitTests : IDisposable
     [Fact]
     public void LocalServiceConnected_Local_WritesFiveBundles()
     {
+        // The newest file in /var/log is over the 25 MB budget; the older ones that fit are still taken.
+        var older = new FileInfo("/var/log/submit-test-older.log");
+        var large = new FileInfo("/var/log/submit-test-large.log");
+        File.WriteAllText(older.FullName, "older");
+        older.LastWriteTimeUtc = DateTime.UtcNow.AddMinutes(-1);
+        using (var stream = large.Create())
+            stream.SetLength(26 * 1024 * 1024);
         using var service = Runner.LocalService("alice", "alicebox");
         var (exitCode, output) = Runner.RunProgram("submit -tos -y --local", workingDirectory: _directory);
+        older.Delete();
+        large.Delete();
         Assert.True(exitCode == 0, output);
 
         var files = Directory.GetFiles(_directory, "*.zip");
@@ -45,6 +54,8 @@ public class SubmitTests : IDisposable
             Assert.Contains(zip.Entries, entry => entry.FullName.StartsWith("Logs/TeldeTo.Cloud.Troubleshoot-"));
         using (var zip = Bundle(files, "ApplicationState"))
             Assert.NotNull(zip.GetEntry("LocalRpcDiagnostics.json"));
+        using (var zip = Bundle(files, "SystemInfo"))
+            Assert.NotNull(zip.GetEntry("var-log/submit-test-older.log"));
     }
 
     [Fact]
