@@ -108,7 +108,8 @@ internal class ProxyPacketInfo
             BitConverter.GetBytes(
                 CurrentVersion));
 
-        ms.Write(source.Address.GetAddressBytes());
+        // The format holds 4 address bytes, so an IPv4-mapped IPv6 address is written as IPv4.
+        ms.Write(source.Address.MapToIPv4().GetAddressBytes());
         ms.Write(BitConverter.GetBytes((UInt16)source.Port));
 
         ms.Write(
