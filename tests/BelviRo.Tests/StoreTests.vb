@@ -214,10 +214,11 @@ Public Class StoreTests
         A.Text = "a2"
         A.RaiseChanged()
         Source.Remove(B)
-        Dim Third = Source.GetChanges(Reset.LastVersion)
+        ' ForceWait, as the store's notification threads may hold the lock just now.
+        Dim Third = Source.GetChanges(Reset.LastVersion, True)
         Replica.ApplyChanges(Third)
         Assert.Equal({"a2"}, Replica.GetObjects(Of Note)(True).Select(Function(N) N.Text))
-        Assert.Empty(Source.GetChanges(Third.LastVersion).Changes)
+        Assert.Empty(Source.GetChanges(Third.LastVersion, True).Changes)
     End Sub
 
     <Fact>
